@@ -1,0 +1,31 @@
+Imports pelnevio.todoService.Enumerations
+Imports pelnevio.todoService.Syrenia.Expressions
+Imports Newtonsoft.Json.Linq
+
+Namespace Definition
+    ''' <summary>
+    ''' The Definition of a Field borrowed from elsewhere.
+    ''' </summary>
+    <Xml.Serialization.XmlRoot("Field")> _
+    <Xml.Serialization.XmlType("Borrowed")>
+    Public Class DefinitionBorrowed
+        Inherits DefinitionFieldBase
+
+        ''' <summary>
+        ''' The field this field is borrowed from.
+        ''' </summary>
+        ''' <remarks>This is expected to be a fully qualified name (xxx/yyy/zzz).</remarks>
+        <Xml.Serialization.XmlAttribute()> _
+        Public Property From As String
+
+        ''' <summary>
+        ''' Uses the Arbitrary data type and starts read-only, because the value belongs to the
+        ''' field named by From and is not edited here.
+        ''' </summary>
+        Public Sub New()
+            MyBase.New(FrameworkDataTypes.Arbitrary)
+            _IsReadOnly = True
+        End Sub
+
+    End Class
+End Namespace

@@ -1,0 +1,79 @@
+Imports Antlr4.Runtime
+Imports Antlr4.Runtime.Misc
+Imports Antlr4.Runtime.Tree
+
+Namespace Pathing
+''' <summary>
+''' Turns a path string into a flat list of nodes, one per node rule, in the order the tree walk
+''' exits them.
+''' </summary>
+Public Class Parser
+
+    Private Class PathListener
+        Inherits SyreniaBaseListener
+
+        Public ReadOnly Property Nodes As New List(Of NodeBase)
+
+        ''' <summary>
+        ''' A GUID qualifier takes priority, and any quantifier next to it is not kept. A qualifier
+        ''' with neither a GUID nor a quantifier is parsed as an integer and stored as the
+        ''' quantifier, so non-numeric text throws.
+        ''' </summary>
+        Public Overrides Sub ExitNode(<NotNull> context As SyreniaParser.NodeContext)
+            Dim identifier = context.Identifier.GetText
+            Dim o As NodeBase
+
+            If context.qualifier IsNot Nothing Then
+                If context.qualifier.qualifierExpression.GUID IsNot Nothing Then
+                    o = New NodeBase(identifier, context.qualifier.qualifierExpression().GUID().GetText(), True)
+                ElseIf context.quantifier IsNot Nothing Then
+                    ' One child means a single number. Otherwise the first and second numbers
+                    ' become the low and high ends of a range.
+                    If context.quantifier.range.ChildCount = 1 Then
+                        o = New NodeBase(identifier, context.qualifier.qualifierExpression().GetText(),
+                                 Integer.Parse(context.quantifier.range().INT_NUMBER(0).GetText))
+                    Else
+                        o = New NodeBase(identifier, context.qualifier.qualifierExpression().GetText(),
+                                 Integer.Parse(context.quantifier.range().INT_NUMBER(0).GetText),
+                                 Integer.Parse(context.quantifier.range().INT_NUMBER(1).GetText))
+                    End If
+                Else
+                    ' The qualifier text itself is not kept here, only its numeric value.
+                    o = New NodeBase(identifier, Integer.Parse(context.qualifier.qualifierExpression().GetText()))
+                End If
+            Else
+                If context.quantifier IsNot Nothing Then
+                    If context.quantifier.range.ChildCount = 1 Then
+                        o = New NodeBase(identifier, Integer.Parse(context.quantifier.range.INT_NUMBER(0).GetText))
+                    Else
+                        o = New NodeBase(identifier, Integer.Parse(context.quantifier.range.INT_NUMBER(0).GetText),
+                                         Integer.Parse(context.quantifier.range.INT_NUMBER(1).GetText))
+                    End If
+                Else
+                    o = New NodeBase(identifier)
+                End If
+            End If
+
+            Nodes.Add(o)
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' Walks the whole tree from the valuePath rule.
+    ''' </summary>
+    Public Shared Function Parse(path As String) As IEnumerable(Of NodeBase)
+        Dim lexer As New SyreniaLexer(CharStreams.fromstring(path$))
+        Dim tokens As New CommonTokenStream(lexer)
+
+        Dim pathParser As New SyreniaParser(tokens) With {.BuildParseTree = True}
+        Dim tree = pathParser.valuePath()
+        Dim visitor = New PathListener
+        ParseTreeWalker.Default.Walk(visitor, tree)
+
+        ' Returns the listener's own list, not a copy.
+        Return visitor.Nodes
+    End Function
+
+
+End Class
+End Namespace

@@ -1,0 +1,6 @@
+namespace ClearScriptWrapper
+{
+    public class Class1
+    {
+    }
+}

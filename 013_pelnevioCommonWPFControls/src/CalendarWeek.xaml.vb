@@ -1,0 +1,1 @@
+Imports pelnevio.Common.Logging

@@ -1,0 +1,5 @@
+Imports System.Windows.Controls
+
+Partial Public Class TimeLineVisualizer
+    Inherits UserControl
+End Class

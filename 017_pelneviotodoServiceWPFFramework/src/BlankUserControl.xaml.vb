@@ -1,0 +1,6 @@
+''' <summary>
+''' Interaktionslogik für BlankUserControl.xaml
+''' </summary>
+Partial Public Class BlankUserControl
+
+End Class

@@ -1,0 +1,2 @@
+Imports pelnevio.WPFControls
+Imports pelnevio.Framework.GUI

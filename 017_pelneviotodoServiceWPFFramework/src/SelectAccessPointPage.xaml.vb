@@ -1,0 +1,6 @@
+''' <summary>
+''' Code-behind only; the view is defined entirely in its markup.
+''' </summary>
+Public Class SelectAccessPointPage
+
+End Class

@@ -1,0 +1,3 @@
+Public Class ServicePropertyView
+
+End Class

@@ -1,0 +1,14 @@
+Imports pelnevio.todoService.Common
+Imports pelnevio.todoService.Definition
+
+Namespace ViewModel.AutoFilters
+Public Class ListSelectionFilter
+    Inherits SelectionFilterBase
+    Public Sub New(def As DefinitionFieldBase, provider As IDataGridPropertyProvider, path As PathInfo)
+        MyBase.New(def.Choices, provider, path)
+        ' Multi-selection applies only to DefinitionIntegerMulti fields. def must not be Nothing.
+        _MultiSelection = TypeOf def Is DefinitionIntegerMulti
+    End Sub
+
+End Class
+End Namespace
