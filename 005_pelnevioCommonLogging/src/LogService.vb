@@ -72,7 +72,7 @@ Public MustInherit Class LogServiceBase
 	Protected Function AddPrefix(message As String) As String
 		Dim Result As String
 
-		Dim prefix As String = _PrefixCallback()
+		Dim prefix As String = If(_PrefixCallback Is Nothing, "", _PrefixCallback())
 
 		' If we get nothing back don't prepend the pipe character
 		If prefix = "" Then
@@ -113,7 +113,7 @@ Public MustInherit Class LogServiceBase
 
 		Dim hfle As LogErrorsWhileLogging = LogServiceBase.HandleLoggingExceptions
 		Try
-			Dim s As String = _PrefixCallback() & "|Logger: " & message
+			Dim s As String = If(_PrefixCallback Is Nothing, "", _PrefixCallback()) & "|Logger: " & message
 
 			' This switch is shared, so it is set to DoNotLogLoggingErrors while the error is
 			' reported. A failure inside the Warn, Error or Fatal below then returns at the
@@ -205,6 +205,10 @@ Public NotInheritable Class LogService
 		_StartTime = DateTime.Now
 
 		StartSession()
+	End Sub
+
+	Public Sub New(logger As Logger)
+		Me.New(logger, Nothing)
 	End Sub
 
 	Public Sub New(logger As Logger, prefixCB As PrefixCallback)
