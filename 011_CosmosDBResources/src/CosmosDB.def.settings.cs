@@ -11,6 +11,14 @@ namespace CosmosDBResources
         private const string SECRET_DESKTOP_CLIENT = "<desktop-client-secret>";
         private const string TODO_API_SCOPE = "todoservice_api";
         private const string DISCOVERY_ENDPOINT = "https://identity.example/service";
+        /// <summary>
+        /// The identity server's address: the appSetting "IdentityDiscoveryEndpoint" (or the
+        /// environment variable TODO_IDENTITY_DISCOVERY_ENDPOINT), else DISCOVERY_ENDPOINT.
+        /// </summary>
+        public static string DiscoveryEndpoint =>
+            System.Configuration.ConfigurationManager.AppSettings["IdentityDiscoveryEndpoint"]
+            ?? Environment.GetEnvironmentVariable("TODO_IDENTITY_DISCOVERY_ENDPOINT")
+            ?? DISCOVERY_ENDPOINT;
         public static IdentityServer4.Models.Client desktopClient => _desktopClient;
 
         private static IdentityServer4.Models.Client _desktopClient = new IdentityServer4.Models.Client()
@@ -30,7 +38,7 @@ namespace CosmosDBResources
 
             // Resolves the token endpoint from the identity server's discovery document, so the
             // token address is not hard-coded here.
-            var disco = await Client.GetDiscoveryDocumentAsync(DISCOVERY_ENDPOINT);
+            var disco = await Client.GetDiscoveryDocumentAsync(DiscoveryEndpoint);
 
             if (disco.IsError)
             {

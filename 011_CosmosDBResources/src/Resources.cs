@@ -13,6 +13,16 @@ namespace CosmosDBResources
             return GetResources(".sp.");
         }
 
+        public static IEnumerable<StaticResource> GetTriggers()
+        {
+            return GetResources(".trigger.");
+        }
+
+        public static IEnumerable<StaticResource> GetUserDefinedFunctions()
+        {
+            return GetResources(".udf.");
+        }
+
         public static IEnumerable<StaticResource> GetText()
         {
             return GetResources(".txt.");

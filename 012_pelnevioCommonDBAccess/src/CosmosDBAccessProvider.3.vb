@@ -5,7 +5,7 @@ Imports Microsoft.Azure.Documents.Client
 Imports NLog
 
 Imports pelnevio.Common.Utilities
-Imports Syrenia
+Imports pelnevio.todoService.Syrenia
 
 Partial Public Class CosmosDBAccessProvider
 	Inherits UniqueModelBase

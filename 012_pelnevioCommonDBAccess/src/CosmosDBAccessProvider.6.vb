@@ -115,6 +115,17 @@ Partial Public Class CosmosDBAccessProvider
                     log.Info("Created Stored Procedure {0} at {1}", Function() {response.Resource.Id, response.Resource.SelfLink})
 
                 Next
+
+                ' The pre-trigger and the UDF that UpsertDocumentNew and CurrentDBTime call.
+                For Each tr As StaticResource In Resources.GetTriggers
+                    Dim response As ResourceResponse(Of Trigger) = Await _Client.CreateTriggerAsync(collection.SelfLink, New Trigger With {.Id = tr.Name, .Body = tr.Body, .TriggerType = TriggerType.Pre, .TriggerOperation = TriggerOperation.All})
+                    log.Info("Created Trigger {0} at {1}", Function() {response.Resource.Id, response.Resource.SelfLink})
+                Next
+
+                For Each udf As StaticResource In Resources.GetUserDefinedFunctions
+                    Dim response As ResourceResponse(Of UserDefinedFunction) = Await _Client.CreateUserDefinedFunctionAsync(collection.SelfLink, New UserDefinedFunction With {.Id = udf.Name, .Body = udf.Body})
+                    log.Info("Created UDF {0} at {1}", Function() {response.Resource.Id, response.Resource.SelfLink})
+                Next
             Else
                 log.Info("Collection {0} already exists at {1}", Function() {collection.Id, collection.SelfLink})
             End If

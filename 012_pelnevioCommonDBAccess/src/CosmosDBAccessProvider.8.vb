@@ -4,7 +4,7 @@ Imports pelnevio.Common.Utilities
 Imports Microsoft.Azure.Documents
 Imports Microsoft.Azure.Documents.Client
 Imports Newtonsoft.Json
-Imports Syrenia
+Imports pelnevio.todoService.Syrenia
 Imports pelnevio.Common.CosmosDBResources
 
 Partial Public Class CosmosDBAccessProvider

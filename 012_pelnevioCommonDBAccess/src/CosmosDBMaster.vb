@@ -47,7 +47,13 @@ Public Class CosmosDBMaster : Inherits CosmosDBFactoryBase
     ' Created on first request and reused until _Disconnect disposes it.
     If _ClientInstance Is Nothing Then
       Try
-        _ClientInstance = New DocumentClient(New Uri(_Endpoint), _AuthKey, Me.ConnectionPolicy)
+        ' A handler set by the caller (e.g. for a proxy) carries every request of this client.
+        If HttpHandler Is Nothing Then
+          _ClientInstance = New DocumentClient(New Uri(_Endpoint), _AuthKey, Me.ConnectionPolicy)
+        Else
+          ' The SDK takes a handler only together with the key as text.
+          _ClientInstance = New DocumentClient(New Uri(_Endpoint), New Net.NetworkCredential("", _AuthKey).Password, Me.HttpHandler, Me.ConnectionPolicy, Nothing)
+        End If
       Catch ex As Exception
         Throw New CosmosDBFactoryException("Error while connecting to DocumentClient by AuthKey", ex)
       End Try

@@ -1,4 +1,6 @@
 using pelnevio.Common.Utilities;
+using System;
+using System.Threading.Tasks;
 
 namespace pelnevio.Common.Utilities
 {
@@ -6,5 +8,17 @@ namespace pelnevio.Common.Utilities
     /// Shorthand for the case where both type arguments are the same type.
     /// </summary>
     public class AsyncValue<TValue> : AsyncValue<TValue, TValue>
-    {}
+    {
+        /// <summary>
+        /// The loaded value is taken as it is.
+        /// </summary>
+        public AsyncValue(
+            Func<Task<TValue>> loader,
+            TValue valueWhenLoading = default,
+            bool autoLoading = true,
+            EventHandler onLoadedCallback = null
+        ) : base(loader, v => v, valueWhenLoading, autoLoading, onLoadedCallback)
+        {
+        }
+    }
 }

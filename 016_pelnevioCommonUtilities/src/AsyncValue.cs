@@ -382,6 +382,27 @@ namespace pelnevio.Common.Utilities
                 else
                     return _Value;
             }
+            set
+            {
+                // A setter takes the value and says whether it was accepted; without one the
+                // value is kept here.
+                if (_Setter != null)
+                {
+                    if (!_Setter(value))
+                        return;
+                }
+                else
+                    _Value = value;
+                RaiseValueChanged();
+            }
+        }
+
+        /// <summary>
+        /// Tells bindings to read Value again, e.g. when the getter's source has changed.
+        /// </summary>
+        public void RaiseValueChanged()
+        {
+            RaisePropertyChanged("Value");
         }
     }
 }

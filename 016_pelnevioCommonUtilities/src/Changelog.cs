@@ -1,5 +1,4 @@
 using pelnevio.Common.Logging;
-using pelnevio.Common.Utilities.Debugging;
 using System;
 
 namespace pelnevio.Common.Utilities

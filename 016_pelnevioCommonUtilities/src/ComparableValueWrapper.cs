@@ -1,10 +1,8 @@
-using pelnevio.Common.Utilities.Debugging;
 using Microsoft.VisualBasic.CompilerServices;
 using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Text.RegularExpressions;
-using static pelnevio.Common.Logging.Logging;
 
 namespace pelnevio.Common.Utilities
 {

@@ -1,4 +1,3 @@
-using pelnevio.Common.Utilities.Debugging;
 using System;
 using System.IO;
 

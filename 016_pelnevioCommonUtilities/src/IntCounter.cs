@@ -5,5 +5,11 @@ namespace pelnevio.Common.Utilities
 	/// </summary>
 	public class IntCounter : Counter<int>
 	{
+		/// <summary>
+		/// Counts from first upwards in steps of step.
+		/// </summary>
+		public IntCounter(int first, int step) : base(i => i + step, first)
+		{
+		}
 	}
 }

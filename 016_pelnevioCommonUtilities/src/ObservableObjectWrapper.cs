@@ -9,6 +9,12 @@ namespace pelnevio.Common.Utilities
 {
     public partial class ObservableObjectWrapper : DynamicObject, INotifyPropertyChanged
     {
+        private static LogService log;
+        private List<ObservableObjectWrapper> _ReactiveParents;
+        private List<ObservableObjectWrapper> _ReactiveChildren;
+        private DynamicObject _SourceObject;
+        private IEnumerable<string> _ReactiveMembers;
+
         /// <summary>
         /// One logger is shared by all instances.
         /// </summary>

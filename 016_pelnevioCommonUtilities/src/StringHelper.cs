@@ -5,7 +5,7 @@ namespace pelnevio.Common.Utilities
 {
     public static class StringHelper
     {
-        public static bool IsNullOrEmpty(object s)
+        public static bool IsNullOrEmpty(this object s)
         {
             bool empty;
             if (s == null)

@@ -288,7 +288,7 @@ namespace pelnevio.Common.Utilities
 		/// Deep copy by round-tripping through XML, so only publicly serializable state survives.
 		/// The serializer is resolved from T, not from the runtime type.
 		/// </summary>
-		public static T CloneViaXMLSerializer<T>(T objectToClone)
+		public static T CloneViaXMLSerializer<T>(this T objectToClone)
 		{
 			return DeserializeFromString<T>(SerializeToString(objectToClone, GetSerializer(typeof(T))));
 		}

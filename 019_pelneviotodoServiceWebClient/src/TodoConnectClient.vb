@@ -161,8 +161,9 @@ Public Class TodoConnectClient
 				' compatibility before any other request is made.
 				result = Await webSvc.GetStringAsync($"connect/info/status?comVer={WebServiceCommunicationBase.Version.ToString}")
 
-			Catch ex As TimeoutException
-				Dim msg = $"Webservice at {webSvc.BaseAddress.ToString} did not respond within {webSvc.Timeout} seconds"
+			Catch ex As Exception When TypeOf ex Is TimeoutException OrElse TypeOf ex Is TaskCanceledException
+				' HttpClient reports its timeout as a TaskCanceledException; no token cancels here.
+				Dim msg = $"Webservice at {webSvc.BaseAddress.ToString} did not respond within {webSvc.Timeout.TotalSeconds} seconds"
 				log.Warn(ex, msg)
 				Throw New ClientException(msg, ex) With {.ErrorCode = ClientException.ErrorCodes.Timeout}
 			Catch ex As HttpRequestException
@@ -316,13 +317,27 @@ Public Class TodoConnectClient
 			Try
 				log.Info("Sending Webservice PostRequest to {2}{0}: {1}", Function() New Object() {request.ApiTargetPath, request.ToString, _Config._BaseUri})
 				r = Await webSvc.PostAsJsonAsync(request.ApiTargetPath, request)
+				ret.StatusCode = r.StatusCode
 				c = r.Content.Headers
 				' Only bodies declared as application/json are read.
 				If c.ContentType IsNot Nothing AndAlso c.ContentType.MediaType = "application/json" Then
 					Dim result As String = Await r.Content.ReadAsStringAsync
+					If r.IsSuccessStatusCode Then
+						' The response carries its own seed and token; a mismatch throws "Wrong Token".
+						ret.Response = Newtonsoft.Json.JsonConvert.DeserializeObject(Of TResponse)(result)
+						ret.Response.AssertToken()
+					Else
+						' Any other status carries the server's ErrorResponse.
+						ret.ServerException = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ErrorResponse)(result)?.ServerException
+					End If
 				End If
 			Catch ex As Exception
+				log.Warn(ex, $"Webservice PostRequest to {request.ApiTargetPath} failed")
+				Throw
 			End Try
+
+			If ret.ServerException IsNot Nothing Then Throw New ServerException(ret.ServerException)
+			If ret.Response Is Nothing Then Throw New ServerException($"Webservice answered {CInt(ret.StatusCode)} ({ret.StatusCode}) to {request.ApiTargetPath} without a response")
 
 			Return ret
 

@@ -1,5 +1,4 @@
 using GalaSoft.MvvmLight.Messaging;
-using pelnevio.Common.Utilities.DataObjects;
 using System;
 
 namespace pelnevio.Common.Utilities.DBItemMessages
@@ -10,6 +9,13 @@ namespace pelnevio.Common.Utilities.DBItemMessages
         /// The document ID is passed separately; the full identity becomes the payload.
         /// </summary>
         protected DBItemMessageWithIDBase(DatabaseObjectIdentity id, Actions action, Stati status, Origins origin) : base(id.DocumentID, action, status, origin, id)
+        {
+        }
+
+        /// <summary>
+        /// For failures: the payload pairs the identity with the exception.
+        /// </summary>
+        protected DBItemMessageWithIDBase(DatabaseObjectIdentity id, Actions action, Stati status, Origins origin, Exception ex) : base(id.DocumentID, action, status, origin, new IdAndException { ID = id, Ex = ex })
         {
         }
 

@@ -1,5 +1,4 @@
 using GalaSoft.MvvmLight.Messaging;
-using pelnevio.Common.Utilities.DataObjects;
 using System;
 using System.Collections.Generic;
 

@@ -1,5 +1,4 @@
 using GalaSoft.MvvmLight.Messaging;
-using pelnevio.Common.Utilities.DataObjects;
 
 namespace pelnevio.Common.Utilities.DBItemMessages
 {

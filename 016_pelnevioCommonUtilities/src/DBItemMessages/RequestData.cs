@@ -1,5 +1,4 @@
 using GalaSoft.MvvmLight.Messaging;
-using pelnevio.Common.Utilities.DataObjects;
 using System.Collections.Generic;
 
 namespace pelnevio.Common.Utilities.DBItemMessages

@@ -1,6 +1,5 @@
 using GalaSoft.MvvmLight.Messaging;
 using pelnevio.Common.Logging;
-using pelnevio.Common.Utilities.DataObjects;
 using NLog;
 using System;
 

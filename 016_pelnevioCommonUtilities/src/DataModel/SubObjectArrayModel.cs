@@ -1,4 +1,3 @@
-using pelnevio.Common.Utilities.DataModel.Event_Args;
 using pelnevio.Common.Utilities.DataModel.Exceptions;
 using Microsoft.VisualBasic.CompilerServices;
 using Newtonsoft.Json.Linq;

@@ -1,7 +1,6 @@
 using pelnevio.Common.Logging;
 using pelnevio.Common.Utilities;
 using pelnevio.Common.Utilities.DataModel;
-using pelnevio.Common.Utilities.DataModel.Event_Args;
 using pelnevio.Common.Utilities.DataModel.Exceptions;
 using Microsoft.VisualBasic.CompilerServices;
 using NLog;
@@ -308,12 +307,12 @@ namespace pelnevio.Common.Utilities.DataModel
         }
 
         /// <summary>
-        /// Replaces the whole tree but does not clear _CurrentJSON, so a previously cached GetJSON
-        /// result stays in place until another change resets it.
+        /// Replaces the whole tree and clears the cached GetJSON text.
         /// </summary>
         public void SetJSON(string jsonString)
         {
             SetModel(new ObjectModel(jsonString));
+            _CurrentJSON = "";
         }
 
         #endregion

@@ -1,5 +1,4 @@
 using pelnevio.Common.Logging;
-using pelnevio.Common.Utilities.DataModel.Event_Args;
 using pelnevio.Common.Utilities.DataModel.Exceptions;
 using Microsoft.VisualBasic.CompilerServices;
 using NLog;

@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Threading.Tasks;
-using pelnevio.Common.WPF;
 
 namespace pelnevio.Common.Utilities.FileTree
 {

@@ -39,6 +39,14 @@ namespace pelnevio.Common.Utilities.FileTree
         {
             return new Uri(GetParentUriString(uri));
         }
+
+        /// <summary>
+        /// Returns the uri of a sibling: the last segment replaced by newName.
+        /// </summary>
+        public static Uri Rename(Uri uri, string newName)
+        {
+            return new Uri(GetParentUriString(uri) + "/" + Uri.EscapeDataString(newName));
+        }
         public static List<Uri> PathsToRoot(Uri sourceUri)
         {
             var retval = new List<Uri>();

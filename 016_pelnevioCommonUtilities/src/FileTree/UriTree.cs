@@ -16,7 +16,7 @@ namespace pelnevio.Common.Utilities.FileTree
 
         IUriProvider _UriHandler;
 
-        public UriTree(Uri rootUri, IUriProvider uriHandler) : base(Messenger.Default)
+        public UriTree(Uri rootUri, IUriProvider uriHandler) : base(GalaSoft.MvvmLight.Messaging.Messenger.Default)
         {
             _UriHandler = uriHandler;
             // The provider must be stored before the root is created, because node construction
@@ -54,7 +54,7 @@ namespace pelnevio.Common.Utilities.FileTree
             {
                 // The destination Uri is built from the source Uri and the target folder Uri
                 // before it is handed to the provider.
-                var updated = await UriProvider._MoveUriAsync(sourceNode.Uri, Common.Utilities.UriHelper.MoveFile(sourceNode.Uri, targetNode.Uri));
+                var updated = await UriProvider._MoveUriAsync(sourceNode.Uri, UriHelper.MoveFile(sourceNode.Uri, targetNode.Uri));
                 return updated;
             }
             catch (Exception ex)

@@ -10,7 +10,7 @@ namespace pelnevio.Common.Utilities.Json
         /// Treats null, a JSON null, an array or object with no children, and an empty string as
         /// empty. A string holding only spaces, or a zero, still counts as a value.
         /// </summary>
-        public static bool IsNullOrEmpty(JToken token)
+        public static bool IsNullOrEmpty(this JToken token)
         {
             return (token is null) || token.Type == JTokenType.Array && !token.HasValues || token.Type == JTokenType.Object && !token.HasValues || token.Type == JTokenType.String && (string)token.ToString() == string.Empty || token.Type == JTokenType.Null;
         }

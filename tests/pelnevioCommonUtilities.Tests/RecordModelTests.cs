@@ -1,0 +1,80 @@
+using System.Linq;
+using Newtonsoft.Json.Linq;
+using pelnevio.Common.Utilities.DataModel;
+using Xunit;
+
+namespace pelnevio.Common.Utilities.Tests
+{
+    /// <summary>
+    /// Dot-separated paths over 016's StringPathHelper, as the program's path service builds them.
+    /// </summary>
+    public class DotPathHelper : ServicePathHelperBase
+    {
+        public DotPathHelper() { _Separator = "."; }
+
+        protected override string Sanitize(string path) =>
+            string.IsNullOrEmpty(path) ? "" : path[0] == '.' ? path.Substring(1) : path;
+
+        public override HeadAndTail GetLastNode(string path)
+        {
+            var i = path.LastIndexOf('.');
+            return i < 0 ? new HeadAndTail { Head = "", Tail = path } : new HeadAndTail { Head = path.Substring(0, i), Tail = path.Substring(i + 1) };
+        }
+
+        public override HeadAndTail GetFirstNode(string path)
+        {
+            var i = path.IndexOf('.');
+            return i < 0 ? new HeadAndTail { Head = path, Tail = "" } : new HeadAndTail { Head = path.Substring(0, i), Tail = path.Substring(i + 1) };
+        }
+    }
+
+    public class RecordModelTests
+    {
+        public RecordModelTests() => ModelBase.PathHelper = new DotPathHelper();
+
+        [Fact]
+        public void ValuesAndSubObjectListsAreReadAndWrittenByPath()
+        {
+            var model = new TodoObjectModel("{\"name\":{\"_v\":\"Meier\",\"_c\":null}}");
+
+            Assert.Equal("Meier", model.GetValue<string>("name"));
+            model["city"] = "Bonn";
+            model.Comment("city", "laut Anruf");
+            var id = model.AddSubObject("orders");
+            model.SetValue($"orders[{id}].qty", 3);
+
+            var reread = new TodoObjectModel(model.GetJSON());
+
+            Assert.Equal("Meier", reread["name"]);
+            Assert.Equal("Bonn", reread.GetValue<string>("city"));
+            Assert.Equal("laut Anruf", reread.Comment("city"));
+            Assert.Equal(new[] { id }, reread.SubObjects("orders").ToArray());
+            Assert.Equal(3, reread.GetValue<int>($"orders[{id}].qty"));
+        }
+
+        [Fact]
+        public void RemovedSubObjectLeavesTheList()
+        {
+            var model = new TodoObjectModel();
+            var first = model.AddSubObject("contacts", JObject.Parse("{\"mail\":{\"_v\":\"a@b.de\",\"_c\":null}}"));
+            var second = model.AddSubObject("contacts");
+
+            model.RemoveSubObject($"contacts[{first}]");
+
+            Assert.Equal(new[] { second }, model.SubObjects("contacts").ToArray());
+            Assert.DoesNotContain("a@b.de", model.GetJSON());
+        }
+
+        [Fact]
+        public void SetJSONReplacesWhatGetJSONReturns()
+        {
+            var model = new TodoObjectModel("{\"name\":{\"_v\":\"Meier\",\"_c\":null}}");
+            Assert.Contains("Meier", model.GetJSON());
+
+            model.SetJSON("{\"name\":{\"_v\":\"Schulz\",\"_c\":null}}");
+
+            Assert.Equal("Schulz", model["name"]);
+            Assert.Contains("Schulz", model.GetJSON());
+        }
+    }
+}
