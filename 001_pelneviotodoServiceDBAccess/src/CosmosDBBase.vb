@@ -101,9 +101,10 @@ Public MustInherit Class CosmosDBBase
         _ID = $"{config.DatabaseName}-{_CollectionName}".ToLower()
         ' The lower-cased ID is the messenger token, so only Deleted messages sent with this
         ' token reach this instance.
-        _Messenger.Register(Of Deleted)(Me, _ID, AddressOf DeleteMessageRecieved, False)
+        If _Messenger IsNot Nothing Then _Messenger.Register(Of Deleted)(Me, _ID, AddressOf DeleteMessageRecieved, False)
         _Cache = localCache
         _AccessProvider = New CosmosDBAccessProvider(config, localCache, Me)
+        ExpressionBase.DefaultFormatter = ExpressionFormatter
     End Sub
 
     ''' <summary>
@@ -115,6 +116,7 @@ Public MustInherit Class CosmosDBBase
         _ID = $"{config.DatabaseName}-{_CollectionName}".ToLower()
         _Cache = NoCache.Singleton
         _AccessProvider = New CosmosDBAccessProvider(config, NoCache.Singleton, Me)
+        ExpressionBase.DefaultFormatter = ExpressionFormatter
     End Sub
 
     Public Interface IDatabaseListener
@@ -362,11 +364,11 @@ Public MustInherit Class CosmosDBBase
             Return _LoadTask
         End Function
         Private Async Sub OnDoneLoading(sender As Object, arg As EventArgs)
-            log.Debug($"Time to Load {Loader.AwaitedItems} Items: {Loader.TimeSinceLast(ContentLoadingStates.Awaiting).TotalMilliseconds}ms ", Nothing)
+            log.Debug($"Time to Load {Loader.AwaitedItems} Items: {Loader.TimeSinceLast(ContentLoadingStates.Loading).TotalMilliseconds}ms ", Nothing)
             ' Waits for every item callback queued during loading before marking the content
             ' Prepared and notifying handlers in the order they were added.
             If (OnLoadedExecuter.TotalCount > 0) Then Await OnLoadedExecuter.RunAll()
-            log.Debug($"Time to Prepare {Loader.AwaitedItems} Items: {Loader.TimeSinceLast(ContentLoadingStates.Preparing).TotalMilliseconds}ms ", Nothing)
+            log.Debug($"Time to Prepare {Loader.AwaitedItems} Items: {Loader.TimeSinceLast(ContentLoadingStates.Ready).TotalMilliseconds}ms ", Nothing)
             Loader.SetLoadState(ContentLoadingStates.Prepared)
             For Each h In _Handlers
                 h(Me)
@@ -388,7 +390,7 @@ Public MustInherit Class CosmosDBBase
         End Property
         Public Async Function Reload() As Task
             ' Resets the state before executing, so a finished loader runs again.
-            Loader.SetLoadState(ContentLoadingStates.Initial)
+            Loader.SetLoadState(ContentLoadingStates.Idle)
             Await Loader.Execute(True, True)
         End Function
     End Class
@@ -484,7 +486,7 @@ Public MustInherit Class CosmosDBBase
         End Try
     End Function
     Public Async Function SaveAsync(itemToSave As IDBItem,
-                          Optional status As DocumentStati = DocumentStati.Active) As Task(Of SaveResult)
+                          Optional status As DocumentStati = DocumentStati.Current) As Task(Of SaveResult)
         Try
             ' The stored document has two parts: "_INF" holds the metadata and "_DAT" holds
             ' the item data.
@@ -584,7 +586,7 @@ Public MustInherit Class CosmosDBBase
     Public Async Function LoadUserItem(user As FrameworkUser, definition As DefinitionCollection) As Task(Of DocumentInfo)
         Try
             If (definition.FrameworkUserDefinition IsNot Nothing) Then
-                Dim loginField = definition.FrameworkUserDefinition.TryFindDefinition(Of DefinitionText)(Function(f) f.TextFlags.HasFlag(TextFieldFlags.Email))
+                Dim loginField = definition.FrameworkUserDefinition.TryFindDefinition(Of DefinitionText)(Function(f) f.TextFlags.HasFlag(TextFieldFlags.IsUserEmail))
                 If (loginField IsNot Nothing) Then
                     Dim whereClause = $"(c._INF.DefinitionID = ""{definition.FrameworkUserDefinition.ID}"") AND (c._DAT.{loginField.ID}._v = ""{EscapeSqlString(user.UserEmail)}"") "
                     Return Await LoadWhereAsync(whereClause)

@@ -81,7 +81,7 @@ Public Class DocumentLoader(Of TDocument)
     ''' Load Items
     ''' </summary>
     ''' <returns></returns>
-    Public Async Function Execute(ByVal forceRefresh As Boolean, ByVal awaitCallback As Boolean) As Task
+    Public Async Function Execute(Optional ByVal forceRefresh As Boolean = False, Optional ByVal awaitCallback As Boolean = True) As Task
         ' A forced refresh resets the counters to -1/0/0 before any query starts.
         If forceRefresh Then
             SetLoadState(ContentLoadingStates.Refreshing)
@@ -90,9 +90,9 @@ Public Class DocumentLoader(Of TDocument)
 
         ' Only Refreshing or Failed starts a query. In Success or Transactioning a call does
         ' nothing. Failed keeps its state while it retries.
-        If LoadState = ContentLoadingStates.Refreshing OrElse LoadState = ContentLoadingStates.Failed Then
+        If LoadState = ContentLoadingStates.Refreshing OrElse LoadState = ContentLoadingStates.Faulty Then
             _ConfigureAwait = awaitCallback
-            If LoadState = ContentLoadingStates.Refreshing Then SetLoadState(ContentLoadingStates.Transactioning)
+            If LoadState = ContentLoadingStates.Refreshing Then SetLoadState(ContentLoadingStates.Loading)
 
             ' The awaited total is set only after the balancer finishes. If the counted items
             ' already match it, the state switches to Success at that point.

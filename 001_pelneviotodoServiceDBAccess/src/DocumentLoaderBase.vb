@@ -106,7 +106,7 @@ Public Class DocumentLoaderBase
         ' reaches Success, and while the total is still -1 a count starting at 0 does not
         ' match.
         If (_AwaitedItems = _RecievedItems) Then
-            SetLoadState(ContentLoadingStates.Success)
+            SetLoadState(ContentLoadingStates.Ready)
             Return True
         End If
         Return False
@@ -130,7 +130,7 @@ Public Class DocumentLoaderBase
         _StatusTimes(value) = Date.Now
         _LoadState = value
         RaisePropertiesChanged()
-        If value = ContentLoadingStates.Success Then RaiseEvent DoneLoading(Me, Nothing)
+        If value = ContentLoadingStates.Ready Then RaiseEvent DoneLoading(Me, Nothing)
     End Sub
 
     Dim _IsIndeterminate As Boolean = True

@@ -111,13 +111,13 @@ Public Class RawJSONDocument
         ' DataChanged.
         If _DocInfo Is Nothing Then
             _DocInfo = docInfo
-            Return DBItemMessages.IDBItem.ConversionResults.Success
+            Return DBItemMessages.IDBItem.ConversionResults.Accepted
         Else
             If _DocInfo.Equals(docInfo) Then
-                Return DBItemMessages.IDBItem.ConversionResults.NoResult
+                Return DBItemMessages.IDBItem.ConversionResults.NoChange
             Else
                 _DocInfo = docInfo
-                Return DBItemMessages.IDBItem.ConversionResults.DataChanged
+                Return DBItemMessages.IDBItem.ConversionResults.Updated
             End If
         End If
     End Function
@@ -178,7 +178,7 @@ Public Class RawJSONDocument
         Return CInt(GetMetaInfo.DocumentStatus) = intValue
     End Function
 
-    Public Function Value(Of T)(path As String) As T Implements DBItemMessages.IDBItem.Value
+    Public Function Value(Of T)(path As String) As T
         ' Data must be a JToken. The path selects a node and the value is read from its "_v"
         ' child, so path "a.b" reads a.b._v. A path that matches nothing gives Nothing, and
         ' the call then throws NullReferenceException.

@@ -33,22 +33,22 @@ Public Class ServiceDB
 
 #Region "Public Methods"
 
-    Public Function LoadProjectByOrderNumber(projectOderNumber As String) As Task(Of ProjectHeader)
+    Public Async Function LoadProjectByOrderNumber(projectOderNumber As String) As Task(Of ProjectHeader)
         Dim whereClause As String = $"c._DAT.OrderNumber = '{EscapeQueryValue(projectOderNumber)}'"
         Dim factory As DBItemFactory(Of InternalDBDocument) = InternalDBDocument.Factory.Default
-        Return (Me.LoadWhereAsync(Of ProjectHeader)(whereClause, factory))
+        Return (Await Me.LoadWhereAsync(Of InternalDBDocument)(whereClause, factory)).WrappedObject
     End Function
 
-    Public Function LoadProjectByName(projectName As String) As Task(Of ProjectHeader)
+    Public Async Function LoadProjectByName(projectName As String) As Task(Of ProjectHeader)
         Dim whereClause As String = $"c._DAT.ProjectName = '{EscapeQueryValue(projectName)}'"
         Dim factory As DBItemFactory(Of InternalDBDocument) = InternalDBDocument.Factory.Default
-        Return (Me.LoadWhereAsync(Of ProjectHeader)(whereClause, factory))
+        Return (Await Me.LoadWhereAsync(Of InternalDBDocument)(whereClause, factory)).WrappedObject
     End Function
 
-    Public Function LoadProjectByID(projectID As String) As Task(Of ProjectHeader)
+    Public Async Function LoadProjectByID(projectID As String) As Task(Of ProjectHeader)
         Dim whereClause As String = $"c._INF.DocumentID = '{EscapeQueryValue(projectID)}'"
         Dim factory As DBItemFactory(Of InternalDBDocument) = InternalDBDocument.Factory.Default
-        Return (Me.LoadWhereAsync(Of ProjectHeader)(whereClause, factory))
+        Return (Await Me.LoadWhereAsync(Of InternalDBDocument)(whereClause, factory)).WrappedObject
 
     End Function
 

@@ -31,12 +31,12 @@ Public Class Snippets
     ''' <summary>
     ''' select ID, DatabaseID, State, DefinitionID of all documents in the collection.
     ''' </summary>
-    Public Shared ReadOnly DocumentStates As SmartSnippet = New SmartSnippet(Identity_Fields).WhereStatus(DocumentStati.Loaded, DocumentStati.NewVersion, DocumentStati.NothingNewer)
+    Public Shared ReadOnly DocumentStates As SmartSnippet = New SmartSnippet(Identity_Fields).WhereStatus(DocumentStati.Current, DocumentStati.Trashed, DocumentStati.Archived)
     ''' <summary>
     ''' This head already contains its own FROM and is used verbatim. ToString only prepends
     ''' SELECT.
     ''' </summary>
-    Public Shared ReadOnly WatcherSnippet As SmartSnippet = New SmartSnippet($"c.{Field_TIMESTAMP}, c.{Field_DOCSTAT} as Status,c.{Field_DOCID} as ID FROM c").WhereStatus(DocumentStati.Loaded, DocumentStati.NewVersion, DocumentStati.NothingNewer)
+    Public Shared ReadOnly WatcherSnippet As SmartSnippet = New SmartSnippet($"c.{Field_TIMESTAMP}, c.{Field_DOCSTAT} as Status,c.{Field_DOCID} as ID FROM c").WhereStatus(DocumentStati.Current, DocumentStati.Trashed, DocumentStati.Archived)
     Public Shared ReadOnly CurrentDatabaseIDs As SmartSnippet = New SmartSnippet(Identity_Fields).Current
 
     Public Shared ReadOnly SpecificObjectID As SmartSnippet = New SmartSnippet(Identity_Fields).Current
@@ -233,7 +233,7 @@ Public Class Snippets
         End Function
 
         Public Function Current() As SmartSnippet
-            Return WhereStatus(DocumentStati.Loaded)
+            Return WhereStatus(DocumentStati.Current)
         End Function
 
         Public Function FirstCurrent() As SmartSnippet

@@ -14,7 +14,7 @@ Public Class SqlQueryBalancer(Of TValue)
     Private _PreviousRequestTime As DateTime = DateTime.MinValue
     Private _AccumulatedRU As Double = 0.0
     Private _Connector As ICosmosDBConnector
-    Private _SQLQuery As Syrenia.IQueryGenerator
+    Private _SQLQuery As pelnevio.todoService.Syrenia.IQueryGenerator
     Private _CollectionUri As Uri
     Private _CountFeedback As Action(Of BalancerMessage)
     Private _Messenger As IMessenger
@@ -33,7 +33,7 @@ Public Class SqlQueryBalancer(Of TValue)
         End Set
     End Property
 
-    Public Sub New(Connector As ICosmosDBConnector, generator As Syrenia.IQueryGenerator, CollectionUri As Uri, Optional countFeedback As Action(Of BalancerMessage) = Nothing,
+    Public Sub New(Connector As ICosmosDBConnector, generator As pelnevio.todoService.Syrenia.IQueryGenerator, CollectionUri As Uri, Optional countFeedback As Action(Of BalancerMessage) = Nothing,
                    Optional settings As BalancerSettings = Nothing)
         _Connector = Connector
         _SQLQuery = generator

@@ -1,7 +1,5 @@
 using System;
-using System.IO;
 using System.Linq;
-using System.Text;
 
 namespace pelnevio.Common.Utilities
 {
@@ -32,14 +30,6 @@ namespace pelnevio.Common.Utilities
             if (s == null)
                 return false;
             return s.StartsWith(prefix, ignoreCase ? StringComparison.OrdinalIgnoreCase : StringComparison.Ordinal);
-        }
-
-        /// <summary>
-        /// A readable stream holding the UTF-8 bytes of s, positioned at its start.
-        /// </summary>
-        public static Stream GenerateStreamFromString(this string s)
-        {
-            return new MemoryStream(Encoding.UTF8.GetBytes(s ?? ""));
         }
 
         /// <summary>

@@ -10,7 +10,7 @@
 //     resource tokens on every request.
 // Settings (environment): COSMOS_PORT (8081), COSMOS_HOST (127.0.0.1), COSMOS_KEY (base64 master key),
 // COSMOS_DATABASES (comma-separated databases made at start, default "todo.service"),
-// COSMOS_PAGE_SIZE (items per query page when the request sets none, 100).
+// COSMOS_PAGE_SIZE (items per query page when the request sets none, 100), COSMOS_TRACE (log requests).
 "use strict";
 const https = require("https");
 const fs = require("fs");
@@ -23,6 +23,11 @@ const Account = require("@vercel/cosmosdb-server/lib/account").default;
 const routes = require("@vercel/cosmosdb-server/lib/routes").default;
 const readItems = require("@vercel/cosmosdb-server/lib/handler/_read-items").default;
 const docOps = require("@vercel/cosmosdb-server/lib/handler/_document-operations");
+
+// Resource ids as the service writes them: base64 with "-" for "/", so that they fit in a path segment.
+const ResourceId = require("@vercel/cosmosdb-server/lib/account/resource-id").default;
+ResourceId.toBase64String = buffer => buffer.toString("base64").replace(/\//g, "-");
+ResourceId.fromBase64String = s => Buffer.from(s.replace(/-/g, "/"), "base64");
 
 const HOST = process.env.COSMOS_HOST || "127.0.0.1";
 const PORT = parseInt(process.env.COSMOS_PORT || "8081", 10);
@@ -116,7 +121,8 @@ function checkAuth(req, segs) {
   if (fields.type === "resource") {
     const perm = verifyToken(fields.sig || "");
     if (!perm) throw fail(401, "Unauthorized", "The resource token is invalid or has expired.");
-    if (!permissionCovers(perm, segs)) throw fail(403, "Forbidden", "The resource token does not grant access to this resource.");
+    if (segs.length === 0) return; // the database account (endpoints, consistency) is open to every valid token
+    if (!permissionCovers(perm, segs)) throw fail(403, "Forbidden", `The resource token does not grant access to ${segs.join("/")}.`);
     const readOnly = req.method === "GET" || (req.method === "POST" && isQuery(req));
     if (perm.permissionMode !== "All" && !readOnly) throw fail(403, "Forbidden", "The permission allows reading only.");
     return;
@@ -186,9 +192,11 @@ function scriptStore(coll, kind) {
   if (!scripts.has(key)) scripts.set(key, new Map());
   return scripts.get(key);
 }
+// the id or rid after ".../docs/" (the package's rids are plain base64 and may hold "/")
 function ridFromLink(link) {
-  const segs = String(link).replace(/^\/+|\/+$/g, "").split("/");
-  return segs[segs.length - 1];
+  const s = String(link);
+  const i = s.lastIndexOf("/docs/");
+  return (i >= 0 ? s.slice(i + 6) : s).replace(/\/$/, "");
 }
 
 // Runs a script with the Cosmos server-side API over the collection, scoped to a partition key
@@ -347,6 +355,13 @@ const front = [
     res.statusCode = op.statusCode;
     return op.body;
   }],
+  // point read by id and partition key (the package's own read handler fails on nested key paths)
+  ["GET", /^dbs\/([^/]+)\/colls\/([^/]+)\/docs\/([^/]+)$/, ["dbId", "collId", "docId"], (req, res, p) => {
+    const coll = collectionOf(p.dbId, p.collId);
+    const op = docOps.readOperation(coll, { partitionKey: header(req, "x-ms-documentdb-partitionkey"), id: p.docId });
+    res.statusCode = op.statusCode;
+    return op.body;
+  }],
   ["POST", /^dbs\/([^/]+)\/colls\/([^/]+)\/sprocs\/([^/]+)$/, ["dbId", "collId", "id"], async (req, res, p) => {
     const s = find("sprocs", p);
     const args = await readJson(req);
@@ -462,13 +477,13 @@ function send(req, res, body) {
   res.setHeader("content-location", `https://${req.headers.host}${req.url}`);
   res.setHeader("x-ms-activity-id", crypto.randomUUID());
   res.setHeader("x-ms-request-charge", "1");
-  res.setHeader("x-ms-session-token", "0:1");
   if (res.statusCode === 204 || body === undefined) return res.end();
   res.end(typeof body === "string" && body === "" ? "" : JSON.stringify(body));
 }
 
 async function handle(req, res) {
   const pathname = new URL(req.url, "https://localhost").pathname;
+  if (process.env.COSMOS_TRACE) console.log(req.method, pathname, Object.keys(req.headers).filter(h => h.includes("query-plan")).join(" "));
   const segs = pathname.replace(/^\/+|\/+$/g, "").split("/").filter(Boolean).map(s => decodeURIComponent(s));
   try {
     checkAuth(req, segs);

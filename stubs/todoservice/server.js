@@ -12,10 +12,10 @@ const path = require('path');
 
 const PORT = +(process.env.TODOSERVICE_PORT || 5710);
 const DATA = process.env.TODOSERVICE_DATA || path.join(__dirname, 'data.json');
-const COSMOS = (process.env.COSMOSDB_ENDPOINT || 'https://127.0.0.1:8081/').replace(/\/?$/, '/');
-const COSMOS_KEY = process.env.COSMOSDB_KEY ||
-  'C2y6yDjf5/R+ob0N8A7Cgv30VRDJIWEHLM+4QDU5DE2nQ9nDuVTqobD4b8mGGyPMbIZnqyMsEcaGQy67XIw/Jw==';
-const COSMOS_DB = process.env.COSMOSDB_DATABASE || 'todoservice';
+// The Cosmos DB stand-in's settings (stubs/cosmosdb: COSMOS_PORT, COSMOS_KEY) are its defaults.
+const COSMOS = (process.env.COSMOSDB_ENDPOINT || `https://127.0.0.1:${process.env.COSMOS_PORT || 8081}/`).replace(/\/?$/, '/');
+const COSMOS_KEY = process.env.COSMOSDB_KEY || process.env.COSMOS_KEY || 'c3RhbmQtaW4tY29zbW9zLWRiLW1hc3Rlci1rZXktZm9yLXRlc3Rz';
+const COSMOS_DB = process.env.COSMOSDB_DATABASE || 'todo.service';
 const SERVICE_COLLECTION = 'service.data';
 const PK_PATH = '/_INF/PartitionKey';
 const TOKEN_LIFETIME_S = 3600;

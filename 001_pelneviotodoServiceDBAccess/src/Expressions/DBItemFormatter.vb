@@ -25,7 +25,7 @@ Public Class DBItemFormatter
 
     Private Function FormatValue(expr As MatchBase) As String
         If _ValueFormatter Is Nothing Then
-            If expr.Options.HasFlag(MatchOptions.Exact) Then
+            If expr.Options.HasFlag(MatchOptions.IsVal) Then
                 Return expr.Value
             Else
                 Return QuoteLiteral(expr.Value)
@@ -110,7 +110,7 @@ Public Class DBItemFormatter
 
     Public Function Format(expr As IsOwned) As String Implements IExpressionFormatter.Format
         If OwnerID = "" Then Return "FALSE"
-        Dim containsExpr = New Contains With {.MatchType = MatchTypes.Indirect,
+        Dim containsExpr = New Contains With {.MatchType = MatchTypes.IsOwned,
                                                           .Options = expr.Options,
                                                           .Path = expr.Path,
                                                           .TextValue = OwnerID}
@@ -159,7 +159,7 @@ Public Class DBItemFormatter
         Dim subExpressions = New List(Of String)
         For Each part In parts
             Dim formatted = part
-            If Not expr.Options.HasFlag(MatchOptions.Exact) Then
+            If Not expr.Options.HasFlag(MatchOptions.IsVal) Then
                 formatted = QuoteLiteral(part)
             End If
             subExpressions.Add(String.Format(subExpressionPattern, FullPath(expr), formatted))

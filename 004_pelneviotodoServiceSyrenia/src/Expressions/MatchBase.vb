@@ -13,7 +13,7 @@ Public MustInherit Class MatchBase
     Implements IResolvableValue
 
     <XmlText>
-    Public Property TextValue As String
+    Public Property TextValue As String = ""
 
     <XmlAttribute>
     Public Property Options As MatchOptions = MatchOptions.None
