@@ -139,6 +139,19 @@ Public Class CosmosDBAccessProviderTests
     End Function
 
     <Fact>
+    Public Async Function SessionPingAnswersWithDatabaseClock() As Task
+        Dim sessionID = NewID()
+        Assert.Equal("_session_" & sessionID, Await S.Provider.WriteSession(S.Collection, New SessionInfo("user", "client", sessionID)))
+        Dim first = Await S.Provider.PingSession(S.Collection, sessionID)
+        Dim docID = NewID()
+        Await S.Provider.UpsertDocumentNew(S.Collection, docID, Version(docID, "after ping"))
+        Dim stamped = (Await S.Provider.GetDocument(S.Collection, docID)).GetPropertyValue(Of JObject)("_INF")("Timestamp").Value(Of Long)()
+        ' stamps and pings share the database clock, so a later save is never older than the ping
+        Assert.True(stamped >= first)
+        Assert.True(Await S.Provider.PingSession(S.Collection, sessionID) >= stamped)
+    End Function
+
+    <Fact>
     Public Async Function UniqueIDCounterHandsOutConsecutiveIDs() As Task
         Dim name = NewID()
         Assert.Equal(1000L, Await S.Provider.GetUniqueID(S.Collection, name, New Counter))

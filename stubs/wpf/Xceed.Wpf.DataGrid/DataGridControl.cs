@@ -2,7 +2,6 @@
 // The grid stores its columns, view and settings; it builds no rows or cells and draws nothing.
 using System;
 using System.Collections.ObjectModel;
-using System.ComponentModel;
 using System.Linq;
 using System.Windows;
 using System.Windows.Controls;
