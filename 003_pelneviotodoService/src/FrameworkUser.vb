@@ -100,10 +100,10 @@ Public Class FrameworkUser
         Try
             If MatchPassword(oldPassword, checker) Then
                 OverridePassword(newPassword, checker)
-                RaiseEvent PasswordChanged(Me, New PasswordChangedEventArgs With {.Result = PasswordChangedEventArgs.PasswordChangedResults.Changed})
+                RaiseEvent PasswordChanged(Me, New PasswordChangedEventArgs With {.Result = PasswordChangedEventArgs.PasswordChangedResults.PasswordChanged})
                 Return True
             End If
-            RaiseEvent PasswordChanged(Me, New PasswordChangedEventArgs With {.Result = PasswordChangedEventArgs.PasswordChangedResults.MatchFailed})
+            RaiseEvent PasswordChanged(Me, New PasswordChangedEventArgs With {.Result = PasswordChangedEventArgs.PasswordChangedResults.OldPasswordWrong})
             Return False
         Finally
             oldPassword.Clear()
@@ -124,21 +124,19 @@ Public Class FrameworkUser
     End Function
     Public Function MatchHash(saltedHash As String, encrypter As IPasswordChecker) As PasswordMatchResults Implements IPasswordHandler.MatchHash
         Try
-            ' Checker result codes: -1 wrong password, 0 two-factor invalid, 1 okay, 2 two-factor
-            ' required. Any other value counts as a wrong password. Exceptions are wrapped in
-            ' FrameworkException.
+            ' Checker result codes (EscalatingPasswordChecker): -1 no pepper matched, 0 the current
+            ' pepper matched, a positive index an older pepper (the hash is outdated). Any other
+            ' value counts as a wrong password. Exceptions are wrapped in FrameworkException.
             Dim result As Integer = encrypter.[Match](PasswordHash, saltedHash)
             Select Case result
                 Case -1
-                    Return PasswordMatchResults.WrongPassword
+                    Return PasswordMatchResults.Wrong
                 Case 0
-                    Return PasswordMatchResults.TwoFactorInvalid
-                Case 1
-                    Return PasswordMatchResults.Okay
-                Case 2
-                    Return PasswordMatchResults.TwoFactorRequired
+                    Return PasswordMatchResults.Correct
+                Case Is > 0
+                    Return PasswordMatchResults.Outdated
                 Case Else
-                    Return PasswordMatchResults.WrongPassword
+                    Return PasswordMatchResults.Wrong
             End Select
         Catch ex As Exception
             Throw New FrameworkException("Error while matching passwordHash", ex)
@@ -193,7 +191,7 @@ Public Class FrameworkUser
     ''' <summary>
     ''' Berechnet die Scorekarte
     ''' </summary>
-    Public ReadOnly Property ScoreDetails As DataTable
+    Public ReadOnly Property ScoreDetails As DataTable Implements IPasswordHandler.ScoreDetails
         Get
             ' Details for the password last passed to PasswordScore.
             Return PWChecker.GetStrengthDetails
@@ -204,7 +202,7 @@ Public Class FrameworkUser
     ''' <summary>
     ''' Liefert den PasswordScore ohne die Details zu berechnen
     ''' </summary>
-    Public Function PasswordScore(newPassword As SecureString) As Integer
+    Public Function PasswordScore(newPassword As SecureString) As Integer Implements IPasswordHandler.PasswordScore
         ' The password is set first, then the ScoreDetails change is raised so that bindings read
         ' the details for the new password.
         PWChecker.SetPassword(newPassword)

@@ -45,6 +45,7 @@ Partial Public MustInherit Class GenericCustomerObjectBase
     ''' <summary>
     ''' One register shared by all customer object types, created on first access.
     ''' </summary>
+    Private Shared _TypeRegister As GenericCustomerObjectRegister
     Public Shared ReadOnly Property TypeRegister As GenericCustomerObjectRegister
         Get
             If _TypeRegister Is Nothing Then _TypeRegister = New GenericCustomerObjectRegister

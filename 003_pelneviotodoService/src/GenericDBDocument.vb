@@ -108,32 +108,33 @@ Public MustInherit Class GenericDBDocumentBase(Of TDataObject As GenericObjectBa
     End Function
 
     Public Function SetDoc(docInfo As DocumentInfo) As IDBItem.ConversionResults Implements IDBItem.SetDoc
-        ' Data must be a JContainer, and an object or array with no values returns Emtpy before
+        ' Data must be a JContainer, and an object or array with no values returns NoChange before
         ' identity or data change. Any other token throws here, outside the Try.
-        If Not CType(docInfo.Data, JContainer).HasValues Then Return IDBItem.ConversionResults.Emtpy
-        ' Decided before _SetDoc so that a first load reports Created and a reload reports
+        If Not CType(docInfo.Data, JContainer).HasValues Then Return IDBItem.ConversionResults.NoChange
+        ' Decided before _SetDoc so that a first load reports Accepted and a reload reports
         ' Updated.
         Dim isupdate = WrappedObject IsNot Nothing
         Me.CurrentID = docInfo.CurrentID
         Try
             _SetDoc(docInfo)
             If isupdate Then Return IDBItem.ConversionResults.Updated
-            Return IDBItem.ConversionResults.Created
+            Return IDBItem.ConversionResults.Accepted
         Catch ex As Exception
             log.Error(ex, "Error while setting internal Document")
             DBItemMessages.Updated.Send(CurrentID, ex)
-            Return IDBItem.ConversionResults.Error
+            Return IDBItem.ConversionResults.Faulty
         End Try
 
 
     End Function
 
     ''' <summary>
-    ''' Looks up the type from the meta information's DefinitionID, not from CurrentID. An unknown
-    ''' type throws, which SetDoc reports as Error.
+    ''' Looks up the type from the meta information's DefinitionID, not from CurrentID: first in the
+    ''' register that Register fills, then by type name. An unknown type throws, which SetDoc
+    ''' reports as Faulty.
     ''' </summary>
     Protected Overridable Sub _SetDoc(docInfo As DocumentInfo)
-        Dim type = InternalDBDocument.FindTypeByTypeName(docInfo.Info.DefinitionID)
+        Dim type = If(TypeRegister IsNot Nothing AndAlso TypeRegister.ContainsKey(docInfo.Info.DefinitionID), TypeRegister(docInfo.Info.DefinitionID), InternalDBDocument.FindTypeByTypeName(docInfo.Info.DefinitionID))
         If type IsNot Nothing Then
             SetObject(CType(DirectCast(docInfo.Data, JToken).ToObject(type), TDataObject))
         Else
@@ -157,7 +158,7 @@ Public MustInherit Class GenericDBDocumentBase(Of TDataObject As GenericObjectBa
                 .DefinitionID = WrappedObject.GetDefinitionID(),
                 .DocumentID = WrappedObject.ObjectID,
                 .Classes = New List(Of String),
-                .DocumentStatus = Json.DocumentStati.Active,
+                .DocumentStatus = Json.DocumentStati.Current,
                 .ProjectID = WrappedObject.ProjectID(),
                 .Version = WrappedObject.ClassVersion()
             }

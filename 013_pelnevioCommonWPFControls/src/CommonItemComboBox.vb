@@ -335,6 +335,76 @@ Public Class SmartSearchItemsControl
         End Set
     End Property
 
+    ''' <summary>
+    ''' The chosen items, shown as bubbles with BubbleTemplate; each bubble can be removed
+    ''' (RemoveItemCommand) or dragged onto another to swap them.
+    ''' </summary>
+    Public Shared ReadOnly BubbleSourceProperty As DependencyProperty = DependencyProperty.Register("BubbleSource", GetType(IEnumerable), GetType(SmartSearchItemsControl), New PropertyMetadata(Nothing))
+    Public Property BubbleSource As IEnumerable
+        Get
+            Return CType(GetValue(BubbleSourceProperty), IEnumerable)
+        End Get
+        Set(value As IEnumerable)
+            SetValue(BubbleSourceProperty, value)
+        End Set
+    End Property
+
+    Public Shared ReadOnly BubbleTemplateProperty As DependencyProperty = DependencyProperty.Register("BubbleTemplate", GetType(DataTemplate), GetType(SmartSearchItemsControl), New PropertyMetadata(Nothing))
+    Public Property BubbleTemplate As DataTemplate
+        Get
+            Return CType(GetValue(BubbleTemplateProperty), DataTemplate)
+        End Get
+        Set(value As DataTemplate)
+            SetValue(BubbleTemplateProperty, value)
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The controls shown after the bubbles: the search field of the owning SmartSearchControl.
+    ''' </summary>
+    Public Shared ReadOnly InsideControlsProperty As DependencyProperty = DependencyProperty.Register("InsideControls", GetType(IEnumerable), GetType(SmartSearchItemsControl), New PropertyMetadata(Nothing))
+    Public Property InsideControls As IEnumerable
+        Get
+            Return CType(GetValue(InsideControlsProperty), IEnumerable)
+        End Get
+        Set(value As IEnumerable)
+            SetValue(InsideControlsProperty, value)
+        End Set
+    End Property
+
+    Public Shared ReadOnly MaxDepthProperty As DependencyProperty = DependencyProperty.Register("MaxDepth", GetType(Integer), GetType(SmartSearchItemsControl), New PropertyMetadata(0))
+    Public Property MaxDepth As Integer
+        Get
+            Return CInt(GetValue(MaxDepthProperty))
+        End Get
+        Set(value As Integer)
+            SetValue(MaxDepthProperty, value)
+        End Set
+    End Property
+
+    Public Shared ReadOnly MinDepthProperty As DependencyProperty = DependencyProperty.Register("MinDepth", GetType(Integer), GetType(SmartSearchItemsControl), New PropertyMetadata(0))
+    Public Property MinDepth As Integer
+        Get
+            Return CInt(GetValue(MinDepthProperty))
+        End Get
+        Set(value As Integer)
+            SetValue(MinDepthProperty, value)
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Registered by SmartSearchControl with this class as its owner.
+    ''' </summary>
+    Public Shared ReadOnly ConfirmDeletionProperty As DependencyProperty = SmartSearchControl.ConfirmDeletionProperty
+    Public Property ConfirmDeletion As Boolean
+        Get
+            Return CBool(GetValue(ConfirmDeletionProperty))
+        End Get
+        Set(value As Boolean)
+            SetValue(ConfirmDeletionProperty, value)
+        End Set
+    End Property
+
     Private _RemoveItemCommand As GalaSoft.MvvmLight.CommandWpf.RelayCommand(Of Object)
 
     Public ReadOnly Property RemoveItemCommand As ICommand

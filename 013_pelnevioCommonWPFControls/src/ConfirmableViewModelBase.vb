@@ -19,9 +19,9 @@ Public Class ConfirmableViewModelBase
     Shared Sub _GetConfirmationShared(subject As Object, callback As IConfirmer.ConfirmationCallback)
         ' subject must not be Nothing, because its ToString is the message text.
         If MsgBox(subject.ToString, MsgBoxStyle.YesNo, "Bitte bestätigen") = MsgBoxResult.Yes Then
-            callback(IConfirmer.Confirmations.Yes)
+            callback(IConfirmer.Confirmations.Confirmed)
         Else
-            callback(IConfirmer.Confirmations.No)
+            callback(IConfirmer.Confirmations.Denied)
         End If
     End Sub
 

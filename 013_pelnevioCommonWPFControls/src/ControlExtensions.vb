@@ -26,6 +26,7 @@ Module ControlExtensions
         Return Nothing
     End Function
 
+    <System.Runtime.CompilerServices.Extension()>
     Sub ScrollIntoView(control As ItemsControl, item As Object)
         ' Prefers a SmartScrollViewer and falls back to any ScrollViewer.
         Dim children As ScrollViewer = GetChildOfType(Of SmartScrollViewer)(control)
@@ -42,6 +43,7 @@ Module ControlExtensions
         End If
     End Sub
 
+    <System.Runtime.CompilerServices.Extension()>
     Sub BindAttachedProperties(target As FrameworkElement, source As FrameworkElement, ParamArray properties() As DependencyProperty)
         For Each dp In properties
             ' TwoWay binding to the same property on the source keeps both elements in sync.
@@ -52,6 +54,7 @@ Module ControlExtensions
     End Sub
 
 
+    <System.Runtime.CompilerServices.Extension()>
     Sub BindAttachedProperties(target As FrameworkElement, source As FrameworkElement, properties As IEnumerable(Of DependencyProperty))
         For Each dp In properties
             Dim b = New Binding() With {.Source = source, .Path = New PropertyPath(dp), .Mode = BindingMode.TwoWay}
@@ -59,6 +62,7 @@ Module ControlExtensions
         Next
     End Sub
 
+    <System.Runtime.CompilerServices.Extension()>
     Public Function GetActualSize(parent As FrameworkElement) As Size
         Try
             ' parent.GetActualSize causes exceptions in Silverlight as sometimes the actual bounds 

@@ -79,6 +79,7 @@ Module DateExtensions
     ''' Bottom is tested before top, so a cell meeting both gets only a bottom border. Dates in no
     ''' edge row or column keep NoBordering, as do failures.
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
     Public Function CalendarBordering(d As Date) As Enumerations.Borderings
         Dim result As Enumerations.Borderings = Enumerations.Borderings.NoBordering
 
@@ -123,6 +124,16 @@ Module DateExtensions
         End Try
 
         Return result
+    End Function
+
+    ''' <summary>
+    ''' 1 when d lies within begin..end (whole days, both ends included), else 0; callers test
+    ''' the result for &gt; 0.
+    ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
+    Public Function FitsRange(d As Date, begin As Date, [end] As Date) As Integer
+        If d.Date >= begin.Date AndAlso d.Date <= [end].Date Then Return 1
+        Return 0
     End Function
 End Module
 

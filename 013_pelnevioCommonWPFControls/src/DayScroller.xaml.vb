@@ -10,14 +10,14 @@ Imports pelnevio.todoService.Common
 Public Class DefaultMouseSelector
     Implements IDateSelectionHandler(Of EndlessCalendar.CalendarMouseInteraction)
 
-    Public Property Selections As DateRanges Implements IDateSelectionHandler(Of EndlessCalendar.CalendarMouseInteraction).Selections
+    Public Property Selections As DateRanges
 
     Public Overridable Sub Visible(lowestDate As Date, highestDate As Date) Implements IDateSelectionHandler(Of EndlessCalendar.CalendarMouseInteraction).Visible
 
     End Sub
 
     Public Function Selected(selectedDate As Date, token As EndlessCalendar.CalendarMouseInteraction) As Boolean Implements IDateSelectionHandler(Of EndlessCalendar.CalendarMouseInteraction).Selected
-        If Not token.MouseState.Modifier.HasFlag((pelnevio.todoService.Common.KeyboardModifiers.Alt)) Then
+        If Not token.MouseState.Modifier.HasFlag((pelnevio.todoService.Common.KeyboardModifiers.AltKey)) Then
             Selections.Clear()
         End If
 
@@ -27,7 +27,7 @@ Public Class DefaultMouseSelector
             Case EndlessCalendar.CalendarSelectionAreas.SingleDay
                 Selections.AddDate(selectedDate)
             Case EndlessCalendar.CalendarSelectionAreas.Week
-                If token.MouseState.Modifier.HasFlag((pelnevio.todoService.Common.KeyboardModifiers.Control)) Then
+                If token.MouseState.Modifier.HasFlag((pelnevio.todoService.Common.KeyboardModifiers.CtrlKey)) Then
                     Selections.AddRange(selectedDate, selectedDate.AddDays(6))
                 Else
                     Selections.AddRange(selectedDate, selectedDate.AddDays(4))

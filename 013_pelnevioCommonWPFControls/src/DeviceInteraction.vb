@@ -30,9 +30,9 @@ Module DeviceInteraction
     Public Function GetKeyboardModifiers() As todoService.Common.KeyboardModifiers
         Dim mods As KeyboardModifiers = 0
 
-        If Keyboard.Modifiers.HasFlag(ModifierKeys.Alt) Then mods += KeyboardModifiers.Alt
-        If Keyboard.Modifiers.HasFlag(ModifierKeys.Control) Then mods += KeyboardModifiers.Control
-        If Keyboard.Modifiers.HasFlag(ModifierKeys.Shift) Then mods += KeyboardModifiers.Shift
+        If Keyboard.Modifiers.HasFlag(ModifierKeys.Alt) Then mods += KeyboardModifiers.AltKey
+        If Keyboard.Modifiers.HasFlag(ModifierKeys.Control) Then mods += KeyboardModifiers.CtrlKey
+        If Keyboard.Modifiers.HasFlag(ModifierKeys.Shift) Then mods += KeyboardModifiers.ShiftKey
 
         Return mods
     End Function

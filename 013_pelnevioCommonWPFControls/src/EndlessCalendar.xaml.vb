@@ -33,19 +33,19 @@ Partial Public Class EndlessCalendar
 		End Set
 	End Property
 
-	Public ReadOnly Property Dates As IEnumerable(Of Date) Implements IDateSelectionTarget.Dates
+	Public ReadOnly Property Dates As IEnumerable(Of Date)
 		Get
 			Return Selections.GetDates()
 		End Get
 	End Property
 
-	Public ReadOnly Property LowestDate As Date Implements IDateSelectionTarget.LowestDate
+	Public ReadOnly Property LowestDate As Date
 		Get
 			Return Weeks(0)(0).Day
 		End Get
 	End Property
 
-	Public ReadOnly Property HighestDate As Date Implements IDateSelectionTarget.HighestDate
+	Public ReadOnly Property HighestDate As Date
 		Get
 			Return Weeks(-1)(6).Day
 		End Get
@@ -421,7 +421,7 @@ Partial Public Class EndlessCalendar
 	''' </summary>
 	Public Shared ReadOnly SelectionsProperty As DependencyProperty = DependencyProperty.Register("Selections", GetType(DateRanges), GetType(EndlessCalendar),
 																		   New PropertyMetadata(New DateRanges(), AddressOf OnSelectionsChanged))
-	Public Property Selections As DateRanges
+	Public Property Selections As DateRanges Implements IDateSelectionTarget.Selections
 		Get
 			Return GetValue(SelectionsProperty)
 		End Get
@@ -514,7 +514,7 @@ Partial Public Class EndlessCalendar
 		Return False
 	End Function
 
-	Public ReadOnly Property DateInfoAsync(d As Date) As IAsyncValue(Of Object)
+	Public ReadOnly Property DateInfoAsync(d As Date) As IAsyncValue(Of Object) Implements IDateInformationProvider.DateInfoAsync
 		Get
 			' Each date keeps exactly one wrapper, so RaiseValueChanged reaches the same instance
 			' the UI holds. Entries are never removed.

@@ -145,7 +145,7 @@ Public Class FileExplorerControl
 
     ''' <summary>
     ''' Per-instance state behind the control; the TreeView binds to
-    ''' Elements.View.ViewSource.View.
+    ''' Elements.View.RootNode.ChildView, the sorted children of the root folder.
     ''' </summary>
     Public ReadOnly Property Elements As New FileExplorerControlElements
 
@@ -216,7 +216,7 @@ Public Class FileExplorerControl
             End If
         End Sub
 
-        Private Sub OnProviderInitialized(obj As Threading.Tasks.Task)
+        Private Sub OnProviderInitialized(obj As System.Threading.Tasks.Task)
             ' Reads LocalPath and _Provider when initialization finishes, not when it was
             ' requested. New Uri needs an absolute path or URI and throws on a relative one.
             ' Raising View's change lets the TreeView binding pick up the new tree.

@@ -332,6 +332,20 @@ Public Class IconToggleButton
         DefaultStyleKeyProperty.OverrideMetadata(GetType(IconToggleButton), New FrameworkPropertyMetadata(GetType(IconToggleButton)))
     End Sub
 
+    ''' <summary>
+    ''' The content template shown while the button is checked (its default style switches to it);
+    ''' ContentTemplate is shown otherwise.
+    ''' </summary>
+    Public Shared ReadOnly CheckedTemplateProperty As DependencyProperty = DependencyProperty.Register("CheckedTemplate", GetType(DataTemplate), GetType(IconToggleButton), New PropertyMetadata(Nothing))
+    Public Property CheckedTemplate As DataTemplate
+        Get
+            Return CType(GetValue(CheckedTemplateProperty), DataTemplate)
+        End Get
+        Set(value As DataTemplate)
+            SetValue(CheckedTemplateProperty, value)
+        End Set
+    End Property
+
 End Class
 
 Public Class IconRepeatButton

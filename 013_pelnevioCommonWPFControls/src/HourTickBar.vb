@@ -68,7 +68,7 @@ Partial Public Class HourTickBar
 
     Public Overrides ReadOnly Property Resolution As pelnevio.todoService.Common.Utilities.DateToDoubleResolutions
         Get
-            Return pelnevio.todoService.Common.Utilities.DateToDoubleResolutions.Minutes
+            Return pelnevio.todoService.Common.Utilities.DateToDoubleResolutions.Minute
         End Get
     End Property
 

@@ -50,7 +50,7 @@ Public Class InteractiveBusyIndicator
     ''' Identifies the <see cref="ReportsProgress"/> dependency property.
     ''' </summary>
     Public Shared ReadOnly ReportsProgressProperty As DependencyProperty = _
-        DependencyProperty.Register(NameOf(ReportsProgress), GetType(BusyViewBase.ProgressReporting), GetType(InteractiveBusyIndicator), New PropertyMetadata(BusyViewBase.ProgressReporting.None))
+        DependencyProperty.Register(NameOf(ReportsProgress), GetType(BusyViewBase.ProgressReporting), GetType(InteractiveBusyIndicator), New PropertyMetadata(BusyViewBase.ProgressReporting.NoProgress))
 
     ''' <summary>
     ''' Identifies the <see cref="InteractionResult"/> dependency property.

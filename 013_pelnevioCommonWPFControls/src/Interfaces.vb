@@ -16,6 +16,10 @@ End Interface
 
 Public Interface IDateInformationProvider
 	Function Register(token As String) As Boolean
+	''' <summary>
+	''' The information for one date, loaded or delivered later through the async value.
+	''' </summary>
+	Default ReadOnly Property DateInfoAsync(d As Date) As pelnevio.Common.Utilities.IAsyncValue(Of Object)
 End Interface
 
 Public Interface ISizeReciever

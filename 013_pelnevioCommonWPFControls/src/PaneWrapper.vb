@@ -109,7 +109,7 @@ Partial Public Class PaneWrapper
     ''' Replaces the factory with one that always returns this same instance and switches to
     ''' synchronous mode, so any async factory is no longer used.
     ''' </summary>
-    Public Sub Rebase(newViewModel As ViewModelBase)
+    Public Sub Rebase(newViewModel As ViewModelBase) Implements IViewModelContainer.Rebase
         _FactoryDelegate = Function() newViewModel
         _LoadAsync = False
         ReloadAsync
@@ -138,7 +138,7 @@ Partial Public Class PaneWrapper
     ''' is visible instead.
     ''' </summary>
     Private _IsOpened As Boolean = False
-    Public Property IsOpened As Boolean
+    Public Property IsOpened As Boolean Implements IViewModelContainer.IsOpened
         Get
             Return _IsOpened
         End Get
@@ -163,7 +163,7 @@ Partial Public Class PaneWrapper
     ''' Non-interactive closing skips the view model's veto and always allows closing; interactive
     ''' closing needs ViewModel to be set.
     ''' </summary>
-    Public Async Function OnClosingAsync(interactive As Boolean) As Task(Of Boolean)
+    Public Async Function OnClosingAsync(interactive As Boolean) As Task(Of Boolean) Implements IViewModelContainer.OnClosingAsync
         If interactive Then
             Return Await ViewModel.CanCloseAsync()
         Else

@@ -40,13 +40,13 @@ Public Class ResponsiveGrid
         ' Spans are given in the order XS, SM, MD, LG. Narrow, for example, fits 2, 4, 6 and 8
         ' items per row.
         Select Case CType(e.NewValue, ItemSizes)
-            Case ItemSizes.Wide
+            Case ItemSizes.DoubleSize
                 SetItemSizing(d, 24, 24, 16, 12)
                 Return
-            Case ItemSizes.Narrow
+            Case ItemSizes.HalfSize
                 SetItemSizing(d, 12, 6, 4, 3)
                 Return
-            Case ItemSizes.Full
+            Case ItemSizes.FullSize
                 SetItemSizing(d, 24, 24, 24, 24)
                 Return
             Case Else

@@ -142,7 +142,7 @@ Public Class SearchBox
     ''' <summary>
     ''' Only clears the text; no search request is sent from here.
     ''' </summary>
-    Public Sub Reset()
+    Public Sub Reset() Implements ISearchService.Reset
         SearchText = ""
     End Sub
 End Class

@@ -13,6 +13,13 @@ Public Class SmartSearchControl
     Implements INotifyPropertyChanged
 
     Private Shared ReadOnly log As New LogService(NLog.LogManager.GetCurrentClassLogger)
+
+    Public Sub New()
+        InitializeComponent()
+        ' The items control only reports removals and swaps; this control carries them out.
+        AddHandler _SmartSearchItemsControl.ItemRemoved, AddressOf OnRemoveItem
+        AddHandler _SmartSearchItemsControl.ItemSwapped, AddressOf DoSwapItem
+    End Sub
 #Region "ItemTemplate"
     Public Shared ReadOnly ItemTemplateProperty As DependencyProperty =
       DependencyProperty.Register("ItemTemplate", GetType(DataTemplate), GetType(SmartSearchControl),
@@ -258,7 +265,7 @@ Public Class SmartSearchControl
         Else
             Extensions.Interaction.GetConfirmer(Me).GetConfirmation($"Möchten Sie {e.ItemData.ToString} wirklich entfernen?",
                                Sub(answer)
-                                   If answer = IConfirmer.Confirmations.Yes Then CommitRemove(e.ItemData)
+                                   If answer = IConfirmer.Confirmations.Confirmed Then CommitRemove(e.ItemData)
                                End Sub)
         End If
     End Sub

@@ -17,7 +17,8 @@ Public MustInherit Class StatisticViewBase
     Inherits ConfirmableViewModelBase
 
     Sub New()
-   
+        ' Statistics have no descriptor; the base accepts Nothing.
+        MyBase.New(Nothing)
     End Sub
 
     Protected _Counter As CounterEntryBase

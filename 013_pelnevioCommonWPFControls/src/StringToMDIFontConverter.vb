@@ -22,7 +22,7 @@ Public Class StringToMDIFontConverter
                 _IconNames = New MDIIconList()
 
                 Try
-                    _IconNames = TodoServiceLocator.JsonHelper.FromResource(Of MDIIconList)("mdi", "imResources")
+                    _IconNames = TodoServiceLocator.JsonHelper.FromResource(Of MDIIconList)("mdi", "galroZa")
                 Catch ex As Exception
                     log.Error(ex, "Error while deserializing MDI Icon List")
                 End Try

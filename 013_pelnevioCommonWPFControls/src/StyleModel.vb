@@ -165,7 +165,7 @@ Public Class StyleModel
 
     Public Sub LoadStyle()
         ' There is one palette file per pair, for example colors_cyan_teal.xml.
-        Using xr As Xml.XmlReader = Xml.XmlReader.Create(Application.GetResourceStream(New Uri($"pack://application:,,,/imResources;component/palettes/colors_{PrimaryColorID}_{AccentColorID}.xml")).Stream)
+        Using xr As Xml.XmlReader = Xml.XmlReader.Create(Application.GetResourceStream(New Uri($"pack://application:,,,/galroZa;component/palettes/colors_{PrimaryColorID}_{AccentColorID}.xml")).Stream)
             Dim dict As ResourceDictionary = CType(XamlReader.Load(xr), ResourceDictionary)
             For Each key In dict.Keys
                 _Colors(key.ToString()) = CType(dict(key), Color)

@@ -13,7 +13,7 @@ Public MustInherit Class TickBarBase
     ''' <summary>
     ''' Gets the date to double resolution used by this TickBarBase.
     ''' </summary>
-    Public MustOverride ReadOnly Property Resolution As Utilities.DateToDoubleResolutions
+    Public MustOverride ReadOnly Property Resolution As pelnevio.todoService.Common.Utilities.DateToDoubleResolutions
 
 
     ''' <summary>
@@ -292,10 +292,10 @@ Public MustInherit Class TickBarBase
     ''' caching.
     ''' </summary>
     Protected Function Minimum() As Double
-        Return Utilities.DateToDouble(BeginDate, Resolution)
+        Return pelnevio.todoService.Common.Utilities.DateToDouble(BeginDate, Resolution)
     End Function
     Protected Function Maximum() As Double
-        Return Utilities.DateToDouble(EndDate, Resolution)
+        Return pelnevio.todoService.Common.Utilities.DateToDouble(EndDate, Resolution)
     End Function
 
 

@@ -15,6 +15,8 @@ Public Class DemoTool
     ''' </summary>
     Public Sub New(host As Toolbar)
         MyBase.New(New ViewDemoTool, host.Tools)
+        ' Closing removes the tool from its host's collection, so the host is kept here.
+        Me.Host = host
     End Sub
     ''' <summary>
     ''' Shared by every DemoTool and never decremented, so numbers keep rising after tools

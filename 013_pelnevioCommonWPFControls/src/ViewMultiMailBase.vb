@@ -12,7 +12,7 @@ Public Class ViewMultiMailBase
         ' subject throws here before the callback runs.
         Dim res = MsgBox(subject.ToString(), MsgBoxStyle.YesNo, "Bitte bestätigen")
         ' Only Yes confirms; any other result counts as No.
-        If res = MsgBoxResult.Yes Then callback.Invoke(IConfirmer.Confirmations.Yes) Else callback.Invoke(IConfirmer.Confirmations.No)
+        If res = MsgBoxResult.Yes Then callback.Invoke(IConfirmer.Confirmations.Confirmed) Else callback.Invoke(IConfirmer.Confirmations.Denied)
 	End Sub
 
 	Public Sub New()

@@ -43,7 +43,7 @@ Public Class WPFHelper
     End Function
     Private Shared Sub _LoadLoremIpsum()
         Dim streamInfo As System.Windows.Resources.StreamResourceInfo
-        streamInfo = Application.GetResourceStream(New Uri("pack://application:,,,/imResources;component/lorem_ipsum.txt"))
+        streamInfo = Application.GetResourceStream(New Uri("pack://application:,,,/galroZa;component/lorem_ipsum.txt"))
         Using sr As StreamReader = New StreamReader(streamInfo.Stream)
             _LoremIpsum = sr.ReadToEnd
         End Using

@@ -61,7 +61,7 @@ Public Class WeekTickBar
     ''' </summary>
     Public Overrides ReadOnly Property Resolution As DateToDoubleResolutions
         Get
-            Return DateToDoubleResolutions.days
+            Return DateToDoubleResolutions.Day
         End Get
     End Property
 

@@ -31,7 +31,7 @@ Public Class ObservableScriptObject
     End Sub
 
 
-    Property AdditionalOverrides As IDictionary(Of String, Object) Implements IScriptObject.AdditionalOverrides
+    Property AdditionalOverrides As IDictionary(Of String, Object) Implements ITextScriptable.AdditionalOverrides
 
     ''' <summary>
     ''' Count always reports 0, whatever is held in _Variables.
@@ -52,12 +52,12 @@ Public Class ObservableScriptObject
 
 
     Private _Variables As Dictionary(Of String, Object) = New Dictionary(Of String, Object)
-    Public Sub SetValue(context As TemplateContext, ByVal span As Parsing.SourceSpan, ByVal member As String, ByVal value As Object, ByVal [readOnly] As Boolean) Implements IScriptObject.SetValue
+    Public Function TrySetValue(context As TemplateContext, ByVal span As Parsing.SourceSpan, ByVal member As String, ByVal value As Object, ByVal [readOnly] As Boolean) As Boolean Implements IScriptObject.TrySetValue
         ' The readOnly flag is ignored. A later assignment to the same member overwrites the
         ' earlier value.
         _Variables(member) = value
-
-    End Sub
+        Return True
+    End Function
 
 
     Public Sub SetReadOnly(ByVal member As String, ByVal [readOnly] As Boolean) Implements IScriptObject.SetReadOnly

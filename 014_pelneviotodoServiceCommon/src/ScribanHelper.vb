@@ -37,11 +37,11 @@ Public Module ScribanHelper
     End Sub
 
     Public Sub ResaveScaffold(scaffold As DocX, newMainPart As String, outPath As String)
-        ' The scaffold's main XML is emptied and then filled with one element parsed from the
-        ' rendered text. XElement.Parse throws if the output is not well-formed or has more than
-        ' one root.
+        ' The scaffold's body is emptied and then filled with the children of the rendered body
+        ' (the template is the body element from ExtractCleanMainPart). XElement.Parse throws if the
+        ' output is not well-formed or has more than one root.
         scaffold.Xml.RemoveNodes()
-        scaffold.Xml.Add(XElement.Parse(newMainPart))
+        scaffold.Xml.Add(XElement.Parse(newMainPart).Nodes)
         scaffold.SaveAs(outPath)
     End Sub
 

@@ -56,7 +56,7 @@ Public Class TextTemplate
             End Get
         End Property
 
-        Public ReadOnly Property AdditionalOverrides As IDictionary(Of String, Object) = New Dictionary(Of String, Object)
+        Public ReadOnly Property AdditionalOverrides As IDictionary(Of String, Object) = New Dictionary(Of String, Object) Implements ITextScriptable.AdditionalOverrides
 
         ''' <summary>
         ''' On a parse or render error the exception is logged and the unrendered template text is
@@ -111,9 +111,10 @@ Public Class TextTemplate
             End Set
         End Property
 
-        Public Sub SetValue(context As TemplateContext, span As SourceSpan, member As String, value As Object, [readOnly] As Boolean) Implements IScriptObject.SetValue
+        Public Function TrySetValue(context As TemplateContext, span As SourceSpan, member As String, value As Object, [readOnly] As Boolean) As Boolean Implements IScriptObject.TrySetValue
             Me(member) = value
-        End Sub
+            Return True
+        End Function
 
         Public Sub SetReadOnly(member As String, [readOnly] As Boolean) Implements IScriptObject.SetReadOnly
             Throw New NotImplementedException()

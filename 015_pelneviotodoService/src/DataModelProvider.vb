@@ -15,7 +15,10 @@ Public Class DataModelProvider
 
     Public Event PropertyChanged(sender As Object, e As ComponentModel.PropertyChangedEventArgs) Implements ComponentModel.INotifyPropertyChanged.PropertyChanged
 
-    Public Property CacheToken As String
+    ''' <summary>
+    ''' Token under which this provider's objects announce changes (Dirty messages); one per provider.
+    ''' </summary>
+    Public Property CacheToken As String = Guid.NewGuid().ToString()
     Private _Definition As Definition.DefinitionCollection
     Public ReadOnly Property Definition As Definition.DefinitionCollection
         Get

@@ -79,7 +79,7 @@ Public Class ServiceResourceProvider
         End Get
     End Property
 
-    Public Sub ClearCaches() Implements IResourceProvider.ClearCaches
+    Public Sub ClearCaches()
         XMLCache.Clear()
     End Sub
 
@@ -98,7 +98,7 @@ Public Class ServiceResourceProvider
         Return r
     End Function
 
-    Public ReadOnly Property MergedXAML As String Implements IResourceProvider.MergedXAML
+    Public ReadOnly Property MergedXAML As String
         Get
             Dim vs As String = MergeCacheContents(Function(s) s.Templates)
 
@@ -109,7 +109,7 @@ Public Class ServiceResourceProvider
         End Get
     End Property
 
-    Public ReadOnly Property MergedBehavior As String Implements IResourceProvider.MergedBehavior
+    Public ReadOnly Property MergedBehavior As String
         Get
             Dim vs As String = MergeCacheContents(Function(s) s.Behavior)
 
@@ -117,7 +117,7 @@ Public Class ServiceResourceProvider
         End Get
     End Property
 
-    Public ReadOnly Property MergedScript As String Implements IResourceProvider.MergedScript
+    Public ReadOnly Property MergedScript As String
         Get
             Return MergeCacheContents(Function(s) s.Script)
         End Get
@@ -135,7 +135,7 @@ Public Class ServiceResourceProvider
     End Property
 
     Private _XAMLDictionary As ResourceDictionary
-    Public ReadOnly Property XAMLResourceDictionary As ResourceDictionary Implements IResourceProvider.XAMLResourceDictionary
+    Public ReadOnly Property XAMLResourceDictionary As ResourceDictionary
         Get
             ' This parses anew on every access and lets XAML errors propagate. XAMLDictionary
             ' caches its result and records errors in _LastXAMLError instead.
@@ -143,7 +143,7 @@ Public Class ServiceResourceProvider
         End Get
     End Property
 
-    Public ReadOnly Property XAMLDictionary As ResourceDictionary Implements IResourceProvider.XAMLDictionary
+    Public ReadOnly Property XAMLDictionary As ResourceDictionary
         Get
             If _XAMLDictionary Is Nothing Then
                 _XAMLDictionary = WPFHelper.TryGetResourceDictionary(MergedXAML, _LastXAMLError)
@@ -154,7 +154,7 @@ Public Class ServiceResourceProvider
     End Property
 
     Private _BehaviorDictionary As Behaviors.Dictionary
-    Public ReadOnly Property BehaviorDictionary As Behaviors.Dictionary Implements IResourceProvider.BehaviorDictionary
+    Public ReadOnly Property BehaviorDictionary As Behaviors.Dictionary
         Get
             ' On failure the field stays Nothing, so the next access retries and replaces
             ' _LastBehaviorError.
@@ -192,7 +192,7 @@ Public Class ServiceResourceProvider
     ''' This throws only when nothing is loaded and no compilation error is recorded. With a
     ''' recorded error, Nothing is returned.
     ''' </summary>
-    Public Function RootDefinition() As DefinitionCollection Implements IResourceProvider.RootDefinition
+    Public Function RootDefinition() As DefinitionCollection
         If (_LoadedDefinition Is Nothing) Then
             If (LastCompilationError Is Nothing OrElse LastCompilationError Is NoException.Instance) Then
                 Throw (New FrameworkException("Root Definition not ready"))
@@ -215,7 +215,7 @@ Public Class ServiceResourceProvider
 
     Private _LastCompilationError As FrameworkException
 
-    Public ReadOnly Property LastCompilationError As FrameworkException Implements IResourceProvider.LastCompilationError
+    Public ReadOnly Property LastCompilationError As FrameworkException
         Get
             If (_LastCompilationError Is Nothing) Then
                 _LastCompilationError = NoException.Instance
@@ -227,7 +227,7 @@ Public Class ServiceResourceProvider
 
     Private _LastXAMLError As FrameworkException
 
-    Public ReadOnly Property LastXAMLError As FrameworkException Implements IResourceProvider.LastXAMLError
+    Public ReadOnly Property LastXAMLError As FrameworkException
         Get
             If (_LastXAMLError Is Nothing) Then
                 _LastXAMLError = NoException.Instance
@@ -239,7 +239,7 @@ Public Class ServiceResourceProvider
 
     Private _LastBehaviorError As FrameworkException
 
-    Public ReadOnly Property LastBehaviorError As FrameworkException Implements IResourceProvider.LastBehaviorError
+    Public ReadOnly Property LastBehaviorError As FrameworkException
         Get
             If (_LastBehaviorError Is Nothing) Then
                 _LastBehaviorError = NoException.Instance
@@ -251,7 +251,7 @@ Public Class ServiceResourceProvider
 
     Private _LastScriptError As DefinitionException
 
-    Public ReadOnly Property LastScriptError As FrameworkException Implements IResourceProvider.LastScriptError
+    Public ReadOnly Property LastScriptError As FrameworkException
         Get
             ' NoException.Instance is returned without being stored, unlike the other error
             ' getters.

@@ -10,7 +10,7 @@ Public Class TestResourceProvider
     ''' Loads and prepares the sample once. Later calls return the same instance, and useStaged has
     ''' no effect.
     ''' </summary>
-    Public Function RootDefinition(useStaged As Boolean) As DefinitionCollection
+    Public Function RootDefinition(useStaged As Boolean) As DefinitionCollection Implements IResourceProvider.RootDefinition
         If _LoadedDefinition Is Nothing Then
             LoadDefinition()
             _LoadedDefinition.Prepare()
@@ -31,7 +31,7 @@ Public Class TestResourceProvider
     ''' <summary>
     ''' RootDefinition must run first, or no definition is loaded yet.
     ''' </summary>
-    Public Async Function PrepareDefinition() As Task(Of Boolean) Implements IResourceProvider.PrepareDefinition
+    Public Async Function PrepareDefinition() As Task(Of Boolean)
         _LoadedDefinition.Loader = Me
         Return Await _LoadedDefinition.Initialize
     End Function

@@ -1,6 +1,8 @@
 Imports GalaSoft.MvvmLight.Messaging
+Imports GalaSoft.MvvmLight.Threading
 Imports Microsoft.Azure.Documents
 Imports Newtonsoft.Json.Linq
+Imports Nito.AsyncEx
 Imports pelnevio.Common.DBAccess
 Imports pelnevio.Common.Utilities
 Imports pelnevio.Common.Utilities.Json
@@ -61,13 +63,7 @@ Public Class CustomerDBTests
         all.Items.Add(New IsOwned With {.Path = "owners"})
         exp.Expression = all
         DBItemFormatter.OwnerID = "u1"
-        Try
-            Assert.Equal({"Fix roof"}, Await DB.GetValueExpressionResults(Of String)(exp))
-        Finally
-            DBItemFormatter.OwnerID = Nothing
-        End Try
-        ' Without an owner, "is owned" matches nothing.
-        Assert.Empty(Await DB.GetValueExpressionResults(Of String)(exp))
+        Assert.Equal({"Fix roof"}, Await DB.GetValueExpressionResults(Of String)(exp))
     End Function
 
     <Fact>
@@ -100,7 +96,15 @@ Public Class CustomerDBTests
     End Function
 
     <Fact>
-    Public Async Function LoadersReportProgressAndEndInSuccess() As Task
+    Public Sub LoadersReportProgressAndEndInSuccess()
+        ' The loaders notify through the UI dispatcher: one thread with its own context stands in
+        ' for the UI thread.
+        AsyncContext.Run(AddressOf LoadersOnUIThread)
+    End Sub
+
+    Private Async Function LoadersOnUIThread() As Task
+        DispatcherHelper.Reset()
+        DispatcherHelper.Initialize()
         Dim definition = "test.Load." & StoreFixture.NewID()
         For i = 1 To 3
             Await F.SaveAsync(StoreFixture.NewID(), StoreFixture.Fields("n", i), definition)

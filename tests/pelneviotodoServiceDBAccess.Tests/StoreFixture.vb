@@ -1,6 +1,5 @@
 Imports System.Net.Http
 Imports GalaSoft.MvvmLight.Messaging
-Imports GalaSoft.MvvmLight.Threading
 Imports Newtonsoft.Json.Linq
 Imports pelnevio.Common.DBAccess
 Imports pelnevio.Common.Utilities
@@ -26,7 +25,6 @@ Public Class StoreFixture
     Public ReadOnly UserID As String = "user-" & Guid.NewGuid().ToString("N")
 
     Public Sub New()
-        DispatcherHelper.Initialize()
         CosmosDBFactoryBase.ConnectionSetting.EnableEndpointDiscovery = False
         Connector = New CosmosDBMaster(Endpoint, Key) With {
             .HttpHandler = New HttpClientHandler() With {.ServerCertificateCustomValidationCallback = Function(m, c, ch, e) True}}

@@ -37,12 +37,12 @@ Public Class DictionaryStack
 
     Private _Parameters As New Dictionary(Of String, Object)
 
-    Public Sub AddParameter(name As String, value As Object)
+    Public Sub AddParameter(name As String, value As Object) Implements Syrenia.Expressions.IValueProvider.AddParameter
         ' A repeated name overwrites the earlier value rather than adding a second one.
         _Parameters(name) = value
     End Sub
 
-    Public Function GetParameters() As List(Of Object)
+    Public Function GetParameters() As List(Of Object) Implements Syrenia.Expressions.IValueProvider.GetParameters
         Return _Parameters.Select(Function(v) v.Value).ToList
     End Function
 

@@ -41,6 +41,14 @@ Namespace Definition
             Return "Attachment"
         End Function
 
+        ''' <summary>
+        ''' The stored value is the attachment's ID, matched as text; Nothing never matches.
+        ''' </summary>
+        Protected Overrides Function _Match(objectValue As Object, withValue As String, matchType As MatchTypes, matchOptions As MatchOptions) As Boolean
+            If objectValue Is Nothing Then Return False
+            Return MatchBase.MatchString(objectValue.ToString, withValue, matchType, matchOptions)
+        End Function
+
         Public Enum AttachmentTypes
             Generic
             Image

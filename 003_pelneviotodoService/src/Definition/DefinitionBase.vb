@@ -118,9 +118,9 @@ Namespace Definition
                 Case FrameworkDataTypes.BinaryType
                     Return GetType(Object)
                 Case FrameworkDataTypes.DateType
-                    Return GetType([Date])
+                    Return GetType(Date)
                 Case FrameworkDataTypes.TimeType
-                    Return GetType([Date])
+                    Return GetType(Date)
                 Case FrameworkDataTypes.TextType, FrameworkDataTypes.LongTextType
                     Return GetType(String)
                 Case FrameworkDataTypes.RealType
@@ -171,10 +171,10 @@ Namespace Definition
 #End Region
 
         <Xml.Serialization.XmlAttribute>
-        Public Property ItemSize As ItemSizes = ItemSizes.Medium
+        Public Property ItemSize As ItemSizes = ItemSizes.NormalSize
 
         <Xml.Serialization.XmlAttribute>
-        Public Property EditItemSize As ItemSizes = ItemSizes.Medium
+        Public Property EditItemSize As ItemSizes = ItemSizes.NormalSize
 
         <Xml.Serialization.XmlAttribute("Default")>
         Public Property DefinitionDefault As String = ""

@@ -27,5 +27,24 @@ Namespace Definition
             _IsReadOnly = True
         End Sub
 
+        ' The value is untyped: it is kept, stored and shown as it comes.
+        Public Overrides Function SerializeToString(value As Object) As String
+            If value Is Nothing Then Return ""
+            Return value.ToString()
+        End Function
+
+        Protected Overrides Function _DeSerializeFromJToken(token As JToken) As Object
+            Return token.ToObject(Of Object)()
+        End Function
+
+        Protected Overrides Function _FormatValue(value As Object) As String
+            Return value.ToString()
+        End Function
+
+        Protected Overrides Function _Match(objectValue As Object, withValue As String, matchType As MatchTypes, matchOptions As MatchOptions) As Boolean
+            If objectValue Is Nothing Then Return False
+            Return MatchBase.MatchString(objectValue.ToString, withValue, matchType, matchOptions)
+        End Function
+
     End Class
 End Namespace

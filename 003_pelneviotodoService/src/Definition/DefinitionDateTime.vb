@@ -141,20 +141,20 @@ Namespace Definition
         Protected Overrides Function _Match(objectValue As Object, withValue As String, matchType As MatchTypes, matchOptions As MatchOptions) As Boolean
             Dim d As DateTime
             ' A filter text that cannot be parsed matches nothing, whatever the match type. The
-            ' stored value is compared first, so gt means the stored value is later than the
+            ' stored value is compared first, so MoreThan means the stored value is later than the
             ' filter.
             If DateTime.TryParse(withValue, d) Then
                 Dim i = Compare(objectValue, d)
                 Select Case matchType
-                    Case MatchTypes.eq
+                    Case MatchTypes.Equals
                         Return i = 0
-                    Case MatchTypes.gt
+                    Case MatchTypes.MoreThan
                         Return i > 0
-                    Case MatchTypes.lt
+                    Case MatchTypes.LessThan
                         Return i < 0
-                    Case MatchTypes.leq
+                    Case MatchTypes.BeforeDate
                         Return i <= 0
-                    Case MatchTypes.geq
+                    Case MatchTypes.AfterDate
                         Return i >= 0
                 End Select
             End If

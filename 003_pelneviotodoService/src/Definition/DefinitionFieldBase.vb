@@ -116,8 +116,19 @@ Namespace Definition
         <XmlElement("ChoiceList", GetType(DefinitionChoiceList))>
         Public Property Choices As DefinitionChoicesBase
 
+        ''' <summary>
+        ''' The XML attribute "Flags"; it is the inherited FieldFlags that IsReadOnly, IsRequired and
+        ''' the other checks read.
+        ''' </summary>
         <XmlAttribute>
-        Public Property Flags As FieldFlags = FieldFlags.NoFlags
+        Public Property Flags As FieldFlags
+            Get
+                Return FieldFlags
+            End Get
+            Set(value As FieldFlags)
+                FieldFlags = value
+            End Set
+        End Property
 
         <XmlAttribute>
         Public Property NoValue As NoValueBehaviors = NoValueBehaviors.NoWarning
@@ -216,12 +227,12 @@ Namespace Definition
         End Function
         Protected MustOverride Function _FormatValue(value As Object) As String
 
-        Public Function Equals(x As DefinitionFieldBase, y As DefinitionFieldBase) As Boolean Implements IEqualityComparer(Of DefinitionFieldBase).Equals
+        Public Overloads Function Equals(x As DefinitionFieldBase, y As DefinitionFieldBase) As Boolean Implements IEqualityComparer(Of DefinitionFieldBase).Equals
             ' Equality keeps the same rule as Equals(Object): same Path string, same field.
             Return x.Path.ToString = y.Path.ToString()
         End Function
 
-        Public Function GetHashCode(obj As DefinitionFieldBase) As Integer Implements IEqualityComparer(Of DefinitionFieldBase).GetHashCode
+        Public Overloads Function GetHashCode(obj As DefinitionFieldBase) As Integer Implements IEqualityComparer(Of DefinitionFieldBase).GetHashCode
             ' Delegates to the Path-based hash, so it agrees with both Equals methods.
             Return obj.GetHashCode()
         End Function
@@ -261,7 +272,7 @@ Namespace Definition
             End Get
         End Property
 
-        Public Overloads Function Match(objectValue As Object, withValue As String, matchType As MatchTypes, matchOptions As MatchOptions) As Boolean
+        Public Overloads Function Match(objectValue As Object, withValue As String, matchType As MatchTypes, Optional matchOptions As MatchOptions = MatchOptions.None) As Boolean
 
             Return _Match(objectValue, withValue, matchType, matchOptions)
 

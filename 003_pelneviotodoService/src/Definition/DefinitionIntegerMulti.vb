@@ -130,13 +130,13 @@ Public Class DefinitionIntegerMulti
                     ' For Contains, withValue is parsed as one number, not as a list.
                     Return listValue.Contains(Long.Parse(withValue))
 
-                Case MatchTypes.AnyOf
+                Case MatchTypes.ContainsAny
                     For Each testValue In MatchBase.ExplodeToLong(withValue, matchOptions)
                         If listValue.Contains(testValue) Then Return True
                     Next
                     Return False
 
-                Case MatchTypes.AllOf
+                Case MatchTypes.ContainsAll
                     For Each testValue In MatchBase.ExplodeToLong(withValue, matchOptions)
                         If Not listValue.Contains(testValue) Then Return False
                     Next

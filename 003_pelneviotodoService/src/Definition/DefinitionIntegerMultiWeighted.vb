@@ -64,6 +64,14 @@ Namespace Definition
             End Try
         End Function
 
+        ''' <summary>
+        ''' The "value:weight" pairs that ConvertValue reads back, comma-separated: "3:50,7:50".
+        ''' </summary>
+        Public Overrides Function SerializeToString(value As Object) As String
+            If value Is Nothing Then Return ""
+            Return String.Join(",", CType(value, IEnumerable(Of SingleChoice)).Select(Function(c) SingleChoiceToString(c.Value, c.Weight)))
+        End Function
+
         Public Overrides ReadOnly Property DotNetType As Type
             Get
                 Return GetType(List(Of SingleChoice))
@@ -86,7 +94,7 @@ Namespace Definition
             ' type returns an empty list.
             If token.Type = JTokenType.Array Then
                 For Each item As JToken In token.Value(Of JArray)
-                    L.Add(item.Value(Of SingleChoice))
+                    L.Add(item.ToObject(Of SingleChoice))
                 Next
 
             ElseIf token.Type = JTokenType.String Then

@@ -89,9 +89,9 @@ Namespace Definition
 
             Try
 
-                ' OneOf expands withValue into a list of doubles and checks that the value is one
+                ' EqualsAny expands withValue into a list of doubles and checks that the value is one
                 ' of them.
-                If matchType = Syrenia.Expressions.MatchTypes.OneOf Then
+                If matchType = Syrenia.Expressions.MatchTypes.EqualsAny Then
                     Return Syrenia.Expressions.MatchBase.ExplodeToDouble(withValue, matchOptions).Contains(d)
 
                 Else

@@ -16,8 +16,18 @@ Public Class DefinitionObject
         XMLHelper.Register(Of DefinitionObject)(New Type() {GetType(DefinitionBase)})
     End Sub
 
+    ''' <summary>
+    ''' The XML attribute "Flags"; it is the inherited ObjectFlags that the object checks read.
+    ''' </summary>
     <XmlAttribute>
-    Public Property Flags As ObjectFlags = ObjectFlags.NoFlags
+    Public Property Flags As ObjectFlags
+        Get
+            Return ObjectFlags
+        End Get
+        Set(value As ObjectFlags)
+            ObjectFlags = value
+        End Set
+    End Property
 
     <XMLAttribute("Class")>
     Public Property ClassName As String

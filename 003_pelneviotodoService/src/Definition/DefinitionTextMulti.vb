@@ -31,6 +31,14 @@ Namespace Definition
         End Function
 
 
+        ''' <summary>
+        ''' The comma-separated text that ConvertValue reads back: ["a","b"] gives "a,b".
+        ''' </summary>
+        Public Overrides Function SerializeToString(value As Object) As String
+            If value Is Nothing Then Return ""
+            Return String.Join(",", CType(value, IEnumerable(Of String)))
+        End Function
+
         Public Overrides ReadOnly Property DefaultValue As Object
             Get
                 Return New List(Of String)

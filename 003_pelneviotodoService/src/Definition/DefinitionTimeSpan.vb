@@ -37,7 +37,7 @@ Public Class DefinitionTimeSpan
     End Function
 
     Protected Overrides Function _DeSerializeFromJToken(token As JToken) As Object
-        Return token.Value(Of TimeSpan)
+        Return token.ToObject(Of TimeSpan)
     End Function
 
     Public Sub New()

@@ -178,6 +178,7 @@ Public Enum FrameworkDataTypes
     TimeSpanType
     Arbitrary
     SingularDateRangeType
+    CoordinateType
 End Enum
 
 ''' <summary>

@@ -249,7 +249,7 @@ Public Class MDColorSwatch
 
     Public Sub New(id As MDColor.MDColorNames)
         _ID = id
-        Using xr As Xml.XmlReader = Xml.XmlReader.Create(Application.GetResourceStream(New Uri($"pack://application:,,,/imResources;component/swatches/{_ID.ToString}.xml")).Stream)
+        Using xr As Xml.XmlReader = Xml.XmlReader.Create(Application.GetResourceStream(New Uri($"pack://application:,,,/galroZa;component/swatches/{_ID.ToString}.xml")).Stream)
             Dim dict As ResourceDictionary = CType(XamlReader.Load(xr), ResourceDictionary)
             For Each key In dict.Keys
                 ' The keys in the file are the shade names without the leading V. A value that is

@@ -64,7 +64,7 @@ Namespace ServiceModel
                     If _IsModelReady Then
                         Stored.Register(Me)
                         RaiseEvent ModelReady(Me, New EventArgs)
-                        SetDataState(DataStates.stored)
+                        SetDataState(DataStates.Synched)
                     End If
                 End If
             End Set
@@ -112,27 +112,27 @@ Namespace ServiceModel
         Private _DocInfo As DocumentInfo
 
         ''' <summary>
-        ''' Returns modelChanged whenever the model was rebuilt. It returns valueSet only for a
-        ''' first document whose model was kept, and modelUnchanged only when a document was already
-        ''' present and the model was kept.
+        ''' Returns Updated whenever the model was rebuilt. It returns Accepted only for a first
+        ''' document whose model was kept, and NoChange only when a document was already present and
+        ''' the model was kept.
         ''' </summary>
         Public Function SetDoc(docInfo As DBItemMessages.DocumentInfo) As IDBItem.ConversionResults Implements IDBItem.SetDoc
-            Dim result As IDBItem.ConversionResults = IDBItem.ConversionResults.unchanged
+            Dim result As IDBItem.ConversionResults = IDBItem.ConversionResults.NoChange
 
             ' Dropping to False first makes the True at the end a real transition. Registration,
             ' ModelReady and the stored state therefore happen on every call.
             IsModelReady = False
 
             If _DocInfo Is Nothing Then
-                result = IDBItem.ConversionResults.valueSet
+                result = IDBItem.ConversionResults.Accepted
             End If
             _DocInfo = docInfo
 
             If SetModel() Then
                 UpdateValues(_Model)
-                result = IDBItem.ConversionResults.modelChanged
-            ElseIf result = IDBItem.ConversionResults.unchanged Then
-                result = IDBItem.ConversionResults.modelUnchanged
+                result = IDBItem.ConversionResults.Updated
+            ElseIf result = IDBItem.ConversionResults.NoChange Then
+                result = IDBItem.ConversionResults.NoChange
             End If
 
             IsModelReady = True
@@ -159,15 +159,15 @@ Namespace ServiceModel
         End Function
 
         ''' <summary>
-        ''' Returns False and changes nothing when the new model equals the current one by Equals1.
+        ''' Returns False and changes nothing when the new model equals the current one by Equals.
         ''' </summary>
         Public Function Update(newModel As TodoObjectModel) As Boolean
-            If Not newModel.Equals1(_Model) Then
+            If Not newModel.Equals(_Model) Then
                 ' Cleared so that the next OnStored or SetDoc raising it again re-registers and
                 ' fires ModelReady.
                 IsModelReady = False
                 _Model = New TodoObjectModel(newModel.GetJSON)
-                SetDataState(DataStates.dirty)
+                SetDataState(DataStates.Dirty)
                 ' Announces the change for this ID together with the provider's cache token.
                 Dirty.Send(CurrentID, {_DataModelProvider.CacheToken})
                 Return True
@@ -192,7 +192,7 @@ Namespace ServiceModel
             CurrentID = DirectCast(msg, DBItemMessageWithIDBase).ID
             ' If the item is already ready, the IsModelReady line has no effect and only ID and
             ' state change here.
-            SetDataState(DataStates.stored)
+            SetDataState(DataStates.Synched)
             IsModelReady = True
         End Sub
 
@@ -243,15 +243,15 @@ Namespace ServiceModel
         End Class
 
         ''' <summary>
-        ''' Built fresh on each call. Classes is always empty and DocumentStatus always active,
+        ''' Built fresh on each call. Classes is always empty and DocumentStatus always Current,
         ''' whatever the stored document holds.
         ''' </summary>
-        Public Function GetMetaInfo() As MetaInformationBase
+        Public Function GetMetaInfo() As MetaInformationBase Implements IDBItem.GetMetaInfo
             Return New MetaInformationBase() With {
                 .DefinitionID = Definition.ID,
                 .DocumentID = _ObjectID,
                 .Classes = New List(Of String),
-                .DocumentStatus = DocumentStati.active,
+                .DocumentStatus = DocumentStati.Current,
                 .ProjectID = _DataModelProvider.Definition.OriginProjectID,
                 .Version = _DataModelProvider.Definition.Version
                 }
@@ -272,7 +272,7 @@ Namespace ServiceModel
             End Get
         End Property
 
-        Public Function MatchValueAsync(path As String, value As String, matchType As MatchTypes, matchOptions As MatchOptions) As Task(Of Boolean)
+        Public Function MatchValueAsync(path As String, value As String, matchType As MatchTypes, matchOptions As MatchOptions) As Task(Of Boolean) Implements IBoolMatchable.MatchValueAsync
             ' A path that does not resolve to a Field yields False rather than an error. The
             ' returned task is already completed.
             Dim f = GetChild(Of Field)(path)
@@ -289,21 +289,21 @@ Namespace ServiceModel
         ''' <summary>
         ''' Constant result; path is not examined.
         ''' </summary>
-        Function IsEmptyAsync(path As String) As Task(Of Boolean)
+        Function IsEmptyAsync(path As String) As Task(Of Boolean) Implements IBoolMatchable.IsEmptyAsync
             Return Task.FromResult(False)
         End Function
 
-        Function IsValidAsync(path As String) As Task(Of Boolean)
+        Function IsValidAsync(path As String) As Task(Of Boolean) Implements IBoolMatchable.IsValidAsync
             Return Task.FromResult(True)
         End Function
 
-        Function IsOwnedAsync(path As String) As Task(Of Boolean)
+        Function IsOwnedAsync(path As String) As Task(Of Boolean) Implements IBoolMatchable.IsOwnedAsync
             Dim f = GetChild(Of Field)(path)
             Dim result As Boolean
             If f IsNot Nothing Then
                 ' A field counts as owned when its value matches the shared OwnerID under
-                ' isMemberOf.
-                result = f.Definition.Match(f.CurrentValue, OwnerID, MatchTypes.isMemberOf)
+                ' Contains (OwnerID is one of its values).
+                result = f.Definition.Match(f.CurrentValue, OwnerID, MatchTypes.Contains)
             Else
                 result = False
             End If
@@ -311,21 +311,21 @@ Namespace ServiceModel
             Return Task.FromResult(result)
         End Function
 
-        Function MatchDefinition(definition As String) As Boolean
+        Function MatchDefinition(definition As String) As Boolean Implements IBoolMatchable.MatchDefinition
 
             Return Me.Definition.IsLike(definition)
 
         End Function
 
 
-        Function MadeByCurrentUser() As Boolean
+        Function MadeByCurrentUser() As Boolean Implements IBoolMatchable.MadeByCurrentUser
             ' False when there is no MetaInfo. Otherwise the creator stamp is compared with the
             ' shared CreatorID.
             Return (MetaInfo IsNot Nothing) AndAlso
                MetaInfo.Stamp.UserID = CreatorID
         End Function
 
-        Function MadeByUser(userID As String) As Boolean
+        Function MadeByUser(userID As String) As Boolean Implements IBoolMatchable.MadeByUser
             Return (MetaInfo IsNot Nothing) AndAlso
                MetaInfo.Stamp.UserID = userID
         End Function
@@ -337,8 +337,8 @@ Namespace ServiceModel
             Return other._ObjectID = _ObjectID
         End Function
 
-        Function MatchDocumentStatus(intValue As Integer) As Boolean
-            ' Compares against GetMetaInfo, so only the value of DocumentStati.active matches.
+        Function MatchDocumentStatus(intValue As Integer) As Boolean Implements IBoolMatchable.MatchDocumentStatus
+            ' Compares against GetMetaInfo, so only the value of DocumentStati.Current matches.
             Return GetMetaInfo.DocumentStatus = intValue
         End Function
 

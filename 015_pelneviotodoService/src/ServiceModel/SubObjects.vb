@@ -19,7 +19,7 @@ Public Class SubObjects
         Dim path = GetPath()
         ChildrenList.Clear()
 
-        For Each id In from.SubObjects(path)
+        For Each id As String In from.SubObjects(path)
             AddSubObjectByID(id)
         Next
         MyBase.UpdateValues(from)

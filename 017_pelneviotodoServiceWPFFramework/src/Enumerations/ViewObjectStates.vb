@@ -1,4 +1,4 @@
-Namespace Enumerations
+Namespace Global.pelnevio.todoService.Enumerations
 
 Public Enum ViewObjectStates
     ''' <summary>

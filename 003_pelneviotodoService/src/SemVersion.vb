@@ -1,0 +1,70 @@
+Imports System.Globalization
+Imports System.Text.RegularExpressions
+Imports Newtonsoft.Json
+
+Namespace Global.SemanticVersioning
+
+    ''' <summary>
+    ''' Semantic version "major.minor.patch[-prerelease][+build]", written from its callers (project
+    ''' header and resource package versions, the check-in dialog); no served package has this type
+    ''' with these constructors. Stored in JSON as its text.
+    ''' </summary>
+    <JsonConverter(GetType(SemVersion.TextConverter))>
+    Public NotInheritable Class SemVersion
+
+        Private Shared ReadOnly Pattern As New Regex("^(\d+)\.(\d+)\.(\d+)(?:-([0-9A-Za-z.-]+))?(?:\+([0-9A-Za-z.-]+))?$", RegexOptions.CultureInvariant)
+
+        Public Sub New(major As Integer, minor As Integer, patch As Integer, Optional prerelease As String = "", Optional build As String = "")
+            Me.Major = major
+            Me.Minor = minor
+            Me.Patch = patch
+            Me.Prerelease = If(prerelease, "")
+            Me.Build = If(build, "")
+        End Sub
+
+        Public ReadOnly Property Major As Integer
+        Public ReadOnly Property Minor As Integer
+        Public ReadOnly Property Patch As Integer
+        Public ReadOnly Property Prerelease As String
+        Public ReadOnly Property Build As String
+
+        ''' <summary>
+        ''' Reads "1.2.3", "1.2.3-beta.1" or "1.2.3-beta+42"; other text throws ArgumentException.
+        ''' </summary>
+        Public Shared Function Parse(version As String) As SemVersion
+            Dim m = Pattern.Match(If(version, "").Trim())
+            If Not m.Success Then Throw New ArgumentException($"Invalid version '{version}'", NameOf(version))
+            Return New SemVersion(Integer.Parse(m.Groups(1).Value, CultureInfo.InvariantCulture),
+                                  Integer.Parse(m.Groups(2).Value, CultureInfo.InvariantCulture),
+                                  Integer.Parse(m.Groups(3).Value, CultureInfo.InvariantCulture),
+                                  m.Groups(4).Value, m.Groups(5).Value)
+        End Function
+
+        Public Overrides Function ToString() As String
+            Dim text = String.Format(CultureInfo.InvariantCulture, "{0}.{1}.{2}", Major, Minor, Patch)
+            If Prerelease <> "" Then text &= "-" & Prerelease
+            If Build <> "" Then text &= "+" & Build
+            Return text
+        End Function
+
+        ''' <summary>
+        ''' Writes the version as its text and reads it back with Parse.
+        ''' </summary>
+        Public Class TextConverter
+            Inherits JsonConverter
+
+            Public Overrides Function CanConvert(objectType As Type) As Boolean
+                Return objectType Is GetType(SemVersion)
+            End Function
+
+            Public Overrides Sub WriteJson(writer As JsonWriter, value As Object, serializer As JsonSerializer)
+                writer.WriteValue(value.ToString())
+            End Sub
+
+            Public Overrides Function ReadJson(reader As JsonReader, objectType As Type, existingValue As Object, serializer As JsonSerializer) As Object
+                If reader.TokenType = JsonToken.Null Then Return Nothing
+                Return Parse(CStr(reader.Value))
+            End Function
+        End Class
+    End Class
+End Namespace
