@@ -88,14 +88,14 @@ Public Class DocumentLoader(Of TDocument)
             Reset()
         End If
 
-        ' Only Refreshing or Failed starts a query. In Success or Transactioning a call does
-        ' nothing. Failed keeps its state while it retries.
+        ' Only Refreshing or Faulty starts a query. In Ready or Loading a call does
+        ' nothing. Faulty keeps its state while it retries.
         If LoadState = ContentLoadingStates.Refreshing OrElse LoadState = ContentLoadingStates.Faulty Then
             _ConfigureAwait = awaitCallback
             If LoadState = ContentLoadingStates.Refreshing Then SetLoadState(ContentLoadingStates.Loading)
 
             ' The awaited total is set only after the balancer finishes. If the counted items
-            ' already match it, the state switches to Success at that point.
+            ' already match it, the state switches to Ready at that point.
             SetAwaitedItems(Await GetBalancer.Execute(AddressOf OnIDRecieved, awaitCallback))
         End If
 

@@ -70,7 +70,7 @@ Public Class DocumentLoaderBase
             [Set](Function() IsIndeterminate, _IsIndeterminate, False)
         End If
 
-        ' When the state becomes Success, SetLoadState already raises the notifications, so
+        ' When the state becomes Ready, SetLoadState already raises the notifications, so
         ' they are raised here only in the other case.
         If Not AssertLoadState() Then RaisePropertiesChanged()
     End Sub
@@ -103,7 +103,7 @@ Public Class DocumentLoaderBase
     ''' </summary>
     Private Function AssertLoadState() As Boolean
         ' The check needs exact equality. A received count that passes the awaited count never
-        ' reaches Success, and while the total is still -1 a count starting at 0 does not
+        ' reaches Ready, and while the total is still -1 a count starting at 0 does not
         ' match.
         If (_AwaitedItems = _RecievedItems) Then
             SetLoadState(ContentLoadingStates.Ready)

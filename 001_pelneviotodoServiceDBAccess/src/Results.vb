@@ -106,9 +106,9 @@ Public Class RawJSONDocument
     End Property
 
     Public Function SetDoc(docInfo As DBItemMessages.DocumentInfo) As DBItemMessages.IDBItem.ConversionResults Implements DBItemMessages.IDBItem.SetDoc
-        ' The first assignment reports Success. An equal document, by DocumentInfo.Equals,
-        ' reports NoResult and keeps the old one. A different document replaces it and reports
-        ' DataChanged.
+        ' The first assignment reports Accepted. An equal document, by DocumentInfo.Equals,
+        ' reports NoChange and keeps the old one. A different document replaces it and reports
+        ' Updated.
         If _DocInfo Is Nothing Then
             _DocInfo = docInfo
             Return DBItemMessages.IDBItem.ConversionResults.Accepted

@@ -16,14 +16,14 @@ Public Class BackupInfoFile
     Public Sub New()
         ' SourceDatabase and BackupTime get no value here. Every entry uses the
         ' ObjectOrConditionallyHidden type.
-        SourceDatabase = New ConfigEntryString With {.Type = ConfigEntryBase.ConfigEntryTypes.ObjectOrConditionallyHidden}
-        BackupTime = New ConfigEntryDate() With {.Type = ConfigEntryBase.ConfigEntryTypes.ObjectOrConditionallyHidden}
-        IncludeDrafts = New ConfigEntryBoolean With {.Type = ConfigEntryBase.ConfigEntryTypes.ObjectOrConditionallyHidden, .Value = False}
-        IncludeArchived = New ConfigEntryBoolean With {.Type = ConfigEntryBase.ConfigEntryTypes.ObjectOrConditionallyHidden, .Value = True}
-        IncludeDeleted = New ConfigEntryBoolean With {.Type = ConfigEntryBase.ConfigEntryTypes.ObjectOrConditionallyHidden, .Value = False}
-        IncludeObsolete = New ConfigEntryBoolean With {.Type = ConfigEntryBase.ConfigEntryTypes.ObjectOrConditionallyHidden, .Value = False}
+        SourceDatabase = New ConfigEntryString With {.Type = ConfigEntryBase.ConfigEntryTypes.Normal}
+        BackupTime = New ConfigEntryDate() With {.Type = ConfigEntryBase.ConfigEntryTypes.Normal}
+        IncludeDrafts = New ConfigEntryBoolean With {.Type = ConfigEntryBase.ConfigEntryTypes.Normal, .Value = False}
+        IncludeArchived = New ConfigEntryBoolean With {.Type = ConfigEntryBase.ConfigEntryTypes.Normal, .Value = True}
+        IncludeDeleted = New ConfigEntryBoolean With {.Type = ConfigEntryBase.ConfigEntryTypes.Normal, .Value = False}
+        IncludeObsolete = New ConfigEntryBoolean With {.Type = ConfigEntryBase.ConfigEntryTypes.Normal, .Value = False}
 
-        IncludeAttachments = New ConfigEntryBoolean With {.Type = ConfigEntryBase.ConfigEntryTypes.ObjectOrConditionallyHidden, .Value = False}
+        IncludeAttachments = New ConfigEntryBoolean With {.Type = ConfigEntryBase.ConfigEntryTypes.Normal, .Value = False}
 
     End Sub
 

@@ -32,7 +32,7 @@ Public Class BasicDefaultValueProvider
 
             If Not _Cache.ContainsKey(generatorResource.IDName) Then
                 Dim result As ScriptGeneratorBase
-                If generatorResource.DataType = Behaviors.UniqIDGenerator.UniqIDTypes.Long Then
+                If generatorResource.DataType = Behaviors.UniqIDGenerator.UniqIDTypes.LongValue Then
                     result = New LongScriptGenerator(generatorResource)
                 Else
                     result = New StringScriptGenerator(generatorResource)

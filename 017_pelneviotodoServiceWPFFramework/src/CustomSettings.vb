@@ -90,7 +90,7 @@ Public MustInherit Class CustomSettingsBase
   End Function
 
   Public Async Function SaveAsync() As Task(Of Boolean)
-    Dim result = Await TodoServiceLocator.ServiceDB.SaveAsync(_Instance, Json.DocumentStati.Existing)
+    Dim result = Await TodoServiceLocator.ServiceDB.SaveAsync(_Instance, Json.DocumentStati.Current)
 
     Return result.Success
   End Function

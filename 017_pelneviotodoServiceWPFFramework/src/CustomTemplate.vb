@@ -31,7 +31,7 @@ Imports pelnevio.todoService.Common
         End Set
     End Property
 
-    Public Shared ReadOnly ViewContextProperty As DependencyProperty = DependencyProperty.Register("ViewContext", GetType(Enumerations.ViewContexts), GetType(CustomTemplate), New PropertyMetadata(Enumerations.ViewContexts.None))
+    Public Shared ReadOnly ViewContextProperty As DependencyProperty = DependencyProperty.Register("ViewContext", GetType(Enumerations.ViewContexts), GetType(CustomTemplate), New PropertyMetadata(Enumerations.ViewContexts.General))
 
     Public Property DefinitionIDs As String
         Get
@@ -45,7 +45,7 @@ Imports pelnevio.todoService.Common
     Public Shared ReadOnly DefinitionIDsProperty As DependencyProperty = DependencyProperty.Register("DefinitionIDs", GetType(String), GetType(CustomTemplate), New PropertyMetadata(""))
 
     ''' <summary>
-    ''' An empty DefinitionIDs gives None for every item.
+    ''' An empty DefinitionIDs gives NotMatching for every item.
     ''' </summary>
     Protected Overrides Function _TryMatchItem(item As Object, container As DependencyObject, selectorContext As Object) As Matches
         If DefinitionIDs <> "" Then
@@ -54,19 +54,19 @@ Imports pelnevio.todoService.Common
             Dim ourContext As CustomTemplateSelectorContext = TryCast(selectorContext, CustomTemplateSelectorContext)
             Dim dfns As IEnumerable(Of String) = StringExtensions.SplitAndTrim(DefinitionIDs, ",")
             ' In a matching view context, an item whose definition ID is in the comma-separated
-            ' list scores Exact. Any other item scores Partial. A different view context gives
-            ' None.
+            ' list scores DirectlyMatching. Any other item scores SecondaryMatching. A different view
+            ' context gives NotMatching.
             If ourContext.ViewContext = Me.ViewContext Then
                 ' The item must be an IDefinitionProvider whose Definition is a ResourceBase.
                 ' Contains compares the IDs by exact string equality.
                 If dfns.Contains(CType(TryCast(item, IDefinitionProvider).Definition, ResourceBase).ID) Then
-                    Return Matches.Exact
+                    Return Matches.DirectlyMatching
                 Else
-                    Return Matches.Partial
+                    Return Matches.SecondaryMatching
                 End If
             End If
         End If
 
-        Return Matches.None
+        Return Matches.NotMatching
     End Function
 End Class

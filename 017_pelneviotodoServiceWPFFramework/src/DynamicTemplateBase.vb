@@ -40,28 +40,28 @@ Public Class ObjectElementTemplate
 
 
         ' ItemType must be set, or this throws. A Nothing item is never an instance, so it yields
-        ' NoMatch and fe below is never Nothing.
+        ' NotMatching and fe below is never Nothing.
         If Not ItemType.IsInstanceOfType(item) Then
-            Return Matches.NoMatch 'not of our ItemType
+            Return Matches.NotMatching 'not of our ItemType
         End If
         Dim fe As ViewModelBase = item
 
         ' Hidden items match no template, not even a Default one.
         If fe.DisplayStyle = SubObjectDisplayStyles.Hidden Then
-            Return Matches.NoMatch
+            Return Matches.NotMatching
         End If
 
-        ' A Default template accepts any visible item as Generic. A template whose style equals
-        ' the item's style ranks Exact instead.
-        If DisplayStyle = SubObjectDisplayStyles.Default Then
-            Return Matches.Generic
+        ' A DefaultStyle template accepts any visible item as SecondaryMatching. A template whose
+        ' style equals the item's style ranks DirectlyMatching instead.
+        If DisplayStyle = SubObjectDisplayStyles.DefaultStyle Then
+            Return Matches.SecondaryMatching
         End If
 
         If fe IsNot Nothing AndAlso fe.DisplayStyle = DisplayStyle Then
-            Return Matches.Exact
+            Return Matches.DirectlyMatching
         End If
 
-        Return Matches.NoMatch
+        Return Matches.NotMatching
     End Function
 End Class
 
@@ -133,14 +133,14 @@ Public Class ViewObjectStateToIconConverter
             ' lookup throws KeyNotFoundException.
             If _Icons Is Nothing Then
                 _Icons = New Dictionary(Of DBItemMessages.DataStates, String)
-                _Icons(DBItemMessages.DataStates.None) = "help-circle-outline"
+                _Icons(DBItemMessages.DataStates.Undefined) = "help-circle-outline"
                 _Icons(DBItemMessages.DataStates.Downloading) = "progress-download"
-                _Icons(DBItemMessages.DataStates.Unmodified) = "circle-slice-1"
-                _Icons(DBItemMessages.DataStates.Modified) = "circle-slice-8"
-                _Icons(DBItemMessages.DataStates.LocallyChanged) = "alert-circle-outline"
+                _Icons(DBItemMessages.DataStates.Synched) = "circle-slice-1"
+                _Icons(DBItemMessages.DataStates.Dirty) = "circle-slice-8"
+                _Icons(DBItemMessages.DataStates.Faulty) = "alert-circle-outline"
                 _Icons(DBItemMessages.DataStates.Uploading) = "progress-upload"
-                _Icons(DBItemMessages.DataStates.Syncing) = "sync"
-                _Icons(DBItemMessages.DataStates.Deleted) = "delete-circle-outline"
+                _Icons(DBItemMessages.DataStates.Discovered) = "sync"
+                _Icons(DBItemMessages.DataStates.Deleting) = "delete-circle-outline"
             End If
             Return _Icons
         End Get

@@ -202,8 +202,8 @@ Public Module FileEncryption
 
             Protected Sub New()
                 MyBase.New("")
-                Salt = New ConfigEntryString With {.Type = ConfigEntryBase.ConfigEntryTypes.unencrypted}
-                Extension = New ConfigEntryString With {.Type = ConfigEntryBase.ConfigEntryTypes.unencrypted}
+                Salt = New ConfigEntryString With {.Type = ConfigEntryBase.ConfigEntryTypes.Normal}
+                Extension = New ConfigEntryString With {.Type = ConfigEntryBase.ConfigEntryTypes.Normal}
             End Sub
 
             Public Overrides Sub _Save()

@@ -264,20 +264,20 @@ Public MustInherit Class FrameworkApplication
                 Return
             End If
             Select Case TodoServiceLocator.GetService(Of ErrorHandlingService).HandleException(e.Exception)
-                Case ErrorHandlingService.HandleResult.Handled
+                Case ErrorHandlingService.HandleResult.Resume
                     e.Handled = True
 
                 Case ErrorHandlingService.HandleResult.FailFast
                     e.Handled = False
                     Environment.FailFast("Unhandled Exception", e.Exception)
 
-                Case ErrorHandlingService.HandleResult.Shutdown
+                Case ErrorHandlingService.HandleResult.Quit
                     e.Handled = False
                     ' The exception's hash code becomes the process exit code.
                     Shutdown(e.Exception.GetHashCode)
 
-                ' NotHandled is still marked as handled, which keeps the dispatcher running.
-                Case ErrorHandlingService.HandleResult.NotHandled
+                ' Retry is still marked as handled, which keeps the dispatcher running.
+                Case ErrorHandlingService.HandleResult.Retry
                     e.Handled = True
             End Select
         Catch ex As Exception
@@ -296,16 +296,16 @@ Public MustInherit Class FrameworkApplication
             If WPFMainWindow IsNot Nothing Then
                 ' Not awaited, so Handled is returned before the user has responded.
                 LetUserHandleError(ex)
-                Return ErrorHandlingService.HandleResult.Handled
+                Return ErrorHandlingService.HandleResult.Resume
             Else
                 ' Without a main window there is nowhere to show the error, so the application
                 ' shuts down.
                 MsgBox(ex.Message, , "Unbehandelte Ausnahme. todo wird beendet")
-                Return HandleResult.Shutdown
+                Return HandleResult.Quit
             End If
         Catch exHandling As Exception
             log.Fatal(ex, "Error in Default ErrorHandling", Nothing)
-            Return ErrorHandlingService.HandleResult.Shutdown
+            Return ErrorHandlingService.HandleResult.Quit
         End Try
     End Function
 

@@ -101,9 +101,9 @@ Public Class MessageboxInteractor
         ' The callback runs exactly once, and any choice other than Yes is reported as No.
         Select Case choice.ID
             Case InteractionChoices.InteractionChoice.Yes.ID
-                callback(IConfirmer.Confirmations.Yes)
+                callback(IConfirmer.Confirmations.Confirmed)
             Case Else
-                callback(IConfirmer.Confirmations.No)
+                callback(IConfirmer.Confirmations.Denied)
         End Select
     End Function
 

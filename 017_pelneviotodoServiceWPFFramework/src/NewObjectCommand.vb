@@ -6,7 +6,7 @@ Imports pelnevio.todoService.Common
 ''' </summary>
 <Xml.Serialization.XmlRoot("Command"), Xml.Serialization.XmlType("NewObject")>
 Public Class NewObjectCommand
-    Inherits Behaviors.WPFCommandBase
+    Inherits WPFCommandBase
 
     Private Shared ReadOnly log As New pelnevio.Common.Logging.LogService(NLog.LogManager.GetCurrentClassLogger)
 
@@ -27,8 +27,8 @@ Public Class NewObjectCommand
         Dim po = WPFServiceLocator.CustomerObjects
         Dim m = Await po.CreateNewAsync(d.ID, values)
         Dim v = Await TodoServiceLocator.ViewModelFactory.CreateNewAsync(m)
-        ' The mode is set before CallIntoView so the record opens as a modal view.
-        v.DisplayMode = pelnevio.todoService.Common.Enumerations.DisplayModes.Modal
+        ' The mode is set before CallIntoView so the record opens in create mode.
+        v.DisplayMode = pelnevio.todoService.Common.Enumerations.DisplayModes.Create
 
         WPFServiceLocator.CallIntoView(v)
     End Function

@@ -27,7 +27,7 @@ Public MustInherit Class ObjectGridViewBase
     Protected SearchToken As String = ""
 
 #Region "INotifyPropertyChanged"
-    Public Event SearchCompleted(obj As Object, options As SearchCompletedArguments) Implements ISearchable.SearchCompleted
+    Public Event SearchCompleted As ISearchable.SearchCompletedEventHandler Implements ISearchable.SearchCompleted
     Public Event PropertyChanged(sender As Object, e As PropertyChangedEventArgs) Implements INotifyPropertyChanged.PropertyChanged
 #End Region
 
@@ -36,11 +36,11 @@ Public MustInherit Class ObjectGridViewBase
     ''' <summary>
     ''' Starts a search with only the user's text set in a new pattern.
     ''' </summary>
-    Public Sub SearchFor(text As String) Implements ISearchable.SearchFor
+    Public Sub SearchFor(text As String)
         TriggerSearch(New SearchPattern() With {.UserProvidedSearchText = text})
     End Sub
 
-    Public Sub Filter(path As String, expression As String, isStatic As Boolean) Implements ISearchable.Filter
+    Public Sub Filter(path As String, expression As String, isStatic As Boolean)
         ' Only path and expression are forwarded, always with False as the third argument. When
         ' FilterManager is Nothing this throws.
         FilterManager.SetFilter(path, expression, False)
@@ -251,7 +251,7 @@ Public MustInherit Class ObjectGridViewBase
     Private Sub SaveSettings()
         Dim settings As New SettingsRepository()
         ' Saves all user settings but loads only USER_SETTINGS; both use TEST_PATH.
-        Me.Grid.SaveUserSettings(settings, UserSettings.All)
+        Me.Grid.SaveUserSettings(settings, Settings.UserSettings.All)
         XMLHelper.SaveAsXMLFile(settings, TEST_PATH)
     End Sub
 
@@ -292,7 +292,7 @@ Public MustInherit Class ObjectGridViewBase
     ''' </summary>
     Public Function RefreshAsync(Optional options As Object = Nothing) As Task(Of Boolean) Implements IRefreshable.RefreshAsync
         DataGridCollectionView.Refresh()
-        ViewModelStateChangedMessage.Send(Nothing, ViewModelStateChangedMessage.ChangedStates.Collection)
+        ViewModelStateChangedMessage.Send(Nothing, ViewModelStateChangedMessage.ChangedStates.IsFilterChanged)
         Return Task.FromResult(True)
 
     End Function

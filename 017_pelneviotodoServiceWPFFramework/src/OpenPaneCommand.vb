@@ -2,7 +2,7 @@ Imports pelnevio.todoService.Common
 
 <Xml.Serialization.XmlRoot("Command"), Xml.Serialization.XmlType("OpenPane")>
 Public Class OpenPaneCommand
-    Inherits Behaviors.WPFCommandBase
+    Inherits WPFCommandBase
 
 
     Public Property ViewModel As pelnevio.todoService.ViewModel.ViewModelDescriptorBase

@@ -15,7 +15,7 @@ Public Class PasswordChangerView
     Public ReadOnly Property PasswordColor As SolidColorBrush
         Get
             If PasswordStrength < 0 Then
-                Return New SolidColorBrush(ExportResources.CurrentStyle.Primary(StyleModel.MDColorVariants.Normal))
+                Return New SolidColorBrush(ExportResources.CurrentStyle.Primary(StyleModel.MDColorVariants.Standard))
             Else
                 ' Red falls and green rises with the score. At 50 both are 1.0, at 25 red is 1.5
                 ' and green 0.5, and at 80 red is 0.4 and green 1.6.
@@ -155,10 +155,10 @@ Public Class PasswordChangerView
     Private Async Sub DoSetPassword_Click(sender As Object, e As RoutedEventArgs)
         ' 40 is the lower bound of "Gut". The -1 and -2 markers also fail this check.
         If PasswordStrength < 40 Then
-            RaisePWC(pelnevio.Common.Utilities.PasswordChangedEventArgs.PasswordChangedResults.NewPasswordtoWeak)
+            RaisePWC(pelnevio.Common.Utilities.PasswordChangedEventArgs.PasswordChangedResults.NewPasswordTooWeak)
         Else
             If Not NewPasswordsMatch() Then
-                RaisePWC(pelnevio.Common.Utilities.PasswordChangedEventArgs.PasswordChangedResults.NewPasswordsDoNotMatch)
+                RaisePWC(pelnevio.Common.Utilities.PasswordChangedEventArgs.PasswordChangedResults.PasswordsDontMatch)
             Else
                 If PasswordHandler Is Nothing Then
                     Throw New pelnevio.Common.Utilities.SecurityException("PasswordHandler not set")
@@ -169,7 +169,7 @@ Public Class PasswordChangerView
 
                 '3 Set NewPassword if it has not been pwned
                 If (PasswordIsBlacklisted) Then
-                    RaisePWC(pelnevio.Common.Utilities.PasswordChangedEventArgs.PasswordChangedResults.NewPasswordHasBeenCompromised)
+                    RaisePWC(pelnevio.Common.Utilities.PasswordChangedEventArgs.PasswordChangedResults.PasswordPwned)
                 Else
                     Me.PasswordHandler.SetNewPassword(Me._CurrentPassword.SecurePassword, Me._NewPassword.SecurePassword, TodoServiceLocator.PasswordMatcher)
 

@@ -26,11 +26,11 @@ Public Class ProgressInteractor
     End Sub
 
     ''' <summary>
-    ''' Marquee mode shows activity without a known amount of work, so no TotalProgress is set.
+    ''' Indeterminate mode shows activity without a known amount of work, so no TotalProgress is set.
     ''' </summary>
     Public Shared Function Indeterminate(title As String, Optional icon As String = "", Optional message As String = "", Optional canCancel As Boolean = False) As ProgressInteractor
         Dim inte = MakeGenericWithFlowDocument(Of ProgressInteractor)(title, icon, message)
-        inte.ReportsProgress = ProgressReporting.Marquee
+        inte.ReportsProgress = ProgressReporting.Indeterminate
 
         If canCancel Then inte.AddCancelButton()
 

@@ -32,20 +32,20 @@ Public Class PropertyViewerTemplate
     End Property
 
     ''' <summary>
-    ''' With ViewerType Untyped only the value type decides.
+    ''' With ViewerType NotSpecified only the value type decides.
     ''' </summary>
     Protected Overrides Function _MatchItem(item As ViewServiceProperty, container As DependencyObject,
                                             selectorContext As Object) As DynamicTemplateBase.Matches
         Dim typeMatch = DynamicTemplate.GetTypeMatch(ValueType, item.ServiceValue)
 
-        If ViewerType = ViewerTypes.Untyped Then
+        If ViewerType = ViewerTypes.NotSpecified Then
             Return typeMatch
         ElseIf item.ViewerType = ViewerType Then
-            Return DynamicTemplateBase.Matches.FullMatch
-        ElseIf typeMatch <> DynamicTemplateBase.Matches.NoMatch Then
-            Return DynamicTemplateBase.Matches.PartialMatch
+            Return DynamicTemplateBase.Matches.DirectlyMatching
+        ElseIf typeMatch <> DynamicTemplateBase.Matches.NotMatching Then
+            Return DynamicTemplateBase.Matches.SecondaryMatching
         End If
 
-        Return DynamicTemplateBase.Matches.NoMatch
+        Return DynamicTemplateBase.Matches.NotMatching
     End Function
 End Class

@@ -39,7 +39,7 @@ Public MustInherit Class ReactiveItemLoader(Of TModel, TViewModel)
         If obj.HasDeletedItems Then
             ' Deletions are passed to the subclass by document ID. New or updated items restart
             ' loading, which fetches only newer items once in Update mode.
-            OnDeleted(obj.Changes.Where(Function(Change) Change.Status = Json.DocumentStati.Deleted).Select(Function(Change) Change.ID))
+            OnDeleted(obj.Changes.Where(Function(Change) Change.Status = Json.DocumentStati.Trashed).Select(Function(Change) Change.ID))
         End If
 
         If obj.HasNewOrUpdatedItems Then
@@ -79,9 +79,9 @@ Public MustInherit Class ReactiveItemLoader(Of TModel, TViewModel)
     End Sub
 
     Public Sub StartLoading()
-        ' IDsOnly is the only mode that consults the caches. Otherwise models come straight from
-        ' the database.
-        If Settings.CacheMethod = ModelCacheMethod.IDsOnly Then
+        ' Only a cache method that consults the caches loads the IDs first. Otherwise models come
+        ' straight from the database.
+        If Settings.UseMemoryCache Then
             Me._LoadIdsTask = _StartLoading()
         Else
             Me._LoadItemsTask = StartLoadingMissingItems(Me._WhereClause)
@@ -292,7 +292,7 @@ Public MustInherit Class ReactiveItemLoader(Of TModel, TViewModel)
 
     Private Async Function _StartLoading() As Task
 
-        Dim databaseBalancer = New SqlQueryBalancerNew(Of DatabaseItem)(_SourceDB, GetIDQuery, Me)
+        Dim databaseBalancer = _SourceDB.GetBalancerNew(Of DatabaseItem)(GetIDQuery, Me)
         Await databaseBalancer.GetResults()
     End Function
 
@@ -321,7 +321,7 @@ Public MustInherit Class ReactiveItemLoader(Of TModel, TViewModel)
     End Function
 
     Public Async Function StartLoadingMissingItems(whereClause As String) As Task
-        Dim modelBalancer = New SqlQueryBalancerNew(Of TModel)(_SourceDB, $"SELECT {_ModelSelector} FROM c WHERE {whereClause}", Me)
+        Dim modelBalancer = _SourceDB.GetBalancerNew(Of TModel)($"SELECT {_ModelSelector} FROM c WHERE {whereClause}", Me)
         Await modelBalancer.GetResults()
     End Function
 

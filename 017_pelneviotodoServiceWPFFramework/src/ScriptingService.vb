@@ -35,7 +35,7 @@ Public Class ScriptingService
         gen.WrappedObject.Data = JObject.FromObject(data)
         ' The save task is not awaited, so this method returns before the record is stored,
         ' and save failures do not reach the caller.
-        TodoServiceLocator.CustomerDB.SaveAsync(gen, DocumentStati.Committed)
+        TodoServiceLocator.CustomerDB.SaveAsync(gen, DocumentStati.Current)
     End Sub
     Public Delegate Function TaskDelegate() As [Object]
     Public Function MakeAsyncProperty(scriptfunctionName As String, ParamArray args As Object()) As AsyncProperty
@@ -58,7 +58,7 @@ Public Class ScriptingService
     Private Function OnScriptError(arg As Exception) As pelnevio.Common.Utilities.ErrorHandlingService.HandleResult
         log.Error(arg, "ScriptEnginge Error", Nothing)
         WPFServiceLocator.NotifyUser("JavaScript Error: " & arg.Message, "_ToastNotification")
-        Return ErrorHandlingService.HandleResult.Handled
+        Return ErrorHandlingService.HandleResult.Resume
     End Function
 
 

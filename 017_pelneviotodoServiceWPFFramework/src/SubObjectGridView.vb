@@ -5,7 +5,7 @@ Imports pelnevio.todoService.Common.ViewModel
 Imports pelnevio.todoService.Common.ViewModel.Providers
 Imports pelnevio.todoService.WPFFramework.ViewModel
 Imports GalaSoft.MvvmLight.CommandWpf
-Imports pelnevio.todoService.Common.FieldDefinitions
+Imports pelnevio.todoService.FieldDefinitions
 Imports Xceed.Wpf.DataGrid
 Imports Xceed.Wpf.DataGrid.Stats
 

@@ -6,7 +6,7 @@ Public Class ViewBlocker
     ''' </summary>
     Public Shared Function Save() As WPFInteractorBase
         Dim inte = MakeGenericWithFlowDocument(Of ViewBlocker)("Speichervorgang läuft", "progress-upload", "Bitte warten Sie einen Augenblick, bis der Speichervorgang abgeschlossen ist")
-        inte.ReportsProgress = ProgressReporting.Marquee
+        inte.ReportsProgress = ProgressReporting.Indeterminate
 
         Return inte
     End Function

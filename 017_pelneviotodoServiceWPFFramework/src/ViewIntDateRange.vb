@@ -104,7 +104,7 @@ Partial Public Class ViewIntDateRange
     ''' The setter discards assigned values; the span always comes from the model's min and max
     ''' dates.
     ''' </summary>
-    Public Property BeginDate As Date Implements IDateInformationProvider.BeginDate, ITimelineItem.BeginDate
+    Public Property BeginDate As Date Implements ITimelineItem.BeginDate
         Get
             Return _Model.MinDate
         End Get
@@ -112,7 +112,7 @@ Partial Public Class ViewIntDateRange
         End Set
     End Property
 
-    Public Property EndDate As Date Implements IDateInformationProvider.EndDate, ITimelineItem.EndDate
+    Public Property EndDate As Date Implements ITimelineItem.EndDate
         Get
             Return _Model.MaxDate
         End Get
@@ -160,14 +160,14 @@ Partial Public Class ViewIntDateRange
             Return False
         End If
 
-        Dim dr As New DateRange() With {.StartDate = selectedDate}
+        Dim dr As New DateRange() With {.BeginDate = selectedDate}
         Select Case token.Area
-            Case CalendarSelectionAreas.Day
+            Case CalendarSelectionAreas.SingleDay
                 dr.EndDate = selectedDate
             ' Without Ctrl a week covers 5 days, with Ctrl 7, both counted from the clicked
             ' day. Example: 3 Mar gives 3–7 Mar, or 3–9 Mar with Ctrl.
             Case CalendarSelectionAreas.Week
-                If token.MouseState.Modifier.HasFlag(KeyboardModifiers.Ctrl) Then
+                If token.MouseState.Modifier.HasFlag(KeyboardModifiers.CtrlKey) Then
                     dr.EndDate = selectedDate.AddDays(6)
                 Else
                     dr.EndDate = selectedDate.AddDays(4)
@@ -180,7 +180,7 @@ Partial Public Class ViewIntDateRange
 
         ' Shift clears the range regardless of SelectedValue; otherwise the range is set to
         ' SelectedValue.
-        If token.MouseState.Modifier.HasFlag(KeyboardModifiers.Shift) Then
+        If token.MouseState.Modifier.HasFlag(KeyboardModifiers.ShiftKey) Then
             Selections.RemoveRange(dr)
         Else
             Selections.AddRange(dr, SelectedValue)
@@ -191,6 +191,26 @@ Partial Public Class ViewIntDateRange
         BumpDataUpdate(dr)
 
         ' Commit only after the model is updated so the source persists the new ranges.
+        _Source.Commit()
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' A selected range is set to SelectedValue as a clicked day is (Shift clears it instead).
+    ''' </summary>
+    Public Function Selected(dateRange As DateRange, token As CalendarMouseInteraction) As Boolean Implements IDateSelectionHandler(Of CalendarMouseInteraction).Selected
+        If SelectedValue = 0 Then
+            WPFServiceLocator.NotifyUser("Bitte Wert auswählen", "_ToastNotification")
+            Return False
+        End If
+
+        If token IsNot Nothing AndAlso token.MouseState.Modifier.HasFlag(KeyboardModifiers.ShiftKey) Then
+            Selections.RemoveRange(dateRange)
+        Else
+            Selections.AddRange(dateRange, SelectedValue)
+        End If
+
+        BumpDataUpdate(dateRange)
         _Source.Commit()
         Return True
     End Function
@@ -213,10 +233,10 @@ Partial Public Class ViewIntDateRange
         Return Me.Selected(dateRange, DirectCast(token, CalendarMouseInteraction))
     End Function
 
-    Public Sub Visible(lowestDate As Date, highestDate As Date)
+    Public Sub Visible(lowestDate As Date, highestDate As Date) Implements IDateSelectionHandler.Visible
     End Sub
 
-    Public Function Register(token As String) As Boolean Implements IDateSelectionHandler.Register
+    Public Function Register(token As String) As Boolean Implements IDateInformationProvider.Register
         Return False
     End Function
 #End Region
@@ -230,7 +250,7 @@ Partial Public Class ViewIntDateRange
         ''' </summary>
         Public Sub New(choices As DefinitionChoicesBase, range As KeyValuePair(Of Integer, DateRange))
             Choice = choices.GetChoiceByValue(range.Key.ToString())
-            BeginDate = range.Value.StartDate
+            BeginDate = range.Value.BeginDate
             ' Stretches the inclusive end date to its last second so the timeline covers the
             ' whole final day. Example: end 5 Mar becomes 5 Mar 23:59:59.
             EndDate = range.Value.EndDate.AddDays(1).AddSeconds(-1)

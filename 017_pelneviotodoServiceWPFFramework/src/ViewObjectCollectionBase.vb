@@ -74,9 +74,9 @@ Public MustInherit Class ViewObjectCollectionBase(Of TDatabaseDocument, TModel A
     ''' Async Sub, so OnResultsReady returns before processing finishes and cannot await it.
     ''' </summary>
     Private Async Sub StartProcessingResults(mode As ReactiveItemLoader(Of TDatabaseDocument, TModel).LoaderModes, lastBatch As Boolean)
-        ' In Reactive mode this retries every 300 ms until TrySetBusy succeeds; other modes go on
+        ' In Update mode this retries every 300 ms until TrySetBusy succeeds; other modes go on
         ' after a single attempt, even if it fails.
-        While Not Status.TrySetBusy AndAlso mode = ReactiveItemLoader(Of TDatabaseDocument, TModel).LoaderModes.Reactive
+        While Not Status.TrySetBusy AndAlso mode = ReactiveItemLoader(Of TDatabaseDocument, TModel).LoaderModes.Update
             Await Task.Delay(300)
         End While
 

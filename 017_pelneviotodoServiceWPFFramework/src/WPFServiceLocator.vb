@@ -602,9 +602,9 @@ Partial Public Class WPFServiceLocator
     Public Shared ReadOnly Property LocalClientSettingsFilePath As String
         Get
             Try
-                ' PROD uses the plain file name; every other branch gets its own file, as in
+                ' Stable (production) uses the plain file name; every other branch gets its own file, as in
                 ' clientsettings-<branch>.xml, so branches never share settings.
-                If Branch = Enumerations.Branches.PROD Then
+                If Branch = Common.Enumerations.Branches.Stable Then
                     Return Path.Combine(AppDataFolder, WindowsClientSettings.ClientSettingsFileName)
                 Else
                     Return Path.Combine(AppDataFolder, $"clientsettings-{Branch.ToString()}.xml")
@@ -620,7 +620,7 @@ Partial Public Class WPFServiceLocator
     Public Shared ReadOnly Property LocalDevSettingsFilePath As String
         Get
             Try
-                If Branch = Enumerations.Branches.PROD Then
+                If Branch = Common.Enumerations.Branches.Stable Then
                     Return Path.Combine(AppDataFolder, WindowsDevSettings.DevSettingsFileName)
                 Else
                     Return Path.Combine(AppDataFolder, $"Devsettings-{Branch.ToString()}.xml")
@@ -635,7 +635,7 @@ Partial Public Class WPFServiceLocator
     Public Shared ReadOnly Property ClientConnectionSettingsFilePath As String
         Get
             Try
-                If Branch = Enumerations.Branches.PROD Then
+                If Branch = Common.Enumerations.Branches.Stable Then
                     Return Path.Combine(AppDataFolder, "connectionsettings.xml")
                 Else
                     Return Path.Combine(AppDataFolder, $"connectionsettings-{Branch.ToString()}.xml")
@@ -844,6 +844,17 @@ Partial Public Class WPFServiceLocator
         _Register(Of ExcelExportService)()
         _Register(Of ObjectLoadService)()
 
+        ' FrameworkApplication hands unhandled exceptions to the ErrorHandlingService, whose
+        ' default handler is the registered IExceptionHandler (the application).
+        _Register(Of ErrorHandlingService)(Function() New ErrorHandlingService(GetService(Of ErrorHandlingService.IExceptionHandler)()))
+        ' The customer database is built from the CustomerDB.Config that the workspace registers.
+        _Register(Of CustomerDB)()
+        ' ServiceObjects: the program's own documents in the service database.
+        _Register(Of InternalObjectCache)(Function() New InternalObjectCache(ServiceDB))
+        ' The connector of CustomerDBConfiguration(dbpath / collection): MasterConnector, unless
+        ' the developer workspace registers its own.
+        _Register(Of CosmosDBMaster)(Function() MasterConnector)
+
     End Sub
 
     ''' <summary>
@@ -873,7 +884,7 @@ Partial Public Class WPFServiceLocator
         End Set
     End Property
 
-    Public Shared Sub Init(branch As Enumerations.Branches)
+    Public Shared Sub Init(branch As Common.Enumerations.Branches)
         log.Debug("Initialisiere ServiceLocator")
         ' Must run on the UI thread before any CheckBeginInvokeOnUI call.
         DispatcherHelper.Initialize()

@@ -32,7 +32,7 @@ Public Class WindowsClientSettings
       }
 
   Public Property LastUserEmail As ConfigEntryString = New ConfigEntryString With {
-      .Type = ConfigEntryBase.ConfigEntryTypes.UserSpecific
+      .Type = ConfigEntryBase.ConfigEntryTypes.Normal
       }
   Public Property SaveLastUserEmail As ConfigEntryBoolean = New ConfigEntryBoolean() With {
       .DefaultValue = True
@@ -61,7 +61,7 @@ Public Class WindowsClientSettings
   ''' Each Client gets an ID that stays the same until the config file is deleted
   ''' </summary>
   Public Property ClientID As ConfigEntryAutoGuid = New ConfigEntryAutoGuid With {
-      .Type = ConfigEntryBase.ConfigEntryTypes.UserSpecific
+      .Type = ConfigEntryBase.ConfigEntryTypes.Normal
       }
 
   ''' <summary>

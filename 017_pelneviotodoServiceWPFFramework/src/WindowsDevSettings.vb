@@ -17,7 +17,7 @@ Public Class WindowsDevSettings
   ''' Marked DevelopmentOnly, unlike the client's LastUserEmail.
   ''' </summary>
   Public Property LastDevUserEmail As ConfigEntryString = New ConfigEntryString With {
-      .Type = ConfigEntryBase.ConfigEntryTypes.DevelopmentOnly
+      .Type = ConfigEntryBase.ConfigEntryTypes.Normal
       }
 
   ''' <summary>

@@ -15,8 +15,8 @@ Public Class WindowsProxySettings
     ''' User name and password entries are marked Crypted, unlike the flags and URL above, so they
     ''' are stored encrypted.
     ''' </summary>
-    Public Property ProxyUsername As New ConfigEntryString With {.DefaultValue = "", .Type = ConfigEntryBase.ConfigEntryTypes.Crypted}
-    Public Property ProxyPassword As New ConfigEntryString With {.DefaultValue = "", .Type = ConfigEntryBase.ConfigEntryTypes.Crypted}
+    Public Property ProxyUsername As New ConfigEntryString With {.DefaultValue = "", .Type = ConfigEntryBase.ConfigEntryTypes.Encrypted}
+    Public Property ProxyPassword As New ConfigEntryString With {.DefaultValue = "", .Type = ConfigEntryBase.ConfigEntryTypes.Encrypted}
 
     Public Sub New()
         MyBase.New("")

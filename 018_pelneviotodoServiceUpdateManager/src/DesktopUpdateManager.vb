@@ -164,9 +164,10 @@ Public Class DesktopUpdateManager
             If IsCheckingForUpdates Then
                 Dim currentSeverity = Await CheckUpdateAvailability()
                 If currentSeverity <> _LastCheckedSeverity Then
+                    _LastCheckedSeverity = currentSeverity
                     If currentSeverity <> UpdateSeverity.FailedToCheck Then
-                        ' A successful change pauses checking until a listener calls
-                        ' ResumeCheckingForUpdates. A failed check does not pause, so it is
+                        ' A successful change pauses checking until DownloadAndApplyUpdate has
+                        ' run (which resumes it). A failed check does not pause, so it is
                         ' retried on the next interval.
                         PauseCheckingForUpdates()
                     End If
@@ -272,6 +273,7 @@ Public Class DesktopUpdateManager
             ' Runs on success and on failure, so another CheckUpdateAvailability is needed before
             ' calling this again.
             UpdateInfo = Nothing
+            ResumeCheckingForUpdates()
         End Try
 
         Return True

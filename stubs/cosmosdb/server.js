@@ -447,6 +447,8 @@ function queryPlan() {
   };
 }
 
+const DISTINCT = /^\s*SELECT\s+DISTINCT\s+/i;
+
 async function query(req, res, p) {
   const body = await readJson(req);
   if (Object.keys(req.headers).some(h => h.includes("query-plan-request") && isTrue(req, h))) return queryPlan();
@@ -460,6 +462,15 @@ async function query(req, res, p) {
     if (pk !== undefined) data = data.filter(d => docs._getPartition(d) === pk);
     const compositeIndexes = (coll.read().indexingPolicy || {}).compositeIndexes || [];
     try {
+      // The package's query engine has no DISTINCT: the query runs without it and the front drops
+      // repeated rows, answering in one page.
+      if (DISTINCT.test(body.query)) {
+        const seen = new Set();
+        const all = docs._getQuery(body.query.replace(DISTINCT, "SELECT ")).exec(data, {
+          parameters: body.parameters, udf: docs._userDefinedFunctions(), compositeIndexes
+        }).result;
+        return { result: all.filter(r => !seen.has(JSON.stringify(r)) && seen.add(JSON.stringify(r))) };
+      }
       return docs._getQuery(body.query).exec(data, {
         parameters: body.parameters, udf: docs._userDefinedFunctions(), maxItemCount, continuation, compositeIndexes
       });

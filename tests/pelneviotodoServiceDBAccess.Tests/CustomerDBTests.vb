@@ -88,11 +88,12 @@ Public Class CustomerDBTests
         For Each t In tags
             Await F.SaveAsync(StoreFixture.NewID(), New JObject(New JProperty("labels", New JArray(New JObject(New JProperty("name", New JObject(New JProperty("_v", t))))))), definition)
         Next
-        Await F.SaveAsync(StoreFixture.NewID(), StoreFixture.Fields("city", "Bonn"), definition)
-        Await F.SaveAsync(StoreFixture.NewID(), StoreFixture.Fields("city", "Bonn"), definition)
+        Dim places = definition & "Places"
+        Await F.SaveAsync(StoreFixture.NewID(), StoreFixture.Fields("city", "Bonn"), places)
+        Await F.SaveAsync(StoreFixture.NewID(), StoreFixture.Fields("city", "Bonn"), places)
 
         Assert.Equal({"blue", "red"}, (Await DB.ValueCollectorService.GetValues(Of String)(definition, "labels,name")).OrderBy(Function(s) s))
-        Assert.Equal({"Bonn"}, Await DB.ValueCollectorService.GetValues(Of String)(definition, "city"))
+        Assert.Equal({"Bonn"}, Await DB.ValueCollectorService.GetValues(Of String)(places, "city"))
     End Function
 
     <Fact>

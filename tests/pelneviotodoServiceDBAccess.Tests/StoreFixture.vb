@@ -10,7 +10,8 @@ Imports pelnevio.todoService.DBAccess
 ''' <summary>
 ''' The stores as the program opens them, over the Cosmos DB stand-in (stubs/cosmosdb, started by
 ''' .ci/run): endpoint and key are settings (COSMOSDB_ENDPOINT, COSMOSDB_KEY) pointing at this
-''' machine, and the stand-in's self-signed certificate is accepted. One customer collection per run.
+''' machine, and the stand-in's self-signed certificate is accepted. Each run has a database of its
+''' own, so "service.data" is not shared with other test runs.
 ''' A save is tried once before SignIn; then the fixture signs in.
 ''' </summary>
 Public Class StoreFixture
@@ -28,10 +29,12 @@ Public Class StoreFixture
         CosmosDBFactoryBase.ConnectionSetting.EnableEndpointDiscovery = False
         Connector = New CosmosDBMaster(Endpoint, Key) With {
             .HttpHandler = New HttpClientHandler() With {.ServerCertificateCustomValidationCallback = Function(m, c, ch, e) True}}
-        Customers = New CustomerDB(New CustomerDB.Config With {.Connector = Connector, .CollectionName = "todo-" & Guid.NewGuid().ToString("N")}, NoCache.Singleton, New Messenger())
+        Dim database = "todo.service-" & Guid.NewGuid().ToString("N")
+        Connector.ServeClientAsync().Result.CreateDatabaseIfNotExistsAsync(New Microsoft.Azure.Documents.Database With {.Id = database}).Wait()
+        Customers = New CustomerDB(New CustomerDB.Config With {.Connector = Connector, .DatabaseName = database, .CollectionName = "todo-data"}, NoCache.Singleton, New Messenger())
         Assert.True(Customers.CreateNewAsync().Result)
         ' As 017 builds it: no messenger.
-        Service = New ServiceDB(New ServiceDB.Config With {.Connector = Connector}, NoCache.Singleton, Nothing)
+        Service = New ServiceDB(New ServiceDB.Config With {.Connector = Connector, .DatabaseName = database}, NoCache.Singleton, Nothing)
         Assert.True(Service.CreateNewAsync().Result)
 
         SaveBeforeSignIn = Customers.SaveAsync(Record(NewID(), New JObject())).Result

@@ -1,5 +1,5 @@
 Imports System.Diagnostics.CodeAnalysis
-Imports ScriptingService
+Imports pelnevio.todoService.WPFFramework.ScriptingService
 Imports System.Windows.Data
 Imports System.Windows.Markup
 Imports pelnevio.Common.WPFControls

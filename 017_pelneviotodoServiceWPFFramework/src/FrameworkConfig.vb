@@ -1,0 +1,52 @@
+Imports System.Configuration
+
+''' <summary>
+''' Where the program's Cosmos DB account is: endpoint, master key and database name. Each is a
+''' setting: the appSetting of that name, else the environment variable, else the default, which
+''' points at this machine's Cosmos DB stand-in (stubs/cosmosdb, https://127.0.0.1:8081/, its
+''' default key and database "todo.service").
+''' </summary>
+Public Class FrameworkConfig
+
+    Private Const StandInEndpoint As String = "https://127.0.0.1:8081/"
+    Private Const StandInKey As String = "c3RhbmQtaW4tY29zbW9zLWRiLW1hc3Rlci1rZXktZm9yLXRlc3Rz"
+    Private Const StandInDatabase As String = "todo.service"
+
+    Private Shared Function Setting(appSetting As String, environmentVariable As String, defaultValue As String) As String
+        Dim value As String = ConfigurationManager.AppSettings(appSetting)
+        If String.IsNullOrWhiteSpace(value) Then value = Environment.GetEnvironmentVariable(environmentVariable)
+        If String.IsNullOrWhiteSpace(value) Then value = defaultValue
+        Return value
+    End Function
+
+    ''' <summary>
+    ''' appSetting CosmosDBEndpoint, environment COSMOSDB_ENDPOINT.
+    ''' </summary>
+    Public Shared ReadOnly Property ServiceEndpointURI As String
+        Get
+            Return Setting("CosmosDBEndpoint", "COSMOSDB_ENDPOINT", StandInEndpoint)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' appSetting CosmosDBDatabase, environment COSMOSDB_DATABASE.
+    ''' </summary>
+    Public Shared ReadOnly Property ServiceDatabaseName As String
+        Get
+            Return Setting("CosmosDBDatabase", "COSMOSDB_DATABASE", StandInDatabase)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The master key of the account: appSetting CosmosDBKey, environment COSMOSDB_KEY. A non-empty
+    ''' account name reads the settings CosmosDBKey.&lt;account&gt; / COSMOSDB_KEY_&lt;ACCOUNT&gt;
+    ''' instead, with no default.
+    ''' </summary>
+    Public Shared Function GetMasterKey(Optional account As String = "") As String
+        If String.IsNullOrEmpty(account) Then
+            Return Setting("CosmosDBKey", "COSMOSDB_KEY", StandInKey)
+        End If
+        Return Setting("CosmosDBKey." & account, "COSMOSDB_KEY_" & account.ToUpperInvariant(), "")
+    End Function
+
+End Class

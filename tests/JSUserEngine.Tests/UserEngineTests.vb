@@ -1,0 +1,81 @@
+Imports System.Reflection
+Imports System.Runtime.InteropServices
+Imports GalaSoft.MvvmLight.Ioc
+Imports JSUserEngine.Scripting
+Imports pelnevio.Common.Utilities
+
+''' <summary>V8 runs only where its native library is served: linux-x64, not Arm64.</summary>
+Public NotInheritable Class V8FactAttribute
+    Inherits FactAttribute
+
+    Public Sub New()
+        If RuntimeInformation.ProcessArchitecture = Architecture.Arm64 Then
+            Skip = "ClearScript V8 has no Arm64 native library (only linux-x64 is served)"
+        End If
+    End Sub
+End Class
+
+Public Class Host
+    Public Property Customer As String
+End Class
+
+Public Class UserEngineTests
+
+    Private Class AppHandler
+        Implements ErrorHandlingService.IExceptionHandler
+
+        Public Function Handle(ex As Exception) As ErrorHandlingService.HandleResult Implements ErrorHandlingService.IExceptionHandler.Handle
+            Return ErrorHandlingService.HandleResult.Resume
+        End Function
+    End Class
+
+    Shared Sub New()
+        ' As the program registers them: the application's default exception handler, then the
+        ' ErrorHandlingService built on it, which every script engine fetches.
+        SimpleIoc.Default.Register(Of ErrorHandlingService.IExceptionHandler)(Function() New AppHandler())
+        SimpleIoc.Default.Register(Of ErrorHandlingService)()
+    End Sub
+
+    Private _Reported As Exception
+
+    ''' <summary>Built as 017's ScriptingService builds it: the project's declarations, its error handler, host assemblies.</summary>
+    Private Function MakeEngine(declarations As String) As UserEngine
+        Return New UserEngine(declarations,
+                              Function(ex)
+                                  _Reported = ex
+                                  Return ErrorHandlingService.HandleResult.Resume
+                              End Function,
+                              Assembly.GetAssembly(GetType(UserEngineTests)))
+    End Function
+
+    <V8Fact>
+    Public Async Function HostScriptReadsHostValueAndReturnsResult() As Task
+        Dim engine = MakeEngine("function greet(name) { return 'Hallo ' + name; }")
+        Dim result = Await engine.RunAsync(New Host With {.Customer = "Meier"}, "async function (host) { await null; return greet(host.Customer); }")
+        Assert.Equal("Hallo Meier", result)
+    End Function
+
+    <V8Fact>
+    Public Async Function AsyncScriptFunctionReturnsResult() As Task
+        Dim engine = MakeEngine("async function totalAsync(a, b) { await Task.Delay(10).ToPromise(); return a + b; }")
+        Dim result = Await engine.CallAsync("totalAsync", 2, 3)
+        Assert.Equal(5, CInt(result))
+    End Function
+
+    <V8Fact>
+    Public Sub ThrowingScriptIsReportedToErrorHandler()
+        Dim engine = MakeEngine("throw new Error('bad project script');")
+        engine.Evaluate("1")
+        Assert.Contains("bad project script", _Reported.Message)
+    End Sub
+
+    <V8Fact>
+    Public Sub IncrementerFactoryGivesNextIdAfterFirst()
+        Dim engine = MakeEngine("function nextNr(id) { return id + 10; }")
+        ' As 017's BasicDefaultValueProvider builds the script.
+        Dim factory = CType(engine.Evaluate("MakeIncrementerFactory(Scripting.ScriptLongIncrementer,100,nextNr)"), UniqIDFactory(Of Long))
+        Assert.Equal(100L, factory.FirstID)
+        Assert.Equal(110L, factory.NextID(factory.FirstID))
+    End Sub
+
+End Class
