@@ -13,7 +13,7 @@ Public Class ViewServiceObjectCollection
     End Sub
 
     Protected Overrides Function MakeViewsFromServiceObject(so As ServiceObject) As IEnumerable(Of ViewServiceObject)
-        Return {New ViewServiceObject(so, WPFServiceLocator.ViewWorkspace?.WorkspaceContext)}
+        Return {New ViewServiceObject(so, WPFServiceLocator.ViewWorkspace?.WorkspaceContext, Nothing)}
     End Function
 
 End Class

@@ -781,18 +781,19 @@ Partial Public Class WPFServiceLocator
         End Sub
 
         ''' <summary>
-        ''' Uses the CosmosDBMaster registered in the locator, not MasterConnector, and no model
-        ''' provider; LegacyMode keeps its base value.
+        ''' Uses the CosmosDBMaster registered in the locator (the developer workspace registers
+        ''' one); in customer mode, where none is registered, MasterConnector. No model provider;
+        ''' LegacyMode keeps its base value.
         ''' </summary>
         Public Sub New(dbpath As DatabasePath)
-            Connector = GetService(Of CosmosDBMaster)()
+            Connector = If(GetService(Of CosmosDBMaster)(), MasterConnector)
             ModelProvider = Nothing
             DatabaseName = dbpath.DatabaseName
             CollectionName = dbpath.CollectionName
         End Sub
 
         Public Sub New(collectionName As String)
-            Connector = GetService(Of CosmosDBMaster)()
+            Connector = If(GetService(Of CosmosDBMaster)(), MasterConnector)
             ModelProvider = Nothing
             DatabaseName = FrameworkConfig.ServiceDatabaseName
             Me.CollectionName = collectionName
@@ -851,9 +852,6 @@ Partial Public Class WPFServiceLocator
         _Register(Of CustomerDB)()
         ' ServiceObjects: the program's own documents in the service database.
         _Register(Of InternalObjectCache)(Function() New InternalObjectCache(ServiceDB))
-        ' The connector of CustomerDBConfiguration(dbpath / collection): MasterConnector, unless
-        ' the developer workspace registers its own.
-        _Register(Of CosmosDBMaster)(Function() MasterConnector)
 
     End Sub
 
@@ -1018,7 +1016,7 @@ Partial Public Class WPFServiceLocator
         LocalSO.SetDoc(New Utilities.DBItemMessages.DocumentInfo(DatabaseObjectIdentity.MakeNew(def.ID), preDefinedData))
 
         ' Needs a registered workspace, since ViewWorkspace returns Nothing otherwise.
-        Return New ViewModel.ViewServiceObject(LocalSO, ViewWorkspace.WorkspaceContext)
+        Return New ViewModel.ViewServiceObject(LocalSO, ViewWorkspace.WorkspaceContext, Nothing)
 
     End Function
 
