@@ -1,6 +1,6 @@
 Imports System.Collections.Concurrent
 Imports System.Collections.ObjectModel
-Imports GalaSoft.MvvmLight
+Imports ObservableObject = GalaSoft.MvvmLight.ObservableObject
 Imports Pelnevio.Common.Logging
 Imports Pelnevio.Common.Utilities
 Imports Pelnevio.Common.Utilities.DBItemMessages

@@ -82,4 +82,9 @@ Public Interface ITextScriptable
   ''' </summary>
   Function RenderTextScript(textTemplate As String, Optional Options As ScriptOptions = Nothing) As String
   Function RenderTextScript(template As Scriban.Template, Optional Options As ScriptOptions = Nothing) As String
+  ''' <summary>
+  ''' Values that take precedence over the object's own members and the global AdditionalVariables
+  ''' when ScriptOptions resolves a member.
+  ''' </summary>
+  ReadOnly Property AdditionalOverrides As IDictionary(Of String, Object)
 End Interface

@@ -781,19 +781,18 @@ Partial Public Class WPFServiceLocator
         End Sub
 
         ''' <summary>
-        ''' Uses the CosmosDBMaster registered in the locator (the developer workspace registers
-        ''' one); in customer mode, where none is registered, MasterConnector. No model provider;
-        ''' LegacyMode keeps its base value.
+        ''' Uses the CosmosDBMaster registered in the locator, not MasterConnector, and no model
+        ''' provider; LegacyMode keeps its base value.
         ''' </summary>
         Public Sub New(dbpath As DatabasePath)
-            Connector = If(GetService(Of CosmosDBMaster)(), MasterConnector)
+            Connector = GetService(Of CosmosDBMaster)()
             ModelProvider = Nothing
             DatabaseName = dbpath.DatabaseName
             CollectionName = dbpath.CollectionName
         End Sub
 
         Public Sub New(collectionName As String)
-            Connector = If(GetService(Of CosmosDBMaster)(), MasterConnector)
+            Connector = GetService(Of CosmosDBMaster)()
             ModelProvider = Nothing
             DatabaseName = FrameworkConfig.ServiceDatabaseName
             Me.CollectionName = collectionName
@@ -845,13 +844,12 @@ Partial Public Class WPFServiceLocator
         _Register(Of ExcelExportService)()
         _Register(Of ObjectLoadService)()
 
-        ' FrameworkApplication hands unhandled exceptions to the ErrorHandlingService, whose
-        ' default handler is the registered IExceptionHandler (the application).
-        _Register(Of ErrorHandlingService)(Function() New ErrorHandlingService(GetService(Of ErrorHandlingService.IExceptionHandler)()))
-        ' The customer database is built from the CustomerDB.Config that the workspace registers.
-        _Register(Of CustomerDB)()
-        ' ServiceObjects: the program's own documents in the service database.
+        ' ServiceObjects: the program's own documents in the service database. (ErrorHandlingService
+        ' and CustomerDB are registered by TodoServiceLocator.)
         _Register(Of InternalObjectCache)(Function() New InternalObjectCache(ServiceDB))
+        ' The connector of CustomerDBConfiguration(dbpath / collection name) in customer mode; the
+        ' developer workspace registers its own in its place.
+        _Register(Of CosmosDBMaster)(Function() MasterConnector)
 
     End Sub
 

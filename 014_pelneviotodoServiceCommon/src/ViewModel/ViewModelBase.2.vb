@@ -98,8 +98,8 @@ Public MustInherit Class ViewModelBase
         End Get
     End Property
 
-    Protected _ItemSize As ItemSizes = ItemSizes.Normal
-    Public Property ItemSize As ItemSizes
+    Protected _ItemSize As ItemSizes = ItemSizes.NormalSize
+    Public Property ItemSize As ItemSizes Implements IResponsiveItem.ItemSize
         Get
             Return _ItemSize
         End Get
@@ -115,14 +115,14 @@ Public MustInherit Class ViewModelBase
     End Property
     Private Sub ToggleItemSizeExecute()
         Select Case ItemSize
-            ' Cycles Normal, then Large, then FullScreen, then back to Normal. Any other size also
-            ' goes back to Normal.
-            Case ItemSizes.Normal
-                ItemSize = ItemSizes.Large
-            Case ItemSizes.Large
-                ItemSize = ItemSizes.FullScreen
+            ' Cycles NormalSize, then DoubleSize, then FullSize, then back to NormalSize. Any other
+            ' size also goes back to NormalSize.
+            Case ItemSizes.NormalSize
+                ItemSize = ItemSizes.DoubleSize
+            Case ItemSizes.DoubleSize
+                ItemSize = ItemSizes.FullSize
             Case Else
-                ItemSize = ItemSizes.Normal
+                ItemSize = ItemSizes.NormalSize
         End Select
     End Sub
 
@@ -571,7 +571,7 @@ Public MustInherit Class ViewModelBase
         End Get
     End Property
     Protected Overridable Function _GetDisplayStyle() As SubObjectDisplayStyles
-        Return SubObjectDisplayStyles.inActive
+        Return SubObjectDisplayStyles.DefaultStyle
     End Function
 
     Public Overridable ReadOnly Property CanClose As Boolean
@@ -602,7 +602,7 @@ Public MustInherit Class ViewModelBase
         ' matching child and another child that has two matching children scores 3.
         Return CurrentChildren.Select(Function(Child) Child.Match(pattern)).Sum
     End Function
-    Public Function Matches(ByVal pattern As SearchPattern) As Double
+    Public Function Matches(ByVal pattern As SearchPattern) As Double Implements IFindable.Matches
         Return Match(pattern)
     End Function
 
@@ -662,12 +662,19 @@ Public MustInherit Class ViewModelBase
     Private disposedValue As Boolean
 
     Protected Overridable Sub Dispose(disposing As Boolean)
-        ' Safe to call more than once. The cleanup hook runs only once and only when disposing is
-        ' True.
+        ' Safe to call more than once. The cleanup hook and the DisposeActions run only once and
+        ' only when disposing is True.
         If Not disposedValue Then
             If disposing Then
                 log.debug($"Disposing {DisplayName.Value}")
                 _Dispose()
+                For Each disposeAction In DisposeActions
+                    Try
+                        disposeAction.Invoke()
+                    Catch ex As Exception
+                        log.Warn(ex, "While running a dispose action")
+                    End Try
+                Next
             End If
 
             disposedValue = True

@@ -144,12 +144,12 @@ Namespace ViewModel
                     Next
                 End If
 
-                ' Unregistered types get the fallback view model with neverKeep, so they are never
+                ' Unregistered types get the fallback view model with DoNotCache, so they are never
                 ' cached.
                 If Item Is Nothing Then
                     Return New ViewModelRegisterItem() With {
                         .TargetType = FallbackViewModelType,
-                        .CacheStratregy = FactoryCacheBase.PurgePolicies.neverKeep}
+                        .CacheStratregy = FactoryCacheBase.PurgePolicies.DoNotCache}
                 Else
                     Return Item
                 End If
@@ -235,9 +235,9 @@ Namespace ViewModel
                 descriptor.RegisterItem = _Register.GetViewModelTypeFromModel(T)
             End If
             Dim Key As String = descriptor.RegisterItem.GetKey(T)
-            ' neverKeep always builds a new instance, even when the key is cached, and leaves the
+            ' DoNotCache always builds a new instance, even when the key is cached, and leaves the
             ' cached entry untouched.
-            If Not (_ViewModelCache.ContainsKey(Key)) OrElse descriptor.RegisterItem.CacheStratregy = FactoryCacheBase.PurgePolicies.neverKeep Then
+            If Not (_ViewModelCache.ContainsKey(Key)) OrElse descriptor.RegisterItem.CacheStratregy = FactoryCacheBase.PurgePolicies.DoNotCache Then
 
                 'ViewModel not found, create new viewmodel
                 Dim R As ViewModelBase
@@ -253,9 +253,9 @@ Namespace ViewModel
                 End If
                 R.DesiredWidth = descriptor.DesiredWidth
 
-                ' A neverKeep instance is returned without a cache entry and without a dispose
+                ' A DoNotCache instance is returned without a cache entry and without a dispose
                 ' hook.
-                If descriptor.RegisterItem.CacheStratregy = FactoryCacheBase.PurgePolicies.neverKeep Then
+                If descriptor.RegisterItem.CacheStratregy = FactoryCacheBase.PurgePolicies.DoNotCache Then
                     Return R
                 Else
                     ' Disposing the view model removes its key, so a later request for the same
