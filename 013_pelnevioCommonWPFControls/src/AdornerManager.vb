@@ -121,6 +121,6 @@ Public Class DropTargetHighlightAdorner
 
     Sub New(adornedElement As UIElement)
         MyBase.New(adornedElement)
-        Me.BorderBrush = New Media.SolidColorBrush(Colors.Green)
+        Me.BorderBrush = New Media.SolidColorBrush(Media.Colors.Green)
     End Sub
 End Class

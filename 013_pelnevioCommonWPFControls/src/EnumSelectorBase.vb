@@ -77,7 +77,7 @@ Public MustInherit Class EnumSelectorBase
         End Sub
 
         Private Sub Generate(onlyBrowsable As Boolean)
-            For Each val In EnumsNET.Enums.GetValuesUnsafe(Of T)()
+            For Each val As T In EnumsNET.Enums.GetValuesUnsafe(Of T)()
                 Dim wrapper = New EnumWrapper(Of T)(val, AddressOf GetSelectedValue, AddressOf SetSelectedValue)
                 If wrapper.IsBrowsable OrElse Not onlyBrowsable Then Me.Add(wrapper)
             Next

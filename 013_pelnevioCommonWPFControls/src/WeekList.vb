@@ -38,7 +38,7 @@ Public Class WeekList
         SetEndDate(Date.MaxValue.AddDays(-8))
         ' The / operator yields a Double, which is rounded to Integer on assignment; over the full
         ' Date range this is roughly 521,000 weeks.
-        _Count = (Math.Abs(DaysBetween(_StartDate, _EndDate)) / 7)
+        _Count = (Math.Abs(Helpers.DaysBetween(_StartDate, _EndDate)) / 7)
     End Sub
 
     Private Sub SetStartDate(ByVal d As Date)
@@ -97,7 +97,7 @@ Public Class WeekList
     ''' Whole weeks between the date and _StartDate, the same key Item uses.
     ''' </summary>
     Public Function IndexOfDate(value As Date) As Integer
-        Return Math.Abs(CInt(DaysBetween(value, _StartDate) / 7))
+        Return Math.Abs(CInt(Helpers.DaysBetween(value, _StartDate) / 7))
     End Function
 
     Public Function IndexOf(value As Object) As Integer Implements System.Collections.IList.IndexOf
@@ -105,9 +105,9 @@ Public Class WeekList
         Try
             ' A WeekWrapper is located by its first day.
             If TypeOf value Is WeekWrapper Then
-                result = Math.Abs(CInt(DaysBetween(DirectCast(value, WeekWrapper)(0).Day, _StartDate) / 7))
+                result = Math.Abs(CInt(Helpers.DaysBetween(DirectCast(value, WeekWrapper)(0).Day, _StartDate) / 7))
             Else
-                result = Math.Abs(CInt(DaysBetween(value, _StartDate) / 7))
+                result = Math.Abs(CInt(Helpers.DaysBetween(value, _StartDate) / 7))
             End If
         Catch ex As Exception
             ' Any value DaysBetween cannot handle gives -1 instead of an exception.

@@ -20,7 +20,7 @@ Public Class ArbitraryCustomerObjectCache
         If (Me.DefinitionID = "") Then Throw New ArgumentException("DefinitionID not Set")
 
         ' Only documents of this cache's own customer definition are accepted.
-        Return def = ArbitraryCustomerObject.DefinitionID(Me.DefinitionID)
+        Return def = GenericCustomerObjectBase.DefinitionID(Me.DefinitionID)
     End Function
 
     Private Class ArbitraryCustomerObjectFactory

@@ -8,6 +8,6 @@ Public Class EmailTemplateCache
 
     Protected Overrides Function _AssertDefinition(def As String) As Boolean
         ' Every template cache accepts the same single template definition.
-        Return def = EmailTemplate.DefinitionID(EmailTemplate.DefinitionIdentifier)
+        Return def = GenericCustomerObjectBase.DefinitionID(EmailTemplate.DefinitionIdentifier)
     End Function
 End Class

@@ -15,11 +15,15 @@ Public Class TodoServiceLocator
     Private Shared ReadOnly _SessionContext As New SessionContext
     Private Shared _ModelProvider As DataModelProvider
     Private Shared _ApplicationAssembly As Assembly
-    Private Shared _SerializationAssemblies As IEnumerable(Of Assembly) = New Assembly() {}
+    Private Shared _SerializationAssemblies As IEnumerable(Of Assembly)
 
     Protected Shared _Branch As Enumerations.Branches = Enumerations.Branches.Undefined
 
     Shared Sub New()
+        ' XMLHelper must know the serialization assemblies before any type registers with it.
+        _SerializationAssemblies = ModelAssemblies(Nothing, Nothing)
+        XMLHelper.Init(_SerializationAssemblies)
+
         ' The program's unhandled-exception service; its IExceptionHandler is the one the program
         ' registers (017 registers the application), looked up when the service is first fetched.
         _Register(Of ErrorHandlingService)(Function() New ErrorHandlingService(GetService(Of ErrorHandlingService.IExceptionHandler)()))
@@ -27,17 +31,15 @@ Public Class TodoServiceLocator
         _Register(Of IHashService, SpicyHashService)()
         _Register(Of IPasswordChecker, EscalatingPasswordChecker)()
         _Register(Of SyreniaPathService)()
+        ' The stores, built from the ServiceDB.Config and CustomerDB.Config the program registers.
         _Register(Of ServiceDB)()
         _Register(Of CustomerDB)()
-        _Register(Of ServiceObjectCache)()
-        _Register(Of ViewModelFactory)()
 
         ' Service objects, models and definitions find their paths through this helper.
         Dim paths = PathHelper
         Global.pelnevio.Common.Utilities.DataModel.ModelBase.PathHelper = paths
         Global.pelnevio.todoService.ServiceModel.ServiceModelBase.PathHelper = paths
         Definition.DefinitionBase.Init(paths)
-        XMLHelper.Init(_SerializationAssemblies)
     End Sub
 
 #Region "Registration"
@@ -114,10 +116,14 @@ Public Class TodoServiceLocator
     ''' </summary>
     Public Shared Sub SetAssemblies(entry As Assembly, framework As Assembly)
         _ApplicationAssembly = If(entry, framework)
-        _SerializationAssemblies = {entry, framework, GetType(TodoServiceLocator).Assembly, GetType(Definition.DefinitionBase).Assembly, GetType(XMLHelper).Assembly}.
-            Where(Function(a) a IsNot Nothing).Distinct.ToArray
+        _SerializationAssemblies = ModelAssemblies(entry, framework)
         XMLHelper.Init(_SerializationAssemblies)
     End Sub
+
+    Private Shared Function ModelAssemblies(entry As Assembly, framework As Assembly) As Assembly()
+        Return {entry, framework, GetType(TodoServiceLocator).Assembly, GetType(Definition.DefinitionBase).Assembly, GetType(XMLHelper).Assembly}.
+            Where(Function(a) a IsNot Nothing).Distinct.ToArray
+    End Function
 
     Public Shared ReadOnly Property ApplicationAssembly As Assembly
         Get

@@ -1,8 +1,8 @@
 Imports System.Reflection
 Imports System.Runtime.InteropServices
-Imports GalaSoft.MvvmLight.Ioc
 Imports JSUserEngine.Scripting
 Imports pelnevio.Common.Utilities
+Imports pelnevio.todoService.Common
 
 ''' <summary>V8 runs only where its native library is served: linux-x64, not Arm64.</summary>
 Public NotInheritable Class V8FactAttribute
@@ -30,10 +30,10 @@ Public Class UserEngineTests
     End Class
 
     Shared Sub New()
-        ' As the program registers them: the application's default exception handler, then the
-        ' ErrorHandlingService built on it, which every script engine fetches.
-        SimpleIoc.Default.Register(Of ErrorHandlingService.IExceptionHandler)(Function() New AppHandler())
-        SimpleIoc.Default.Register(Of ErrorHandlingService)()
+        ' As the program's locator does: it registers the application's default exception handler;
+        ' TodoServiceLocator (on first use) registers the ErrorHandlingService built on it, which
+        ' every script engine fetches.
+        TodoServiceLocator._Register(Of ErrorHandlingService.IExceptionHandler)(Function() New AppHandler())
     End Sub
 
     Private _Reported As Exception

@@ -40,7 +40,7 @@ Public Class ChecklistItemCollection
     End Sub
 
     Public Sub Reset()
-        For Each item In Me
+        For Each item As ChecklistItem In Me
             item.Status = ProgressStati.Waiting
         Next
         _Stop = True

@@ -9,5 +9,9 @@ Public Enum DisplayModes
   Edit
   Audit
   Print
+  ''' <summary>
+  ''' The view is used to enter filter values rather than to edit an object.
+  ''' </summary>
+  Filter
 End Enum
 End Namespace
