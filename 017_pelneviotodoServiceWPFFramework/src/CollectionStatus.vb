@@ -32,7 +32,7 @@ Public Class CollectionStatus
     Public Sub CountInterlocked(Optional publish As Boolean = False)
         ' The increment is atomic so count callbacks may run on several threads. With publish
         ' False, bindings are not told of the new count.
-        Threading.Interlocked.Increment(_LoadedCount)
+        System.Threading.Interlocked.Increment(_LoadedCount)
         If publish Then
             RaisePropertyChanged(Function() LoadedCount)
         End If
@@ -63,10 +63,10 @@ Public Class CollectionStatus
     Public Function TrySetBusy() As Boolean
         ' CompareExchange moves _Busy from 0 to -1 only when it is 0, so only one caller wins the
         ' busy state and gets True; the rest get False and change nothing.
-        If Threading.Interlocked.CompareExchange(_Busy, -1, 0) = 0 Then
+        If System.Threading.Interlocked.CompareExchange(_Busy, -1, 0) = 0 Then
             _BusyStopWatch.Start()
             ' The loaded count restarts at zero for each busy period.
-            Threading.Interlocked.Exchange(_LoadedCount, 0)
+            System.Threading.Interlocked.Exchange(_LoadedCount, 0)
             RaisePropertyChanged(Function() LoadedCount)
             RaisePropertyChanged(Function() IsBusy)
             Return True
@@ -74,7 +74,7 @@ Public Class CollectionStatus
         Return False
     End Function
     Public Sub SetIdle()
-        Threading.Interlocked.Exchange(_Busy, 0)
+        System.Threading.Interlocked.Exchange(_Busy, 0)
         RaisePropertyChanged(Function() IsBusy)
         StopMeasuring()
     End Sub

@@ -70,6 +70,15 @@ Public Class UserEngineTests
     End Sub
 
     <V8Fact>
+    Public Sub InstantObjectMadeByScriptBecomesDefinition()
+        Dim engine = MakeEngine("function visitForm() { return TodoFactory.NewObject('visit', 'Besuch').AddText('place', 'Ort').AddDate('day', 'Tag'); }")
+        Dim def = CType(engine.GetResult("visitForm"), InstantObjectFactory.InstantObject).ToDefinition()
+        Assert.Equal("Besuch", def.Label)
+        Assert.Equal({"place", "day"}, def.GetFields().Select(Function(f) f.ID))
+        Assert.IsType(Of pelnevio.todoService.Definition.DefinitionDateTime)(def.FindDefinitionByID("day"))
+    End Sub
+
+    <V8Fact>
     Public Sub IncrementerFactoryGivesNextIdAfterFirst()
         Dim engine = MakeEngine("function nextNr(id) { return id + 10; }")
         ' As 017's BasicDefaultValueProvider builds the script.
