@@ -119,7 +119,7 @@ Public Class WPFEnvironment
     ''' Prepare runs after deserialization so the collection is prepared before anyone can read it
     ''' as Resource.
     ''' </summary>
-    Private Function CompileAndPrepareDefinition(source As String) As Threading.Tasks.Task(Of Definition.DefinitionCollection)
+    Private Function CompileAndPrepareDefinition(source As String) As Task(Of Definition.DefinitionCollection)
         Dim hc = XMLHelper.DeserializeFromString(Of Definition.DefinitionCollection)(source)
         hc.Prepare()
         Return Task.FromResult(hc)

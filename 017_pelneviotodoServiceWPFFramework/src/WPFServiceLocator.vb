@@ -729,7 +729,7 @@ Partial Public Class WPFServiceLocator
 
     Public Class DefaultViewModels
         '2019-08-13: Basic Types registrieren
-        Inherits DefaultViewModelRegister
+        Inherits ViewModelFactory.DefaultViewModelRegister
 
         Public Sub New()
             MyBase.New()
