@@ -14,8 +14,7 @@ Public Class BackupInfoFile
     ''' obsolete items and attachments are excluded.
     ''' </summary>
     Public Sub New()
-        ' SourceDatabase and BackupTime get no value here. Every entry uses the
-        ' ObjectOrConditionallyHidden type.
+        ' SourceDatabase and BackupTime get no value here. Every entry uses the Normal type.
         SourceDatabase = New ConfigEntryString With {.Type = ConfigEntryBase.ConfigEntryTypes.Normal}
         BackupTime = New ConfigEntryDate() With {.Type = ConfigEntryBase.ConfigEntryTypes.Normal}
         IncludeDrafts = New ConfigEntryBoolean With {.Type = ConfigEntryBase.ConfigEntryTypes.Normal, .Value = False}

@@ -1,16 +1,18 @@
 Imports System.Configuration
 
 ''' <summary>
-''' Where the program's Cosmos DB account is: endpoint, master key and database name. Each is a
-''' setting: the appSetting of that name, else the environment variable, else the default, which
-''' points at this machine's Cosmos DB stand-in (stubs/cosmosdb, https://127.0.0.1:8081/, its
-''' default key and database "todo.service").
+''' Where the program's Cosmos DB account is (endpoint, master key, database name) and the Azure
+''' Blob Storage account of the attachments. Each is a setting: the appSetting of that name, else
+''' the environment variable, else the default, which points at this machine's stand-ins (the Cosmos
+''' DB stand-in stubs/cosmosdb at https://127.0.0.1:8081/ with its default key and database
+''' "todo.service"; for storage, azurite's development account on 127.0.0.1).
 ''' </summary>
 Public Class FrameworkConfig
 
     Private Const StandInEndpoint As String = "https://127.0.0.1:8081/"
     Private Const StandInKey As String = "c3RhbmQtaW4tY29zbW9zLWRiLW1hc3Rlci1rZXktZm9yLXRlc3Rz"
     Private Const StandInDatabase As String = "todo.service"
+    Private Const StandInStorage As String = "UseDevelopmentStorage=true"
 
     Private Shared Function Setting(appSetting As String, environmentVariable As String, defaultValue As String) As String
         Dim value As String = ConfigurationManager.AppSettings(appSetting)
@@ -34,6 +36,15 @@ Public Class FrameworkConfig
     Public Shared ReadOnly Property ServiceDatabaseName As String
         Get
             Return Setting("CosmosDBDatabase", "COSMOSDB_DATABASE", StandInDatabase)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' appSetting StorageConnectionString, environment STORAGE_CONNECTION_STRING.
+    ''' </summary>
+    Public Shared ReadOnly Property StorageConnectionString As String
+        Get
+            Return Setting("StorageConnectionString", "STORAGE_CONNECTION_STRING", StandInStorage)
         End Get
     End Property
 

@@ -251,7 +251,7 @@ Public MustInherit Class ObjectGridViewBase
     Private Sub SaveSettings()
         Dim settings As New SettingsRepository()
         ' Saves all user settings but loads only USER_SETTINGS; both use TEST_PATH.
-        Me.Grid.SaveUserSettings(settings, Settings.UserSettings.All)
+        Me.Grid.SaveUserSettings(settings, Xceed.Wpf.DataGrid.Settings.UserSettings.All)
         XMLHelper.SaveAsXMLFile(settings, TEST_PATH)
     End Sub
 

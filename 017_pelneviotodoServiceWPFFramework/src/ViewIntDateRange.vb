@@ -216,7 +216,7 @@ Partial Public Class ViewIntDateRange
     End Function
 
     Private Async Sub BumpDataUpdate(affectedRange As DateRange)
-        For Each day In affectedRange.GetDates()
+        For Each day As Date In affectedRange.GetDates()
             Await DirectCast(Me.DateInfoAsync(day), AsyncValue).LoadValueAsync()
         Next
     End Sub

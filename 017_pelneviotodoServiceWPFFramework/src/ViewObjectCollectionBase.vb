@@ -58,7 +58,7 @@ Public MustInherit Class ViewObjectCollectionBase(Of TDatabaseDocument, TModel A
 
         Using delayed = DelayNotifications()
             For Each batch In _Holder.Values
-                For Each item In batch
+                For Each item As TViewModel In batch
                     delayed.Add(item)
                 Next
             Next

@@ -1,13 +1,23 @@
 Imports pelnevio.todoService.WPFFramework.ViewModel
 
 ''' <summary>
-''' The backing fields of WPFServiceLocator's attachment views, which the first commit's
-''' WPFServiceLocator.vb (Partial) uses but does not declare. _Branch is TodoServiceLocator's.
+''' Members that the first commit's WPFServiceLocator.vb (Partial) uses but does not declare: the
+''' backing fields of its attachment views and the storage account of the attachments. _Branch is
+''' TodoServiceLocator's.
 ''' </summary>
 Partial Public Class WPFServiceLocator
 
     Private Shared _GeneralAttachments As ViewProjectAttachments
     Private Shared _TemplateAttachments As ViewProjectTemplates
     Private Shared _GeneralServiceAttachments As ViewDocumentAttachments
+
+    ''' <summary>
+    ''' The Azure Blob Storage account that holds the attachments (FrameworkConfig).
+    ''' </summary>
+    Public Shared ReadOnly Property StorageConnectionString As String
+        Get
+            Return FrameworkConfig.StorageConnectionString
+        End Get
+    End Property
 
 End Class

@@ -734,18 +734,21 @@ Partial Public Class WPFServiceLocator
         Public Sub New()
             MyBase.New()
             FallbackViewModelType = GetType(ViewFallback)
-            Register(Of ProjectHeader)(GetType(ViewInternalProjectDefinition), FactoryCacheBase.PurgePolicies.LastUse Or FactoryCacheBase.PurgePolicies.ReleasedDisposed, Function(p) p.ObjectID)
-            Register(Of CustomSettings)(GetType(ViewUserSettings), FactoryCacheBase.PurgePolicies.LastUse Or FactoryCacheBase.PurgePolicies.ReleasedDisposed, Function(p) p.ObjectID)
-            Register(Of ProjectDefinition)(GetType(ViewDefinitionElement), FactoryCacheBase.PurgePolicies.ReleasedDisposed Or FactoryCacheBase.PurgePolicies.InvokedDeactivate, Function(p) p.ObjectID)
-            Register(Of FrameworkUser)(GetType(ViewFrameworkUser), FactoryCacheBase.PurgePolicies.ReleasedDisposed Or FactoryCacheBase.PurgePolicies.InvokedDeactivate, Function(p) p.ObjectID)
-            Register(Of ProjectAccessPoint)(GetType(ViewAccessPoint), FactoryCacheBase.PurgePolicies.ReleasedDisposed Or FactoryCacheBase.PurgePolicies.InvokedDeactivate, Function(p) p.ObjectID)
-            Register(Of ProjectResources)(GetType(ViewResourcePackage), FactoryCacheBase.PurgePolicies.ReleasedDisposed Or FactoryCacheBase.PurgePolicies.InvokedDeactivate, Function(p) p.ObjectID)
+            ' Custom: the view models stay cached until ViewModelFactory's dispose action removes
+            ' them (the policies once named here, LastUse, ReleasedDisposed and InvokedDeactivate,
+            ' have no members of their own in PurgePolicies).
+            Register(Of ProjectHeader)(GetType(ViewInternalProjectDefinition), FactoryCacheBase.PurgePolicies.Custom, Function(p) p.ObjectID)
+            Register(Of CustomSettings)(GetType(ViewUserSettings), FactoryCacheBase.PurgePolicies.Custom, Function(p) p.ObjectID)
+            Register(Of ProjectDefinition)(GetType(ViewDefinitionElement), FactoryCacheBase.PurgePolicies.Custom, Function(p) p.ObjectID)
+            Register(Of FrameworkUser)(GetType(ViewFrameworkUser), FactoryCacheBase.PurgePolicies.Custom, Function(p) p.ObjectID)
+            Register(Of ProjectAccessPoint)(GetType(ViewAccessPoint), FactoryCacheBase.PurgePolicies.Custom, Function(p) p.ObjectID)
+            Register(Of ProjectResources)(GetType(ViewResourcePackage), FactoryCacheBase.PurgePolicies.Custom, Function(p) p.ObjectID)
             ' The key function returns a constant, so all BackupInfoFile instances share one cache
             ' key.
-            Register(Of BackupInfoFile)(GetType(DatabaseBackupView), FactoryCacheBase.PurgePolicies.LastUse Or FactoryCacheBase.PurgePolicies.ReleasedDisposed, Function(p) "")
+            Register(Of BackupInfoFile)(GetType(DatabaseBackupView), FactoryCacheBase.PurgePolicies.Custom, Function(p) "")
             ' Service objects are cached by their current document ID, unlike the types above,
             ' which use ObjectID.
-            Register(Of ServiceModel.ServiceObject)(GetType(ViewServiceObject), FactoryCacheBase.PurgePolicies.ReleasedDisposed Or FactoryCacheBase.PurgePolicies.InvokedDeactivate, Function(p) p.CurrentID.DocumentID)
+            Register(Of ServiceModel.ServiceObject)(GetType(ViewServiceObject), FactoryCacheBase.PurgePolicies.Custom, Function(p) p.CurrentID.DocumentID)
         End Sub
 
     End Class

@@ -10,6 +10,11 @@ Public Class WindowsClientSettings
   Inherits ConfigFileBase
 
   ''' <summary>
+  ''' File name of the Stable (production) branch's settings; other branches add their name.
+  ''' </summary>
+  Public Const ClientSettingsFileName As String = "clientsettings.xml"
+
+  ''' <summary>
   ''' Shared constructor, so the registration is done before any instance is created or read.
   ''' </summary>
   Shared Sub New()

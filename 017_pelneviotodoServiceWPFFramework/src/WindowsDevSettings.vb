@@ -5,6 +5,12 @@ Imports pelnevio.todoService.Enumerations
 Public Class WindowsDevSettings
   Inherits ConfigFileBase
 
+  ''' <summary>
+  ''' File name of the Stable (production) branch's developer settings; other branches add their
+  ''' name.
+  ''' </summary>
+  Public Const DevSettingsFileName As String = "Devsettings.xml"
+
   Public Sub New(ByVal fullPath As String)
     MyBase.New(fullPath)
   End Sub
@@ -14,7 +20,7 @@ Public Class WindowsDevSettings
   End Sub
 
   ''' <summary>
-  ''' Marked DevelopmentOnly, unlike the client's LastUserEmail.
+  ''' A Normal entry, like the client's LastUserEmail.
   ''' </summary>
   Public Property LastDevUserEmail As ConfigEntryString = New ConfigEntryString With {
       .Type = ConfigEntryBase.ConfigEntryTypes.Normal

@@ -12,8 +12,7 @@ Public Class WindowsProxySettings
     Public Property UseSystemDefaultProxy As New ConfigEntryBoolean With {.DefaultValue = False}
     Public Property ProxyURL As New ConfigEntryString With {.DefaultValue = ""}
     ''' <summary>
-    ''' User name and password entries are marked Crypted, unlike the flags and URL above, so they
-    ''' are stored encrypted.
+    ''' User name and password entries are marked Encrypted, unlike the flags and URL above.
     ''' </summary>
     Public Property ProxyUsername As New ConfigEntryString With {.DefaultValue = "", .Type = ConfigEntryBase.ConfigEntryTypes.Encrypted}
     Public Property ProxyPassword As New ConfigEntryString With {.DefaultValue = "", .Type = ConfigEntryBase.ConfigEntryTypes.Encrypted}
