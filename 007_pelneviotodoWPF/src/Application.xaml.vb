@@ -37,20 +37,20 @@ Public Class Application
                 Application.Current.Shutdown()
             End If
         End If
-        ' MasterDev turns dev mode on but keeps the customer view model. Only Developer gets
+        ' AsUser turns dev mode on but keeps the customer view model. Only Backend gets
         ' DevViewModel. Any other mode registers no main view model here.
         Select Case ViewDevAuthorization.Instance.LoginMode
-            Case ViewDevAuthorization.DevLoginMode.NoLogin
+            Case ViewDevAuthorization.DevLoginMode.Normal
                 log.Info("Registering Normal ViewModel")
                 WPFServiceLocator.DevModeOff()
                 WPFServiceLocator.Register(Of MainViewModelBase)(Function() New CustomerViewModel)
 
-            Case ViewDevAuthorization.DevLoginMode.MasterDev
+            Case ViewDevAuthorization.DevLoginMode.AsUser
                 log.Info("Registering Normal ViewModel as Developer")
                 WPFServiceLocator.DevModeOn()
                 WPFServiceLocator.Register(Of MainViewModelBase)(Function() New CustomerViewModel)
 
-            Case ViewDevAuthorization.DevLoginMode.Developer
+            Case ViewDevAuthorization.DevLoginMode.Backend
                 log.Info("Registering Development ViewModel")
                 WPFServiceLocator.DevModeOn()
                 WPFServiceLocator.Register(Of MainViewModelBase)(Function() New DevViewModel)

@@ -108,14 +108,14 @@ Module Main
                 Return Branches.Beta
             ElseIf ai.ProductName.EndsWith("dev") Then
                 log.Info("Branch is Development")
-                Return Branches.Develop
+                Return Branches.Development
             Else
                 log.Info("Branch is Stable")
                 Return Branches.Stable
             End If
         Catch ex As Exception
             log.Error(ex, "Error while determining Branch")
-            Return Branches.Unknown
+            Return Branches.Undefined
         End Try
     End Function
 
@@ -166,19 +166,19 @@ Module Main
             ' failure surfaces as an AggregateException and falls into the catch below as
             ' FailedToCheck.
             Select Case Task.Run(Function() UpdateService.CheckUpdateAvailability()).Result
-                Case DesktopUpdateManager.UpdateSeverity.CheckFailed
+                Case DesktopUpdateManager.UpdateSeverity.FailedToCheck
                     log.Warn("Update Check failed")
                     Return CheckForUpdateResults.FailedToCheck
 
-                Case DesktopUpdateManager.UpdateSeverity.NoUpdateAvailable
+                Case DesktopUpdateManager.UpdateSeverity.NoUpdate
                     Return CheckForUpdateResults.NoUpdateAvailable
 
 
                 ' Any kind of available update, optional or required, starts the app in update
                 ' mode instead of normal mode.
-                Case DesktopUpdateManager.UpdateSeverity.UpdateAutoDownload,
-                    DesktopUpdateManager.UpdateSeverity.UpdateAvailable,
-                    DesktopUpdateManager.UpdateSeverity.UpdateRequired
+                Case DesktopUpdateManager.UpdateSeverity.PatchUpdate,
+                    DesktopUpdateManager.UpdateSeverity.MinorUpdate,
+                    DesktopUpdateManager.UpdateSeverity.MajorUpdate
                     Return CheckForUpdateResults.UpdateInProgress
 
                 Case Else
@@ -194,9 +194,9 @@ Module Main
 
     Private Sub OnUpdateAvailabilityChanged(sender As Object, args As DesktopUpdateManager.UpdateAvailabilityChangedEventArgs)
         Select Case args.Severity
-            ' Other severities, including CheckFailed, are ignored here and the running session
+            ' Other severities, including FailedToCheck, are ignored here and the running session
             ' continues.
-            Case DesktopUpdateManager.UpdateSeverity.UpdateAutoDownload, DesktopUpdateManager.UpdateSeverity.UpdateAvailable, DesktopUpdateManager.UpdateSeverity.UpdateRequired
+            Case DesktopUpdateManager.UpdateSeverity.PatchUpdate, DesktopUpdateManager.UpdateSeverity.MinorUpdate, DesktopUpdateManager.UpdateSeverity.MajorUpdate
                 WPFServiceLocator.NotifyUser("Ein neues Update ist verfügbar. Starte Download im Hintergrund.", "_ToastNotification")
                 ' The field keeps the continuation referenced. BackgroundUpdateDone runs for every
                 ' outcome of the download task.

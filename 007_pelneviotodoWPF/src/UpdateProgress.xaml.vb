@@ -21,6 +21,7 @@ Public Class UpdateProgress
 
     Private Sub UpdateProgress_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         log.Debug("UpdateWindow has been Loaded")
+        DataContext = UpdateService
         DispatcherHelper.CheckBeginInvokeOnUI(AddressOf TriggerUpdate)
     End Sub
 

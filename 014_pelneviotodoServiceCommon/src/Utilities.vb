@@ -1,7 +1,15 @@
 Imports pelnevio.Common.Logging
 
 Public Module Utilities
-    Private Const SOURCE_URL As String = "https://download.example/win/{0}"
+    ' The release feed (Squirrel) as a format with {0} for the branch folder: the appSetting
+    ' ReleaseFeedUrl, else this machine's feed on 127.0.0.1.
+    Private Const DEFAULT_SOURCE_URL As String = "http://127.0.0.1:8000/win/{0}"
+    Private ReadOnly Property SOURCE_URL As String
+        Get
+            Dim configured As String = System.Configuration.ConfigurationManager.AppSettings("ReleaseFeedUrl")
+            Return If(String.IsNullOrWhiteSpace(configured), DEFAULT_SOURCE_URL, configured)
+        End Get
+    End Property
     Private ReadOnly log As LogService = New LogService(NLog.LogManager.GetCurrentClassLogger())
     Public Enum NameTypes
         family_name
