@@ -221,5 +221,34 @@ Public Class ArbitraryCustomerObjectLibrary
 
     Property SetupHandler As ILibrarySetupHandler Implements IDataGridPropertyProvider.SetupHandler
 
+    ' The grid of this library takes its columns and filters from the JSON fields of its view
+    ' (ViewArbitraryCustomerObject), not from grid properties, so the provider's other members
+    ' hand back what the library has: no extra properties, the quick filter and no column filters.
+    Public ReadOnly Property GetDataGridProperties As IEnumerable(Of TodoDataGridItemProperty) Implements IDataGridPropertyProvider.GetDataGridProperties
+        Get
+            Return Enumerable.Empty(Of TodoDataGridItemProperty)
+        End Get
+    End Property
+
+    Public Function GetGroupDescription(field As String) As GroupDescription Implements IDataGridPropertyProvider.GetGroupDescription
+        Return New DataGridGroupDescription(field)
+    End Function
+
+    Public Function SearchFilter(search As pelnevio.Common.Utilities.SearchPattern) As Predicate(Of Object) Implements IDataGridPropertyProvider.SearchFilter
+        Return Function(o) search Is Nothing OrElse Not TypeOf o Is ViewArbitraryCustomerObject OrElse DirectCast(o, ViewArbitraryCustomerObject).Matches(search) > 0
+    End Function
+
+    Public Function Filter(o As Object) As Boolean Implements IDataGridPropertyProvider.Filter
+        Return TypeOf o Is ViewArbitraryCustomerObject
+    End Function
+
+    Public ReadOnly Property FilterManager As AutoFilters.AutoFilter Implements IDataGridPropertyProvider.FilterManager
+
+    Public Function RequestPropertiesAsync(properties As IEnumerable(Of String), Optional valueFeedback As Action(Of Object) = Nothing) As Task Implements IDataGridPropertyProvider.RequestPropertiesAsync
+        Return Task.CompletedTask
+    End Function
+
+    Property FilterHandler As pelnevio.todoService.Common.ViewModel.IRefreshable Implements IDataGridPropertyProvider.FilterHandler
+
 End Class
 End Namespace

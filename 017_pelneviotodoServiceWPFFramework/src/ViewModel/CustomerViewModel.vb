@@ -25,7 +25,7 @@ Public Class CustomerViewModel
         WPFServiceLocator.Register(Of IResourceProvider, ServiceResourceProvider)()
         WPFServiceLocator.Register(Of DataModelProvider)
 
-        WPFServiceLocator.Register(Of WorkspaceContext)(Function() New WorkspaceContext() With {.WorkspaceMode = WorkspaceModes.Customer})
+        WPFServiceLocator.Register(Of WorkspaceContext)(Function() New WorkspaceContext(False) With {.WorkspaceMode = WorkspaceModes.Normal})
 
 
         ' This factory goes through LoadWorkspace. Resolving CustomerWorkspace therefore also
@@ -52,11 +52,11 @@ Public Class CustomerViewModel
         Return New CustomerWorkspace()
     End Function
 
-    Public Overrides Function _GetWordTemplates() As ViewDocumentAttachments
+    Protected Overrides Function _GetWordTemplates() As ViewDocumentAttachments
         Return WPFServiceLocator.TemplateAttachments
     End Function
 
-    Public Overrides Function _GetGlobalAttachments() As ViewDocumentAttachments
+    Protected Overrides Function _GetGlobalAttachments() As ViewDocumentAttachments
         Return WPFServiceLocator.GeneralAttachments
     End Function
 

@@ -122,11 +122,11 @@ Public Class DatabaseBackupView
         CurrentStep = "Backup erzeugt in " & TargetFilename
         _IsBusy = False
         ' The busy flag is cleared before the user is notified.
-        NotifyUser(CurrentStep, "_ToastNotification")
+        WPFServiceLocator.NotifyUser(CurrentStep, "_ToastNotification")
     End Sub
 
     Public Sub New(sourceDB As CosmosDBBase)
-        MyBase.New(New BackupInfoFile, ViewWorkspace.WorkspaceContext())
+        MyBase.New(New BackupInfoFile, WPFServiceLocator.ViewWorkspace.WorkspaceContext())
         Source = sourceDB
     End Sub
 

@@ -31,7 +31,7 @@ Public Class DatabaseRestoreView
                                        target As CosmosDBBase) As DatabaseRestoreView
         Try
             Dim pkg = FileEncryption.TextFilePackage.FromFile(pathToZip, "123456")
-            Dim res As New DatabaseRestoreView(CType(pkg.Info, BackupInfoFile), ViewWorkspace.WorkspaceContext) With {
+            Dim res As New DatabaseRestoreView(CType(pkg.Info, BackupInfoFile), WPFServiceLocator.ViewWorkspace.WorkspaceContext) With {
                 .Package = pkg,
                 .TargetDB = target
                 }

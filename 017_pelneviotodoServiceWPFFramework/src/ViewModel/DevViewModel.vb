@@ -90,7 +90,7 @@ Public Class DevViewModel
         WPFServiceLocator.Register(Of ViewModel.IResourceProvider, ViewModel.TestResourceProvider)()
         WPFServiceLocator.Register(Of Assembly)(Function() Assembly.GetExecutingAssembly())
         WPFServiceLocator.Register(Of IUserInteraction, NoInteraction)()
-        WPFServiceLocator.Register(Of WorkspaceContext)(Function() New WorkspaceContext() With {.WorkspaceMode = WorkspaceModes.Developer})
+        WPFServiceLocator.Register(Of WorkspaceContext)(Function() New WorkspaceContext(True) With {.WorkspaceMode = WorkspaceModes.Normal})
 
         WPFServiceLocator.Register(Of DeveloperWorkspace)(Function() WPFServiceLocator.MainViewModel.LoadWorkspace)
 
@@ -219,11 +219,11 @@ Public Class DevViewModel
         Return New DeveloperWorkspace
     End Function
 
-    Public Overrides Function _GetWordTemplates() As ViewDocumentAttachments
+    Protected Overrides Function _GetWordTemplates() As ViewDocumentAttachments
         Return Nothing
     End Function
 
-    Public Overrides Function _GetGlobalAttachments() As ViewDocumentAttachments
+    Protected Overrides Function _GetGlobalAttachments() As ViewDocumentAttachments
         Return WPFServiceLocator.GeneralServiceAttachments
     End Function
 

@@ -74,7 +74,7 @@ Namespace ViewModel
                      DirectCast(_GridView, CollectionViewSource).GroupDescriptions.Add(New DataGridGroupDescription(itm.FieldID))
                   End If
 
-                  If itm.FieldOptions.HasFlag(FieldOptions.DefaultSort) Then
+                  If itm.FieldOptions.HasFlag(FieldOptions.Asc) Then
                      DirectCast(_GridView, CollectionViewSource).SortDescriptions.Add(New SortDescription(itm.FieldID, ComponentModel.ListSortDirection.Ascending))
                   End If
                Else
@@ -172,7 +172,7 @@ Namespace ViewModel
                _StatFunctions = New List(Of StatFunction)
                For Each field In MyDescriptor.Fields.Fields
                   Select Case CType(field, FieldDescriptionBase).StatFunction
-                     Case FieldDescriptionBase.StatFunctions.SumFunction
+                     Case FieldDescriptionBase.StatFunctions.Sum
                         ' The function is named "sum" plus the field ID, so field "amount" gives
                         ' "sumamount". Only sum settings produce an entry.
                         _StatFunctions.Add(New SumFunction("sum" & field.FieldID, field.FieldID))

@@ -49,9 +49,9 @@ Namespace ViewModel
 
         Public Overrides Sub _GetConfirmation(subject As Object, callback As IConfirmer.ConfirmationCallback)
             If MsgBox(subject.ToString, MsgBoxStyle.YesNo, "Bitte bestätigen") = MsgBoxResult.Yes Then
-                callback(IConfirmer.Confirmations.YesNoYes)
+                callback(IConfirmer.Confirmations.Confirmed)
             Else
-                callback(IConfirmer.Confirmations.YesNoNo)
+                callback(IConfirmer.Confirmations.Denied)
             End If
         End Sub
 
@@ -399,7 +399,7 @@ Namespace ViewModel
 
         Protected Overridable ReadOnly Property QueryParameters As Dictionary(Of String, Object) = New Dictionary(Of String, Object)
 
-        Public Function GetParameters() As List(Of Object)
+        Public Function GetParameters() As List(Of Object) Implements IValueProvider.GetParameters
             Return QueryParameters.AsOrderedList
         End Function
 
@@ -420,7 +420,7 @@ Namespace ViewModel
             End If
         End Function
 
-        Public Sub AddParameter(name As String, value As Object)
+        Public Sub AddParameter(name As String, value As Object) Implements IValueProvider.AddParameter
             _QueryParameters(name) = value
         End Sub
 

@@ -22,7 +22,16 @@ Imports pelnevio.Common.Logging
 Namespace ViewModel
 Public Class LibraryRowWrapper
     Inherits PropertyBagWrapperBase
-    Implements IEquatable(Of LibraryRowWrapper), IValueSetter, ITimelineItem, IModelWrapper, IDefinitionProvider
+    Implements IEquatable(Of LibraryRowWrapper), IValueSetter, ITimelineItem, IModelWrapper, IDefinitionProvider, IViewModel(Of ServiceModel.ServiceObject)
+
+    ''' <summary>
+    ''' The row's model is its record's service object.
+    ''' </summary>
+    Private ReadOnly Property IViewModel_Model As ServiceModel.ServiceObject Implements IViewModel(Of ServiceModel.ServiceObject).Model
+        Get
+            Return SourceViewObject.Target
+        End Get
+    End Property
 
     Private Shared ReadOnly log As LogService = New LogService(LogManager.GetCurrentClassLogger())
 
@@ -192,11 +201,11 @@ Public Class LibraryRowWrapper
                 ' A stored 0 is treated like a missing value and replaced by the default.
                 If durationTick = 0 Then durationTick = durationInfo.DefaultValue
                 Select Case durationInfo.Unit
-                    Case ViewModelDescriptor.Duration.Units.second
+                    Case ViewModelDescriptor.Duration.Units.Seconds
                         Return BeginDate.AddSeconds(durationTick)
-                    Case ViewModelDescriptor.Duration.Units.minute
+                    Case ViewModelDescriptor.Duration.Units.Minutes
                         Return BeginDate.AddMinutes(durationTick)
-                    Case ViewModelDescriptor.Duration.Units.hour
+                    Case ViewModelDescriptor.Duration.Units.Hours
                         Return BeginDate.AddHours(durationTick)
                     ' Units other than second, minute and hour give Date.MinValue.
                     Case Else

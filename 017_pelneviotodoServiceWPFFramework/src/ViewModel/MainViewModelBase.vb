@@ -22,12 +22,12 @@ Namespace ViewModel
 		''' This is the stage used for branches other than Stage and Dev when picking the resource
 		''' package.
 		''' </summary>
-		Private ReadOnly MAXDEVDEPLOYMENTSTAGE As pelnevio.todoService.Enumerations.DeploymentStages = Enumerations.DeploymentStages.Dev
+		Private ReadOnly MAXDEVDEPLOYMENTSTAGE As pelnevio.todoService.Enumerations.DeploymentStages = Enumerations.DeploymentStages.Development
 		Sub New()
 			MyBase.New(Nothing)
 			log.Debug($"Created new {Me}", Nothing)
 
-			WPFServiceLocator.Messenger.Register(Of pelnevio.todoService.WPFFramework.ServiceAttachments.AttachmentIOMessage)(Me, AddressOf _NotifyAboutAttachmentChanges, False)
+			WPFServiceLocator.Messenger.Register(Of pelnevio.todoService.ServiceAttachments.AttachmentIOMessage)(Me, AddressOf _NotifyAboutAttachmentChanges, False)
 
 			' This overridable method runs from the base constructor. Derived overrides therefore
 			' run before the derived constructor body and its field initializers.
@@ -37,9 +37,9 @@ Namespace ViewModel
 
 			' For a direction that is neither Upload nor Download, the message holds only the ID.
 			Dim message As String = $"Anhang ID {obj.FileID} "
-			If obj.Direction = ServiceAttachments.AttachmentIOMessage.Directions.Upload Then
+			If obj.Direction = ServiceAttachments.AttachmentIOMessage.Directions.Uploaded Then
 				message &= "wurde hochgeladen."
-			ElseIf obj.Direction = ServiceAttachments.AttachmentIOMessage.Directions.Download Then
+			ElseIf obj.Direction = ServiceAttachments.AttachmentIOMessage.Directions.Downloaded Then
 				message &= "wurde heruntergeladen."
 			End If
 
@@ -137,7 +137,7 @@ Namespace ViewModel
 		Protected Friend Overridable Sub _HandleLogin(loggedInUser As FrameworkUser, passwordMatch As pelnevio.Common.Utilities.PasswordMatchResults)
 
 			' A result that matches none of these branches leaves the view unchanged.
-			If passwordMatch = PasswordMatchResults.Mismatch Then
+			If passwordMatch = PasswordMatchResults.Wrong Then
 				LoginHandler.LoginProblemMessage = "Das eingegebene Kennwort war nicht korrekt"
 			ElseIf passwordMatch = PasswordMatchResults.Outdated Then
 				' Any answer other than Yes goes to the workspace. Yes leaves the current content
@@ -145,10 +145,10 @@ Namespace ViewModel
 				If MsgBox("Ihr Kennwort ist veraltet. Sie sollten es bei Gelegenheit ändern, bevor es abläuft. Möchten Sie es jetzt ändern?", MsgBoxStyle.Exclamation Or MsgBoxStyle.YesNo) <> MsgBoxResult.Yes Then
 					GoToWorkSpace()
 				End If
-			ElseIf passwordMatch = PasswordMatchResults.ExpiredAndMismatch Then
+			ElseIf passwordMatch = PasswordMatchResults.Expired Then
 				' The box's result is not used, and this case never navigates to the workspace.
 				MsgBox("Ihr Kennwort ist abgelaufen. Sie müssen es jetzt ändern, sonst kann die Anmeldung nicht durchgeführt werden. Nach der nächsten Schlüsselrotation kann Ihr Kennwort nur noch von einem Administrator zurückgesetzt werden.", MsgBoxStyle.Critical Or MsgBoxStyle.OkCancel)
-			ElseIf passwordMatch = PasswordMatchResults.Match Then
+			ElseIf passwordMatch = PasswordMatchResults.Correct Then
 				GoToWorkSpace()
 			End If
 
@@ -286,7 +286,7 @@ Namespace ViewModel
 		Friend Async Sub HandleLogin(payloadData As FrameworkUser, loginResult As pelnevio.todoService.WebClient.Communication.LoginRequest.Response, authResult As pelnevio.todoService.WebClient.Communication.AuthorizationRequest.Response, loginToken As String, viewLoginHandler As ViewLoginHandler)
 			' Login proceeds only with an authorization response and a result other than Mismatch.
 			' When authResult is Nothing, loginResult is not read.
-			If authResult IsNot Nothing AndAlso loginResult.AuthorizationResult <> PasswordMatchResults.Mismatch Then
+			If authResult IsNot Nothing AndAlso loginResult.AuthorizationResult <> PasswordMatchResults.Wrong Then
 				log.Info("Login successful. Initializing TokenRenewer", Nothing)
 				_LoginResult = loginResult.AuthorizationResult
 
@@ -299,10 +299,10 @@ Namespace ViewModel
 				log.Debug("Loading latest Resource Package", Nothing)
 				' Stage clients load the newest Live package and Dev clients load the newest Beta
 				' package. Every other branch loads up to MAXDEVDEPLOYMENTSTAGE.
-				If TodoServiceLocator.Branch = pelnevio.todoService.Common.Enumerations.Branches.Stage Then
-					TodoServiceLocator.LoadedResourcePackage = Await TodoServiceLocator.ServiceDB.GetLatestResourcePackageAsync(TodoServiceLocator.SessionContext.Project.ObjectID, Enumerations.DeploymentStages.Live)
-				ElseIf TodoServiceLocator.Branch = pelnevio.todoService.Common.Enumerations.Branches.Dev Then
-					TodoServiceLocator.LoadedResourcePackage = Await TodoServiceLocator.ServiceDB.GetLatestResourcePackageAsync(TodoServiceLocator.SessionContext.Project.ObjectID, Enumerations.DeploymentStages.Beta)
+				If TodoServiceLocator.Branch = pelnevio.todoService.Common.Enumerations.Branches.Stable Then
+					TodoServiceLocator.LoadedResourcePackage = Await TodoServiceLocator.ServiceDB.GetLatestResourcePackageAsync(TodoServiceLocator.SessionContext.Project.ObjectID, Enumerations.DeploymentStages.Deployed)
+				ElseIf TodoServiceLocator.Branch = pelnevio.todoService.Common.Enumerations.Branches.Development Then
+					TodoServiceLocator.LoadedResourcePackage = Await TodoServiceLocator.ServiceDB.GetLatestResourcePackageAsync(TodoServiceLocator.SessionContext.Project.ObjectID, Enumerations.DeploymentStages.Staged)
 				Else
 					TodoServiceLocator.LoadedResourcePackage = Await TodoServiceLocator.ServiceDB.GetLatestResourcePackageAsync(TodoServiceLocator.SessionContext.Project.ObjectID, MAXDEVDEPLOYMENTSTAGE)
 				End If
@@ -310,8 +310,8 @@ Namespace ViewModel
 
 				AppInfo.ConfigurationInfo = TodoServiceLocator.LoadedResourcePackage.Definition.StringVersion
 				' A Live package leaves ConfigurationInfoDetail unchanged.
-				If TodoServiceLocator.LoadedResourcePackage.DeploymentStage = Enumerations.DeploymentStages.Beta Then AppInfo.ConfigurationInfoDetail = "Nur für Beta Clients verfügbar" _
-								Else If TodoServiceLocator.LoadedResourcePackage.DeploymentStage = Enumerations.DeploymentStages.Dev Then AppInfo.ConfigurationInfoDetail = "Nur für Entwicklerversion verfügbar"
+				If TodoServiceLocator.LoadedResourcePackage.DeploymentStage = Enumerations.DeploymentStages.Staged Then AppInfo.ConfigurationInfoDetail = "Nur für Beta Clients verfügbar" _
+								Else If TodoServiceLocator.LoadedResourcePackage.DeploymentStage = Enumerations.DeploymentStages.Development Then AppInfo.ConfigurationInfoDetail = "Nur für Entwicklerversion verfügbar"
 
 				' The package's XAML resources are merged before OnApplicationReady is called.
 				FrameworkApplication.Current.Resources.MergedDictionaries.Add(WPFHelper.TryGetResourceDictionary(TodoServiceLocator.LoadedResourcePackage.XAMLResources, Nothing))
@@ -326,18 +326,18 @@ Namespace ViewModel
 
 				' These steps advance the login handler's checklist. Preloading is marked Done
 				' even when no preloader is registered.
-				viewLoginHandler._LoadConfigurationStep.Status = ChecklistProgressbar.ProgressStati.Done
-				viewLoginHandler._PreloadStep.Status = ChecklistProgressbar.ProgressStati.Running
+				viewLoginHandler._LoadConfigurationStep.Status = ChecklistProgressbar.ProgressStati.Succeeded
+				viewLoginHandler._PreloadStep.Status = ChecklistProgressbar.ProgressStati.Working
 				If TodoServiceLocator.GetService(Of ServiceObjectCache).Preloader IsNot Nothing Then
 					Await TodoServiceLocator.GetService(Of ServiceObjectCache).Preloader.StartLoading
 				End If
-				viewLoginHandler._PreloadStep.Status = ChecklistProgressbar.ProgressStati.Done
+				viewLoginHandler._PreloadStep.Status = ChecklistProgressbar.ProgressStati.Succeeded
 				' CheckBeginInvokeOnUI runs the action at once when already on the UI thread, and
 				' otherwise queues it to the dispatcher. _HandleLogin shows message boxes and
 				' swaps content, so it must run there.
 				GalaSoft.MvvmLight.Threading.DispatcherHelper.CheckBeginInvokeOnUI(Sub() _HandleLogin(TodoServiceLocator.SessionContext.User, _LoginResult))
 			Else
-				viewLoginHandler._LoadConfigurationStep.Status = ChecklistProgressbar.ProgressStati.Errored
+				viewLoginHandler._LoadConfigurationStep.Status = ChecklistProgressbar.ProgressStati.Failed
 
 				GalaSoft.MvvmLight.Threading.DispatcherHelper.CheckBeginInvokeOnUI(Sub() _HandleLogin(payloadData, _LoginResult))
 			End If
@@ -347,7 +347,7 @@ Namespace ViewModel
 
 		Private Async Function TryConnect(timeout As Integer) As Task(Of ConnectionStatus)
 			Try
-				Dim ping = Await WPFServiceLocator.LoginService.CheckConnectivity(timeout, TodoServiceLocator.Branch = pelnevio.todoService.Common.Enumerations.Branches.Dev)
+				Dim ping = Await WPFServiceLocator.LoginService.CheckConnectivity(timeout, TodoServiceLocator.Branch = pelnevio.todoService.Common.Enumerations.Branches.Development)
 				log.Info("Service Responsetime: {0}ms", Function() {ping})
 				Return ConnectionStatus.Connected
 

@@ -274,7 +274,7 @@ Namespace ViewModel
                     log.Debug("Saving object {0}: {1}", Function() {itm.ID, itm.DisplayName.Value})
 
 
-                    Await TodoServiceLocator.CustomerDB.SaveAsync(itm.Target, pelnevio.Common.Utilities.Json.DocumentStati.NotModified)
+                    Await TodoServiceLocator.CustomerDB.SaveAsync(itm.Target, pelnevio.Common.Utilities.Json.DocumentStati.Current)
                     c += 1
                     ' Adds 30 ms per item, so 1000 items take at least 30 s.
                     Await Task.Delay(30)

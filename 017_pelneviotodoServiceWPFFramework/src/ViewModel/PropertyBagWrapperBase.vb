@@ -184,16 +184,16 @@ Namespace ViewModel
             Dim res As ObservableValueBase
 
             Select Case field.DataType
-                Case Enumerations.FrameworkDataTypes.GanzeZahl
+                Case Enumerations.FrameworkDataTypes.IntType
                     ' Numbers are parsed with the invariant culture, so "1.5" reads as one and a
                     ' half regardless of the user's locale. Dates below use Date.Parse with the
                     ' current culture.
                     res = EvaluateScriban(Of Long)(field.ExpressionValue, Function(s As String) Long.Parse(s, System.Globalization.CultureInfo.InvariantCulture), field.IsNumeric)
-                Case Enumerations.FrameworkDataTypes.Zahl
+                Case Enumerations.FrameworkDataTypes.RealType
                     res = EvaluateScriban(Of Double)(field.ExpressionValue, Function(s As String) Double.Parse(s, System.Globalization.CultureInfo.InvariantCulture), field.IsNumeric)
-                Case Enumerations.FrameworkDataTypes.Text
+                Case Enumerations.FrameworkDataTypes.TextType
                     res = EvaluateScriban(Of String)(field.ExpressionValue, Function(s As String) s, field.IsNumeric)
-                Case Enumerations.FrameworkDataTypes.DatumundZeit
+                Case Enumerations.FrameworkDataTypes.DateType
                     res = EvaluateScriban(Of Date)(field.ExpressionValue, Function(s As String) Date.Parse(s), field.IsNumeric)
 
                 ' Data types without a Scriban mapping evaluate to StaticValue.Null.
@@ -265,31 +265,31 @@ Namespace ViewModel
                     End Try
                     Return False
                 End Function
-                Public Function ModelValueOf(path As String) As Utilities.ComparableValueWrapper
+                Public Function ModelValueOf(path As String) As ComparableValueWrapper
                     Try
                         Dim res = Me.Source.M(path)
                         ' A null model value or a lookup error gives an empty wrapper rather than
                         ' Nothing.
                         If res IsNot Nothing Then
-                            Return New Utilities.ComparableValueWrapper(res)
+                            Return New ComparableValueWrapper(res)
                         End If
                     Catch ex As Exception
                         log.Error(ex, $"Path {path}", Nothing)
                     End Try
-                    Return New Utilities.ComparableValueWrapper
+                    Return New ComparableValueWrapper
                 End Function
 
 
-                Public Function ValueOf(path As String) As Utilities.ComparableValueWrapper
+                Public Function ValueOf(path As String) As ComparableValueWrapper
                     Try
                         Dim res = Me.Source.GetValue(path)
                         If res IsNot Nothing Then
-                            Return New Utilities.ComparableValueWrapper(res.Value)
+                            Return New ComparableValueWrapper(res.Value)
                         End If
                     Catch ex As Exception
                         log.Error(ex, $"Path {path}", Nothing)
                     End Try
-                    Return New Utilities.ComparableValueWrapper
+                    Return New ComparableValueWrapper
                 End Function
             End Class
             Public Sub New(owner As ObjectWrapper, expression As String)
@@ -346,7 +346,7 @@ Namespace ViewModel
 
 
         End Property
-        Public Function ValueOf(path As String) As Object
+        Public Function ValueOf(path As String) As Object Implements pelnevio.Common.Utilities.IValueGetter.ValueOf
             Return Me.GetValue(path).Value
         End Function
 
@@ -399,8 +399,8 @@ Namespace ViewModel
                 End If
             End Set
         End Property
-        Public Function ModelValueOf(path As String) As Utilities.ComparableValueWrapper Implements pelnevio.Common.Utilities.IValueGetter.ModelValueOf
-            Return New Utilities.ComparableValueWrapper(Me.M(path))
+        Public Function ModelValueOf(path As String) As ComparableValueWrapper
+            Return New ComparableValueWrapper(Me.M(path))
 
         End Function
 

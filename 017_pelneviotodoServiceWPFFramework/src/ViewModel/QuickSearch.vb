@@ -199,7 +199,7 @@ Namespace ViewModel
                         If CurrentResult.Results Is Nothing Then Return
                         Dim item As ViewModelBase = Await TodoServiceLocator.ViewModelFactory.CreateNewAsync(Await WPFServiceLocator.CustomerObjects.GetItemAsync(CurrentResult.Results.First().DocumentID))
                         Dim newescUbUnterricht As ViewServiceObject = TryCast(item, ViewServiceObject)
-                        newescUbUnterricht.DisplayMode = DisplayModes.DisplayMode
+                        newescUbUnterricht.DisplayMode = DisplayModes.Auto
                         WPFServiceLocator.CallIntoView(newescUbUnterricht)
                         Return
                     Case Else
@@ -247,7 +247,7 @@ Namespace ViewModel
         Dim _CloseCommand As RelayCommand = New RelayCommand(Sub() HasResult = False)
         Dim _MySearchService As ISearchService
 
-        Public Sub OnRegister(service As ISearchService)
+        Public Sub OnRegister(service As ISearchService) Implements ISearchable.OnRegister
             _MySearchService = service
         End Sub
 

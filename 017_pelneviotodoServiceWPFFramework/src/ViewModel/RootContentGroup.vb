@@ -7,6 +7,17 @@ Namespace ViewModel
     Public Class RootContentGroup
         Inherits ViewServiceContentGroup
 
+        ''' <summary>
+        ''' The record or sub-entry whose fields this group lists (written for this build: the
+        ''' first commit calls New RootContentGroup(Me) but declares no constructor).
+        ''' </summary>
+        Private ReadOnly _Root As ViewServiceObjectBase
+
+        Public Sub New(root As ViewServiceObjectBase)
+            MyBase.New(root.WorkspaceContext, New DefinitionContentGroup(), root.RootObject)
+            _Root = root
+        End Sub
+
         Protected Overrides Function _GetChildren() As IEnumerable(Of ViewModelBase)
 
             Dim nm As New IntCounter(1, 1)

@@ -99,10 +99,10 @@ Namespace ViewModel
                 RaisePropertyChanged("HasChanged")
             End Sub
 
-            Public Event PropertyChanged(sender As Object, e As PropertyChangedEventArgs) Implements INotifyPropertyChanged.PropertyChanged, IFindable.PropertyChanged
+            Public Event PropertyChanged(sender As Object, e As PropertyChangedEventArgs) Implements INotifyPropertyChanged.PropertyChanged
 
 
-            Public Sub RaisePropertyChanged(PropertyName As String) Implements IFindable.RaisePropertyChanged
+            Public Sub RaisePropertyChanged(PropertyName As String)
                 RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(PropertyName))
             End Sub
 
@@ -159,17 +159,17 @@ Namespace ViewModel
                 End Get
             End Property
 
-            Public Property SelectedColor As MDColorNames = MDColorNames.DeepOrange
+            Public Property SelectedColor As MDColorNames = MDColorNames.deep_orange
             Public Function Selected(selectedDate As Date, token As CalendarMouseInteraction) As Boolean Implements IDateSelectionHandler(Of CalendarMouseInteraction).Selected
                 Dim selection As New DateRange With {.StartDate = selectedDate}
 
                 Select Case token.Area
-                    Case CalendarSelectionAreas.Day
+                    Case CalendarSelectionAreas.SingleDay
                         selection.EndDate = selectedDate
                     ' Shift selects seven days starting at the clicked date. Without Shift it
                     ' selects five.
                     Case CalendarSelectionAreas.Week
-                        If token.MouseState.Modifier.HasFlag(todoService.Common.KeyboardModifiers.Shift) Then
+                        If token.MouseState.Modifier.HasFlag(todoService.Common.KeyboardModifiers.ShiftKey) Then
                             selection.EndDate = selectedDate.AddDays(6)
                         Else
                             selection.EndDate = selectedDate.AddDays(4)
@@ -202,11 +202,11 @@ Namespace ViewModel
                 Return Selected(dateRange, DirectCast(token, CalendarMouseInteraction))
             End Function
 
-            Public Sub Visible(lowestDate As Date, highestDate As Date) Implements IDateInformationProvider.Visible
+            Public Sub Visible(lowestDate As Date, highestDate As Date) Implements IDateSelectionHandler.Visible
                 Throw New NotImplementedException()
             End Sub
 
-            Public Function Register(token As String) As Boolean Implements IDateSelectionHandler.Register
+            Public Function Register(token As String) As Boolean Implements IDateInformationProvider.Register
                 Return False
             End Function
 

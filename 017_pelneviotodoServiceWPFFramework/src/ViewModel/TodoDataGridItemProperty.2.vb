@@ -33,7 +33,8 @@ Namespace ViewModel
             Return col
         End Function
 
-        Public Function get_IsNumeric() As Boolean
+        Public ReadOnly Property IsNumeric As Boolean Implements IStatSource.IsNumeric
+            Get
             If SourceDefinition IsNot Nothing Then
                 ' AndAlso binds tighter than OrElse, so an object reference counts as numeric
                 ' whatever its choices. A numeric field with a non-empty choice list does not
@@ -43,13 +44,14 @@ Namespace ViewModel
                 Return PathInfo.FieldDescription.IsNumeric
             End If
             Return False
-        End Function
+            End Get
+        End Property
 
         ''' <summary>
         ''' Multi-value types are checked first so that they get the multi-value counter. A
         ''' SumProperty of any other type becomes Nothing through TryCast.
         ''' </summary>
-        Public Overridable Function GetCountSegment(Optional SumProperty As Object = Nothing) As StatisticViewBase Implements IStatSource.GetStatSegment
+        Public Overridable Function GetCountSegment(Optional SumProperty As Object = Nothing) As StatisticViewBase Implements IStatSource.GetCountSegment
             If SourceDefinition IsNot Nothing Then
                 If TypeOf SourceDefinition Is Definition.DefinitionIntegerMulti OrElse TypeOf SourceDefinition Is Definition.DefinitionTextMulti Then
                     Return New ViewMultiValueCounter(Me) With {.SumProperty = TryCast(SumProperty, TodoDataGridItemProperty)}
@@ -77,7 +79,7 @@ Namespace ViewModel
 
                         ElseIf TypeOf SourceDefinition Is Definition.DefinitionInteger Then
                             ' A choice list turns an integer into a list selection. This matches
-                            ' get_IsNumeric, which treats such fields as non-numeric.
+                            ' IsNumeric, which treats such fields as non-numeric.
                             If SourceDefinition.Choices IsNot Nothing AndAlso SourceDefinition.Choices.Entries.Count > 0 Then
                                 _FilterView = New ListSelectionFilter(TryCast(SourceDefinition, Definition.DefinitionInteger), SourceProvider, PathInfo)
                             Else

@@ -9,7 +9,7 @@ Namespace ViewModel
 Public Class ViewAccessPoint
     Inherits ViewInternalObjectBase
 
-    Public Sub New(modelObject As ProjectAccessPoint, displayContext As WorkspaceContext, Optional desc As ViewModelDescriptorBase = Nothing)
+    Public Sub New(modelObject As ProjectAccessPoint, displayContext As WorkspaceContext, Optional desc As pelnevio.todoService.ViewModel.ViewModelDescriptorBase = Nothing)
         MyBase.New(modelObject, displayContext, desc)
     End Sub
 

@@ -13,7 +13,7 @@ Namespace ViewModel
 Partial Public MustInherit Class ViewAttachmentsBase
     Inherits ViewServiceModelBase
 
-    Private Shared log As New pelnevio.Common.Logging.LogService(NLog.LogManager.GetCurrentClassLogger)
+    Protected Shared log As New pelnevio.Common.Logging.LogService(NLog.LogManager.GetCurrentClassLogger)
 
     Protected Overrides Function _PathSegment() As String
         Return "_attachments"
@@ -145,8 +145,8 @@ Partial Public MustInherit Class ViewAttachmentsBase
         Dim result As New List(Of ServiceAttachment)
         ' Files are attached one after another in input order; a failed file adds Nothing, and an
         ' exception stops the rest.
-        For Each path In newFilePaths
-            result.Add(Await AttachAsync(path))
+        For Each newFilePath In newFilePaths
+            result.Add(Await AttachAsync(newFilePath))
         Next
 
         Return result

@@ -56,11 +56,11 @@ Namespace ViewModel
                 ' 0 gives Large. For 1 to 18 that is 10 Medium, 4 Small and 4 Large.
                 Select Case index Mod 4
                     Case 0
-                        _ItemSize = ItemSizes.Large
+                        _ItemSize = ItemSizes.DoubleSize
                     Case 1, 2
-                        _ItemSize = ItemSizes.Medium
+                        _ItemSize = ItemSizes.NormalSize
                     Case 3
-                        _ItemSize = ItemSizes.Small
+                        _ItemSize = ItemSizes.HalfSize
                 End Select
             End Sub
 

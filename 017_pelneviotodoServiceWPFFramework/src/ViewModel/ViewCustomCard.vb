@@ -4,10 +4,10 @@ Imports pelnevio.todoService.Common.ViewModel
 
 Namespace ViewModel
     ''' <summary>
-    ''' Adds nothing to ViewModelBase; the descriptor is passed straight to the base constructor.
+    ''' Adds nothing to ConfirmableViewModelBase; the descriptor is passed straight to the base constructor.
     ''' </summary>
     Public Class ViewCustomCard
-        Inherits ViewModelBase
+        Inherits pelnevio.Common.WPFControls.ConfirmableViewModelBase
         Sub New(desc As ViewModelDescriptorBase)
             MyBase.New(desc)
         End Sub

@@ -198,10 +198,10 @@ Namespace ViewModel
 
 		Private Async Sub MakeNewObjectExecute(obj As NewObjectMessage)
 			' Popups are closed before the editor for the new object is shown.
-			CloseAllPopups()
-			Dim o = Await MakeNewViewServiceObjectAsync(obj.TargetDefinition, Nothing).ConfigureAwait(False)
-			o.DisplayMode = Common.Enumerations.DisplayModes.ObjectEditor
-			Call CallIntoView(o)
+			WPFServiceLocator.CloseAllPopups()
+			Dim o = Await WPFServiceLocator.MakeNewViewServiceObjectAsync(obj.TargetDefinition, Nothing).ConfigureAwait(False)
+			o.DisplayMode = Common.Enumerations.DisplayModes.Edit
+			Call WPFServiceLocator.CallIntoView(o)
 		End Sub
 
 		Public ReadOnly Property MakeNewObjectCommand As RelayCommand(Of NewObjectMessage)
@@ -240,7 +240,7 @@ Namespace ViewModel
 				' Only asks when something is dirty; with no changes the command does nothing.
 				Dim rsp = Await Me.WaitForInteraction(MessageboxInteractor.YesNo("Änderungen speichern", "content-save", $"{Me.DirtyCount} geänderte Objekte werden gespeichert."))
 
-				If rsp = InteractionChoices.InteractionChoice.Yes Then
+				If rsp.Equals(InteractionChoices.InteractionChoice.Yes) Then
 					SaveDirty()
 				End If
 			End If
@@ -285,18 +285,18 @@ Namespace ViewModel
 			' Nothing changed, so closing needs no prompt.
 			If Me.DirtyCount = 0 Then Return True
 
-			Select Case Await Me.WaitForInteraction(MessageboxInteractor.YesNoCancel("Änderungen speichern", "content-save", $"{Me.DirtyCount} Objekte wurden geändert. Möchten Sie diese Änderungen speichern? Wenn Sie ""Nein"" wählen, werden die Änderungen rückgängig gemacht."))
-				Case InteractionChoices.InteractionChoice.Yes
+			Dim choice = Await Me.WaitForInteraction(MessageboxInteractor.YesNoCancel("Änderungen speichern", "content-save", $"{Me.DirtyCount} Objekte wurden geändert. Möchten Sie diese Änderungen speichern? Wenn Sie ""Nein"" wählen, werden die Änderungen rückgängig gemacht."))
+			If choice.Equals(InteractionChoices.InteractionChoice.Yes) Then
 					Me.SaveDirty()
 					Return True
 				' "No" discards edits through UndoChanges; only Cancel or any other choice keeps
 				' the screen open.
-				Case InteractionChoices.InteractionChoice.No
+			ElseIf choice.Equals(InteractionChoices.InteractionChoice.No) Then
 					Me.RevertDirty()
 					Return True
-				Case Else
+			Else
 					Return False
-			End Select
+			End If
 		End Function
 
 	End Class

@@ -146,7 +146,7 @@ Namespace ViewModel
             End Set
         End Property
 
-        Public ReadOnly Property DateInfoAsync(ByVal d As Date) As IAsyncValue(Of Object) Implements IDateInformationProvider.DateInfo
+        Public ReadOnly Property DateInfoAsync(ByVal d As Date) As IAsyncValue(Of Object) Implements IDateInformationProvider.DateInfoAsync
             Get
                 Throw New NotImplementedException
             End Get
@@ -178,7 +178,7 @@ Namespace ViewModel
         ''' <summary>
         ''' A later call replaces the earlier token. The result is always True.
         ''' </summary>
-        Public Function Register(ByVal token As String) As Boolean
+        Public Function Register(ByVal token As String) As Boolean Implements IDateInformationProvider.Register
             _Token = token
             Return True
         End Function

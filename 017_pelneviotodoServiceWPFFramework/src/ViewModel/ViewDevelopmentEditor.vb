@@ -16,8 +16,8 @@ Public Class ViewDevelopmentEditor
         MyBase.New(desc)
     End Sub
 
-    Protected Overrides Function _GetDisplayName() As Threading.Tasks.Task(Of String)
-        Return Threading.Tasks.Task.FromResult("Configuration Editor")
+    Protected Overrides Function _GetDisplayName() As Task(Of String)
+        Return Task.FromResult("Configuration Editor")
     End Function
 
     Protected Overrides Function _GetDisplayIcon() As String

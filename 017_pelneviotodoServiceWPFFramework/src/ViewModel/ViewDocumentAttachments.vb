@@ -5,9 +5,12 @@ Namespace ViewModel
         Inherits ViewAttachmentsBase
 
         Private _ContentGroup As pelnevio.todoService.Definition.DefinitionContentGroup
-        Private _AttachmentCollectionID As String
-        Private _SourceDatabase As pelnevio.todoService.DBAccess.CosmosDBBase
-        Private _AttachmentManager As pelnevio.todoService.WPFFramework.ViewModel.ServiceAttachments
+        Protected _SourceDatabase As pelnevio.todoService.DBAccess.CosmosDBBase
+        Protected _AttachmentManager As pelnevio.todoService.ServiceAttachments
+        ''' <summary>
+        ''' The project whose attachments or templates a subclass lists.
+        ''' </summary>
+        Protected _ProjectID As String
 
         Public Overrides Function _GetDefinition() As pelnevio.todoService.Definition.DefinitionBase
             ' Created on first call and reused afterwards, so every caller gets the same group
@@ -16,7 +19,7 @@ Namespace ViewModel
             Return _ContentGroup
         End Function
 
-        Public Sub New(collectionID As String, SourceDatabase As pelnevio.todoService.DBAccess.CosmosDBBase, AttachmentManager As pelnevio.todoService.WPFFramework.ViewModel.ServiceAttachments, root As ViewServiceObject)
+        Public Sub New(collectionID As String, SourceDatabase As pelnevio.todoService.DBAccess.CosmosDBBase, AttachmentManager As pelnevio.todoService.ServiceAttachments, root As ViewServiceObject)
             MyBase.New(root)
             _AttachmentCollectionID = collectionID
             _SourceDatabase = SourceDatabase

@@ -35,7 +35,7 @@ Namespace ViewModel
         Private Async Sub _SaveThis()
             ' On success the new DatabaseID and Timestamp are copied back, so later saves refer to
             ' the stored version. On failure the ID stays unchanged.
-            Dim saved = Await TodoServiceLocator.CustomerDB.SaveAsync(Target, Json.DocumentStati.Changed)
+            Dim saved = Await TodoServiceLocator.CustomerDB.SaveAsync(Target, Json.DocumentStati.Current)
             If saved.Success Then
                 Target.CurrentID.DatabaseID = CType(saved, DBAccess.SaveResult).DatabaseID
                 Target.CurrentID.Timestamp = CType(saved, DBAccess.SaveResult).Timestamp

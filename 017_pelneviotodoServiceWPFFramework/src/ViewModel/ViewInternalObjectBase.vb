@@ -332,7 +332,7 @@ Namespace ViewModel
             ' project browser for the parent.
             Await DisplayName.RefreshAsync()
 
-            Await TodoServiceLocator.GetService(Of todoService.Common.InternalObjectCache).Save(New InternalDBDocument(Target), DocumentStati.DirtyValid)
+            Await TodoServiceLocator.GetService(Of todoService.Common.InternalObjectCache).Save(New InternalDBDocument(Target), DocumentStati.Current)
 
             ProjectBrowserView.Singleton.RefreshProject(Target.ParentID)
         End Sub

@@ -166,7 +166,7 @@ Public Class ViewInternalProjectDefinition
         End Set
     End Property
 
-    Private _CheckInStatus As Enumerations.DeploymentStages = Enumerations.DeploymentStages.Productive
+    Private _CheckInStatus As Enumerations.DeploymentStages = Enumerations.DeploymentStages.Deployed
     Public Property CheckInStatus As Enumerations.DeploymentStages
         Get
             Return Me._CheckInStatus
@@ -202,7 +202,7 @@ Public Class ViewInternalProjectDefinition
             resources.Version = Me._CheckInVersion
             resources.DeploymentStage = Me.CheckInStatus
 
-            Await TodoServiceLocator.ServiceDB.SaveAsync(New InternalDBDocument(resources), pelnevio.Common.Utilities.Json.DocumentStati.Active)
+            Await TodoServiceLocator.ServiceDB.SaveAsync(New InternalDBDocument(resources), pelnevio.Common.Utilities.Json.DocumentStati.Current)
 
             WPFServiceLocator.NotifyUser(String.Format("Checkin von Version {0} erfolgreich.", resources.Definition.StringVersion), "_ToastNotification")
         End If

@@ -15,10 +15,18 @@ Namespace ViewModel
     ''' per document.
     ''' </summary>
     Public Class ViewItemLoader
-        Inherits pelnevio.Common.WPFControls.ConfirmableViewModelBase(Of CustomerDB)
+        Inherits pelnevio.Common.WPFControls.ConfirmableViewModelBase
+
+        ''' <summary>
+        ''' The database the documents are loaded from (CustomerDB is no IUniqueModel, so it is
+        ''' held here rather than as the base class's model).
+        ''' </summary>
+        Public ReadOnly Property Target As CustomerDB
 
         Public Sub New(modelObject As CustomerDB, displayContext As WorkspaceContext, desc As ViewModelDescriptorBase)
-            MyBase.New(modelObject, displayContext, desc)
+            MyBase.New(desc)
+            Target = modelObject
+            WorkspaceContext = displayContext
         End Sub
 
         ''' <summary>

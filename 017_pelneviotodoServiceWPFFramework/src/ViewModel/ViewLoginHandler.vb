@@ -144,14 +144,14 @@ Public Class ViewLoginHandler
                     LoginProblemMessage = "Dieser Benutzer wurde nicht gefunden"
                     _ConnectToServerStep.Status = ProgressStati.Failed
                     Return
-                Case HandshakeRequest.Response.LoginAttemptResults.NoAccess
+                Case HandshakeRequest.Response.LoginAttemptResults.UserNotAuthorized
                     _ConnectToServerStep.Status = ProgressStati.Failed
                     LoginProblemMessage = "Sie sind nicht berechtigt zur Anmeldung"
                     Return
-                Case HandshakeRequest.Response.LoginAttemptResults.FullAccess
+                Case HandshakeRequest.Response.LoginAttemptResults.AwaitingPassword
 
                     _ConnectToServerStep.Status = ProgressStati.Succeeded
-                    _CheckPasswortStep.Status = ProgressStati.Processing
+                    _CheckPasswortStep.Status = ProgressStati.Working
 
                     ' Without a password, a login happens only when SkipLoginPassword is set.
                     If _SecurePassword Is Nothing Then
@@ -175,7 +175,7 @@ Public Class ViewLoginHandler
 
             ' Reached only after a FullAccess handshake.
             Select Case _LoginResult.AuthorizationResult
-                Case pelnevio.Common.Utilities.PasswordMatchResults.NoMatch, pelnevio.Common.Utilities.PasswordMatchResults.Locked
+                Case pelnevio.Common.Utilities.PasswordMatchResults.Wrong, pelnevio.Common.Utilities.PasswordMatchResults.UnknownUser
 
                     _CheckPasswortStep.Status = ProgressStati.Failed
 
@@ -242,7 +242,7 @@ Public Class ViewLoginHandler
 
         LoginProgressSteps.Run()
 
-        _ConnectToServerStep.Status = ProgressStati.Processing
+        _ConnectToServerStep.Status = ProgressStati.Working
     End Sub
 
     Private _LoginProgressSteps As pelnevio.Common.WPFControls.ChecklistProgressbar.ChecklistItemCollection
@@ -290,7 +290,7 @@ Public Class ViewLoginHandler
 
     Public Async Sub LoginAtAccessPoint(selectedAccessPoint As AccessPointInfo)
         Try
-            _LoadConfigurationStep.Status = ProgressStati.Processing
+            _LoadConfigurationStep.Status = ProgressStati.Working
 
             log.Info("Loading Project Configuration")
             Dim ap = Await WPFServiceLocator.LoginService.GetProjectInfo(selectedAccessPoint.Project.OrderNumber, selectedAccessPoint.AccessPoint.AccessPointURI)
@@ -308,7 +308,7 @@ Public Class ViewLoginHandler
 
             Select Case x.AuthorizationResult
                 Case AuthorizationResults.UserNotFound : _LoadConfigurationStep.Status = ProgressStati.Failed : LoginProblemMessage = "Dieser Benutzer wurde nicht gefunden"
-                Case AuthorizationResults.NoAccess : _LoadConfigurationStep.Status = ProgressStati.Failed : LoginProblemMessage = "Dieser Benutzer ist nicht authorisiert"
+                Case AuthorizationResults.UserIsNotAuthorized : _LoadConfigurationStep.Status = ProgressStati.Failed : LoginProblemMessage = "Dieser Benutzer ist nicht authorisiert"
                 Case Else
 
                     ' Outside developer mode, the remembered e-mail is stored or cleared,

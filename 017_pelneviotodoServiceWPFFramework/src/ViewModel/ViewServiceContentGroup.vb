@@ -11,7 +11,7 @@ Public Class ViewServiceContentGroup
 
     Public Sub New(displayContext As WorkspaceContext, definition As DefinitionContentGroup, root As ViewServiceObject)
         MyBase.New(displayContext, definition, root, Nothing)
-        _PresentationMode = Enumerations.ItemContainerPresentationModes.Grouped
+        _PresentationMode = Enumerations.ItemContainerPresentationModes.Container
     End Sub
 
     Protected Overrides Function _PathSegment() As String

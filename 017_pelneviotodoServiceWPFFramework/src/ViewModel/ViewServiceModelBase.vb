@@ -30,15 +30,25 @@ Namespace ViewModel
                 If _ViewChildFactory Is Nothing Then
                     _ViewChildFactory = New TypeFactory(Of ViewModelBase)
                     With _ViewChildFactory
-                        .Register(GetType(DefinitionFieldBase), GetType(ViewServiceProperty))
-                        .Register(GetType(DefinitionSubObject), GetType(ViewServiceSubObjects))
-                        .Register(GetType(DefinitionContentGroup), GetType(ViewServiceContentGroup))
+                        .Register(GetType(DefinitionFieldBase), GetType(ViewServiceProperty), True)
+                        .Register(GetType(DefinitionSubObject), GetType(ViewServiceSubObjects), True)
+                        .Register(GetType(DefinitionContentGroup), GetType(ViewServiceContentGroup), True)
                     End With
                 End If
                 Return _ViewChildFactory
             End Get
         End Property
         Private Shared Property _ViewChildFactory() As TypeFactory(Of ViewModelBase)
+
+        ''' <summary>
+        ''' The definition this model shows (BaseDefinition).
+        ''' </summary>
+        Public MustOverride Function _GetDefinition() As DefinitionBase
+
+        ''' <summary>
+        ''' This model's segment of its path (GetPathSegment).
+        ''' </summary>
+        Protected MustOverride Function _PathSegment() As String
 
 #Region "IPatHProvider"
         Public Function GetPathSegment() As String Implements IPathProvider(Of String).GetPathSegment
@@ -59,7 +69,7 @@ Namespace ViewModel
                 ' When the path helper throws PathExceededException, SubPath is empty. A lookup
                 ' for "" through GetChildBySubPath can then match such a child.
                 Try
-                    Return PathHelper.GetPathTo(Of ViewServiceObjectBase)(Me)
+                    Return TodoServiceLocator.PathHelper.GetPathTo(Of ViewServiceObjectBase)(Me)
                 Catch ex As PathHelperBase(Of String).PathExceededException
                     Return ""
                 End Try
@@ -67,11 +77,11 @@ Namespace ViewModel
         End Property
 
         ''' <summary>
-        ''' Returns PathHelper.GetPathToRoot(Me)
+        ''' Returns TodoServiceLocator.PathHelper.GetPathToRoot(Me)
         ''' </summary>
         Public ReadOnly Property Path() As String
             Get
-                Return PathHelper.GetPathToRoot(Me)
+                Return TodoServiceLocator.PathHelper.GetPathToRoot(Me)
             End Get
         End Property
 
@@ -82,7 +92,7 @@ Namespace ViewModel
                 Return _PresentationMode
             End Get
         End Property
-        Private _PresentationMode As ItemContainerPresentationModes = 0
+        Protected _PresentationMode As ItemContainerPresentationModes = 0
 
 #End Region
 
@@ -421,7 +431,7 @@ Namespace ViewModel
         Public Overrides Sub _OnDisplayModeChanged(newDisplayMode As DisplayModes)
             ' Edit and Default use EditItemSize, and Filter uses the plain ItemSize. Any other
             ' mode leaves the size as it is before the mode is passed on to the children.
-            If newDisplayMode = DisplayModes.Edit Or newDisplayMode = DisplayModes.Default Then
+            If newDisplayMode = DisplayModes.Edit Or newDisplayMode = DisplayModes.Auto Then
                 Me.ItemSize = Definition.EditItemSize
             ElseIf newDisplayMode = DisplayModes.Filter Then
                 Me.ItemSize = Definition.ItemSize
@@ -439,16 +449,16 @@ Namespace ViewModel
         End Property
         Private _DisplayNameHolder As DisplayName
 
-        Public ReadOnly Property EditTemplate() As DataTemplate
+        Public ReadOnly Property EditTemplate() As DataTemplate Implements IUserTemplateProvider.EditTemplate
             Get
                 If _EditTemplate Is Nothing Then
                     ' The descriptor's named resource takes priority over the definition's custom
                     ' edit template. Only a non-Nothing result is cached, so a failed lookup is
                     ' tried again on the next access.
                     If FromDescriptor IsNot Nothing AndAlso FromDescriptor.EditTemplateName <> "" Then
-                        _EditTemplate = ClientEnvironment.Templates.Resource.GetResource(Of DataTemplate)(FromDescriptor.EditTemplateName)
+                        _EditTemplate = WPFServiceLocator.ClientEnvironment.Templates.Resource.GetResource(Of DataTemplate)(FromDescriptor.EditTemplateName)
                     Else
-                        _EditTemplate = ClientEnvironment.Templates.Resource.GetTemplate(CustomEditTemplate)
+                        _EditTemplate = WPFServiceLocator.ClientEnvironment.Templates.Resource.GetTemplate(CustomEditTemplate)
                     End If
                 End If
 
@@ -457,10 +467,10 @@ Namespace ViewModel
         End Property
         Private _EditTemplate As DataTemplate
 
-        Public ReadOnly Property ViewTemplate() As DataTemplate
+        Public ReadOnly Property ViewTemplate() As DataTemplate Implements IUserTemplateProvider.ViewTemplate
             Get
                 If _ViewTemplate Is Nothing Then
-                    _ViewTemplate = ClientEnvironment.Templates.Resource.GetResource(Of DataTemplate)(CustomViewTemplate)
+                    _ViewTemplate = WPFServiceLocator.ClientEnvironment.Templates.Resource.GetResource(Of DataTemplate)(CustomViewTemplate)
                 End If
 
                 Return _ViewTemplate
@@ -501,7 +511,7 @@ Namespace ViewModel
             ' with the root object.
             If Definition.ViewModelGenerator = "" Then Return Nothing
 
-            Return Await ClientEnvironment.Script.Resource.Engine.CallAsync(Definition.ViewModelGenerator, RootObject)
+            Return Await WPFServiceLocator.ClientEnvironment.Script.Resource.Engine.CallAsync(Definition.ViewModelGenerator, RootObject)
         End Function
 
         Public Overrides ReadOnly Property EvaluatedCondition() As ObservableValueBase
@@ -521,13 +531,14 @@ Namespace ViewModel
                 End Try
             End Get
         End Property
+        Private _EvaluatedCondition As ObservableValueBase
         Protected Overrides Function _OnReevaluate() As Boolean
             ' Returns whether the truth value differs after the refresh. It is False when the
             ' condition was never evaluated.
             If _EvaluatedCondition IsNot Nothing Then
-                Dim tmp = _EvaluatedCondition.IsTrue
+                Dim tmp = Pelnevio.Common.Utilities.Result.IsTrue(_EvaluatedCondition.Value)
                 CType(_EvaluatedCondition, ObservableValueBase(Of Object)).RefreshAsync()
-                Return tmp <> _EvaluatedCondition.IsTrue
+                Return tmp <> Pelnevio.Common.Utilities.Result.IsTrue(_EvaluatedCondition.Value)
             Else
                 Return False
             End If
@@ -607,7 +618,7 @@ Namespace ViewModel
 
         Public Property EvaluateConditions As Boolean = True
 
-        Private ReadOnly Property _SourceProvider() As ViewServiceModelBase
+        Protected ReadOnly Property _SourceProvider() As T
 
     End Class
 End Namespace

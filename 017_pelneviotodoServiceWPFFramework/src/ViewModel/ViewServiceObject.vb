@@ -34,7 +34,16 @@ Imports Scriban
 Namespace ViewModel
 Public Class ViewServiceObject
     Inherits ViewServiceObjectBase
-    Implements IModelWrapper, ICloneable, IJsonEditable, IDefinitionProvider
+    Implements IModelWrapper, ICloneable, IJsonEditable, IDefinitionProvider, IViewModel(Of ServiceObject)
+
+    ''' <summary>
+    ''' The record's service object is the model of this view (its data is Model).
+    ''' </summary>
+    Private ReadOnly Property IViewModel_Model As ServiceObject Implements IViewModel(Of ServiceObject).Model
+        Get
+            Return Target
+        End Get
+    End Property
 
 #Region "logging"
 
@@ -68,11 +77,10 @@ Public Class ViewServiceObject
         End Function
 
         ''' <summary>
-        ''' Hidden and Embedded children are filtered out of this list.
+        ''' Hidden children are filtered out of this list (SubObjectDisplayStyles has no Embedded style).
         ''' </summary>
         Protected Overrides Function _Match(objectToFilter As ViewServiceModelBase) As Task(Of Boolean)
-            Return Task.FromResult(objectToFilter.BaseDefinition.DefaultDisplayStyle <> SubObjectDisplayStyles.Hidden AndAlso
-                                   Not objectToFilter.BaseDefinition.DefaultDisplayStyle = SubObjectDisplayStyles.Embedded)
+            Return Task.FromResult(objectToFilter.BaseDefinition.DefaultDisplayStyle <> SubObjectDisplayStyles.Hidden)
         End Function
     End Class
 
@@ -341,10 +349,13 @@ Public Class ViewServiceObject
 
     Private _ModelJson As String = ""
 
-    Public ReadOnly Property JsonSource As String Implements IJsonEditable.JsonSource
+    Public Property JsonSource As String Implements IJsonEditable.JsonSource
         Get
             Return _ModelJson
         End Get
+        Set(value As String)
+            _ModelJson = value
+        End Set
     End Property
 
     Public ReadOnly Property ModelXML As String
@@ -563,7 +574,7 @@ Public Class ViewServiceObject
     ''' Added counts as editing as well as Editable.
     ''' </summary>
     Private Function _Editing() As Boolean
-        Return DisplayMode = DisplayModes.Editable Or DisplayMode = DisplayModes.Added
+        Return DisplayMode = DisplayModes.Edit Or DisplayMode = DisplayModes.Create
     End Function
 
     ''' <summary>
@@ -610,7 +621,7 @@ Public Class ViewServiceObject
         Dim newModel = Await TodoServiceLocator.CustomerObjects.CreateNewAsync(Definition.ID, data)
 
         Dim newView = Await TodoServiceLocator.ViewModelFactory.CreateNewAsync(newModel)
-        newView.DisplayMode = DisplayModes.Editable
+        newView.DisplayMode = DisplayModes.Edit
 
         WPFServiceLocator.CallIntoView(newView)
     End Function
@@ -629,7 +640,7 @@ Public Class ViewServiceObject
     ''' </summary>
     Private Async Sub SwitchDisplayModeExecute(newMode As DisplayModes)
         If DisplayMode = newMode Then Return
-        If DisplayMode = DisplayModes.Editable AndAlso IsDirty Then
+        If DisplayMode = DisplayModes.Edit AndAlso IsDirty Then
             Dim result = Await WaitForInteraction(MessageboxInteractor.YesNo("Ungespeicherte Änderungen", "file-undo", "Möchten Sie die Bearbeitung beenden und alle Änderungen verwerfen?"))
             If result.ID <> InteractionChoice.Yes.ID Then Return
             SetModel(Target.GetModel())
@@ -658,9 +669,9 @@ Public Class ViewServiceObject
 
         If edit Then
 
-            viewCopy.DisplayMode = DisplayModes.Editable
+            viewCopy.DisplayMode = DisplayModes.Edit
         Else
-            viewCopy.DisplayMode = DisplayModes.Readonly
+            viewCopy.DisplayMode = DisplayModes.View
         End If
         WPFServiceLocator.CallIntoView(viewCopy)
     End Sub
@@ -756,7 +767,7 @@ Public Class ViewServiceObject
     Friend Async Function SaveAsync(Optional fromModel As TodoObjectModel = Nothing) As Task(Of String)
         If fromModel Is Nothing Then fromModel = Model
         If Target.Update(fromModel) Then
-            Dim result = Await TodoServiceLocator.CustomerObjects.Save(Target, DocumentStati.Upload)
+            Dim result = Await TodoServiceLocator.CustomerObjects.Save(Target, DocumentStati.Current)
             Await DisplayName.RefreshAsync
 
             If Not result.StartsWith("#") Then
@@ -820,7 +831,7 @@ Public Class ViewServiceObject
 
         If r Then
             IsDirty = False
-            Target.SetDataState(DBItemMessages.DataStates.Deleted)
+            Target.SetDataState(DBItemMessages.DataStates.Deleting)
             OnClosed()
             DBItemMessages.Deleted.Send(Target.CurrentID, {TodoServiceLocator.CustomerDB.ID})
         End If
@@ -847,7 +858,7 @@ Public Class ViewServiceObject
     Protected Overrides Function Match(pattern As SearchPattern) As Double
         If pattern.SearchOptions.SearchType = SearchOptionsBase.SearchTypes.DisplayName Then
             Return MatchDisplayName(pattern)
-        ElseIf pattern.SearchOptions.SearchType = SearchOptionsBase.SearchTypes.SubItems Then
+        ElseIf pattern.SearchOptions.SearchType = SearchOptionsBase.SearchTypes.LocalSearch Then
             ' One matching child is enough to score the whole record as 1.
             For Each c In Children
                 If c.Matches(pattern) > 0 Then Return 1

@@ -81,7 +81,7 @@ Namespace ViewModel
             Return Definition.GetModelValueFrom(Me)
         End Function
 
-        Friend Function GetModelValue(Of T)() As Result(Of T)
+        Friend Function GetModelValue(Of T)() As Result(Of T) Implements IModelValueGetter.GetModelValue
             ' A null in the model gives Empty without reading the value.
             If IsNull Then Return Result(Of T).Empty
 
@@ -308,7 +308,7 @@ Namespace ViewModel
             _IsNew = blank
             ' Sub-entries whose definition has a display name are shown with a header.
             If Me.Definition.DisplayName <> "" Then
-                _PresentationMode = ItemContainerPresentationModes.HeaderAndContent
+                _PresentationMode = ItemContainerPresentationModes.Container
             End If
             _Index = index
         End Sub

@@ -19,7 +19,7 @@ Namespace ViewModel
 Public Class ViewServiceSubObjects
     Inherits ViewServiceModelBase(Of DefinitionSubObject)
     Implements IPasteTarget
-    Public ReadOnly Property ExportCommands As IEnumerable(Of pelnevio.todoService.ServiceModel.ExportDefinition)
+    Public ReadOnly Property ExportCommands As IEnumerable(Of pelnevio.todoService.ExportDefinition)
         Get
             ' An empty resource list yields Nothing, not an empty sequence, so bindings must allow
             ' Nothing.
@@ -28,21 +28,21 @@ Public Class ViewServiceSubObjects
             Else
                 ' Names are split on commas and trimmed. Each one is looked up only when the
                 ' sequence is enumerated.
-                Return Me.Definition.ExportResourceNames.SplitAndTrim(",", False).Select(Function(ResourceName) BehaviorBase.Dictionaries.GetItem(Of ServiceModel.ExportDefinition)(ResourceName))
+                Return Me.Definition.ExportResourceNames.SplitAndTrim(",", False).Select(Function(ResourceName) BehaviorBase.Dictionaries.GetItem(Of pelnevio.todoService.ExportDefinition)(ResourceName))
             End If
         End Get
     End Property
-    Public ReadOnly Property ExportToExcelCommand As ICommand = New RelayCommand(Of ServiceModel.ExportDefinition)(AddressOf Export, False)
+    Public ReadOnly Property ExportToExcelCommand As ICommand = New RelayCommand(Of pelnevio.todoService.ExportDefinition)(AddressOf Export, False)
 
     Private Shared log As LogService = New LogService(NLog.LogManager.GetCurrentClassLogger)
     Public Sub New(displayContext As WorkspaceContext, definition As DefinitionSubObject, root As ViewServiceObject)
         MyBase.New(displayContext, definition, root, Nothing)
-        _PresentationMode = ItemContainerPresentationModes.Expander
+        _PresentationMode = ItemContainerPresentationModes.Summary
     End Sub
 
     Private Sub ExportFromResource(obj As String)
-        Dim d As ServiceModel.ExportDefinition
-        d = BehaviorBase.Dictionaries.GetItem(Of ServiceModel.ExportDefinition)(obj)
+        Dim d As pelnevio.todoService.ExportDefinition
+        d = BehaviorBase.Dictionaries.GetItem(Of pelnevio.todoService.ExportDefinition)(obj)
         Me.Export(d)
     End Sub
 
@@ -113,7 +113,7 @@ Public Class ViewServiceSubObjects
     ''' order. For example, 3 items and 4 children fill A1:C5. A cancelled dialog returns an empty
     ''' path, and then nothing is written.
     ''' </summary>
-    Public Sub Export(description As ServiceModel.ExportDefinition)
+    Public Sub Export(description As pelnevio.todoService.ExportDefinition)
         Dim fileName = Me.RootObject.RenderTextScript(description.FileName, Nothing)
         Dim exportFile = Common.Utilities.FileEncryption.ChooseFileToSave("Excel Arbeitsmappe|*.xlsx", "Datei zum Export wählen", fileName)
         If exportFile <> "" Then
@@ -241,7 +241,7 @@ Public Class ViewServiceSubObjects
         ' Count + 1 puts the new entry's index after the existing ones. The entry opens in editing
         ' mode.
         Dim theChildView = New ViewServiceSubObject(Me.WorkspaceContext, Definition, Me.RootObject.AddSubObject(Path, scaffold), Me.RootObject, Count + 1, Me.FromDescriptor, True)
-        theChildView.DisplayMode = Common.Enumerations.DisplayModes.Editing
+        theChildView.DisplayMode = Common.Enumerations.DisplayModes.Edit
         Me.AddChild(theChildView)
         RaisePropertyChanged(Function() Count)
         Return theChildView

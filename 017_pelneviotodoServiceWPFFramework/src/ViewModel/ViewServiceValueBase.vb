@@ -9,7 +9,7 @@ Namespace ViewModel
 ''' NotImplementedException.
 ''' </summary>
 Public MustInherit Class ViewServiceValueBase(Of TModelValue, TViewValue, TDefinition As DefinitionFieldBase)
-    Inherits ObservableValueBase(Of TViewValue)
+    Inherits Common.ObservableValueBase(Of TViewValue)
     Implements IPreloadable
 
     Protected _SourceViewProperty As ViewServiceProperty
@@ -40,6 +40,11 @@ Public MustInherit Class ViewServiceValueBase(Of TModelValue, TViewValue, TDefin
     Public Overridable Function GetViewValueFromModelValue(modelValue As TModelValue) As TViewValue
         Throw New NotImplementedException("GetViewValueFromModelValue must be overridden for synchronous value types")
     End Function
+
+    ''' <summary>
+    ''' Translates a value shown for editing back into the value stored in the model.
+    ''' </summary>
+    Public MustOverride Function GetModelValueFromViewValue(viewValue As TViewValue) As TModelValue
 
     Public Overridable Function GetViewValueFromModelValueAsync(modelValue As TModelValue) As Task(Of TViewValue)
         Throw New NotImplementedException("GetViewValueFromModelValueAsync must be overridden for async value types")

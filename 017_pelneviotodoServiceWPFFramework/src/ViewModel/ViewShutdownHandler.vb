@@ -61,7 +61,7 @@ Public Class ViewShutdownHandler
         ex = Await _StepSaveProjectSettings.TryAsync(WPFServiceLocator.ProjectSettings.SaveAsync())
         ex = Await _StepShutdownCacheSettings.TryAsync(WPFServiceLocator.LocalCache.ShutdownAsync())
 
-        _StepFinalize.Status = ProgressStati.Done
+        _StepFinalize.Status = ProgressStati.Succeeded
 
         ' Keeps the finished checklist on screen for 600 ms before the application shuts down.
         Await Task.Delay(600)

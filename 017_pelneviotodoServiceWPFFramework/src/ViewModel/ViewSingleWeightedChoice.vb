@@ -76,7 +76,7 @@ Public Class ViewSingleWeightedChoice
     End Get
   End Property
 
-  Public Shared Function EmptyChoice(val As pelnevio.todoService.Definition.DefinitionChoiceBase) As ViewSingleWeightedChoice
+  Public Shared Function EmptyChoice(val As pelnevio.todoService.DefinitionChoiceBase) As ViewSingleWeightedChoice
     Return New ViewSingleWeightedChoice(Nothing, New DefinitionIntegerMultiWeighted.SingleChoice With {.Value = Long.Parse(val.ChoiceValue)})
   End Function
 

@@ -253,7 +253,7 @@ Namespace ViewModel
                         ' the listed ones from the available paths, comparing by Path. Force uses
                         ' only the listed fields.
                         Select Case MyDescriptor.Fields.FieldMode
-                            Case FieldCollection.FieldModes.ModeProvide
+                            Case FieldCollection.FieldModes.Add
 
                                 _LibraryPaths = New HashSet(Of PathInfo)(GetAvailablePaths())
 
@@ -261,13 +261,13 @@ Namespace ViewModel
                                     _LibraryPaths.Add(item)
                                 Next
 
-                            Case FieldCollection.FieldModes.ModeIgnore
+                            Case FieldCollection.FieldModes.Subtract
 
                                 _LibraryPaths = New HashSet(Of PathInfo)(GetAvailablePaths.Where(
                                                                              Function(Path) Not temp.Any(
                                                                                  Function(p) p.Path = Path.Path)))
 
-                            Case FieldCollection.FieldModes.ModeForce
+                            Case FieldCollection.FieldModes.Exclusive
                                 _LibraryPaths = New HashSet(Of PathInfo)(temp)
                         End Select
 
@@ -460,7 +460,7 @@ Namespace ViewModel
         End Sub
 
         Public Function SearchFilter(search As SearchPattern) As Predicate(Of Object) _
-            Implements ISearchable.SearchFilter
+            Implements IDataGridPropertyProvider.SearchFilter
 
             Return Function(o As Object)
                        ' No pattern, or an object that is not a row, passes.
@@ -528,7 +528,7 @@ Namespace ViewModel
         ''' lets them through.
         ''' </summary>
         Public Function Filter(o As Object) As Boolean Implements _
-            ISearchable.Filter
+            IDataGridPropertyProvider.Filter
 
             Dim ln = TryCast(o, LibraryRowWrapper)
             If ln Is Nothing Then Return False
@@ -539,12 +539,20 @@ Namespace ViewModel
 
         Private _FilterManager As AutoFilter
 
-        Public ReadOnly Property FilterManager As AutoFilter Implements ISearchable.FilterManager
+        Public ReadOnly Property FilterManager As AutoFilter Implements IDataGridPropertyProvider.FilterManager
             Get
                 If _FilterManager Is Nothing Then _FilterManager = New AutoFilter(Me)
                 Return _FilterManager
             End Get
         End Property
+
+        ''' <summary>
+        ''' Groups the rows by the value at the field's path, as the grid's columns do.
+        ''' </summary>
+        Public Function GetGroupDescription(field As String) As GroupDescription Implements IDataGridPropertyProvider.GetGroupDescription
+            Dim label = If(GetDataGridProperties.FirstOrDefault(Function(p) p.Name = field)?.Label, field)
+            Return LibraryRowAutoGroupManager.Instance.GetGroupDescription(field, label)
+        End Function
 
         Private _StatFunctions As List(Of StatFunction)
 
@@ -559,7 +567,7 @@ Namespace ViewModel
                         ' path "Amount" it is named "sumAmount". The list is built once and then
                         ' kept.
                         Select Case Item.FieldDescription.StatFunction
-                            Case FieldDescriptionBase.StatFunctions.SumValue
+                            Case FieldDescriptionBase.StatFunctions.Sum
                                 _StatFunctions.Add(
                                     New ObservableSumFunction("sum" & Item.Path, Item.Path))
 
@@ -608,7 +616,7 @@ Namespace ViewModel
         End Sub
 
         Public Async Function RequestPropertiesAsync(properties As IEnumerable(Of String),
-                                                     Optional valueFeedback As Action(Of Object) = Nothing) As Task
+                                                     Optional valueFeedback As Action(Of Object) = Nothing) As Task Implements IDataGridPropertyProvider.RequestPropertiesAsync
             If properties Is Nothing OrElse properties.Any() = False Then Return
 
             Dim paths = LibraryPaths.Where(Function(Path) properties.Contains(Path.Path) OrElse _
@@ -726,7 +734,7 @@ Namespace ViewModel
 
         Private _FilterHandler As IRefreshable
 
-        Public Property FilterHandler As IRefreshable
+        Public Property FilterHandler As IRefreshable Implements IDataGridPropertyProvider.FilterHandler
             Get
                 ' With no handler set, refreshes go to this library itself. Setting Nothing
                 ' restores that default.
@@ -743,7 +751,7 @@ Namespace ViewModel
 
         Private _SetupHandler As ILibrarySetupHandler
 
-        Public Property SetupHandler As ILibrarySetupHandler
+        Public Property SetupHandler As ILibrarySetupHandler Implements IDataGridPropertyProvider.SetupHandler
             Get
                 Return _SetupHandler
             End Get

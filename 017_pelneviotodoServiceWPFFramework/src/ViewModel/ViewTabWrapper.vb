@@ -49,7 +49,7 @@ Public MustInherit Class ViewTabWrapper
         End Get
     End Property
 
-    Private _Order As Integer = 0
+    Protected _Order As Integer = 0
     Public ReadOnly Property Order As Integer
         Get
             Return _Order

@@ -90,12 +90,12 @@ Public Class ViewUserData
     ''' </summary>
     Private Async Sub OnPasswordChanged(obj As CurrentUserPasswordChanged)
         Select Case obj.Info.Result
-            Case PasswordChangedEventArgs.PasswordChangedResults.OldPasswordNotCorrect
+            Case PasswordChangedEventArgs.PasswordChangedResults.OldPasswordWrong
                 Await WPFServiceLocator.MainViewModel.WaitForInteraction(MessageboxInteractor.OkOnly("Kennwort nicht geändert", "lock-reset",
                                                                      "Das aktuelle Kennwort wurde nicht korrekt eingegeben."))
                 WPFServiceLocator.CallDialog(Me, Nothing)
 
-            Case PasswordChangedEventArgs.PasswordChangedResults.NewPasswordsNoMatch
+            Case PasswordChangedEventArgs.PasswordChangedResults.PasswordsDontMatch
                 Await WPFServiceLocator.MainViewModel.WaitForInteraction(MessageboxInteractor.OkOnly("Kennwort nicht geändert", "lock-reset",
                                                                      "Die eingegebenen Kennwörter stimmen nicht überein."))
                 WPFServiceLocator.CallDialog(Me, Nothing)
@@ -105,20 +105,20 @@ Public Class ViewUserData
                                                                      "Das neue Kennwort ist zu schwach."))
                 WPFServiceLocator.CallDialog(Me, Nothing)
 
-            Case PasswordChangedEventArgs.PasswordChangedResults.NewPasswordPwned
+            Case PasswordChangedEventArgs.PasswordChangedResults.PasswordPwned
                 Await WPFServiceLocator.MainViewModel.WaitForInteraction(MessageboxInteractor.OkOnly("Dieses Kennwort ist nicht sicher!", "lock-alert",
                                                                      CosmosDBResources.Resources.GetText().First(
                                                                          Function(x) x.Name = "PasswordPwned").Body))
                 WPFServiceLocator.CallDialog(Me, Nothing)
 
-            Case PasswordChangedEventArgs.PasswordChangedResults.Successful
+            Case PasswordChangedEventArgs.PasswordChangedResults.PasswordChanged
                 ' The save blocker stays active until the confirmation or error message has been
                 ' dismissed, because disposal happens at End Using.
                 Using WPFServiceLocator.MainViewModel.AsyncInteraction(ViewBlocker.Save(), Nothing)
                     ' The saved document is built from the session user, not from the UserData
                     ' model object of this view model.
                     Dim doc As New InternalDBDocument(User)
-                    Dim res = Await TodoServiceLocator.ServiceDB.SaveAsync(doc, DocumentStati.Active)
+                    Dim res = Await TodoServiceLocator.ServiceDB.SaveAsync(doc, DocumentStati.Current)
 
                     If res.Success Then
                         Await WPFServiceLocator.MainViewModel.WaitForInteraction(MessageboxInteractor.OkOnly("Kennwort geändert", "lock",

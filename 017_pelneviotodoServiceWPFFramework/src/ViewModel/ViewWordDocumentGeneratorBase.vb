@@ -83,10 +83,10 @@ Namespace ViewModel
             End Set
         End Property
 
-        Public Property PDFConverter As DocXOperations.PDFConversionMethods = DocXOperations.PDFConversionMethods.UseLibreOffice
+        Public Property PDFConverter As DocXOperations.PDFConversionMethods = DocXOperations.PDFConversionMethods.LibreOffice
         Public Property TargetFilename As String = ""
 
-        Private _OutputMode As TemplateMetaData.RenderMethods = TemplateMetaData.RenderMethods.FilePerItem
+        Private _OutputMode As TemplateMetaData.RenderMethods = TemplateMetaData.RenderMethods.OneFilePerSubject
         Public Property OutputMode As TemplateMetaData.RenderMethods
             Get
                 Return _OutputMode
@@ -97,7 +97,7 @@ Namespace ViewModel
             End Set
         End Property
 
-        Private _AfterRendering As TemplateMetaData.AfterRenderingActions = TemplateMetaData.AfterRenderingActions.KeepLocal
+        Private _AfterRendering As TemplateMetaData.AfterRenderingActions = TemplateMetaData.AfterRenderingActions.SaveToDisk
 
         Public Property AfterRendering As TemplateMetaData.AfterRenderingActions
             Get
@@ -362,9 +362,9 @@ Namespace ViewModel
                     ' The PDF converter is chosen here from OutputFormat alone. Undefined means no
                     ' conversion is expected.
                     If OutputFormat.HasFlag(OutputFormats.PDF) Then
-                        Converter = DocXOperations.PDFConversionMethods.UseLibreOffice
+                        Converter = DocXOperations.PDFConversionMethods.LibreOffice
                     Else
-                        Converter = DocXOperations.PDFConversionMethods.Undefined
+                        Converter = DocXOperations.PDFConversionMethods.None
                     End If
 
                     Using PDFer As New DocXOperations.ConversionHelper(Converter)
@@ -372,7 +372,7 @@ Namespace ViewModel
                         ' SourceFileBased renders one file per item, just like FilePerItem.
                         ' RenderNowExecute points OutputDirectory at the temp path for it, and the
                         ' combined file is only produced later by MergeResultFilesNow.
-                        If OutputMode = TemplateMetaData.RenderMethods.FilePerItem OrElse OutputMode = TemplateMetaData.RenderMethods.SourceFileBased Then
+                        If OutputMode = TemplateMetaData.RenderMethods.OneFilePerSubject OrElse OutputMode = TemplateMetaData.RenderMethods.MergeFiles Then
 
                             For Each O As T In Subjects()
                                 Try
@@ -409,7 +409,7 @@ Namespace ViewModel
 
                                             ' With both formats, the PDF is attached before the
                                             ' docx for the same item.
-                                            If AfterRendering.HasFlag(TemplateMetaData.AfterRenderingActions.AttachToTodo) Then
+                                            If AfterRendering.HasFlag(TemplateMetaData.AfterRenderingActions.AttachToOrigin) Then
                                                 Await AttachFile(O, PDFPath)
                                             End If
                                         End If
@@ -417,7 +417,7 @@ Namespace ViewModel
                                             info.GeneratedDocXFiles.Add(LastFilePath)
                                             info.DocXFileCount += 1
 
-                                            If AfterRendering.HasFlag(TemplateMetaData.AfterRenderingActions.AttachToTodo) Then
+                                            If AfterRendering.HasFlag(TemplateMetaData.AfterRenderingActions.AttachToOrigin) Then
                                                 Await AttachFile(O, LastFilePath)
                                             End If
                                         End If
@@ -427,7 +427,7 @@ Namespace ViewModel
                                     info.CaughtException = ex
                                 End Try
                             Next
-                        ElseIf OutputMode = TemplateMetaData.RenderMethods.SingleFile Then
+                        ElseIf OutputMode = TemplateMetaData.RenderMethods.SubjectsInSingleFile Then
                             Dim OutF As String = OutputFilename
 
                             Dim FinalF As String = OutF
@@ -483,8 +483,8 @@ Namespace ViewModel
 
                 ' A combined file is written either to a chosen path when kept locally, or to a
                 ' temp file otherwise.
-                If OutputMode = TemplateMetaData.RenderMethods.SingleFile Then
-                    If AfterRendering.HasFlag(TemplateMetaData.AfterRenderingActions.KeepLocal) Then
+                If OutputMode = TemplateMetaData.RenderMethods.SubjectsInSingleFile Then
+                    If AfterRendering.HasFlag(TemplateMetaData.AfterRenderingActions.SaveToDisk) Then
                         Dim SuggestedOutputFilename As String = ""
                         Try
                             Dim SuggestedName As String = GetRenderedFileName(Nothing, "docx")
@@ -502,9 +502,9 @@ Namespace ViewModel
                         Return
                     End If
                 Else
-                    If OutputMode = TemplateMetaData.RenderMethods.FilePerItem AndAlso AfterRendering.HasFlag(TemplateMetaData.AfterRenderingActions.KeepLocal) Then
+                    If OutputMode = TemplateMetaData.RenderMethods.OneFilePerSubject AndAlso AfterRendering.HasFlag(TemplateMetaData.AfterRenderingActions.SaveToDisk) Then
                         OutputDirectory = FileEncryption.ChooseFolder
-                    ElseIf OutputMode = TemplateMetaData.RenderMethods.SourceFileBased Then
+                    ElseIf OutputMode = TemplateMetaData.RenderMethods.MergeFiles Then
                         Dim SuggestedFilename As String = "Zusammenfassung.docx"
                         Dim SuggestedOutputFilename As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), SuggestedFilename)
 
@@ -523,11 +523,11 @@ Namespace ViewModel
                 ' An unattended run opens the result directly and skips every dialog, including
                 ' the merge question.
                 If unattended Then
-                    If OutputMode = TemplateMetaData.RenderMethods.FilePerItem Then
+                    If OutputMode = TemplateMetaData.RenderMethods.OneFilePerSubject Then
                         FileHelper.TryOpen(OutputDirectory)
-                    ElseIf OutputMode = TemplateMetaData.RenderMethods.SingleFile Then
+                    ElseIf OutputMode = TemplateMetaData.RenderMethods.SubjectsInSingleFile Then
                         FileHelper.TryOpen(OutputFilename)
-                    ElseIf OutputMode = TemplateMetaData.RenderMethods.SourceFileBased Then
+                    ElseIf OutputMode = TemplateMetaData.RenderMethods.MergeFiles Then
 
                     End If
                 Else
@@ -548,8 +548,8 @@ Namespace ViewModel
                 Return
             End If
             Try
-                If AfterRendering.HasFlag(TemplateMetaData.AfterRenderingActions.KeepLocal) Then
-                    If OutputMode = TemplateMetaData.RenderMethods.FilePerItem Then
+                If AfterRendering.HasFlag(TemplateMetaData.AfterRenderingActions.SaveToDisk) Then
+                    If OutputMode = TemplateMetaData.RenderMethods.OneFilePerSubject Then
                         Dim R As InteractionChoices.InteractionChoice = Await WaitForInteraction(MessageboxInteractor.YesNo($"{obj.DocXFileCount} Dateien wurden erzeugt", "check-underline-circle", "Möchten Sie die Dateien zu einer einzelnen Zusammenfassen?"))
                         If R.Is(InteractionChoices.InteractionChoice.InteractionResults.Yes) Then
 
@@ -565,7 +565,7 @@ Namespace ViewModel
                         Else
                             FileHelper.TryOpen(OutputDirectory)
                         End If
-                    ElseIf OutputMode = TemplateMetaData.RenderMethods.SingleFile Then
+                    ElseIf OutputMode = TemplateMetaData.RenderMethods.SubjectsInSingleFile Then
                         Dim R As InteractionChoices.InteractionChoice = Await WaitForInteraction(MessageboxInteractor.YesNo($"Die Datei wurde erzeugt", "check-underline-circle", $"Möchten Sie die Datei {OutputFilename} jetzt öffnen?"))
                         If R.Is(InteractionChoices.InteractionChoice.InteractionResults.Yes) Then
                             Try
@@ -574,7 +574,7 @@ Namespace ViewModel
                                 log.Error(ex, "Fehler beim öffnen der Datei")
                             End Try
                         End If
-                    ElseIf OutputMode = TemplateMetaData.RenderMethods.SourceFileBased Then
+                    ElseIf OutputMode = TemplateMetaData.RenderMethods.MergeFiles Then
                         Await MergeResultFilesNow(obj)
                     End If
                 Else

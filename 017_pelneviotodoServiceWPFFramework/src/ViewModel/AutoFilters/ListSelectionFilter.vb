@@ -10,5 +10,13 @@ Public Class ListSelectionFilter
         _MultiSelection = TypeOf def Is DefinitionIntegerMulti
     End Sub
 
+    ''' <summary>
+    ''' Reached only while no choice is selected (a selection sets the expression, which is matched
+    ''' instead), so every value passes.
+    ''' </summary>
+    Public Overrides Function _Match(value As Object) As Boolean
+        Return True
+    End Function
+
 End Class
 End Namespace

@@ -26,7 +26,7 @@ Namespace ViewModel.AutoFilters
         Public Overrides Function _Match(value As Object) As Boolean
             Try
                 If SourceDefinition IsNot Nothing Then
-                    Return SourceDefinition.Match(value, UserText, MatchTypes.Default, MatchOptions.None)
+                    Return SourceDefinition.Match(value, UserText, MatchTypes.Equals, MatchOptions.None)
                 Else
                     Dim lUserValue As Long = 0
 
