@@ -11,6 +11,11 @@ Imports Xceed.Words.NET
 Partial Public Class ImageLoadingInfo
 	Inherits AttachmentLoadingInfoBase
 
+	''' <summary>
+	''' The image field whose value is the attachment id (Nothing for general images).
+	''' </summary>
+	Private _Source As ViewServiceProperty
+
 	''' Konstruktor für Dokument
 	Public Sub New(source As ViewServiceProperty)
 		' The property's formatted value serves as the attachment id that is looked up.

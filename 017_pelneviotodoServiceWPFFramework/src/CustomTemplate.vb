@@ -15,6 +15,10 @@ Imports pelnevio.todoService.Common
 
     Public Overloads Property GroupsList As String = "" Implements IGroupMember.GroupsList
     Public Property AsTabFor As String
+    ''' <summary>
+    ''' The definition ID of the records that show this template as a card (ViewServiceObject.AdditionalCards).
+    ''' </summary>
+    Public Property AsCardFor As String
     Public Overloads Property Label As String
     Public Property Index As Integer
 

@@ -180,7 +180,8 @@ Public MustInherit Class FrameworkApplication
             "CustomStyles",
             "DataTemplates",
             "DialogTemplates",
-            "PaneTemplates"
+            "PaneTemplates",
+            "ViewModelTemplates"
         }
 
         For Each sDict As String In lFrameWorkDictionaries

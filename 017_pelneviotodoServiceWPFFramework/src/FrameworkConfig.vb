@@ -13,6 +13,7 @@ Public Class FrameworkConfig
     Private Const StandInKey As String = "c3RhbmQtaW4tY29zbW9zLWRiLW1hc3Rlci1rZXktZm9yLXRlc3Rz"
     Private Const StandInDatabase As String = "todo.service"
     Private Const StandInStorage As String = "UseDevelopmentStorage=true"
+    Private Const StandInTodoService As String = "http://127.0.0.1:5710/"
 
     Private Shared Function Setting(appSetting As String, environmentVariable As String, defaultValue As String) As String
         Dim value As String = ConfigurationManager.AppSettings(appSetting)
@@ -27,6 +28,16 @@ Public Class FrameworkConfig
     Public Shared ReadOnly Property ServiceEndpointURI As String
         Get
             Return Setting("CosmosDBEndpoint", "COSMOSDB_ENDPOINT", StandInEndpoint)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The todo web service (login, projects, tokens): appSetting TodoServiceUrl, environment
+    ''' TODOSERVICE_URL; by default this machine's stand-in (stubs/todoservice).
+    ''' </summary>
+    Public Shared ReadOnly Property TodoServiceURL As String
+        Get
+            Return Setting("TodoServiceUrl", "TODOSERVICE_URL", StandInTodoService)
         End Get
     End Property
 

@@ -11,7 +11,7 @@ Imports pelnevio.todoService.Common
 Imports pelnevio.todoService.CoreModel
 Imports pelnevio.todoService.Definition
 Imports pelnevio.todoService.WPFFramework.ViewModel
-Imports pelnevio.WebClient.Communication
+Imports pelnevio.todoService.WebClient.Communication
 
 Partial Public Class ViewIntDateRange
     Inherits ConfirmableViewModelBase

@@ -413,7 +413,7 @@ Partial Public Class WPFServiceLocator
 
 
     Private Shared Function _WebClientConfigFactory() As WebClient.TodoConnectClient.Config
-        Return New WebClient.TodoConnectClient.Config(New Uri("https://service.example/")) With {.ProxySettings = ClientConnectionSetting.Proxy}
+        Return New WebClient.TodoConnectClient.Config(New Uri(FrameworkConfig.TodoServiceURL)) With {.ProxySettings = ClientConnectionSetting.Proxy}
     End Function
 
 
@@ -434,6 +434,29 @@ Partial Public Class WPFServiceLocator
             Return _MasterConnector
         End Get
     End Property
+
+    Private Shared _DataConnector As CosmosDBClient
+    Private Shared _ServiceConnector As CosmosDBClient
+
+    ''' <summary>
+    ''' After a user's login (MainViewModelBase.HandleLogin): the customer data and the service
+    ''' database are reached with the resource tokens the web service hands out, which the token
+    ''' renewer renews, instead of the master key. Each connector carries the proxy handler as
+    ''' MasterConnector does.
+    ''' </summary>
+    Friend Shared Sub UseResourceTokens(renewer As WebClient.TokenRenewer)
+        _DataConnector = NewTokenConnector(AddressOf renewer.RenewDataToken)
+        _ServiceConnector = NewTokenConnector(AddressOf renewer.RenewServiceToken)
+    End Sub
+
+    Private Shared Function NewTokenConnector(reissueToken As CosmosDBClient.ReIssueTokenDelegate) As CosmosDBClient
+        CosmosDBFactoryBase.ConnectionSetting = ClientConnectionSetting.DatabaseConnection
+        Dim connector = New CosmosDBClient(FrameworkConfig.ServiceEndpointURI, reissueToken)
+        If ClientConnectionSetting.Proxy.UseProxyFor <> ProxySettings.ProxyUses.None Then
+            connector.HttpHandler = ClientConnectionSetting.Proxy.GetHandler(ProxySettings.ProxyUses.Connector)
+        End If
+        Return connector
+    End Function
 
     Public Shared ReadOnly Property LocalCache As IOfflineCache(Of String)
         Get
@@ -758,7 +781,8 @@ Partial Public Class WPFServiceLocator
 
         Public Sub New()
             LegacyMode = False
-            Connector = WPFServiceLocator.MasterConnector
+            ' The resource-token connector once a user has logged in, else the master key.
+            Connector = If(CType(WPFServiceLocator._ServiceConnector, ICosmosDBConnector), WPFServiceLocator.MasterConnector)
             DatabaseName = FrameworkConfig.ServiceDatabaseName
         End Sub
 
@@ -773,7 +797,8 @@ Partial Public Class WPFServiceLocator
         ''' </summary>
         Public Sub New()
             LegacyMode = False
-            Connector = WPFServiceLocator.MasterConnector
+            ' The resource-token connector once a user has logged in, else the master key.
+            Connector = If(CType(WPFServiceLocator._DataConnector, ICosmosDBConnector), WPFServiceLocator.MasterConnector)
             ModelProvider = TodoServiceLocator.ModelProvider
             DatabaseName = FrameworkConfig.ServiceDatabaseName
             Try

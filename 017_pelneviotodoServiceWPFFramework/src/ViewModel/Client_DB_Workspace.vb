@@ -132,12 +132,12 @@ Namespace ViewModel
 				' must be set before any attachment or cache loading below.
 				ServiceModel.ServiceObject.OwnerID = U.DocumentID
 				DBAccess.Expressions.DBItemFormatter.OwnerID = U.DocumentID
-				Dim Tmp As ObservableCollection(Of CustomerPackageTemplateAttachment) = WPFServiceLocator.TemplateAttachments.AttachmentList.Value
+				Dim Tmp As ObservableCollection(Of ViewAttachment) = WPFServiceLocator.TemplateAttachments.AttachmentList.Value
 				' Waits up to 2000 for the attachment list before the attachment cache is cleared
 				' and objects are initialized.
 				Await WPFServiceLocator.TemplateAttachments.AttachmentList.WaitUntilLoaded(2000)
 				WPFServiceLocator.ClearAttachmentCache()
-				Await ViewServiceObject.Init()
+				Await ViewScribanGeneratorBase(Of ViewServiceObject).Init()
 				WPFServiceLocator.NotifyUser("Synchronisiere Cache ", "_MainStatusBar")
 
 				ShowAutostartDescriptors()

@@ -58,7 +58,7 @@ Public Class OwnDefinitionView
         RootDefinitionAsync.Reset()
 
         ' The result of the fresh load is what the refresh reports.
-        Return Await RootDefinitionAsync.LoadNowAsync()
+        Return Await RootDefinitionAsync.LoadNowAsync(False)
     End Function
 
 End Class
@@ -87,7 +87,7 @@ Public Class DevViewModel
         ' The lambda reads DevCollectionName when the factory runs, not when it is registered.
         WPFServiceLocator.Register(Of CustomerDB.Config)(Function() New CustomerDB.Config With {.CollectionName = DevCollectionName, .Connector = TodoServiceLocator.GetService(Of CosmosDBMaster)})
         WPFServiceLocator.Register(Of ServiceDB.Config)(Function() New WPFServiceLocator.SystemDBConfiguration())
-        WPFServiceLocator.Register(Of ViewModel.IResourceProvider, ViewModel.TestResourceProvider)()
+        WPFServiceLocator.Register(Of IResourceProvider, TestResourceProvider)()
         WPFServiceLocator.Register(Of Assembly)(Function() Assembly.GetExecutingAssembly())
         WPFServiceLocator.Register(Of IUserInteraction, NoInteraction)()
         WPFServiceLocator.Register(Of WorkspaceContext)(Function() New WorkspaceContext(True) With {.WorkspaceMode = WorkspaceModes.Normal})
@@ -101,7 +101,7 @@ Public Class DevViewModel
     ''' Overridable so a derived view model can register a different view workspace.
     ''' </summary>
     Protected Overridable Sub RegisterViewWorkspace()
-        WPFServiceLocator.Register(Of ViewWorkspaceBase)(Function() New ViewDeveloperWorkspace(TodoServiceLocator.GetService(Of DeveloperWorkspace), TodoServiceLocator.GetService(Of WorkspaceContext)))
+        WPFServiceLocator.Register(Of ViewWorkspaceBase)(Function() New ViewDeveloperWorkspace(TodoServiceLocator.GetService(Of DeveloperWorkspace), TodoServiceLocator.GetService(Of WorkspaceContext), Nothing))
     End Sub
 
     Protected Overrides Async Function _MainAsync() As Task
@@ -169,8 +169,8 @@ Public Class DevViewModel
                 Return False
             End If
 
-            Using A As New Authy
-                Dim a_res As AuthenticationResponse = Await A.AuthenticateAsync(New Authy.Info With {.UserID = "<authy-user-id>", .Token = _AuthBox.Text})
+            Using A As New Common.Authentication.Authy(Nothing)
+                Dim a_res As AuthenticationResponse = Await A.AuthenticateAsync(New Common.Authentication.Authy.Info With {.UserID = "<authy-user-id>", .Token = _AuthBox.Text})
                 Return a_res.IsAuthenticated
             End Using
         End Function

@@ -142,6 +142,16 @@ Namespace ViewModel
 
       End Class
 
+      ''' <summary>
+      ''' The stored document as a generic customer object of its definition.
+      ''' </summary>
+      Protected Overrides Function _ModelFactory(document As Microsoft.Azure.Documents.Document) As ArbitraryCustomerObject
+         Dim info = pelnevio.Common.DBAccess.CosmosDBAccessProvider.DocInfoFromDocument(document)
+         Dim model = New ArbitraryCustomerObject(info.CurrentID.DefinitionID)
+         model.SetDoc(info)
+         Return model
+      End Function
+
       Protected Overrides Async Function _MakeViewsAsync(source As ArbitraryCustomerObject) As Task(Of IEnumerable(Of DynamicObject))
          ' VB compares Nothing equal to "", so this rejects both an unset and an empty generator
          ' name.

@@ -64,6 +64,13 @@ Public Class InternalLibrary
         Return {view}
     End Function
 
+    ''' <summary>
+    ''' The stored document as an internal document, through its factory.
+    ''' </summary>
+    Protected Overrides Function _ModelFactory(document As Microsoft.Azure.Documents.Document) As InternalDBDocument
+        Return InternalDBDocument.Factory.Default.CreateAsync(pelnevio.Common.DBAccess.CosmosDBAccessProvider.DocInfoFromDocument(document)).GetAwaiter().GetResult()
+    End Function
+
     Protected Overrides Async Function _MakeViewsAsync(source As InternalDBDocument) As Task(Of IEnumerable(Of ViewInternalObjectBase))
 
         Dim view = DirectCast(Await TodoServiceLocator.ViewModelFactory.CreateNewAsync(source.WrappedObject), ViewInternalObjectBase)

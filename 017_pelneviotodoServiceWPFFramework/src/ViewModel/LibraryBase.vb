@@ -74,8 +74,9 @@ Namespace ViewModel
 
         ''' <summary>
         ''' LibraryCollection calls _ModelFactory and _ViewFactory to turn stored documents into
-        ''' models and models into view models. The base versions throw, so a loading subclass must
-        ''' override both.
+        ''' models and models into view models. The base _ModelFactory throws, so a loading subclass
+        ''' must override it; the base _ViewFactory makes the library's own views (_MakeViewsAsync).
+        ''' It runs on the collection's loading thread, not on the UI thread.
         ''' </summary>
         Protected Overridable Function _GetObjectsOverride() As IEnumerable(Of TViewModel)
             Return Nothing
@@ -86,7 +87,7 @@ Namespace ViewModel
         End Function
 
         Protected Overridable Function _ViewFactory(source As TModel) As IEnumerable(Of TViewModel)
-            Throw New NotImplementedException
+            Return _MakeViewsAsync(source).GetAwaiter().GetResult()
         End Function
 
         Protected MustOverride Function _MakeViewsAsync(source As TModel) As Task(Of IEnumerable(Of TViewModel))
@@ -400,7 +401,7 @@ Namespace ViewModel
         Protected Overridable ReadOnly Property QueryParameters As Dictionary(Of String, Object) = New Dictionary(Of String, Object)
 
         Public Function GetParameters() As List(Of Object) Implements IValueProvider.GetParameters
-            Return QueryParameters.AsOrderedList
+            Return QueryParameters.Values.ToList()
         End Function
 
         ''' <summary>

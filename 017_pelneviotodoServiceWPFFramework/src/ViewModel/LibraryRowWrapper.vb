@@ -300,7 +300,7 @@ Public Class LibraryRowWrapper
 
     Private _DynamicData As DynamicPassthrough
 
-    Public Sub SetDynamic(o As DynamicObject)
+    Public Sub SetDynamic(o As System.Dynamic.DynamicObject)
         ' Raises the change notification so that bindings to DynamicData pick up the new object.
         _DynamicData = New DynamicPassthrough(o)
         RaisePropertyChanged(Function() DynamicData)

@@ -68,11 +68,11 @@ Partial Public Class ListGenerator
         If Not RawList Then GeneratedText.AppendLine($"<ChoiceList ID=""{FieldIdentifier}"" Label=""{FieldLabel}"" >")
 
         ' A new counter for each GetText call, so numbering starts over on every generation.
-        Dim counter As New IntCounter()
+        Dim counter As New IntCounter(1, 1)
         ' Splits only on Environment.NewLine and keeps empty parts. Blank lines and a trailing
         ' newline become Choices with empty Text. A bare line feed does not split entries.
-        For Each text In ListEntries.Split({Environment.NewLine}, StringSplitOptions.None)
-            GeneratedText.AppendLine(GetListElementFromString(text, counter))
+        For Each entryText In ListEntries.Split({Environment.NewLine}, StringSplitOptions.None)
+            GeneratedText.AppendLine(GetListElementFromString(entryText, counter))
         Next
 
 

@@ -293,7 +293,9 @@ Namespace ViewModel
 				TodoServiceLocator.SetCurrentUser(payloadData)
 
 				'Start Token Renewer
-				TodoServiceLocator.GetService(Of TokenRenewer).Initialize(payloadData.ObjectID, authResult.KeyChain, loginToken, TodoServiceLocator.SessionContext.Project.DataCollectionName)
+				Dim renewer = TodoServiceLocator.GetService(Of TokenRenewer)
+				renewer.Initialize(payloadData.ObjectID, authResult.KeyChain, loginToken, TodoServiceLocator.SessionContext.Project.DataCollectionName)
+				WPFServiceLocator.UseResourceTokens(renewer)
 
 
 				log.Debug("Loading latest Resource Package", Nothing)

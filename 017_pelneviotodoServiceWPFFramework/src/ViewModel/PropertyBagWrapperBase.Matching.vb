@@ -1,4 +1,5 @@
 Imports pelnevio.todoService.Common
+Imports pelnevio.todoService.Common.ViewModel
 Imports pelnevio.todoService.Syrenia.Expressions
 Imports JSUserEngine.Scripting
 

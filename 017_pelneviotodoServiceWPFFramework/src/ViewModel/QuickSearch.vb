@@ -197,7 +197,7 @@ Namespace ViewModel
                         ResultInfo = "Ein Suchergebnis"
 
                         If CurrentResult.Results Is Nothing Then Return
-                        Dim item As ViewModelBase = Await TodoServiceLocator.ViewModelFactory.CreateNewAsync(Await WPFServiceLocator.CustomerObjects.GetItemAsync(CurrentResult.Results.First().DocumentID))
+                        Dim item As Common.ViewModel.ViewModelBase = Await TodoServiceLocator.ViewModelFactory.CreateNewAsync(Await WPFServiceLocator.CustomerObjects.GetItemAsync(CurrentResult.Results.First().DocumentID))
                         Dim newescUbUnterricht As ViewServiceObject = TryCast(item, ViewServiceObject)
                         newescUbUnterricht.DisplayMode = DisplayModes.Auto
                         WPFServiceLocator.CallIntoView(newescUbUnterricht)
@@ -216,7 +216,7 @@ Namespace ViewModel
                         If CurrentResult.Results IsNot Nothing Then
                             For Each resNEW In CurrentResult.Results
                                 Await Task.Delay(QuickSearchResultDelay)
-                                Dim item As ViewModelBase = Await TodoServiceLocator.ViewModelFactory.CreateNewAsync(Await WPFServiceLocator.CustomerObjects.GetItemAsync(resNEW.DocumentID))
+                                Dim item As Common.ViewModel.ViewModelBase = Await TodoServiceLocator.ViewModelFactory.CreateNewAsync(Await WPFServiceLocator.CustomerObjects.GetItemAsync(resNEW.DocumentID))
                                 Dim escUbUnterricht As ViewServiceObject = TryCast(item, ViewServiceObject)
                                 If escUbUnterricht IsNot Nothing Then
                                     Results.Add(New SearchResultWrapper(Of ViewServiceObject)(escUbUnterricht, escUbUnterricht.ViewCommand, Me))

@@ -161,7 +161,7 @@ Namespace ViewModel
 
             Public Property SelectedColor As MDColorNames = MDColorNames.deep_orange
             Public Function Selected(selectedDate As Date, token As CalendarMouseInteraction) As Boolean Implements IDateSelectionHandler(Of CalendarMouseInteraction).Selected
-                Dim selection As New DateRange With {.StartDate = selectedDate}
+                Dim selection As New DateRange With {.BeginDate = selectedDate}
 
                 Select Case token.Area
                     Case CalendarSelectionAreas.SingleDay
@@ -413,7 +413,7 @@ Namespace ViewModel
             ' One slot per hour from 06:00 to 20:00. A slot gets an item only when ind is above 2,
             ' and the item lasts 15 * ind minutes, so ind = 4 gives one hour.
             For h = 6 To 20
-                Dim ind = RandomNumber(0, 7)
+                Dim ind = Helpers.RandomNumber(0, 7)
 
                 If ind > 2 Then
                     Dim start = New DateTime(day.Year, day.Month, day.Day, h, 0, 0)
@@ -494,9 +494,9 @@ Namespace ViewModel
                     ' Six ranges are built once. Each starts a random number of days after the
                     ' previous one ends, with the value i attached.
                     For i = 1 To 6
-                        Dim endDate = startDate.AddDays(RandomNumber(1, 5))
+                        Dim endDate = startDate.AddDays(Helpers.RandomNumber(1, 5))
                         _Range.AddRange(startDate, endDate, i)
-                        startDate = endDate.AddDays(RandomNumber(1, 3))
+                        startDate = endDate.AddDays(Helpers.RandomNumber(1, 3))
                     Next i
                 End If
 
@@ -646,11 +646,11 @@ Namespace ViewModel
         End Function
 
         Private Async Function TransferOrBreak(arg As Integer) As Task
-            Await Task.Delay(RandomNumber(80, 240))
+            Await Task.Delay(Helpers.RandomNumber(80, 240))
 
             ' DivideByZeroException is the one type RetryAction is set to retry, so this simulated
             ' failure makes the invoker run TransferOrBreak again for the same item.
-            If RandomNumber(1, 2) = 1 Then Throw New DivideByZeroException
+            If Helpers.RandomNumber(1, 2) = 1 Then Throw New DivideByZeroException
 
             ' The queue may run this off the UI thread. SourceList and TargetList raise
             ' CollectionChanged to bound views, so the move is handed to the UI dispatcher.
@@ -935,7 +935,7 @@ Namespace ViewModel
 
                     Dim del As Double = 1000 / sleepy
 
-                    Await Task.Delay(RandomNumber(CInt(del * 0.5), CInt(del * 1.5)))
+                    Await Task.Delay(Helpers.RandomNumber(CInt(del * 0.5), CInt(del * 1.5)))
                 Else
                     Await Task.Delay(1000)
                 End If

@@ -19,6 +19,8 @@ Public Class ViewCustomTab
         _SourceObject = sourceObject
     End Sub
 
+    Private _SourceObject As ViewServiceObject
+
     Protected Overrides Function _GetIndex() As Integer
         ' The index reported for this tab is its order, which may come from the counter.
         Return Me.Order

@@ -106,10 +106,10 @@ Namespace ViewModel
             ''' selection. With no selection, the visible bounds are used as they are.
             ''' </summary>
             Public Overrides Sub Visible(ByVal lowestDate As Date, ByVal highestDate As Date)
-                If (Selections.Ranges.Count = 0) OrElse lowestDate < Selections.FirstRange.StartDate Then
+                If (Selections.Ranges.Count = 0) OrElse lowestDate < Selections.FirstRange.BeginDate Then
                     _Source.MinDate = lowestDate
                 Else
-                    _Source.MinDate = Selections.FirstRange.StartDate
+                    _Source.MinDate = Selections.FirstRange.BeginDate
                 End If
 
                 If (Selections.Ranges.Count = 0) OrElse highestDate > Selections.LastRange.EndDate Then

@@ -104,8 +104,8 @@ Public Class ViewDevAuthorization
         If _Hash <> _DEVHASH Then
             Feedback = "Das Passwort ist falsch"
         Else
-            Using auth = New Authy(Nothing)
-                Dim Response = Await auth.AuthenticateAsync(New Authy.Info With {.UserID = "<AUTHY_USER_ID>", .Token = AuthToken})
+            Using auth = New Common.Authentication.Authy(Nothing)
+                Dim Response = Await auth.AuthenticateAsync(New Common.Authentication.Authy.Info With {.UserID = "<AUTHY_USER_ID>", .Token = AuthToken})
                 If Not Response.IsAuthenticated Then
                     Feedback = "Das Auth-Token wurde nicht akzeptiert"
                 Else

@@ -198,7 +198,7 @@ Namespace ViewModel
         Public ReadOnly Property Attachments As ViewDocumentAttachments
             Get
                 If _Attachments Is Nothing Then
-                    _Attachments = New ViewDocumentAttachments(Target.ObjectID, TodoServiceLocator.ServiceDB, WPFServiceLocator.InternalObjectAttachments)
+                    _Attachments = New ViewDocumentAttachments(Target.ObjectID, TodoServiceLocator.ServiceDB, WPFServiceLocator.InternalObjectAttachments, Nothing)
                 End If
 
                 Return _Attachments
@@ -321,7 +321,7 @@ Namespace ViewModel
         Private Async Sub ExecuteViewCommand2(edit As Boolean)
             Dim newView As ViewModelBase = Await TodoServiceLocator.ViewModelFactory.CreateNewAsync(Target)
             ' Edit mode is set before the view is handed to CallIntoView.
-            If edit Then newView.DisplayMode = Enumerations.DisplayModes.Edit
+            If edit Then newView.DisplayMode = Common.Enumerations.DisplayModes.Edit
             WPFServiceLocator.CallIntoView(newView)
 
         End Sub

@@ -70,9 +70,9 @@ Public Class ViewServiceObject
 
         Protected Overrides Function _GetSource() As Object
             If _SourceProvider.Definition.ObjectFlags.HasFlag(ObjectFlags.NoAttachments) Then
-                Return _SourceProvider.Children.Concat(Of ViewModelBase)(_SourceProvider.AdditionalCards)
+                Return _SourceProvider.Children.Concat(_SourceProvider.AdditionalCards)
             Else
-                Return _SourceProvider.Children.Concat(Of ViewModelBase)(_SourceProvider.AdditionalCards).Append(Of ViewModelBase)(_SourceProvider.Attachments)
+                Return _SourceProvider.Children.Concat(_SourceProvider.AdditionalCards).Append(_SourceProvider.Attachments)
             End If
         End Function
 
@@ -799,6 +799,11 @@ Public Class ViewServiceObject
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The model edited as JSON (SaveJson), which SaveDirectlyFromJSONExecute saves.
+    ''' </summary>
+    Private _EditedModel As TodoObjectModel
+
     Private Async Sub SaveDirectlyFromJSONExecute()
 
         If _EditedModel IsNot Nothing Then
@@ -937,6 +942,7 @@ Public Class ViewServiceObject
     Public Function SaveJson(newJSON As String) As Boolean Implements IJsonEditable.SaveJson
         Try
             _ModelJson = newJSON
+            _EditedModel = New TodoObjectModel(newJSON)
             SaveDirectlyFromJSONExecute()
         Catch ex As Exception
 

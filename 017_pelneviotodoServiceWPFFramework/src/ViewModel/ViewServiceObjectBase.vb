@@ -122,7 +122,7 @@ Namespace ViewModel
         Private ReadOnly _Variables As New Dictionary(Of String, Object)
 
         ''' <summary>
-        ''' A template's name resolves to the record's overrides, then the options' variables, then a
+        ''' A template's name resolves to the options' variables and the record's overrides, then a
         ''' value set by the template, then the field of that ID.
         ''' </summary>
         Public Function TryGetValue(context As TemplateContext, span As SourceSpan, member As String, ByRef value As Object) As Boolean Implements IScriptObject.TryGetValue
@@ -137,8 +137,9 @@ Namespace ViewModel
                 value = prop.ServiceValue.Value
                 Return True
             End If
+            ' Only a value the record holds: other names stay free for Scriban's own functions.
             Try
-                If Model IsNot Nothing Then
+                If Model IsNot Nothing AndAlso Not Model.IsNull(member) Then
                     value = Model(member)
                     Return True
                 End If
@@ -182,7 +183,7 @@ Namespace ViewModel
         Public Sub SetReadOnly(member As String, [readOnly] As Boolean) Implements IScriptObject.SetReadOnly
         End Sub
 
-        Public Function Clone(deep As Boolean) As IScriptObject Implements IScriptObject.Clone
+        Private Function CloneScriptObject(deep As Boolean) As IScriptObject Implements IScriptObject.Clone
             Return Me
         End Function
 #End Region

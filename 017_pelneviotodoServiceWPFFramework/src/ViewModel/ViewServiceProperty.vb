@@ -186,7 +186,7 @@ Namespace ViewModel
             ' With no change script, every change is accepted.
             If Definition.OnChangedScript = "" Then Return True
             ' This blocks the calling thread until the script finishes.
-            Return GetOnChangedAsnyc(newValue).GetResult()
+            Return GetOnChangedAsnyc(newValue).GetAwaiter().GetResult()
 
         End Function
 
@@ -260,7 +260,7 @@ Namespace ViewModel
         Inherits ViewServiceObjectBase
         Implements ICopySource
 
-        Private _Index As Integer
+        Friend _Index As Integer
         Private _IsNew As Boolean
 
         Protected Overrides Function _GetIndex() As Integer

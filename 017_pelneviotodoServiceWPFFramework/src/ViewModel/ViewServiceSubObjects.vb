@@ -28,7 +28,7 @@ Public Class ViewServiceSubObjects
             Else
                 ' Names are split on commas and trimmed. Each one is looked up only when the
                 ' sequence is enumerated.
-                Return Me.Definition.ExportResourceNames.SplitAndTrim(",", False).Select(Function(ResourceName) BehaviorBase.Dictionaries.GetItem(Of pelnevio.todoService.ExportDefinition)(ResourceName))
+                Return Me.Definition.ExportResourceNames.SplitAndTrim(",", False).Select(Function(ResourceName) Behaviors.BehaviorBase.Dictionaries.GetItem(Of pelnevio.todoService.ExportDefinition)(ResourceName))
             End If
         End Get
     End Property
@@ -42,7 +42,7 @@ Public Class ViewServiceSubObjects
 
     Private Sub ExportFromResource(obj As String)
         Dim d As pelnevio.todoService.ExportDefinition
-        d = BehaviorBase.Dictionaries.GetItem(Of pelnevio.todoService.ExportDefinition)(obj)
+        d = Behaviors.BehaviorBase.Dictionaries.GetItem(Of pelnevio.todoService.ExportDefinition)(obj)
         Me.Export(d)
     End Sub
 
@@ -115,7 +115,7 @@ Public Class ViewServiceSubObjects
     ''' </summary>
     Public Sub Export(description As pelnevio.todoService.ExportDefinition)
         Dim fileName = Me.RootObject.RenderTextScript(description.FileName, Nothing)
-        Dim exportFile = Common.Utilities.FileEncryption.ChooseFileToSave("Excel Arbeitsmappe|*.xlsx", "Datei zum Export wählen", fileName)
+        Dim exportFile = FileEncryption.ChooseFileToSave("Excel Arbeitsmappe|*.xlsx", "Datei zum Export wählen", fileName)
         If exportFile <> "" Then
             Using workBook As New ClosedXML.Excel.XLWorkbook
                 Dim sheet = workBook.Worksheets.Add(description.SheetName)
@@ -123,16 +123,16 @@ Public Class ViewServiceSubObjects
                 ' write, so it starts at 0.
                 Dim colNumber, rowNumber As Integer : colNumber = 0 : rowNumber = 1
                 'write the Headline
-                For Each item In description.Items
+                For Each entry In description.Items
                     colNumber += 1
-                    sheet.Cell(1, colNumber).Value = item.Label
+                    sheet.Cell(1, colNumber).Value = entry.Label
                 Next
                 For Each child As ViewServiceSubObject In Children
                     colNumber = 0
                     rowNumber += 1
-                    For Each item In description.Items
+                    For Each entry In description.Items
                         colNumber += 1
-                        sheet.Cell(rowNumber, colNumber).Value = child.PropertyValue(item.Path).Value
+                        sheet.Cell(rowNumber, colNumber).Value = child.PropertyValue(entry.Path).Value
                     Next
                 Next
                 workBook.SaveAs(exportFile)
@@ -205,8 +205,8 @@ Public Class ViewServiceSubObjects
             ' Indexes are renumbered after sorting, so they match the shown order. If sorting
             ' fails, the base order is kept without renumbering.
             Dim counter As New IntCounter(1, 1)
-            For Each item In l2
-                item._Index = counter.GetNext
+            For Each entry In l2
+                entry._Index = counter.GetNext
             Next
 
             Return l2

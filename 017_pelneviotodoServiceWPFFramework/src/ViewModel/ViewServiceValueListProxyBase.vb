@@ -154,7 +154,7 @@ Public MustInherit Class ViewServiceValueListProxyBase(Of TSingleModelType, TSin
                 Return Enumerable.Empty(Of XElement)()
             End If
             ' Each entry becomes a Selection element holding that item's elements.
-            Return From Entry In Value Select New XElement("Selection", GetXElementsFromSingleValue(Entry))
+            Return From Entry In GetValue() Select New XElement("Selection", GetXElementsFromSingleValue(Entry))
         Catch ex As Exception
             Return Enumerable.Empty(Of XElement)()
         End Try

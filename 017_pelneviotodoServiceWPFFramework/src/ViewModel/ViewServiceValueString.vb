@@ -22,7 +22,7 @@ Public Class ViewServiceValueString
         Get
             If Not _Tried Then
                 Try
-                    _IsAutoCollect = _SourceViewProperty.Definition.TextFlags.HasFlag(Enumerations.TextFieldFlags.AutoCollect)
+                    _IsAutoCollect = DirectCast(_SourceViewProperty.Definition, pelnevio.todoService.Definition.DefinitionText).TextFlags.HasFlag(Enumerations.TextFieldFlags.AutoCollect)
                 Catch ex As Exception
 
                 End Try

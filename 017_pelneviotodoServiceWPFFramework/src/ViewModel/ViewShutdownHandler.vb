@@ -25,7 +25,7 @@ Public Class ViewShutdownHandler
 
     Public Sub New(ByVal checklist As ChecklistItemCollection)
 
-        MyBase.New()
+        MyBase.New(Nothing)
 
         Me.FocusedContent = True
 

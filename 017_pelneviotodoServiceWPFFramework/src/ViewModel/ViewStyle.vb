@@ -31,7 +31,7 @@ Public Class ViewStyle
         Private _CurrentStyle As ViewStyle
 
         Public Sub New(modelObject As MDColor, viewStyle As ViewStyle)
-            MyBase.New(modelObject, viewStyle.WorkspaceContext)
+            MyBase.New(modelObject, viewStyle.WorkspaceContext, Nothing)
             _CurrentStyle = viewStyle
         End Sub
 

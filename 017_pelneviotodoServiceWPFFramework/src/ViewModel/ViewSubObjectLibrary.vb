@@ -83,7 +83,7 @@ Namespace ViewModel
 
 
                 If MyDescriptor IsNot Nothing AndAlso MyDescriptor.SubObjectPath <> "" Then
-                    Dim vSub = temp(MyDescriptor.SubObjectPath)
+                    Dim vSub = temp.SubObjects(MyDescriptor.SubObjectPath)
 
                     If vSub IsNot Nothing Then
                         For Each item In vSub.CurrentChildren()

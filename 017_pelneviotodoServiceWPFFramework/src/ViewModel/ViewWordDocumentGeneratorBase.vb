@@ -50,6 +50,7 @@ Namespace ViewModel
         End Property
 
 
+        Private _SelectedAttachment As ViewTemplate
         Public Property SelectedAttachment As ViewTemplate
             Get
                 Return _SelectedAttachment

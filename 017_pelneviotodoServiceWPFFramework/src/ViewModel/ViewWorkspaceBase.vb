@@ -27,8 +27,8 @@ Public MustInherit Class ViewWorkspaceBase
         If updatemessage.ChangeSource = ClientUpdateMessage.ChangeSources.Workspace Then
             ' Clears and refills the existing collection so that bindings keep the same instance.
             MainMenuCommands.Clear()
-            For Each command In _LoadCommands()
-                MainMenuCommands.Add(command)
+            For Each menuCommand In _LoadCommands()
+                MainMenuCommands.Add(menuCommand)
             Next
         End If
         ' Only Behavior and Script changes reload the dictionaries, and other sources are ignored.

@@ -39,8 +39,8 @@ Namespace ViewModel.AutoFilters
         ''' Keeps every entry and only resets its state, so the choice list survives clearing.
         ''' </summary>
         Protected Overrides Sub _Clear()
-            For Each match In MatchEntries
-                match.Selection = SelectionChoices.Ignore
+            For Each entry In MatchEntries
+                entry.Selection = SelectionChoices.Ignore
             Next
         End Sub
 
@@ -173,11 +173,11 @@ Namespace ViewModel.AutoFilters
         ''' With _AsString, a choice value Open becomes "Open" including the quotes. Otherwise the
         ''' value is inserted unchanged.
         ''' </summary>
-        Private Function GetValue(match As ChoiceSelection) As String
+        Private Function GetValue(entry As ChoiceSelection) As String
             If _AsString Then
-                Return String.Format("""{0}""", match.Choice.ChoiceValue)
+                Return String.Format("""{0}""", entry.Choice.ChoiceValue)
             Else
-                Return match.Choice.ChoiceValue
+                Return entry.Choice.ChoiceValue
             End If
 
         End Function
@@ -188,19 +188,19 @@ Namespace ViewModel.AutoFilters
         ''' </summary>
         Friend Overrides Sub SetExpression()
             Dim cList As New List(Of String)
-            For Each match In MatchEntries
-                If match.Selection = SelectionChoices.MustContain Then
+            For Each entry In MatchEntries
+                If entry.Selection = SelectionChoices.MustContain Then
                     If MultiSelection Then
-                        cList.Add(String.Format("Has({0})", GetValue(match)))
+                        cList.Add(String.Format("Has({0})", GetValue(entry)))
                     Else
-                        cList.Add(String.Format("(Is({0}))", GetValue(match)))
+                        cList.Add(String.Format("(Is({0}))", GetValue(entry)))
                     End If
 
-                ElseIf match.Selection = SelectionChoices.MustNotContain Then
+                ElseIf entry.Selection = SelectionChoices.MustNotContain Then
                     If MultiSelection Then
-                        cList.Add(String.Format("HasNot({0})", GetValue(match)))
+                        cList.Add(String.Format("HasNot({0})", GetValue(entry)))
                     Else
-                        cList.Add(String.Format("(IsNot({0}))", GetValue(match)))
+                        cList.Add(String.Format("(IsNot({0}))", GetValue(entry)))
                     End If
                 End If
             Next

@@ -24,5 +24,12 @@ Public Class IntegerFilterWrapper
     Public Function [IsNot](c As Long) As Boolean
         Return Value <> c
     End Function
+    ''' <summary>
+    ''' The text a user types into a number column (InputTextFilterBase writes IsLike): the number's
+    ''' digits matched as a Like pattern, so "42" keeps 42 and "4*" the numbers starting with 4.
+    ''' </summary>
+    Public Function IsLike(pattern As String) As Boolean
+        Return Value.ToString(Globalization.CultureInfo.InvariantCulture) Like pattern
+    End Function
 End Class
 End Namespace
