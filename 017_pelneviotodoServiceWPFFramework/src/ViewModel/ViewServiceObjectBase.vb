@@ -80,11 +80,14 @@ Namespace ViewModel
             Dim at = query.LastIndexOf("@"c)
             Dim path = If(at < 0, query, query.Substring(0, at))
             Dim definition = If(at < 0, "", query.Substring(at + 1))
-            ' Literals are written as JSON strings, which is how Cosmos DB SQL reads them.
-            Dim idLiteral = JsonConvert.ToString(ID)
-            Dim field = "c._DAT" & String.Concat(path.Split("."c).Where(Function(p) p <> "").Select(Function(p) "[" & JsonConvert.ToString(p) & "]")) & "._v"
-            Dim where = $"c._INF.DefinitionID = {JsonConvert.ToString(definition)} AND ({field} = {idLiteral} OR ARRAY_CONTAINS({field}, {idLiteral}))"
-            Dim docs = Await TodoServiceLocator.CustomerDB.LoadAllWhereAsync(where)
+            ' The reference field holds this ID, alone or in a list; the store's expression formatter writes the query.
+            Dim refersHere As New Syrenia.Expressions.Disjunction()
+            refersHere.Items.Add(New Syrenia.Expressions.MatchFull() With {.Path = path, .TextValue = ID})
+            refersHere.Items.Add(New Syrenia.Expressions.Contains() With {.Path = path, .TextValue = ID})
+            Dim where As New Syrenia.Expressions.Conjunction()
+            where.Items.Add(New Syrenia.Expressions.MatchDefinition() With {.TextValue = definition})
+            where.Items.Add(refersHere)
+            Dim docs = Await TodoServiceLocator.CustomerDB.LoadAllWhereAsync(where.ToString())
             Dim views = docs.Select(Function(d)
                                         Dim so = New ServiceModel.ServiceObject(DirectCast(TodoServiceLocator.ModelProvider.Definition, DefinitionWithItems).GetDefinitionByID(d.CurrentID.DefinitionID), TodoServiceLocator.ModelProvider)
                                         so.SetDoc(d)
