@@ -13,7 +13,6 @@ Imports pelnevio.todoService.DBAccess
 Public Class TodoServiceLocator
 
     Private Shared ReadOnly _SessionContext As New SessionContext
-    Private Shared _ModelProvider As DataModelProvider
     Private Shared _ApplicationAssembly As Assembly
     Private Shared _SerializationAssemblies As IEnumerable(Of Assembly)
 
@@ -159,17 +158,10 @@ Public Class TodoServiceLocator
         End Get
     End Property
 
-    ''' <summary>
-    ''' The registered DataModelProvider unless one has been set.
-    ''' </summary>
-    Public Shared Property ModelProvider As DataModelProvider
+    Public Shared ReadOnly Property ModelProvider As DataModelProvider
         Get
-            If _ModelProvider IsNot Nothing Then Return _ModelProvider
             Return GetService(Of DataModelProvider)()
         End Get
-        Set(value As DataModelProvider)
-            _ModelProvider = value
-        End Set
     End Property
 
     Public Shared ReadOnly Property ViewModelFactory As ViewModelFactory

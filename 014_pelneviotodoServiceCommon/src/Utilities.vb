@@ -2,8 +2,8 @@ Imports pelnevio.Common.Logging
 
 Public Module Utilities
     ' The release feed (Squirrel) as a format with {0} for the branch folder: the appSetting
-    ' ReleaseFeedUrl, else this machine's feed on 127.0.0.1.
-    Private Const DEFAULT_SOURCE_URL As String = "http://127.0.0.1:8000/win/{0}"
+    ' ReleaseFeedUrl (the program's App.config points it at this machine's feed), else the given one.
+    Private Const DEFAULT_SOURCE_URL As String = "https://download.example/win/{0}"
     Private ReadOnly Property SOURCE_URL As String
         Get
             Dim configured As String = System.Configuration.ConfigurationManager.AppSettings("ReleaseFeedUrl")

@@ -101,11 +101,9 @@ Public Class ItemCacheTests
         ' A record saved later is taken in when the store reports its identity.
         Dim laterID = Guid.NewGuid().ToString()
         Dim later = Record(laterID, definition, "third")
-        Await cache.Save(later)
-        Dim found = Await db.LoadIdsWhereAsync($"c._INF.DocumentID = '{laterID}'")
-        Dim identity = found.Single()
-        identity.DefinitionID = definition
-        identity.DocumentStatus = DocumentStati.Current
+        Dim laterDatabaseID = Await cache.Save(later)
+        Dim identity As New DatabaseObjectIdentity With {.DatabaseID = laterDatabaseID, .DocumentID = laterID,
+                                                         .DefinitionID = definition, .DocumentStatus = DocumentStati.Current}
         messenger.Send(identity)
         Assert.True(Await WaitUntil(Function() collection.Objects.Count = 3))
         Assert.Equal("third", collection.Objects.Single(Function(v) v.ID = laterID).Record.Value(Of String)("title"))

@@ -23,10 +23,8 @@ Namespace Extensions
         ''' </summary>
         Public Sub New(sender As Object, e As DragEventArgs, format As String)
             VisualTarget = TryCast(sender, UIElement)
-            Me.Format = format
             Effects = DragDropEffects.None
             If e IsNot Nothing Then
-                DropPosition = e.GetPosition(VisualTarget)
                 If e.Data IsNot Nothing AndAlso format IsNot Nothing AndAlso e.Data.GetDataPresent(format) Then
                     Data = e.Data.GetData(format)
                 End If
@@ -34,11 +32,9 @@ Namespace Extensions
         End Sub
 
         Public Property Data As Object
-        Public Property Format As String
         Public Property DragInfo As DragInfo
         Public Property VisualTarget As UIElement
         Public Property Target As Object
-        Public Property DropPosition As Point
         Public Property Effects As DragDropEffects
         Public Property IndicatorIcon As String
     End Class
