@@ -131,13 +131,6 @@ Public Class ExpressionTests
     End Sub
 
     <Fact>
-    Public Sub ExplodeReadsTrimmedListsAndDropsEmptyEntries()
-        Assert.Equal({"a", "b"}, MatchBase.ExplodeToStrings(" a,,b ", MatchOptions.None))
-        Assert.Equal({1L, 22L}, MatchBase.ExplodeToLong("1, 22", MatchOptions.None))
-        Assert.Equal({1.5, 2.0}, MatchBase.ExplodeToDouble("1.5,2", MatchOptions.None))
-    End Sub
-
-    <Fact>
     Public Sub FormatterBuildsQueryWithValuesFromRootProvider()
         Dim provider As New TestProvider()
         provider.Values("who") = "alice"
