@@ -60,15 +60,11 @@ Public Class FrameworkConfig
     End Property
 
     ''' <summary>
-    ''' The master key of the account: appSetting CosmosDBKey, environment COSMOSDB_KEY. A non-empty
-    ''' account name reads the settings CosmosDBKey.&lt;account&gt; / COSMOSDB_KEY_&lt;ACCOUNT&gt;
-    ''' instead, with no default.
+    ''' The master key of the account: appSetting CosmosDBKey, environment COSMOSDB_KEY (callers
+    ''' name no account).
     ''' </summary>
     Public Shared Function GetMasterKey(Optional account As String = "") As String
-        If String.IsNullOrEmpty(account) Then
-            Return Setting("CosmosDBKey", "COSMOSDB_KEY", StandInKey)
-        End If
-        Return Setting("CosmosDBKey." & account, "COSMOSDB_KEY_" & account.ToUpperInvariant(), "")
+        Return Setting("CosmosDBKey", "COSMOSDB_KEY", StandInKey)
     End Function
 
 End Class

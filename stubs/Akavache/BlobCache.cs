@@ -18,7 +18,6 @@ namespace Akavache
         IObservable<Unit> Insert(string key, byte[] data, DateTimeOffset? absoluteExpiration = null);
         /// <summary>Throws KeyNotFoundException (through the observable) when the key is missing or expired.</summary>
         IObservable<byte[]> Get(string key);
-        IObservable<Unit> Invalidate(string key);
         IObservable<Unit> InvalidateAll();
         IObservable<Unit> Flush();
         IObservable<Unit> Vacuum();
@@ -94,16 +93,6 @@ namespace Akavache
                 }
             }
             return Observable.Throw<byte[]>(new KeyNotFoundException($"The given key '{key}' was not present in the cache."));
-        }
-
-        public IObservable<Unit> Invalidate(string key)
-        {
-            CheckNotDisposed();
-            lock (Gate)
-            {
-                if (Entries.Remove(key)) OnChanged();
-            }
-            return Done;
         }
 
         public IObservable<Unit> InvalidateAll()

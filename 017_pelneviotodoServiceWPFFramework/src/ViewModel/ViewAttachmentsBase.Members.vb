@@ -1,4 +1,3 @@
-Imports System.Collections.ObjectModel
 Imports pelnevio.todoService.ServiceAttachments
 Imports pelnevio.Common.Utilities
 
