@@ -2,8 +2,8 @@ Imports System.Globalization
 Imports Newtonsoft.Json
 
 ''' <summary>
-''' A point on the earth in degrees, the value of a coordinate field. Written from its callers
-''' (DefinitionCoordinate): ToString gives "latitude, longitude" in invariant culture, and Parse
+''' A point on the earth in degrees, the value of a coordinate field (DefinitionCoordinate):
+''' ToString gives "latitude, longitude" in invariant culture, and Parse
 ''' reads that text back. In JSON (the record model) it is stored as that same text, which is
 ''' the form the field reads back.
 ''' </summary>

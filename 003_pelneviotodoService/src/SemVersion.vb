@@ -5,9 +5,8 @@ Imports Newtonsoft.Json
 Namespace Global.SemanticVersioning
 
     ''' <summary>
-    ''' Semantic version "major.minor.patch[-prerelease][+build]", written from its callers (project
-    ''' header and resource package versions, the check-in dialog); no served package has this type
-    ''' with these constructors. Stored in JSON as its text.
+    ''' Semantic version "major.minor.patch[-prerelease][+build]" of project headers and resource
+    ''' packages (the check-in dialog). Stored in JSON as its text.
     ''' </summary>
     <JsonConverter(GetType(SemVersion.TextConverter))>
     Public NotInheritable Class SemVersion

@@ -66,4 +66,41 @@ Public Class PictureButton
         Vertical = 0
         Square = 1
     End Enum
+
+    Public Shared ReadOnly IconNameProperty As DependencyProperty = ButtonWithIcon.IconNameProperty.AddOwner(GetType(PictureButton))
+    Public Property IconName As String
+        Get
+            Return CStr(GetValue(IconNameProperty))
+        End Get
+        Set(value As String)
+            SetValue(IconNameProperty, value)
+        End Set
+    End Property
+
+    Public Shared ReadOnly IconVisibilityProperty As DependencyProperty = ButtonWithIcon.IconVisibilityProperty.AddOwner(GetType(PictureButton))
+    Public Property IconVisibility As Visibility
+        Get
+            Return CType(GetValue(IconVisibilityProperty), Visibility)
+        End Get
+        Set(value As Visibility)
+            SetValue(IconVisibilityProperty, value)
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Width of the button in a button group (DynamicSize).
+    ''' </summary>
+    Public Shared ReadOnly ButtonGroupItemWidthProperty As DependencyProperty = ButtonWithIcon.ButtonGroupItemWidthProperty.AddOwner(GetType(PictureButton), New PropertyMetadata(Double.NaN, AddressOf OnButtonGroupItemWidthChanged))
+    Public Property ButtonGroupItemWidth As Double
+        Get
+            Return CDbl(GetValue(ButtonGroupItemWidthProperty))
+        End Get
+        Set(value As Double)
+            SetValue(ButtonGroupItemWidthProperty, value)
+        End Set
+    End Property
+
+    Private Shared Sub OnButtonGroupItemWidthChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
+        DirectCast(d, PictureButton).Width = CDbl(e.NewValue)
+    End Sub
 End Class

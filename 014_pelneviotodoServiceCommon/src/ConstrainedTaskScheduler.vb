@@ -3,8 +3,7 @@ Namespace Global.System.Threading.Tasks
     ''' <summary>
     ''' A task scheduler that runs at most MaximumTaskCount of its tasks at a time on the thread pool,
     ''' in the order they were queued. SharepointProvider sets it to 1 so that its queries on the one
-    ''' shared client context run one after another. Written from its callers: no part of the tree and
-    ''' no served package has it.
+    ''' shared client context run one after another.
     ''' </summary>
     Public Class ConstrainedTaskScheduler
         Inherits TaskScheduler

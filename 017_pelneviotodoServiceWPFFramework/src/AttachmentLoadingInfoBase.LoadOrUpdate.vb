@@ -1,8 +1,8 @@
 Imports pelnevio.Common.Utilities
 
 ''' <summary>
-''' LoadOrUpdate, which the first commit's AttachmentLoadingInfoBase.vb (Partial) calls after
-''' construction, upload and deletion but does not hold.
+''' LoadOrUpdate, which AttachmentLoadingInfoBase.vb calls after construction, upload and
+''' deletion.
 ''' </summary>
 Partial Public MustInherit Class AttachmentLoadingInfoBase
 

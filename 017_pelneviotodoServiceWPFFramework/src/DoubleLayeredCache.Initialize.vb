@@ -1,7 +1,7 @@
 Imports pelnevio.Common.Utilities
 
 ''' <summary>
-''' IOfflineCache.InitializeAsync, which the first commit's DoubleLayeredCache.vb (Partial) lacks.
+''' IOfflineCache.InitializeAsync of DoubleLayeredCache.
 ''' </summary>
 Partial Public Class DoubleLayeredCache
 

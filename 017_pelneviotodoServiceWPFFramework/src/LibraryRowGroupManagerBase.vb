@@ -1,6 +1,6 @@
 ''' <summary>
-''' The constructor of LibraryRowGroupManagerBase, whose only part in the first commit
-''' (DynamicGroupValueManagerBase.vb, Partial) calls it with a group description's Reduce.
+''' The constructor of LibraryRowGroupManagerBase, which DynamicGroupValueManagerBase.vb calls
+''' with a group description's Reduce.
 ''' </summary>
 Partial Public Class LibraryRowGroupManagerBase(Of TGroupData)
 

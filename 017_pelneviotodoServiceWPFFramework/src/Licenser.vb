@@ -15,7 +15,7 @@ Public NotInheritable Class Licenser
     ''' <summary>
     ''' appSetting holding the key → the component's licenser type (assembly-qualified).
     ''' </summary>
-    Public Shared ReadOnly Components As IReadOnlyDictionary(Of String, String) = New Dictionary(Of String, String) From {
+    Private Shared ReadOnly Components As IReadOnlyDictionary(Of String, String) = New Dictionary(Of String, String) From {
         {"XceedToolkitLicenseKey", "Xceed.Wpf.Toolkit.Licenser, Xceed.Wpf.Toolkit"},
         {"XceedDataGridLicenseKey", "Xceed.Wpf.DataGrid.Licenser, Xceed.Wpf.DataGrid"}
     }

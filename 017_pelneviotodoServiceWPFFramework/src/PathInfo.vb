@@ -2,8 +2,7 @@ Imports pelnevio.todoService.FieldDefinitions
 
 Namespace Global.pelnevio.todoService.Common
     ''' <summary>
-    ''' Written for this build from its callers (the first commit has no declaration): what a path
-    ''' of a library row or grid column names, and how the row reads it (PropertyBagWrapperBase.GetValue)
+    ''' What a path of a library row or grid column names, and how the row reads it (PropertyBagWrapperBase.GetValue)
     ''' and the grid builds its column (TodoDataGridItemProperty.FromPathInfo). Paths are written as
     ''' a field ID ("Name", a field of the record), "-Name" (a field of the row's sub-entry),
     ''' "path@Definition" (a back reference), or as a property path of the row

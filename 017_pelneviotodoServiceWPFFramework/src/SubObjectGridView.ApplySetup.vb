@@ -1,8 +1,7 @@
 Imports pelnevio.todoService.Behaviors
 
 ''' <summary>
-''' ILibrarySetupHandler.ApplySetup, which the first commit's SubObjectGridView.vb (Partial)
-''' calls but does not hold.
+''' ILibrarySetupHandler.ApplySetup of SubObjectGridView.
 ''' </summary>
 Partial Public Class SubObjectGridView
 

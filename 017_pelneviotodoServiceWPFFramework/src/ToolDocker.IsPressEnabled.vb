@@ -1,6 +1,5 @@
 ''' <summary>
-''' IsPressEnabled, which ToolDocker.xaml binds but the first commit's ToolDocker.xaml.vb
-''' (Partial) does not declare.
+''' IsPressEnabled, which ToolDocker.xaml binds.
 ''' </summary>
 Partial Public Class ToolDocker
 

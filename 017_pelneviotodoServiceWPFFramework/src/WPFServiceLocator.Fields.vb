@@ -1,8 +1,7 @@
 Imports pelnevio.todoService.WPFFramework.ViewModel
 
 ''' <summary>
-''' Members that the first commit's WPFServiceLocator.vb (Partial) uses but does not declare: the
-''' backing fields of its attachment views and the storage account of the attachments. _Branch is
+''' Members that WPFServiceLocator.vb uses: the backing fields of its attachment views and the storage account of the attachments. _Branch is
 ''' TodoServiceLocator's.
 ''' </summary>
 Partial Public Class WPFServiceLocator

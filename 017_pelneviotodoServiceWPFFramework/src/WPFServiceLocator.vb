@@ -435,29 +435,6 @@ Partial Public Class WPFServiceLocator
         End Get
     End Property
 
-    Private Shared _DataConnector As CosmosDBClient
-    Private Shared _ServiceConnector As CosmosDBClient
-
-    ''' <summary>
-    ''' After a user's login (MainViewModelBase.HandleLogin): the customer data and the service
-    ''' database are reached with the resource tokens the web service hands out, which the token
-    ''' renewer renews, instead of the master key. Each connector carries the proxy handler as
-    ''' MasterConnector does.
-    ''' </summary>
-    Friend Shared Sub UseResourceTokens(renewer As WebClient.TokenRenewer)
-        _DataConnector = NewTokenConnector(AddressOf renewer.RenewDataToken)
-        _ServiceConnector = NewTokenConnector(AddressOf renewer.RenewServiceToken)
-    End Sub
-
-    Private Shared Function NewTokenConnector(reissueToken As CosmosDBClient.ReIssueTokenDelegate) As CosmosDBClient
-        CosmosDBFactoryBase.ConnectionSetting = ClientConnectionSetting.DatabaseConnection
-        Dim connector = New CosmosDBClient(FrameworkConfig.ServiceEndpointURI, reissueToken)
-        If ClientConnectionSetting.Proxy.UseProxyFor <> ProxySettings.ProxyUses.None Then
-            connector.HttpHandler = ClientConnectionSetting.Proxy.GetHandler(ProxySettings.ProxyUses.Connector)
-        End If
-        Return connector
-    End Function
-
     Public Shared ReadOnly Property LocalCache As IOfflineCache(Of String)
         Get
             Try
@@ -757,21 +734,18 @@ Partial Public Class WPFServiceLocator
         Public Sub New()
             MyBase.New()
             FallbackViewModelType = GetType(ViewFallback)
-            ' Custom: the view models stay cached until ViewModelFactory's dispose action removes
-            ' them (the policies once named here, LastUse, ReleasedDisposed and InvokedDeactivate,
-            ' have no members of their own in PurgePolicies).
-            Register(Of ProjectHeader)(GetType(ViewInternalProjectDefinition), FactoryCacheBase.PurgePolicies.Custom, Function(p) p.ObjectID)
-            Register(Of CustomSettings)(GetType(ViewUserSettings), FactoryCacheBase.PurgePolicies.Custom, Function(p) p.ObjectID)
-            Register(Of ProjectDefinition)(GetType(ViewDefinitionElement), FactoryCacheBase.PurgePolicies.Custom, Function(p) p.ObjectID)
-            Register(Of FrameworkUser)(GetType(ViewFrameworkUser), FactoryCacheBase.PurgePolicies.Custom, Function(p) p.ObjectID)
-            Register(Of ProjectAccessPoint)(GetType(ViewAccessPoint), FactoryCacheBase.PurgePolicies.Custom, Function(p) p.ObjectID)
-            Register(Of ProjectResources)(GetType(ViewResourcePackage), FactoryCacheBase.PurgePolicies.Custom, Function(p) p.ObjectID)
+            Register(Of ProjectHeader)(GetType(ViewInternalProjectDefinition), FactoryCacheBase.PurgePolicies.LastUse Or FactoryCacheBase.PurgePolicies.ReleasedDisposed, Function(p) p.ObjectID)
+            Register(Of CustomSettings)(GetType(ViewUserSettings), FactoryCacheBase.PurgePolicies.LastUse Or FactoryCacheBase.PurgePolicies.ReleasedDisposed, Function(p) p.ObjectID)
+            Register(Of ProjectDefinition)(GetType(ViewDefinitionElement), FactoryCacheBase.PurgePolicies.ReleasedDisposed Or FactoryCacheBase.PurgePolicies.InvokedDeactivate, Function(p) p.ObjectID)
+            Register(Of FrameworkUser)(GetType(ViewFrameworkUser), FactoryCacheBase.PurgePolicies.ReleasedDisposed Or FactoryCacheBase.PurgePolicies.InvokedDeactivate, Function(p) p.ObjectID)
+            Register(Of ProjectAccessPoint)(GetType(ViewAccessPoint), FactoryCacheBase.PurgePolicies.ReleasedDisposed Or FactoryCacheBase.PurgePolicies.InvokedDeactivate, Function(p) p.ObjectID)
+            Register(Of ProjectResources)(GetType(ViewResourcePackage), FactoryCacheBase.PurgePolicies.ReleasedDisposed Or FactoryCacheBase.PurgePolicies.InvokedDeactivate, Function(p) p.ObjectID)
             ' The key function returns a constant, so all BackupInfoFile instances share one cache
             ' key.
-            Register(Of BackupInfoFile)(GetType(DatabaseBackupView), FactoryCacheBase.PurgePolicies.Custom, Function(p) "")
+            Register(Of BackupInfoFile)(GetType(DatabaseBackupView), FactoryCacheBase.PurgePolicies.LastUse Or FactoryCacheBase.PurgePolicies.ReleasedDisposed, Function(p) "")
             ' Service objects are cached by their current document ID, unlike the types above,
             ' which use ObjectID.
-            Register(Of ServiceModel.ServiceObject)(GetType(ViewServiceObject), FactoryCacheBase.PurgePolicies.Custom, Function(p) p.CurrentID.DocumentID)
+            Register(Of ServiceModel.ServiceObject)(GetType(ViewServiceObject), FactoryCacheBase.PurgePolicies.ReleasedDisposed Or FactoryCacheBase.PurgePolicies.InvokedDeactivate, Function(p) p.CurrentID.DocumentID)
         End Sub
 
     End Class
@@ -781,8 +755,7 @@ Partial Public Class WPFServiceLocator
 
         Public Sub New()
             LegacyMode = False
-            ' The resource-token connector once a user has logged in, else the master key.
-            Connector = If(CType(WPFServiceLocator._ServiceConnector, ICosmosDBConnector), WPFServiceLocator.MasterConnector)
+            Connector = WPFServiceLocator.MasterConnector
             DatabaseName = FrameworkConfig.ServiceDatabaseName
         End Sub
 
@@ -797,8 +770,7 @@ Partial Public Class WPFServiceLocator
         ''' </summary>
         Public Sub New()
             LegacyMode = False
-            ' The resource-token connector once a user has logged in, else the master key.
-            Connector = If(CType(WPFServiceLocator._DataConnector, ICosmosDBConnector), WPFServiceLocator.MasterConnector)
+            Connector = WPFServiceLocator.MasterConnector
             ModelProvider = TodoServiceLocator.ModelProvider
             DatabaseName = FrameworkConfig.ServiceDatabaseName
             Try

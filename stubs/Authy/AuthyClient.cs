@@ -51,7 +51,7 @@ namespace Authy.Net
         }
 
         /// <summary>The one-time password of the secret for a time step.</summary>
-        public static string Code(byte[] key, long step, int digits)
+        private static string Code(byte[] key, long step, int digits)
         {
             var counter = BitConverter.GetBytes(step);
             if (BitConverter.IsLittleEndian) Array.Reverse(counter);
@@ -62,7 +62,7 @@ namespace Authy.Net
             return (binary % (int)Math.Pow(10, digits)).ToString().PadLeft(digits, '0');
         }
 
-        public static byte[] Base32(string secret)
+        private static byte[] Base32(string secret)
         {
             const string alphabet = "ABCDEFGHIJKLMNOPQRSTUVWXYZ234567";
             var bytes = new List<byte>();

@@ -12,7 +12,7 @@ namespace LibreOfficeLibrary
 {
     public class DocumentConverter
     {
-        public static int TimeoutSeconds { get; set; } = 180;
+        private const int TimeoutSeconds = 180;
 
         public void ConvertToPdf(string sourcePath, string targetPath, string sofficePath = null)
         {

@@ -138,8 +138,6 @@ const routes = {
   },
   'login/authorize': authorize,
   'login/reauthorize': authorize,
-  'login/selectap': () => ({}),
-  'auth/dbtoken': () => ({}),
 };
 async function authorize(q) { // AuthorizationResults: UserNotFound 0, UserIsAuthorized 1, UserIsNotAuthorized 2
   const u = findUser(q.UserID);

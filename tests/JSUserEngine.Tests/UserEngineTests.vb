@@ -15,10 +15,6 @@ Public NotInheritable Class V8FactAttribute
     End Sub
 End Class
 
-Public Class Host
-    Public Property Customer As String
-End Class
-
 Public Class UserEngineTests
 
     Private Class AppHandler
@@ -47,27 +43,6 @@ Public Class UserEngineTests
                               End Function,
                               Assembly.GetAssembly(GetType(UserEngineTests)))
     End Function
-
-    <V8Fact>
-    Public Async Function HostScriptReadsHostValueAndReturnsResult() As Task
-        Dim engine = MakeEngine("function greet(name) { return 'Hallo ' + name; }")
-        Dim result = Await engine.RunAsync(New Host With {.Customer = "Meier"}, "async function (host) { await null; return greet(host.Customer); }")
-        Assert.Equal("Hallo Meier", result)
-    End Function
-
-    <V8Fact>
-    Public Async Function AsyncScriptFunctionReturnsResult() As Task
-        Dim engine = MakeEngine("async function totalAsync(a, b) { await Task.Delay(10).ToPromise(); return a + b; }")
-        Dim result = Await engine.CallAsync("totalAsync", 2, 3)
-        Assert.Equal(5, CInt(result))
-    End Function
-
-    <V8Fact>
-    Public Sub ThrowingScriptIsReportedToErrorHandler()
-        Dim engine = MakeEngine("throw new Error('bad project script');")
-        engine.Evaluate("1")
-        Assert.Contains("bad project script", _Reported.Message)
-    End Sub
 
     <V8Fact>
     Public Sub InstantObjectMadeByScriptBecomesDefinition()

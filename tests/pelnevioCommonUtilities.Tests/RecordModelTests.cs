@@ -5,32 +5,9 @@ using Xunit;
 
 namespace pelnevio.Common.Utilities.Tests
 {
-    /// <summary>
-    /// Dot-separated paths over 016's StringPathHelper, as the program's path service builds them.
-    /// </summary>
-    public class DotPathHelper : ServicePathHelperBase
-    {
-        public DotPathHelper() { _Separator = "."; }
-
-        protected override string Sanitize(string path) =>
-            string.IsNullOrEmpty(path) ? "" : path[0] == '.' ? path.Substring(1) : path;
-
-        public override HeadAndTail GetLastNode(string path)
-        {
-            var i = path.LastIndexOf('.');
-            return i < 0 ? new HeadAndTail { Head = "", Tail = path } : new HeadAndTail { Head = path.Substring(0, i), Tail = path.Substring(i + 1) };
-        }
-
-        public override HeadAndTail GetFirstNode(string path)
-        {
-            var i = path.IndexOf('.');
-            return i < 0 ? new HeadAndTail { Head = path, Tail = "" } : new HeadAndTail { Head = path.Substring(0, i), Tail = path.Substring(i + 1) };
-        }
-    }
-
     public class RecordModelTests
     {
-        public RecordModelTests() => ModelBase.PathHelper = new DotPathHelper();
+        public RecordModelTests() => ModelBase.PathHelper = pelnevio.todoService.Common.TodoServiceLocator.PathHelper;
 
         [Fact]
         public void ValuesAndSubObjectListsAreReadAndWrittenByPath()

@@ -1,56 +1,15 @@
-Imports System.Reflection
 Imports pelnevio.todoService.ServiceModel
 
 ''' <summary>
-''' What the program's start has to do before definitions and records are used (see the README):
-''' XMLHelper.Init, DefinitionBase.Init, ServiceModelBase.PathHelper and 016's DataModel.ModelBase.PathHelper,
-''' the last three with the program's dot-path service.
+''' What the program's start does before definitions and records are used: TodoServiceLocator's
+''' start runs XMLHelper.Init and hands its SyreniaPathService to DefinitionBase.Init,
+''' ServiceModelBase.PathHelper and 016's DataModel.ModelBase.PathHelper.
 ''' </summary>
 Public Module ProgramStart
-    Private ReadOnly Lock As New Object
-    Private _Done As Boolean
-
     Public Sub Ensure()
-        SyncLock Lock
-            If _Done Then Return
-            XMLHelper.Init(New Assembly() {GetType(DefinitionBase).Assembly})
-            Dim paths As New DotPathService()
-            DefinitionBase.Init(paths)
-            ServiceModelBase.PathHelper = paths
-            DataModel.ModelBase.PathHelper = paths
-            _Done = True
-        End SyncLock
+        Dim paths = pelnevio.todoService.Common.TodoServiceLocator.PathHelper
     End Sub
 End Module
-
-''' <summary>
-''' Dot-separated paths as the program's path service (014 SyreniaPathService) builds them: the
-''' leading dot is dropped, "a.b.c" splits into head and tail at the first or last dot.
-''' </summary>
-Public Class DotPathService
-    Inherits ServicePathHelperBase
-
-    Public Sub New()
-        _Separator = "."
-    End Sub
-
-    Protected Overrides Function Sanitize(path As String) As String
-        If String.IsNullOrEmpty(path) Then Return ""
-        Return If(path(0) = "."c, path.Substring(1), path)
-    End Function
-
-    Public Overrides Function GetLastNode(path As String) As HeadAndTail
-        Dim i = path.LastIndexOf("."c)
-        If i < 0 Then Return New HeadAndTail With {.Head = "", .Tail = path}
-        Return New HeadAndTail With {.Head = path.Substring(0, i), .Tail = path.Substring(i + 1)}
-    End Function
-
-    Public Overrides Function GetFirstNode(path As String) As HeadAndTail
-        Dim i = path.IndexOf("."c)
-        If i < 0 Then Return New HeadAndTail With {.Head = path, .Tail = ""}
-        Return New HeadAndTail With {.Head = path.Substring(0, i), .Tail = path.Substring(i + 1)}
-    End Function
-End Class
 
 ''' <summary>
 ''' Serves the project definition and, for "res://collection?key" sources, the entry of a resource

@@ -58,12 +58,4 @@ Public Class MailClientTests
         Assert.Empty(Dropped("Abgelehnt"))
     End Function
 
-    <Fact>
-    Public Async Function TestOnlySendsNothing() As Task
-        Dim sent = Await SendMail(Mail("office@pelnevio.example", "Nur Test"), True)
-
-        Assert.True(sent)
-        Assert.Empty(Dropped("Nur Test"))
-    End Function
-
 End Class

@@ -150,6 +150,7 @@ Public Enum SubObjectDisplayStyles
     Hidden
     SeparateRegister
     DataGridStyle
+    Embedded
 End Enum
 
 

@@ -113,6 +113,9 @@ Public MustInherit Class FactoryCacheBase
         OnDataChanges
         Custom
         DoNotCache
+        LastUse
+        ReleasedDisposed
+        InvokedDeactivate
     End Enum
 End Class
 End Namespace

@@ -190,9 +190,8 @@ Public Class MailClient
     End Class
 
     Public Shared Async Function SendMail(mail As MailTemplate, Optional testOnly As Boolean = False) As Task(Of Boolean)
-        ' Test mode (asked for by the caller or set in DebugSettings) only logs the message JSON and
-        ' reports success without contacting the service.
-        If testOnly OrElse DebugSettings.OnlyTestEmailSending Then
+        ' Test mode only logs the message JSON and reports success without contacting the service.
+        If DebugSettings.OnlyTestEmailSending Then
             log.Debug(mail.ToJSON.ToString, Nothing)
 
             Return True

@@ -669,11 +669,7 @@ Public MustInherit Class ViewModelBase
                 log.debug($"Disposing {DisplayName.Value}")
                 _Dispose()
                 For Each disposeAction In DisposeActions
-                    Try
-                        disposeAction.Invoke()
-                    Catch ex As Exception
-                        log.Warn(ex, "While running a dispose action")
-                    End Try
+                    disposeAction.Invoke()
                 Next
             End If
 

@@ -1,7 +1,7 @@
 namespace pelnevio.Common.Utilities.My.Resources
 {
     /// <summary>
-    /// Texts that the converted VB code read from its "My.Resources.Information" resource.
+    /// Texts of the "My.Resources.Information" resource.
     /// </summary>
     public static class Information
     {

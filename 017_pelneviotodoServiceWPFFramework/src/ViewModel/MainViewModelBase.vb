@@ -293,9 +293,7 @@ Namespace ViewModel
 				TodoServiceLocator.SetCurrentUser(payloadData)
 
 				'Start Token Renewer
-				Dim renewer = TodoServiceLocator.GetService(Of TokenRenewer)
-				renewer.Initialize(payloadData.ObjectID, authResult.KeyChain, loginToken, TodoServiceLocator.SessionContext.Project.DataCollectionName)
-				WPFServiceLocator.UseResourceTokens(renewer)
+				TodoServiceLocator.GetService(Of TokenRenewer).Initialize(payloadData.ObjectID, authResult.KeyChain, loginToken, TodoServiceLocator.SessionContext.Project.DataCollectionName)
 
 
 				log.Debug("Loading latest Resource Package", Nothing)

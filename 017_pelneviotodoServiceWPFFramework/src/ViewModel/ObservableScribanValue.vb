@@ -3,8 +3,7 @@ Imports pelnevio.todoService.Common
 
 Namespace ViewModel
     ''' <summary>
-    ''' Written for this build from its callers (PropertyBagWrapperBase.EvaluateScriban; the first
-    ''' commit has no declaration): the text of a Scriban expression rendered against a record,
+    ''' The text of a Scriban expression (PropertyBagWrapperBase.EvaluateScriban) rendered against a record,
     ''' turned into T by the converter. It loads asynchronously and renders again on RefreshAsync.
     ''' </summary>
     Public Class ObservableScribanValue(Of T)
@@ -38,8 +37,7 @@ Namespace ViewModel
     End Class
 
     ''' <summary>
-    ''' Written for this build from its caller (ViewScribanGeneratorBase.TryPrepareTemplate, which
-    ''' reports a failed template preparation as this exception).
+    ''' A failed template preparation (ViewScribanGeneratorBase.TryPrepareTemplate).
     ''' </summary>
     Public Class ScribanScriptingException
         Inherits Exception

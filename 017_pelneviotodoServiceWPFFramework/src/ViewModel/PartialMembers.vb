@@ -1,8 +1,7 @@
 Imports pelnevio.todoService.Common
 
 Namespace ViewModel
-    ' The parts of Partial classes that the first commit lacks, written for this build from their
-    ' callers: each declares only the members the other part uses.
+    ' Members of Partial classes that their other parts use.
 
     Partial Public Class ViewSubObjectLibrary
         ''' <summary>

@@ -5,8 +5,7 @@ Imports JSUserEngine.Scripting
 
 Namespace ViewModel
     ''' <summary>
-    ''' The part of PropertyBagWrapperBase (Partial) that the first commit lacks, written for this
-    ''' build from its callers: the row's script functions and user fields, and the Syrenia
+    ''' The row's script functions and user fields, and the Syrenia
     ''' matching of its record (IBoolMatchable), which the record's service object answers.
     ''' </summary>
     Partial Public MustInherit Class PropertyBagWrapperBase

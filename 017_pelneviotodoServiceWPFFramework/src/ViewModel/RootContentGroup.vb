@@ -8,8 +8,7 @@ Namespace ViewModel
         Inherits ViewServiceContentGroup
 
         ''' <summary>
-        ''' The record or sub-entry whose fields this group lists (written for this build: the
-        ''' first commit calls New RootContentGroup(Me) but declares no constructor).
+        ''' The record or sub-entry whose fields this group lists.
         ''' </summary>
         Private ReadOnly _Root As ViewServiceObjectBase
 

@@ -3,9 +3,7 @@ Imports pelnevio.Common.Utilities
 
 Namespace ViewModel
     ''' <summary>
-    ''' The part of ViewAttachmentsBase (Partial) that the first commit lacks, written for this build
-    ''' from its callers and the overrides in ViewDocumentAttachments: which attachment list it
-    ''' shows and how a subclass loads, adds, removes and opens attachments.
+    ''' Which attachment list ViewAttachmentsBase shows and how a subclass loads, adds, removes and opens attachments.
     ''' </summary>
     Partial Public MustInherit Class ViewAttachmentsBase
 

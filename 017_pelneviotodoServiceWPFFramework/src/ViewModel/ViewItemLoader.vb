@@ -18,8 +18,7 @@ Namespace ViewModel
         Inherits pelnevio.Common.WPFControls.ConfirmableViewModelBase
 
         ''' <summary>
-        ''' The database the documents are loaded from (CustomerDB is no IUniqueModel, so it is
-        ''' held here rather than as the base class's model).
+        ''' The database the documents are loaded from.
         ''' </summary>
         Public ReadOnly Property Target As CustomerDB
 

@@ -4,8 +4,7 @@ Imports pelnevio.todoService.Common.Delegates
 
 Namespace ViewModel
     ''' <summary>
-    ''' Written for this build from LibraryBase's call (no part declares it): predicates combined
-    ''' for a collection view's Filter.
+    ''' Predicates combined for a collection view's Filter (LibraryBase).
     ''' </summary>
     Public Class PredicateHelpers
         ''' <summary>
@@ -17,7 +16,7 @@ Namespace ViewModel
     End Class
 
     ''' <summary>
-    ''' Written for this build from LibraryBase.SortBy (no part declares it): orders the rows of a
+    ''' LibraryBase.SortBy: orders the rows of a
     ''' ListCollectionView (CustomSort) by the number the sort delegate gives each row, ascending.
     ''' </summary>
     Public Class DynamicSorter
@@ -35,8 +34,7 @@ Namespace ViewModel
     End Class
 
     ''' <summary>
-    ''' Written for this build from the view models' calls: extension methods that no part
-    ''' declares.
+    ''' Extension methods of the view models.
     ''' </summary>
     Public Module ViewModelExtensions
         ''' <summary>

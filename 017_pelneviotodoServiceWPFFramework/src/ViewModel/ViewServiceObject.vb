@@ -77,10 +77,11 @@ Public Class ViewServiceObject
         End Function
 
         ''' <summary>
-        ''' Hidden children are filtered out of this list (SubObjectDisplayStyles has no Embedded style).
+        ''' Hidden and Embedded children are filtered out of this list.
         ''' </summary>
         Protected Overrides Function _Match(objectToFilter As ViewServiceModelBase) As Task(Of Boolean)
-            Return Task.FromResult(objectToFilter.BaseDefinition.DefaultDisplayStyle <> SubObjectDisplayStyles.Hidden)
+            Return Task.FromResult(objectToFilter.BaseDefinition.DefaultDisplayStyle <> SubObjectDisplayStyles.Hidden AndAlso
+                                   Not objectToFilter.BaseDefinition.DefaultDisplayStyle = SubObjectDisplayStyles.Embedded)
         End Function
     End Class
 

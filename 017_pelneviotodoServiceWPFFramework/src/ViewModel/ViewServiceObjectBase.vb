@@ -12,8 +12,7 @@ Imports Scriban.Runtime
 
 Namespace ViewModel
     ''' <summary>
-    ''' Written for this build from its callers (the first commit has no declaration): the common
-    ''' base of a record (ViewServiceObject) and of one sub-entry (ViewServiceSubObject). It holds
+    ''' The common base of a record (ViewServiceObject) and of one sub-entry (ViewServiceSubObject). It holds
     ''' the record's data model, marks it dirty, renders Scriban text against the record's fields
     ''' (ITextScriptable) and answers back-reference queries.
     ''' </summary>

@@ -21,7 +21,7 @@ namespace Akavache.Sqlite3
             public string Data { get; set; }
         }
 
-        public string DatabaseFile { get; }
+        private readonly string DatabaseFile;
 
         public SQLitePersistentBlobCache(string databaseFile, IScheduler scheduler = null)
         {

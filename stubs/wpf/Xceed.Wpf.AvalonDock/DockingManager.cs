@@ -3,7 +3,6 @@
 // serializer writes and reads the manager's LayoutRoot as XML.
 using System;
 using System.Collections;
-using System.Collections.Generic;
 using System.IO;
 using System.Windows;
 using System.Windows.Controls;
@@ -45,18 +44,10 @@ namespace Xceed.Wpf.AvalonDock
 
 namespace Xceed.Wpf.AvalonDock.Layout
 {
-    /// <summary>The saved arrangement: which content (by id) sits where and whether it is shown.</summary>
+    /// <summary>The saved arrangement of the manager's content.</summary>
     [XmlRoot("LayoutRoot")]
     public class LayoutRoot
     {
-        public List<LayoutContentState> Contents { get; set; } = new List<LayoutContentState>();
-    }
-
-    public class LayoutContentState
-    {
-        [XmlAttribute] public string ContentId { get; set; }
-        [XmlAttribute] public string Pane { get; set; }
-        [XmlAttribute] public bool IsHidden { get; set; }
     }
 }
 

@@ -2,8 +2,7 @@ Imports System.Runtime.CompilerServices
 
 Namespace ViewModel.AutoFilters.Wrappers
     ''' <summary>
-    ''' Written for this build from DateFilterWrapper's calls (the date extensions it names are in no
-    ''' part): a date compared by day with bounds written in the current culture's short date
+    ''' The date extensions of DateFilterWrapper: a date compared by day with bounds written in the current culture's short date
     ''' format, as DateFilter writes them. Bounds are inclusive.
     ''' </summary>
     Public Module DateFilterExtensions

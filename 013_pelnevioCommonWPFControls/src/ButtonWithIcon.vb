@@ -1,11 +1,9 @@
-' Controls that this part's XAML took from an older control library (assembly
-' imCommonControlsWPF: pelnevio.CommonControlsWPF and pelnevio.Common.WPFControls) which no part
-' of the tree holds, and which galroZa (013) does not have under another name. Each has only the
-' properties that the XAML here sets; their looks are in Themes/Generic.xaml.
+' Controls of the views of todoService.WPFFramework: an icon button, button-group widths, a text box
+' placeholder, a caption, a busy indicator with a refresh button and a switchable read-only text box.
+' Their looks are in Themes/Generic.xaml.
 
 ''' <summary>
-''' A button with the layout properties of the old library's PictureButton / ButtonWithIcon: an
-''' optional icon (IconName from the Material Design icon font, or IconKey naming an image
+''' A button with an optional icon (IconName from the Material Design icon font, or IconKey naming an image
 ''' resource) beside its content, a corner radius and an accent. cmd is the same as Command.
 ''' </summary>
 Public Class ButtonWithIcon
@@ -212,8 +210,8 @@ Public NotInheritable Class ControlsHelper
     Private Shared Sub ShowPlaceholder(box As TextBox)
         Dim text = GetPlaceholder(box)
         If String.IsNullOrEmpty(box.Text) AndAlso Not String.IsNullOrEmpty(text) Then
-            box.Background = New VisualBrush(New TextBlock With {.Text = text, .Foreground = Brushes.Gray, .Margin = New Thickness(2, 0, 0, 0)}) With {
-                .Stretch = Stretch.None, .AlignmentX = AlignmentX.Left, .AlignmentY = AlignmentY.Center}
+            box.Background = New Media.VisualBrush(New TextBlock With {.Text = text, .Foreground = Media.Brushes.Gray, .Margin = New Thickness(2, 0, 0, 0)}) With {
+                .Stretch = Media.Stretch.None, .AlignmentX = Media.AlignmentX.Left, .AlignmentY = Media.AlignmentY.Center}
         Else
             box.ClearValue(Control.BackgroundProperty)
         End If
