@@ -114,7 +114,9 @@ Public Class ObservableScriptObject
             Return True
         End If
 
-        Return MyBase.TryGetDynamicMemberValue(member, value)
+        Dim found = MyBase.TryGetDynamicMemberValue(member, value)
+        value = templateOptions.Escape(value)
+        Return found
 
     End Function
 

@@ -26,6 +26,15 @@ Public Class ScriptOptions
     Public EscapeForXML As Boolean = False
 
     ''' <summary>
+    ''' A value as a template reads it: with EscapeForXML, a text has XML's special characters
+    ''' escaped ("A & B" becomes "A &amp; B"); other values come back unchanged.
+    ''' </summary>
+    Public Function Escape(value As Object) As Object
+        If EscapeForXML AndAlso TypeOf value Is String Then Return System.Security.SecurityElement.Escape(value)
+        Return value
+    End Function
+
+    ''' <summary>
     ''' Additional variables to attach to the context and make accessible to scribian
     ''' </summary>
     Public AdditionalVariables As Dictionary(Of String, Object)

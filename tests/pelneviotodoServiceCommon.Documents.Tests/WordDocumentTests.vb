@@ -74,6 +74,30 @@ Public Class WordDocumentTests
         Assert.Equal({"Brief", "Hallo Ben, du bist 9."}, Paragraphs(files(1)))
     End Sub
 
+    ''' <summary>A record's fields as the DynamicObject that ObservableScriptObject wraps.</summary>
+    Private Class Fields
+        Inherits System.Dynamic.DynamicObject
+        Public ReadOnly Values As New Dictionary(Of String, Object)
+        Public Overrides Function TryGetMember(binder As System.Dynamic.GetMemberBinder, ByRef result As Object) As Boolean
+            Return Values.TryGetValue(binder.Name, result)
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub ValuesWithXmlCharactersRenderWithTheGeneratorsOptions()
+        Dim template = WriteTemplate()
+        Dim outFile = Path.Combine(_Dir, "mueller.docx")
+        Dim record As New Fields
+        record.Values("name") = "Müller & Söhne <GmbH>"
+        record.Values("alter") = 3
+
+        Using scaffold = DocX.Load(template)
+            ScribanHelper.RenderSingleWordDocument(New ObservableScriptObject(record), ScribanHelper.WordHelpers.ExtractCleanMainPart(template), scaffold, New ScriptOptions With {.EscapeForXML = True}, outFile)
+        End Using
+
+        Assert.Equal({"Brief", "Hallo Müller & Söhne <GmbH>, du bist 3."}, Paragraphs(outFile))
+    End Sub
+
     <Fact>
     Public Sub MergedDocumentHoldsBothInOrderWithSectionBreaks()
         Dim files = RenderTwo()

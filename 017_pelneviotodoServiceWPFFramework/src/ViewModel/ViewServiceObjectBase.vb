@@ -129,7 +129,8 @@ Namespace ViewModel
         ''' value set by the template, then the field of that ID.
         ''' </summary>
         Public Function TryGetValue(context As TemplateContext, span As SourceSpan, member As String, ByRef value As Object) As Boolean Implements IScriptObject.TryGetValue
-            If ScriptOptions.FromTemplateContext(context)?.TryResolveMemberValue(member, value, Me) Then Return True
+            Dim options = ScriptOptions.FromTemplateContext(context)
+            If options?.TryResolveMemberValue(member, value, Me) Then Return True
             If AdditionalOverrides.ContainsKey(member) Then
                 value = AdditionalOverrides(member)
                 Return True
@@ -137,13 +138,13 @@ Namespace ViewModel
             If _Variables.TryGetValue(member, value) Then Return True
             Dim prop = GetChild(Of ViewServiceProperty)("." & member)
             If prop IsNot Nothing AndAlso prop.ServiceValue IsNot Nothing Then
-                value = prop.ServiceValue.Value
+                value = options.Escape(prop.ServiceValue.Value)
                 Return True
             End If
             ' Only a value the record holds: other names stay free for Scriban's own functions.
             Try
                 If Model IsNot Nothing AndAlso Not Model.IsNull(member) Then
-                    value = Model(member)
+                    value = options.Escape(Model(member))
                     Return True
                 End If
             Catch ex As Exception
