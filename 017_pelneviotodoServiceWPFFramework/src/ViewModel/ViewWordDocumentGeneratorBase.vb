@@ -511,6 +511,9 @@ Namespace ViewModel
 
                         OutputFilename = FileEncryption.ChooseFileToSave("docx Datei|*.docx", "als kombinierte Word-Datei erzeugen", SuggestedOutputFilename)
                         OutputDirectory = FileHelper.GetTempPath
+                    Else
+                        ' Files that are only attached are written to a working folder.
+                        OutputDirectory = FileHelper.GetTempPath
                     End If
 
                     ' An empty directory ends the run before anything is generated.
