@@ -68,7 +68,7 @@ Public Class CustomerViewModel
             ' The command parameter picks the target type that the importer works on.
             WPFServiceLocator.CallIntoView(New ObjectImporter(New ImportModel With
                                                           {.TargetType = arg},
-                                                          WorkspaceContext, Nothing))
+                                                          WorkspaceContext, New ObjectImporter.Descriptor With {.TargetType = arg}))
         Catch ex As Exception
             ' Errors are logged and not rethrown, so a failed importer never brings down the
             ' command.
