@@ -110,21 +110,20 @@ namespace pelnevio.Common.Utilities.FileTree
         }
 
         /// <summary>
-        /// The new name is passed to the move as a path as it stands, so a bare name resolves
-        /// against the process's current directory, not the item's folder. Returns an empty string
-        /// on failure.
+        /// The item keeps its folder and takes the new name. Returns an empty string on failure.
         /// </summary>
         public override Task<string> RenameNodeAsync(Uri uri, string newName)
         {
             try
             {
+                var target = UriHelper.Rename(uri, newName).LocalPath;
                 if (FileHelper.IsDirectory(uri.LocalPath))
                 {
-                    Directory.Move(uri.LocalPath, newName);
+                    Directory.Move(uri.LocalPath, target);
                 }
                 else
                 {
-                    File.Move(uri.LocalPath, newName);
+                    File.Move(uri.LocalPath, target);
                 }
                 return Task.FromResult(newName);
             }
