@@ -123,6 +123,10 @@ namespace Mailjet.Client
             foreach (var c in msg["Bcc"] ?? new JArray()) mail.Bcc.Add(Address(c));
             var replyTo = (string)msg["ReplyTo"]?["Email"];
             if (!string.IsNullOrEmpty(replyTo)) mail.ReplyToList.Add(replyTo);
+            // SmtpClient's pickup writer leaves the Reply-To and Bcc lists out of the file, so they go
+            // in as plain headers.
+            if (mail.ReplyToList.Count > 0) mail.Headers.Add("Reply-To", mail.ReplyToList.ToString());
+            if (mail.Bcc.Count > 0) mail.Headers.Add("Bcc", mail.Bcc.ToString());
             var text = (string)msg["TextPart"];
             var html = (string)msg["HTMLPart"];
             if (html != null && text != null)

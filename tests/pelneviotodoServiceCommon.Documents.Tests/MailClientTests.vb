@@ -32,17 +32,21 @@ Public Class MailClientTests
     End Function
 
     <Fact>
-    Public Async Function MailWithAttachmentArrivesInDropFolder() As Task
+    Public Async Function MailWithAttachmentReplyToAndBccArrivesInDropFolder() As Task
         Dim attachment = Path.GetTempFileName()
         IO.File.WriteAllText(attachment, "Rechnung 42")
         Dim m = Mail("office@pelnevio.example", "Rechnung")
         m.Attach(attachment, "text/plain", "rechnung.txt")
+        m.ReplyTo = "buchhaltung@pelnevio.example"
+        m.BCC = "archiv@pelnevio.example"
 
         Dim sent = Await SendMail(m)
 
         Assert.True(sent)
         Dim eml = Assert.Single(Dropped("Rechnung"))
         Assert.Contains("kunde@customer.example", eml)
+        Assert.Contains("Reply-To: buchhaltung@pelnevio.example", eml)
+        Assert.Contains("Bcc: archiv@pelnevio.example", eml)
         Assert.Contains("rechnung.txt", eml)
         Assert.Contains(Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("Rechnung 42")), eml)
     End Function
