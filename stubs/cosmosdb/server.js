@@ -162,22 +162,23 @@ function verifyToken(sig) {
       for (const p of u.permissions.values()) if (p._rid === rid) return p;
   return null;
 }
-// a permission on a collection (given by self link or name link) covers the collection and all below it
+// a permission on a collection (given by self link or name link) covers the collection and all below
+// it, whether the request names them by id or by resource id
 function permissionCovers(perm, segs) {
   const target = perm.resource.replace(/^\/+|\/+$/g, "").split("/");
   const names = [];
   if (target[0] === "dbs") {
     const db = account.database(target[1]).read();
     if (!db) return false;
-    names.push(db.id);
+    names.push([db.id, db._rid]);
     if (target[2] === "colls") {
       const coll = account.database(db.id).collection(target[3]).read();
       if (!coll) return false;
-      names.push(coll.id);
+      names.push([coll.id, coll._rid]);
     }
   }
-  if (segs[0] !== "dbs" || segs[1] !== names[0]) return false;
-  if (names.length > 1 && !(segs[2] === "colls" && segs[3] === names[1])) return false;
+  if (segs[0] !== "dbs" || !(names[0] || []).includes(segs[1])) return false;
+  if (names.length > 1 && !(segs[2] === "colls" && names[1].includes(segs[3]))) return false;
   return true;
 }
 function userResource(db, id) {
