@@ -3,7 +3,9 @@
 // messages of 008) and for the identity server that 011 CosmosDBResources.Security.GetClientToken
 // asks for a client-credentials token. It answers on 127.0.0.1 only, from its own users, projects,
 // access points and clients in data.json, and issues Cosmos DB permission tokens through the
-// Cosmos DB stand-in's users/permissions REST API. See README.md beside this file.
+// Cosmos DB stand-in's users/permissions REST API. At start it makes the service collection and
+// stores its users and resource packages there; login reads the users back from it, so a user
+// record that the program saves (a new password) counts at the next login. See README.md.
 const http = require('http');
 const https = require('https');
 const crypto = require('crypto');
@@ -20,7 +22,9 @@ const SERVICE_COLLECTION = 'service.data';
 const PK_PATH = '/_INF/PartitionKey';
 const TOKEN_LIFETIME_S = 3600;
 
-const data = JSON.parse(fs.readFileSync(DATA, 'utf8'));
+// A value {"file": "<path>"} in data.json stands for the text of that file beside data.json.
+const data = JSON.parse(fs.readFileSync(DATA, 'utf8'), (k, v) => (v && typeof v.file === 'string' &&
+  Object.keys(v).length === 1 ? fs.readFileSync(path.join(path.dirname(DATA), v.file), 'utf8') : v));
 // Settable by tests through POST /_test/mode; anything not given falls back to data.json.
 let mode = {};
 const setting = (k) => (k in mode ? mode[k] : data.service[k]);
@@ -55,10 +59,22 @@ function seal(body, arrival) {
 class HttpError extends Error { constructor(status, msg) { super(msg); this.status = status; } }
 
 // ---- users, projects and access points ----
-const userHash = (password, salt) => // SpicyHashService.GetHash: SHA-256 of UTF-8 password + salt bytes
-  crypto.createHash('sha256').update(Buffer.concat([Buffer.from(password, 'utf8'), guidBytes(salt)])).digest('hex');
-const findUser = (id) => data.users.find((u) => u.ObjectID === id);
-const publicUser = ({ PasswordHash, Salt, ...u }) => u;
+// A user's PasswordHash is the login token (SpicyHashService.GetHash of password and salt) with
+// one of the installation's peppers applied (ApplyPepper: the token's bytes and a zero byte XOR
+// the pepper, hashed again), as 016 EscalatingPasswordChecker matches it.
+function peppered(token, pepper) {
+  const b = Buffer.alloc(Math.floor(token.length / 2) + 1);
+  Buffer.from(token, 'hex').copy(b);
+  const p = guidBytes(pepper);
+  for (let i = 0; i < b.length; i++) b[i] ^= p[i % p.length];
+  return crypto.createHash('sha256').update(b).digest('hex');
+}
+const passwordMatches = (u, token) => data.service.peppers.some((p) => peppered(String(token || ''), p) === u.PasswordHash);
+// the current version of a user in service.data whose value at path is the given one
+const currentUser = async (path, value) => (await queryDocs(SERVICE_COLLECTION,
+  `SELECT VALUE c._DAT FROM c WHERE c._INF.DefinitionID = @type AND c._INF.DocumentStatus = 1 AND ${path} = @value`,
+  [{ name: '@type', value: TYPE_PREFIX + 'FrameworkUser' }, { name: '@value', value }]))[0];
+const findUser = (id) => currentUser('c._INF.DocumentID', id);
 function projectsOf(user) { // the user's project and all projects below it, as ServiceDB collects them
   const ids = [];
   const walk = (parent) => data.projects.filter((p) => p.ParentID === parent)
@@ -72,7 +88,7 @@ const accessInfo = (user) => projectsOf(user).map((p) => ({ Project: p,
 const sessions = new Map(); // userID -> time of the last successful login
 
 // ---- Cosmos DB permission tokens (as 012 CosmosDBAccessProvider.GetNewPermission does) ----
-function cosmos(verb, type, link, urlPath, body) {
+function cosmos(verb, type, link, urlPath, body, headers = {}) {
   const date = new Date().toUTCString();
   const text = `${verb.toLowerCase()}\n${type}\n${link}\n${date.toLowerCase()}\n\n`;
   const sig = crypto.createHmac('sha256', Buffer.from(COSMOS_KEY, 'base64')).update(text).digest('base64');
@@ -83,7 +99,7 @@ function cosmos(verb, type, link, urlPath, body) {
     const req = lib.request(u, { method: verb, rejectUnauthorized: false, headers: {
       authorization: encodeURIComponent(`type=master&ver=1.0&sig=${sig}`), 'x-ms-date': date,
       'x-ms-version': '2018-12-31', 'content-type': 'application/json',
-      ...(payload ? { 'content-length': Buffer.byteLength(payload) } : {}) } }, (res) => {
+      ...(payload ? { 'content-length': Buffer.byteLength(payload) } : {}), ...headers } }, (res) => {
       let s = '';
       res.on('data', (d) => (s += d));
       res.on('end', () => resolve({ status: res.statusCode, body: s ? JSON.parse(s) : null }));
@@ -101,9 +117,7 @@ async function ensure(type, parentLink, id, body) {
 }
 async function permissionToken(userID, collection) {
   const db = 'dbs/' + COSMOS_DB;
-  await ensure('dbs', '', COSMOS_DB, { id: COSMOS_DB });
-  const coll = await ensure('colls', db, collection,
-    { id: collection, partitionKey: { paths: [PK_PATH], kind: 'Hash' } });
+  const coll = await todoCollection(collection);
   await ensure('users', db, userID, { id: userID });
   const perm = await ensure('permissions', `${db}/users/${userID}`, collection + 'PK',
     { id: collection + 'PK', permissionMode: 'All', resource: coll._self });
@@ -111,24 +125,80 @@ async function permissionToken(userID, collection) {
     Expires: Math.round((Date.now() - Date.UTC(2018, 0, 1)) / 1000) + TOKEN_LIFETIME_S };
 }
 
+// ---- todo collections, made as 012 CosmosDBAccessProvider.CreateTodoCollection makes them: the
+// indexing policy, stored procedures, pre-trigger and UDF are the files embedded in 011 ----
+const RESOURCES = path.join(__dirname, '..', '..', '011_CosmosDBResources', 'src', 'Resources');
+const resources = (kind) => fs.readdirSync(path.join(RESOURCES, kind)).map((f) => // id as StaticResource.Name
+  ({ id: f.split('.').slice(-2)[0], body: fs.readFileSync(path.join(RESOURCES, kind, f), 'utf8') }));
+const made = (r, what) => { if (r.status >= 300) throw new Error(`Cosmos DB ${what}: ${r.status} ${JSON.stringify(r.body)}`); return r; };
+const collections = new Map(); // name -> the collection, made once
+function todoCollection(name) {
+  if (!collections.has(name)) collections.set(name, makeCollection(name).catch((e) => { collections.delete(name); throw e; }));
+  return collections.get(name);
+}
+async function makeCollection(name) {
+  const db = 'dbs/' + COSMOS_DB;
+  const link = `${db}/colls/${name}`;
+  await ensure('dbs', '', COSMOS_DB, { id: COSMOS_DB });
+  const found = await cosmos('GET', 'colls', link, link);
+  if (found.status !== 404) return made(found, name).body; // an existing collection keeps what it has
+  const coll = made(await cosmos('POST', 'colls', db, db + '/colls', { id: name, partitionKey: { paths: [PK_PATH], kind: 'Hash' },
+    indexingPolicy: JSON.parse(fs.readFileSync(path.join(RESOURCES, 'indexing_policy.json'), 'utf8')) }), name).body;
+  for (const sp of resources('sp')) {
+    made(await cosmos('POST', 'sprocs', link, link + '/sprocs', { id: sp.id, body: '/**** SP CREATED BY TODO.SERVICE  ****/\n' + sp.body }), sp.id);
+  }
+  for (const tr of resources('trigger')) {
+    made(await cosmos('POST', 'triggers', link, link + '/triggers', { ...tr, triggerType: 'Pre', triggerOperation: 'All' }), tr.id);
+  }
+  for (const udf of resources('udf')) made(await cosmos('POST', 'udfs', link, link + '/udfs', udf), udf.id);
+  return coll;
+}
+
+// ---- the service's records in service.data, shaped as 001 ServiceDB stores 003's objects ----
+const TYPE_PREFIX = 'pelnevio.todoService.';
+async function queryDocs(collection, query, parameters) {
+  const link = `dbs/${COSMOS_DB}/colls/${collection}`;
+  return made(await cosmos('POST', 'docs', link, link + '/docs', { query, parameters }, { 'content-type': 'application/query+json',
+    'x-ms-documentdb-isquery': 'true', 'x-ms-documentdb-query-enablecrosspartition': 'true' }), query).body.Documents;
+}
+function storeRecord(type, record) {
+  const link = `dbs/${COSMOS_DB}/colls/${SERVICE_COLLECTION}`;
+  const id = record.ObjectID;
+  const doc = { id: crypto.randomUUID(), _DAT: record, _INF: { PartitionKey: id, DocumentID: id, DefinitionID: TYPE_PREFIX + type,
+    Classes: [], DocumentStatus: 1, ProjectID: record.ParentID, Version: '1.0', Stamp: { UserID: '', ClientID: 'todo.service', AccessPoint: '' } } };
+  return cosmos('POST', 'docs', link, link + '/docs', doc, { 'x-ms-documentdb-partitionkey': JSON.stringify([id]),
+    'x-ms-documentdb-pre-trigger-include': 'setPreviousDocumentsToOutdated' }).then((r) => made(r, type));
+}
+// the service collection with data.json's users and resource packages, where no current version is stored yet
+async function storeStartingData() {
+  await todoCollection(SERVICE_COLLECTION);
+  for (const [type, records] of [['FrameworkUser', data.users], ['ProjectResources', data.resourcePackages]]) {
+    for (const r of records) {
+      const stored = await queryDocs(SERVICE_COLLECTION, 'SELECT VALUE c.id FROM c WHERE c._INF.DocumentID = @id AND c._INF.DocumentStatus = 1',
+        [{ name: '@id', value: r.ObjectID }]);
+      if (!stored.length) await storeRecord(type, r);
+    }
+  }
+}
+
 // ---- the service's requests ----
 const routes = {
   'info/servicestatus': () => ({ ServiceVersion: data.service.serviceVersion, ServiceStatus: setting('status') }),
   'info/time': () => ({ ServerTimeZone: data.service.timeZone }),
-  'login/handshake': (q) => {
-    const u = data.users.find((x) => x.UserEmail.toLowerCase() === String(q.Email || '').toLowerCase());
+  'login/handshake': async (q) => {
+    const u = await currentUser('LOWER(c._DAT.UserEmail)', String(q.Email || '').toLowerCase());
     if (!u) return { LoginAttemptResult: 0 };
     if (!accessInfo(u).some((a) => a.AccessPoints.length)) return { LoginAttemptResult: 1, UserID: u.ObjectID };
     return { LoginAttemptResult: 2, UserSalt: u.Salt, UserID: u.ObjectID };
   },
-  'login/login': (q) => { // PasswordMatchResults: Wrong 0, Correct 3, UnknownUser 4
-    const u = findUser(q.UserID);
+  'login/login': async (q) => { // PasswordMatchResults: Wrong 0, Correct 3, UnknownUser 4
+    const u = await findUser(q.UserID);
     if (!u) return { AuthorizationResult: 4 };
     const ok = q.ReLogin ? Date.now() - (sessions.get(u.ObjectID) || 0) < TOKEN_LIFETIME_S * 1000
-      : q.LoginToken === u.PasswordHash;
+      : passwordMatches(u, q.LoginToken);
     if (!ok) return { AuthorizationResult: 0 };
     sessions.set(u.ObjectID, Date.now());
-    return { AuthorizationResult: 3, UserInfo: publicUser(u), AccessInfo: accessInfo(u) };
+    return { AuthorizationResult: 3, UserInfo: u, AccessInfo: accessInfo(u) };
   },
   'project/info': (q) => {
     const p = data.projects.find((x) => x.OrderNumber === q.OrderID);
@@ -142,11 +212,11 @@ const routes = {
   'auth/dbtoken': () => ({}),
 };
 async function authorize(q) { // AuthorizationResults: UserNotFound 0, UserIsAuthorized 1, UserIsNotAuthorized 2
-  const u = findUser(q.UserID);
+  const u = await findUser(q.UserID);
   if (!u) return { AuthorizationResult: 0 };
   const ap = data.accessPoints.find((a) => a.ObjectID === q.AccessPointID);
   const project = ap && projectsOf(u).find((p) => p.ObjectID === ap.ParentID);
-  if (q.LoginToken !== u.PasswordHash || !project || project.DataCollectionName !== q.CollectionName) {
+  if (!passwordMatches(u, q.LoginToken) || !project || project.DataCollectionName !== q.CollectionName) {
     return { AuthorizationResult: 2 };
   }
   sessions.set(u.ObjectID, Date.now());
@@ -238,4 +308,5 @@ const server = http.createServer((req, res) => {
     }
   });
 });
-server.listen(PORT, '127.0.0.1', () => console.log(`todo service stand-in on http://127.0.0.1:${PORT}/`));
+storeStartingData().then(() => server.listen(PORT, '127.0.0.1', () => console.log(`todo service stand-in on http://127.0.0.1:${PORT}/`)),
+  (err) => { console.error(`The service collection could not be made at ${COSMOS} (the Cosmos DB stand-in starts first):`, err); process.exit(1); });
