@@ -71,6 +71,9 @@ Public Class TodoConnectClientTests
         Assert.NotEqual(Guid.Empty, New Guid(known.UserSalt))
         Dim unknown = Await _Client.Handshake("nobody@example.test")
         Assert.Equal(HandshakeRequest.Response.LoginAttemptResults.UserNotFound, unknown.LoginAttemptResult)
+        ' A user whose projects have no access point.
+        Dim withoutAccess = Await _Client.Handshake("otto@example.test")
+        Assert.Equal(HandshakeRequest.Response.LoginAttemptResults.UserNotAuthorized, withoutAccess.LoginAttemptResult)
     End Function
 
     <Fact>
