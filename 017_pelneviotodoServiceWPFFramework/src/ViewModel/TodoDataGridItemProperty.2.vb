@@ -30,6 +30,8 @@ Namespace ViewModel
             col.FieldName = Name
             col.Title = Label
             col.GroupDescription = LibraryRowAutoGroupManager.Instance.GetGroupDescription(Name, Label)
+            ' The selector picks each cell's template from the column's field description.
+            col.CellContentTemplateSelector = New FieldTemplateSelector
             Return col
         End Function
 

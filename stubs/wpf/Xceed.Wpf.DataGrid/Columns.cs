@@ -23,6 +23,7 @@ namespace Xceed.Wpf.DataGrid
         public static readonly DependencyProperty AllowAutoFilterProperty = Register(nameof(AllowAutoFilter), typeof(bool), true);
         public static readonly DependencyProperty AllowGroupProperty = Register(nameof(AllowGroup), typeof(bool), true);
         public static readonly DependencyProperty AllowSortProperty = Register(nameof(AllowSort), typeof(bool), true);
+        public static readonly DependencyProperty CellContentTemplateSelectorProperty = Register(nameof(CellContentTemplateSelector), typeof(DataTemplateSelector), null);
 
         private static DependencyProperty Register(string name, System.Type type, object defaultValue) =>
             DependencyProperty.Register(name, type, typeof(ColumnBase), new PropertyMetadata(defaultValue));
@@ -43,6 +44,7 @@ namespace Xceed.Wpf.DataGrid
         public bool AllowAutoFilter { get => (bool)GetValue(AllowAutoFilterProperty); set => SetValue(AllowAutoFilterProperty, value); }
         public bool AllowGroup { get => (bool)GetValue(AllowGroupProperty); set => SetValue(AllowGroupProperty, value); }
         public bool AllowSort { get => (bool)GetValue(AllowSortProperty); set => SetValue(AllowSortProperty, value); }
+        public DataTemplateSelector CellContentTemplateSelector { get => (DataTemplateSelector)GetValue(CellContentTemplateSelectorProperty); set => SetValue(CellContentTemplateSelectorProperty, value); }
     }
 
     public class Column : ColumnBase
