@@ -1,4 +1,5 @@
 // Stand-in for Xceed DataGrid for WPF (Xceed.Wpf.DataGrid.Views): compile-level replacement, called members only.
+using System.Collections.ObjectModel;
 using System.ComponentModel;
 using System.Windows;
 
@@ -8,6 +9,12 @@ namespace Xceed.Wpf.DataGrid.Views
     public abstract class ViewBase : DependencyObject, INotifyPropertyChanged
     {
         public event PropertyChangedEventHandler PropertyChanged;
+
+        /// <summary>Templates of the rows shown above the data rows.</summary>
+        public ObservableCollection<DataTemplate> FixedHeaders { get; } = new ObservableCollection<DataTemplate>();
+
+        /// <summary>Templates of the rows shown below the data rows.</summary>
+        public ObservableCollection<DataTemplate> FixedFooters { get; } = new ObservableCollection<DataTemplate>();
 
         protected override void OnPropertyChanged(DependencyPropertyChangedEventArgs e)
         {
