@@ -279,7 +279,11 @@ Namespace ViewModel
             Return Task.FromResult(True)
         End Function
 
+        ''' <summary>
+        ''' Filters the shown view again; a view not yet made is left unmade.
+        ''' </summary>
         Protected Overrides Function _RefreshAsync() As System.Threading.Tasks.Task(Of Boolean)
+            _DefaultView?.Refresh()
             Return Task.FromResult(True)
         End Function
 
