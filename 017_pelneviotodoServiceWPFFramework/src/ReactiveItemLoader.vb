@@ -213,7 +213,7 @@ Public MustInherit Class ReactiveItemLoader(Of TModel, TViewModel)
     Private Shared ReadOnly Property DiskCache As IObjectBlobCache
         Get
             'Initialize Akavache
-            If _DiskCache Is Nothing Then _DiskCache = New SQLitePersistentBlobCache("D:\test2.cache", Nothing)
+            If _DiskCache Is Nothing Then _DiskCache = New SQLitePersistentBlobCache(IO.Path.Combine(WPFServiceLocator.LocalAppDataFolder, "test2.cache"), Nothing)
             Return _DiskCache
         End Get
     End Property
