@@ -45,6 +45,17 @@ Public Class CustomerDBTests
     End Function
 
     <Fact>
+    Public Async Function ADraftLeavesTheCurrentVersionCurrent() As Task
+        Dim id = StoreFixture.NewID()
+        Dim current = Await F.SaveAsync(id, StoreFixture.Fields("title", "saved"))
+        Dim draft = Await DB.SaveAsync(StoreFixture.Record(id, StoreFixture.Fields("title", "draft")), DocumentStati.Draft)
+        Assert.True(draft.Success, draft.LastException?.ToString())
+
+        Assert.Contains("""saved""", Await DB.GetJson(id))
+        Assert.Equal(current.DatabaseID, Assert.Single(Await DB.LoadIdsWhereAsync($"c._INF.DocumentID = '{id}'")).DatabaseID)
+    End Function
+
+    <Fact>
     Public Async Function WhereAndExpressionQueries() As Task
         Dim definition = "test.Where." & StoreFixture.NewID()
         Dim roof = StoreFixture.NewID()

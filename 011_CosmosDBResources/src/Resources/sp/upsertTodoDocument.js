@@ -1,5 +1,6 @@
 // Writes a document as the new version of its DocumentID: stamps _INF.Timestamp (database clock), marks the
-// other current versions Outdated (2) and upserts it. The body is a WriteItemFeedback {DatabaseID, Timestamp}.
+// other current versions Outdated (2) when the new one is current (DocumentStatus 1), and upserts it.
+// The body is a WriteItemFeedback {DatabaseID, Timestamp}.
 function upsertTodoDocument(document) {
     var collection = getContext().getCollection();
     var response = getContext().getResponse();
@@ -14,7 +15,7 @@ function upsertTodoDocument(document) {
     var accepted = collection.queryDocuments(collection.getSelfLink(), query, {}, function (err, older) {
         if (err) throw err;
         older.forEach(function (old) {
-            if (old.id === doc.id) return;
+            if (old.id === doc.id || doc._INF.DocumentStatus !== 1) return;
             old._INF.DocumentStatus = 2;
             collection.replaceDocument(old._self, old, {}, function (replaceErr) {
                 if (replaceErr) throw replaceErr;

@@ -1,5 +1,6 @@
 // Pre-trigger on create: stamps _INF.Timestamp of the new version (database clock, ms since 1970 UTC)
-// and marks every other current version (DocumentStatus 1) of the same DocumentID as Outdated (2).
+// and, when the new version is current (DocumentStatus 1), marks every other current version of the same
+// DocumentID as Outdated (2).
 function setPreviousDocumentsToOutdated() {
     var context = getContext();
     var request = context.getRequest();
@@ -9,6 +10,7 @@ function setPreviousDocumentsToOutdated() {
     if (!doc._INF) doc._INF = {};
     doc._INF.Timestamp = Date.now();
     request.setBody(doc);
+    if (doc._INF.DocumentStatus !== 1) return;
 
     var query = {
         query: "SELECT * FROM c WHERE c._INF.DocumentID = @documentID AND c._INF.DocumentStatus = 1",
