@@ -78,6 +78,22 @@ Public Class CustomerDBTests
     End Function
 
     <Fact>
+    Public Async Function IsLikeAndIsValidQueries() As Task
+        Dim definition = "test.Like." & StoreFixture.NewID()
+        Await F.SaveAsync(StoreFixture.NewID(), StoreFixture.Fields("title", "Fix door", "due", "2026-05-01"), definition)
+        Await F.SaveAsync(StoreFixture.NewID(), StoreFixture.Fields("title", "Fix roof"), definition)
+        Await F.SaveAsync(StoreFixture.NewID(), StoreFixture.Fields("title", "Paint door", "due", "2026-05-02"), definition)
+
+        Dim exp As New RootExpression With {.SelectExpression = "VALUE c._DAT.title._v FROM c"}
+        Dim all As New Conjunction()
+        all.Items.Add(New MatchDefinition With {.TextValue = definition})
+        all.Items.Add(New IsLike With {.Path = "title", .TextValue = "^Fix\s"})
+        all.Items.Add(New IsValid With {.Path = "due"})
+        exp.Expression = all
+        Assert.Equal({"Fix door"}, Await DB.GetValueExpressionResults(Of String)(exp))
+    End Function
+
+    <Fact>
     Public Async Function DeleteMarksEveryVersionDeleted() As Task
         Dim id = StoreFixture.NewID()
         Await F.SaveAsync(id, StoreFixture.Fields("title", "v1"))

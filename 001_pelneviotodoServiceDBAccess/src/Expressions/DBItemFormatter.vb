@@ -198,11 +198,11 @@ Public Class DBItemFormatter
     Public Shared Property OwnerID As String
 
     Public Function Format(expr As IsValid) As String Implements IExpressionFormatter.Format
-        Throw New NotImplementedException()
+        Return UnaryFunction(expr, "IS_DEFINED")
     End Function
 
     Public Function Format(expr As IsLike) As String Implements IExpressionFormatter.Format
-        Throw New NotImplementedException()
+        Return BinaryFunction(expr, "REGEXMATCH")
     End Function
 
 #End Region
