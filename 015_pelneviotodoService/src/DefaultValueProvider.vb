@@ -1,4 +1,4 @@
-Friend Class DefaultValueProvider
+Public Class DefaultValueProvider
     Implements IDefaultValueProvider
 
     ''' <summary>

@@ -143,6 +143,11 @@ Public Class BasicDefaultValueProvider
                     Return MakeModelValue(BasicCommon.SessionContext.User.UserName)
                 End If
 
+                ' Any other default is read by the field's definition (a number, "today").
+                If fieldDefinition.DefinitionDefault <> "" Then
+                    Return MakeModelValue(New Todoservice.DefaultValueProvider().GetDefaultValue(fieldDefinition))
+                End If
+
             End If
         End If
 
