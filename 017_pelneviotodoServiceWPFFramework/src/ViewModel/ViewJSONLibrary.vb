@@ -65,10 +65,13 @@ Public Class ViewJSONLibrary
       Return DirtyCount > 0
     End Function
 
-    Private Sub SaveAllChangesExecute()
+    Private Async Sub SaveAllChangesExecute()
       Dim count As Integer = 0
-      For Each o In Objects
-         If o.IsDirty Then count += 1
+      For Each o In Objects.ToArray
+         If o.IsDirty Then
+            Await o.SaveAsync(Nothing)
+            If Not o.IsDirty Then count += 1
+         End If
       Next
       
       WPFServiceLocator.NotifyUser($"{count} Objekte gespeichert", "_ToastNotification")
@@ -143,6 +146,7 @@ Public Class ViewJSONLibrary
          Dim newModel As New TodoObjectModel(resObj.ToString)
          If Not o.Model.Equals(newModel) Then
             o.SetModel(newModel)
+            o.IsDirty = True
             Return True
          End If      
       End If
