@@ -164,6 +164,15 @@ Namespace ViewModel
         Public Sub New(ByVal desc As ViewModelDescriptorBase)
             MyBase.New(desc)
         End Sub
+
+        ''' <summary>
+        ''' Loads the current records of the MinDate..MaxDate window into Objects (rows already there
+        ''' are replaced by their loaded version), then refreshes as the base does.
+        ''' </summary>
+        Protected Overrides Async Function _RefreshAsync() As Task(Of Boolean)
+            Await DirectCast(Objects, LibraryCollection).Loader.StartLoadingMissingItems($"(({_GetExpression()}) AND (c._INF.DocumentStatus = 1))")
+            Return Await MyBase._RefreshAsync()
+        End Function
         Protected Overrides Async Function _MakeCustomerViewsAsync(source As ServiceObject) As Task(Of IEnumerable(Of LibraryRowWrapper))
             Dim result = Await MyBase._MakeCustomerViewsAsync(source)
             For Each item In result
