@@ -84,12 +84,11 @@ Public Class CustomerDBTests
         Await F.SaveAsync(StoreFixture.NewID(), StoreFixture.Fields("title", "Fix roof"), definition)
         Await F.SaveAsync(StoreFixture.NewID(), StoreFixture.Fields("title", "Paint door", "due", "2026-05-02"), definition)
 
-        Dim exp As New RootExpression With {.SelectExpression = "VALUE c._DAT.title._v FROM c"}
-        Dim all As New Conjunction()
-        all.Items.Add(New MatchDefinition With {.TextValue = definition})
-        all.Items.Add(New IsLike With {.Path = "title", .TextValue = "^Fix\s"})
-        all.Items.Add(New IsValid With {.Path = "due"})
-        exp.Expression = all
+        Dim filter As New Conjunction With {.Items = New List(Of ExpressionBase) From {
+            New MatchDefinition With {.TextValue = definition},
+            New IsLike With {.Path = "title", .TextValue = "^Fix\s"},
+            New IsValid With {.Path = "due"}}}
+        Dim exp As New RootExpression With {.SelectExpression = "VALUE c._DAT.title._v FROM c", .Expression = filter}
         Assert.Equal({"Fix door"}, Await DB.GetValueExpressionResults(Of String)(exp))
     End Function
 
