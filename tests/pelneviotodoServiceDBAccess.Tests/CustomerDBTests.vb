@@ -45,6 +45,17 @@ Public Class CustomerDBTests
     End Function
 
     <Fact>
+    Public Async Function ADraftLeavesTheCurrentVersionCurrent() As Task
+        Dim id = StoreFixture.NewID()
+        Dim current = Await F.SaveAsync(id, StoreFixture.Fields("title", "saved"))
+        Dim draft = Await DB.SaveAsync(StoreFixture.Record(id, StoreFixture.Fields("title", "draft")), DocumentStati.Draft)
+        Assert.True(draft.Success, draft.LastException?.ToString())
+
+        Assert.Contains("""saved""", Await DB.GetJson(id))
+        Assert.Equal(current.DatabaseID, Assert.Single(Await DB.LoadIdsWhereAsync($"c._INF.DocumentID = '{id}'")).DatabaseID)
+    End Function
+
+    <Fact>
     Public Async Function WhereAndExpressionQueries() As Task
         Dim definition = "test.Where." & StoreFixture.NewID()
         Dim roof = StoreFixture.NewID()
@@ -64,6 +75,21 @@ Public Class CustomerDBTests
         exp.Expression = all
         DBItemFormatter.OwnerID = "u1"
         Assert.Equal({"Fix roof"}, Await DB.GetValueExpressionResults(Of String)(exp))
+    End Function
+
+    <Fact>
+    Public Async Function IsLikeAndIsValidQueries() As Task
+        Dim definition = "test.Like." & StoreFixture.NewID()
+        Await F.SaveAsync(StoreFixture.NewID(), StoreFixture.Fields("title", "Fix door", "due", "2026-05-01"), definition)
+        Await F.SaveAsync(StoreFixture.NewID(), StoreFixture.Fields("title", "Fix roof"), definition)
+        Await F.SaveAsync(StoreFixture.NewID(), StoreFixture.Fields("title", "Paint door", "due", "2026-05-02"), definition)
+
+        Dim filter As New Conjunction With {.Items = New List(Of ExpressionBase) From {
+            New MatchDefinition With {.TextValue = definition},
+            New IsLike With {.Path = "title", .TextValue = "^Fix\s"},
+            New IsValid With {.Path = "due"}}}
+        Dim exp As New RootExpression With {.SelectExpression = "VALUE c._DAT.title._v FROM c", .Expression = filter}
+        Assert.Equal({"Fix door"}, Await DB.GetValueExpressionResults(Of String)(exp))
     End Function
 
     <Fact>
