@@ -21,6 +21,15 @@ namespace Xceed.Wpf.Toolkit
             get => (bool)GetValue(IsBusyProperty);
             set => SetValue(IsBusyProperty, value);
         }
+
+        public static readonly DependencyProperty BusyContentProperty = DependencyProperty.Register(
+            nameof(BusyContent), typeof(object), typeof(BusyIndicator), new PropertyMetadata(null));
+
+        public object BusyContent
+        {
+            get => GetValue(BusyContentProperty);
+            set => SetValue(BusyContentProperty, value);
+        }
     }
 
     public class WatermarkTextBox : TextBox
