@@ -10,7 +10,8 @@ Partial Public Class PaneWrapper
 
     ''' <summary>
     ''' Sets IsBusy, waits RELOAD_DELAY_MS, then builds the view model through the factory and
-    ''' sets ViewModel. A failing factory is logged and leaves ViewModel as it was.
+    ''' sets ViewModel, with this pane as its Container. A failing factory is logged and leaves
+    ''' ViewModel as it was.
     ''' </summary>
     Public Async Function ReloadAsync() As Task
         _IsBusy = True
@@ -18,6 +19,7 @@ Partial Public Class PaneWrapper
         Try
             Await Task.Delay(RELOAD_DELAY_MS)
             ViewModel = Await Factory()
+            ViewModel.Container = Me
         Catch ex As Exception
             log.Error(ex, "Pane view model could not be loaded")
         Finally

@@ -49,4 +49,18 @@ Public Class PaneWrapperTests
         Assert.Same(vm, pane.ViewModel)
         Assert.True(Await pane.OnClosingAsync(False))
     End Function
+
+    <Fact>
+    Public Async Function CloseCommand_TellsTheWorkspaceToClosePane() As Task
+        Dim vm As New EmptyViewModel()
+        Dim pane = PaneWrapper.Make(Function() vm)
+        Await pane.ReloadAsync()
+        Dim closed As New List(Of String)
+        Dim recipient As New Object()
+        GalaSoft.MvvmLight.Messaging.Messenger.Default.Register(Of ViewModelClosed)(recipient, Sub(m) closed.Add(m.ContainerID), True)
+
+        vm.CloseCommand.Execute(Nothing)
+
+        Assert.Equal({pane.ID}, closed)
+    End Function
 End Class
