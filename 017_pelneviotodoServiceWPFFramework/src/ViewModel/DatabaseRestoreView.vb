@@ -24,13 +24,14 @@ Public Class DatabaseRestoreView
 
 
     ''' <summary>
-    ''' Opens the archive and builds a view around its backup info. Any failure is logged and
-    ''' rethrown as FrameworkException with the original as the inner exception.
+    ''' Opens the archive with the password its backup was made with and builds a view around its
+    ''' backup info. Any failure is logged and rethrown as FrameworkException with the original as
+    ''' the inner exception.
     ''' </summary>
-    Public Shared Function FromZipFile(pathToZip As String,
+    Public Shared Function FromZipFile(pathToZip As String, password As String,
                                        target As CosmosDBBase) As DatabaseRestoreView
         Try
-            Dim pkg = FileEncryption.TextFilePackage.FromFile(pathToZip, "123456")
+            Dim pkg = FileEncryption.TextFilePackage.FromFile(pathToZip, password)
             Dim res As New DatabaseRestoreView(CType(pkg.Info, BackupInfoFile), WPFServiceLocator.ViewWorkspace.WorkspaceContext) With {
                 .Package = pkg,
                 .TargetDB = target
@@ -81,11 +82,11 @@ Public Class DatabaseRestoreView
         Public Sub New(jo As Newtonsoft.Json.Linq.JObject)
             ' Works on a copy, so removing fields leaves the passed object unchanged.
             _JO = New Newtonsoft.Json.Linq.JObject(jo)
-            _ID = _JO.GetValue("DatabaseID").Value(Of String)
-            ' Timestamp and DatabaseID are stripped before upload, and ID keeps the database id
-            ' for display.
-            _JO.Remove("Timestamp")
-            _JO.Remove("DatabaseID")
+            _ID = _JO.GetValue("id").Value(Of String)
+            ' The store's timestamp and id are stripped before upload, so the target store gives
+            ' the document its own; ID keeps the backed-up id for display.
+            _JO.Remove("_ts")
+            _JO.Remove("id")
         End Sub
 
         Public ReadOnly Property ID() As String

@@ -288,7 +288,7 @@ Public Class ViewInternalProjectDefinition
             ' VB treats Nothing as equal to "", so both a null path and an empty path skip the
             ' restore.
             If zipfile <> "" Then
-                WPFServiceLocator.CallIntoView(DatabaseRestoreView.FromZipFile(zipfile, Me.ProjectDB))
+                WPFServiceLocator.CallIntoView(DatabaseRestoreView.FromZipFile(zipfile, TextInputBox.GetResult("Kennwort der Sicherung:"), Me.ProjectDB))
             End If
         Catch ex As Exception
             ' Errors from choosing the file or opening the view are only logged, and the user is
