@@ -297,11 +297,11 @@ Namespace ViewModel
 
 
 				log.Debug("Loading latest Resource Package", Nothing)
-				' Stage clients load the newest Live package and Dev clients load the newest Beta
+				' Stable clients load the newest Deployed package and Beta clients the newest Staged
 				' package. Every other branch loads up to MAXDEVDEPLOYMENTSTAGE.
 				If TodoServiceLocator.Branch = pelnevio.todoService.Common.Enumerations.Branches.Stable Then
 					TodoServiceLocator.LoadedResourcePackage = Await TodoServiceLocator.ServiceDB.GetLatestResourcePackageAsync(TodoServiceLocator.SessionContext.Project.ObjectID, Enumerations.DeploymentStages.Deployed)
-				ElseIf TodoServiceLocator.Branch = pelnevio.todoService.Common.Enumerations.Branches.Development Then
+				ElseIf TodoServiceLocator.Branch = pelnevio.todoService.Common.Enumerations.Branches.Beta Then
 					TodoServiceLocator.LoadedResourcePackage = Await TodoServiceLocator.ServiceDB.GetLatestResourcePackageAsync(TodoServiceLocator.SessionContext.Project.ObjectID, Enumerations.DeploymentStages.Staged)
 				Else
 					TodoServiceLocator.LoadedResourcePackage = Await TodoServiceLocator.ServiceDB.GetLatestResourcePackageAsync(TodoServiceLocator.SessionContext.Project.ObjectID, MAXDEVDEPLOYMENTSTAGE)
