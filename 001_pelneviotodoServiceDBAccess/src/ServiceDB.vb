@@ -68,16 +68,16 @@ Public Class ServiceDB
             log.Debug("Found {0} Packages", Function() New Object() {idList.Count})
             If idList.Count > 0 Then
                 Dim dbid As String = ""
-                ' Versions are compared as System.Version, so 1.10.0 ranks above 1.9.0 where a
-                ' string compare would not. The strict "<" keeps the first package found when
-                ' versions tie.
+                ' Versions are compared as the check-in writes them (SemVersion), so 1.10.0 ranks
+                ' above 1.9.0 where a string compare would not, and 1.1.0-beta below 1.1.0. The
+                ' strict "<" keeps the first package found when versions tie.
                 Dim latestVersion As String = "0.0.0"
                 Dim documentID As String = ""
                 For Each packId In idList
-                    ' A StringVersion that System.Version cannot parse throws here. The catch
-                    ' below then logs it and the method returns Nothing.
-                    Dim v As System.Version = New System.Version(packId.StringVersion)
-                    If New System.Version(latestVersion) < v Then
+                    ' A StringVersion that SemVersion cannot parse throws here. The catch below
+                    ' then logs it and the method returns Nothing.
+                    Dim v = SemanticVersioning.SemVersion.Parse(packId.StringVersion)
+                    If SemanticVersioning.SemVersion.Parse(latestVersion).CompareTo(v) < 0 Then
                         latestVersion = packId.StringVersion
                         dbid = packId.DatabaseID
                         documentID = packId.DocumentID

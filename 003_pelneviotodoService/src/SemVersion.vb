@@ -10,6 +10,7 @@ Namespace Global.SemanticVersioning
     ''' </summary>
     <JsonConverter(GetType(SemVersion.TextConverter))>
     Public NotInheritable Class SemVersion
+        Implements IComparable(Of SemVersion)
 
         Private Shared ReadOnly Pattern As New Regex("^(\d+)\.(\d+)\.(\d+)(?:-([0-9A-Za-z.-]+))?(?:\+([0-9A-Za-z.-]+))?$", RegexOptions.CultureInvariant)
 
@@ -37,6 +38,34 @@ Namespace Global.SemanticVersioning
                                   Integer.Parse(m.Groups(2).Value, CultureInfo.InvariantCulture),
                                   Integer.Parse(m.Groups(3).Value, CultureInfo.InvariantCulture),
                                   m.Groups(4).Value, m.Groups(5).Value)
+        End Function
+
+        ''' <summary>
+        ''' Precedence: major, minor and patch as numbers; a pre-release ranks below its release, and
+        ''' pre-releases compare field by field, numbers as numbers and below text, a shorter list
+        ''' of equal fields first. The build is not compared.
+        ''' </summary>
+        Public Function CompareTo(other As SemVersion) As Integer Implements IComparable(Of SemVersion).CompareTo
+            Dim c = Major.CompareTo(other.Major)
+            If c = 0 Then c = Minor.CompareTo(other.Minor)
+            If c = 0 Then c = Patch.CompareTo(other.Patch)
+            If c <> 0 OrElse Prerelease = other.Prerelease Then Return c
+            If Prerelease = "" OrElse other.Prerelease = "" Then Return If(Prerelease = "", 1, -1)
+            Dim mine = Prerelease.Split("."c), theirs = other.Prerelease.Split("."c)
+            For i = 0 To Math.Min(mine.Length, theirs.Length) - 1
+                Dim a, b As Long
+                Dim aIsNumber = Long.TryParse(mine(i), NumberStyles.None, CultureInfo.InvariantCulture, a)
+                Dim bIsNumber = Long.TryParse(theirs(i), NumberStyles.None, CultureInfo.InvariantCulture, b)
+                If aIsNumber AndAlso bIsNumber Then
+                    c = a.CompareTo(b)
+                ElseIf aIsNumber OrElse bIsNumber Then
+                    c = If(aIsNumber, -1, 1)
+                Else
+                    c = String.CompareOrdinal(mine(i), theirs(i))
+                End If
+                If c <> 0 Then Return c
+            Next
+            Return mine.Length.CompareTo(theirs.Length)
         End Function
 
         Public Overrides Function ToString() As String

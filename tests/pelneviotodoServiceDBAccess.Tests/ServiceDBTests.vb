@@ -34,7 +34,8 @@ Public Class ServiceDBTests
     Public Async Function NewestResourcePackageUpToAStage() As Task
         Dim projectID = StoreFixture.NewID()
         For Each p In {("1.2.0", Enumerations.DeploymentStages.Deployed),
-                       ("1.10.0", Enumerations.DeploymentStages.Staged),
+                       ("1.10.0-beta", Enumerations.DeploymentStages.Staged),
+                       ("2.0.0-rc.1", Enumerations.DeploymentStages.Development),
                        ("2.0.0", Enumerations.DeploymentStages.Development)}
             Await SaveAsync(New ProjectResources With {.ParentID = projectID, .DeploymentStage = p.Item2,
                                                        .Definition = New CompiledDefinition With {.StringVersion = p.Item1}})
@@ -44,8 +45,9 @@ Public Class ServiceDBTests
                                                    .Definition = New CompiledDefinition With {.StringVersion = "9.0.0"}})
 
         Assert.Equal("1.2.0", (Await DB.GetLatestResourcePackageAsync(projectID)).Definition.StringVersion)
-        ' 1.10.0 is newer than 1.2.0 as a version, not as text.
-        Assert.Equal("1.10.0", (Await DB.GetLatestResourcePackageAsync(projectID, Enumerations.DeploymentStages.Staged)).Definition.StringVersion)
+        ' Versions as the check-in writes them: 1.10.0-beta is newer than 1.2.0 as a version, not as
+        ' text, and a pre-release is older than its release.
+        Assert.Equal("1.10.0-beta", (Await DB.GetLatestResourcePackageAsync(projectID, Enumerations.DeploymentStages.Staged)).Definition.StringVersion)
         Assert.Equal("2.0.0", (Await DB.GetLatestResourcePackageAsync(projectID, Enumerations.DeploymentStages.Development)).Definition.StringVersion)
         Assert.Null(Await DB.GetLatestResourcePackageAsync(StoreFixture.NewID()))
     End Function
