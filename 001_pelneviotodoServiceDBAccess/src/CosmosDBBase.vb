@@ -267,6 +267,8 @@ Public MustInherit Class CosmosDBBase
             Public Timestamp As Long
             Public Status As DocumentStati
             Public ID As String
+            Public DatabaseID As String
+            Public DefinitionID As String
         End Class
         Private _Task As Task
         Private _ID As String = Guid.NewGuid.ToString
@@ -314,9 +316,15 @@ Public MustInherit Class CosmosDBBase
         Public Sub RecieveUpdate(metrics As BalancerMetrics) Implements SqlQueryBalancerNew(Of WatcherInfo).IQueryBalancerReciever.RecieveUpdate
             ' Sends only when the query has finished and returned at least one item, so empty
             ' polls broadcast nothing. The message goes through Messenger.Default, not the
-            ' messenger passed to the constructor.
+            ' messenger passed to the constructor; each change then goes to the store's
+            ' listeners (AttachListener) as the identity of its document.
             If (metrics.Done) AndAlso (metrics.ItemCount > 0L) Then
                 DatabaseChangedMessage.Send(_LatestTimestamp, _Changes, Messenger.Default)
+                For Each change In _Changes
+                    Dim identity As New DatabaseObjectIdentity With {.DocumentID = change.ID, .DatabaseID = change.DatabaseID,
+                        .DefinitionID = change.DefinitionID, .DocumentStatus = change.Status, .Timestamp = change.Timestamp}
+                    identity.SendVia(_SourceDB._Messenger)
+                Next
             End If
         End Sub
         Public Function RecieveResult(item As WatcherInfo) As Task(Of Boolean) Implements SqlQueryBalancerNew(Of WatcherInfo).IQueryBalancerReciever.RecieveResult

@@ -36,7 +36,7 @@ Public Class Snippets
     ''' This head already contains its own FROM and is used verbatim. ToString only prepends
     ''' SELECT.
     ''' </summary>
-    Public Shared ReadOnly WatcherSnippet As SmartSnippet = New SmartSnippet($"c.{Field_TIMESTAMP}, c.{Field_DOCSTAT} as Status,c.{Field_DOCID} as ID FROM c").WhereStatus(DocumentStati.Current, DocumentStati.Trashed, DocumentStati.Archived)
+    Public Shared ReadOnly WatcherSnippet As SmartSnippet = New SmartSnippet($"c.{Field_TIMESTAMP}, c.{Field_DOCSTAT} as Status,c.{Field_DOCID} as ID,c.{Field_DBID},c.{Field_DEFID} as DefinitionID FROM c").WhereStatus(DocumentStati.Current, DocumentStati.Trashed, DocumentStati.Archived)
     Public Shared ReadOnly CurrentDatabaseIDs As SmartSnippet = New SmartSnippet(Identity_Fields).Current
 
     Public Shared ReadOnly SpecificObjectID As SmartSnippet = New SmartSnippet(Identity_Fields).Current

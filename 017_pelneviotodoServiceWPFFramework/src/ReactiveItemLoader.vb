@@ -39,7 +39,7 @@ Public MustInherit Class ReactiveItemLoader(Of TModel, TViewModel)
         If obj.HasDeletedItems Then
             ' Deletions are passed to the subclass by document ID. New or updated items restart
             ' loading, which fetches only newer items once in Update mode.
-            OnDeleted(obj.Changes.Where(Function(Change) Change.Status = Json.DocumentStati.Trashed).Select(Function(Change) Change.ID))
+            OnDeleted(obj.DeletedItems)
         End If
 
         If obj.HasNewOrUpdatedItems Then

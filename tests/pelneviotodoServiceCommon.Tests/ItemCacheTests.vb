@@ -98,14 +98,15 @@ Public Class ItemCacheTests
         ' The same expression gives the cached collection.
         Assert.Same(collection, cache.GetCollection(Of RecordView)(RootExpression.FromDefinitions(definition), Nothing, True, False, Sub(l) Return))
 
-        ' A record saved later is taken in when the store reports its identity.
+        ' A record saved later by another client is taken in when the store's watcher reports it.
+        ' The session's ping runs for good, so it starts outside this context, which waits for it.
+        Await Task.Run(Sub() db.StartSession(Guid.NewGuid().ToString()))
+        Assert.True(Await WaitUntil(Function() db.DatabaseWatcher IsNot Nothing))
+        Dim elsewhere As New CustomerDB(New CustomerDB.Config With {.Connector = connector, .DatabaseName = database, .CollectionName = "todo-data"}, NoCache.Singleton, New Messenger())
         Dim laterID = Guid.NewGuid().ToString()
-        Dim later = Record(laterID, definition, "third")
-        Dim laterDatabaseID = Await cache.Save(later)
-        Dim identity As New DatabaseObjectIdentity With {.DatabaseID = laterDatabaseID, .DocumentID = laterID,
-                                                         .DefinitionID = definition, .DocumentStatus = DocumentStati.Current}
-        messenger.Send(identity)
+        Assert.True((Await elsewhere.SaveAsync(Record(laterID, definition, "third"))).Success)
         Assert.True(Await WaitUntil(Function() collection.Objects.Count = 3))
+        db.DatabaseWatcher.IsWatching = False
         Assert.Equal("third", collection.Objects.Single(Function(v) v.ID = laterID).Record.Value(Of String)("title"))
         Assert.True(cache.ItemCache.ContainsKey(laterID))
     End Function
