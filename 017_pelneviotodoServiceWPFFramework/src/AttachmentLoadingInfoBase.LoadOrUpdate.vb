@@ -18,6 +18,8 @@ Partial Public MustInherit Class AttachmentLoadingInfoBase
                 Await Attachments.AttachmentList.LoadValueAsync()
             End If
             Dim attachment = MyAttachment
+            ' Bindings read MyAttachment again now that the list is loaded.
+            RaisePropertyChanged(NameOf(MyAttachment))
             If attachment Is Nothing Then
                 AttachmentPath = ""
                 Status = ContentLoadingStates.Empty

@@ -36,6 +36,45 @@ Namespace ViewModel
         Private Function DownloadAsync() As Task
             Return Target.Fetch()
         End Function
+
+        Private _Image As ImageSource
+        Private _ImageRequested As Boolean
+
+        ''' <summary>
+        ''' The picture in the attachment's file (ImagePropertyViewer). The first read fetches the
+        ''' file; Image and ImageAvailable change once it is read. Nothing until then, and when the
+        ''' file holds no picture.
+        ''' </summary>
+        Public ReadOnly Property Image As ImageSource
+            Get
+                If Not _ImageRequested Then ReadImage()
+                Return _Image
+            End Get
+        End Property
+
+        Public ReadOnly Property ImageAvailable As Boolean
+            Get
+                Return Image IsNot Nothing
+            End Get
+        End Property
+
+        Private Async Sub ReadImage()
+            _ImageRequested = True
+            Try
+                Dim picture As New BitmapImage
+                picture.BeginInit()
+                ' OnLoad reads the file at once and does not keep it open.
+                picture.CacheOption = BitmapCacheOption.OnLoad
+                picture.UriSource = New Uri(Await Target.Fetch())
+                picture.EndInit()
+                picture.Freeze()
+                _Image = picture
+            Catch ex As Exception
+                ' A file that is no picture leaves Image Nothing.
+            End Try
+            RaisePropertyChanged(NameOf(Image))
+            RaisePropertyChanged(NameOf(ImageAvailable))
+        End Sub
     End Class
 
     Partial Public Class WeightedChoiceList
