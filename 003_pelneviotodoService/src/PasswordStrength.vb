@@ -4,10 +4,10 @@ Imports System.Security
 Namespace Global.pelnevio.Common.Utilities
 
     ''' <summary>
-    ''' Password strength scorer that FrameworkUser calls (as Utilities.PasswordStrength), written
-    ''' from its callers: SetPassword scores a password, GetPasswordScore gives 0 (very weak) to 100
-    ''' (very strong), GetStrengthDetails the rules behind the score, one row each. The plain text
-    ''' is read only while scoring and not kept.
+    ''' Password strength scorer that FrameworkUser calls (as Utilities.PasswordStrength):
+    ''' SetPassword scores a password, GetPasswordScore gives 0 (very weak) to 100 (very strong),
+    ''' GetStrengthDetails the rules behind the score, one row each. The plain text is read only
+    ''' while scoring and not kept.
     ''' </summary>
     Public Class PasswordStrength
 

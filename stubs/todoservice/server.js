@@ -4,8 +4,9 @@
 // asks for a client-credentials token. It answers on 127.0.0.1 only, from its own users, projects,
 // access points and clients in data.json, and issues Cosmos DB permission tokens through the
 // Cosmos DB stand-in's users/permissions REST API. At start it makes the service collection and
-// stores its users and resource packages there; login reads the users back from it, so a user
-// record that the program saves (a new password) counts at the next login. See README.md.
+// stores its users, projects, access points and resource packages there; login reads the users
+// back from it, so a user record that the program saves (a new password) counts at the next login.
+// See README.md.
 const http = require('http');
 const https = require('https');
 const crypto = require('crypto');
@@ -169,10 +170,12 @@ function storeRecord(type, record) {
   return cosmos('POST', 'docs', link, link + '/docs', doc, { 'x-ms-documentdb-partitionkey': JSON.stringify([id]),
     'x-ms-documentdb-pre-trigger-include': 'setPreviousDocumentsToOutdated' }).then((r) => made(r, type));
 }
-// the service collection with data.json's users and resource packages, where no current version is stored yet
+// the service collection with data.json's users, projects, access points and resource packages,
+// where no current version is stored yet
 async function storeStartingData() {
   await todoCollection(SERVICE_COLLECTION);
-  for (const [type, records] of [['FrameworkUser', data.users], ['ProjectResources', data.resourcePackages]]) {
+  for (const [type, records] of [['FrameworkUser', data.users], ['ProjectHeader', data.projects],
+    ['ProjectAccessPoint', data.accessPoints], ['ProjectResources', data.resourcePackages]]) {
     for (const r of records) {
       const stored = await queryDocs(SERVICE_COLLECTION, 'SELECT VALUE c.id FROM c WHERE c._INF.DocumentID = @id AND c._INF.DocumentStatus = 1',
         [{ name: '@id', value: r.ObjectID }]);
