@@ -7,9 +7,10 @@ Imports pelnevio.Common.Utilities
 Partial Public MustInherit Class AttachmentLoadingInfoBase
 
     ''' <summary>
-    ''' Looks the attachment up again (loading the attachment list first) and fetches its file:
-    ''' Status is Ready with AttachmentPath set, Empty when there is no attachment under the id, or
-    ''' Faulty with LastError. Async Sub: callers do not wait, failures end here.
+    ''' Looks the attachment up again (loading the attachment list first), fetches its file and
+    ''' reads its picture: Status is Ready with AttachmentPath set, Empty when there is no
+    ''' attachment under the id, or Faulty with LastError. Async Sub: callers do not wait, failures
+    ''' end here.
     ''' </summary>
     Private Async Sub LoadOrUpdate()
         Status = ContentLoadingStates.Loading
@@ -25,6 +26,7 @@ Partial Public MustInherit Class AttachmentLoadingInfoBase
                 Status = ContentLoadingStates.Empty
             Else
                 AttachmentPath = Await attachment.Target.Fetch()
+                attachment.ReadImage(AttachmentPath)
                 Status = ContentLoadingStates.Ready
             End If
         Catch ex As Exception

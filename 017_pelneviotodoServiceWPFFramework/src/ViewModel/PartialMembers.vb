@@ -38,16 +38,14 @@ Namespace ViewModel
         End Function
 
         Private _Image As ImageSource
-        Private _ImageRequested As Boolean
 
         ''' <summary>
-        ''' The picture in the attachment's file (ImagePropertyViewer). The first read fetches the
-        ''' file; Image and ImageAvailable change once it is read. Nothing until then, and when the
-        ''' file holds no picture.
+        ''' The picture in the attachment's file (ImagePropertyViewer), read by ReadImage once
+        ''' AttachmentLoadingInfoBase has fetched the file. Nothing until then, and when the file
+        ''' holds no picture.
         ''' </summary>
         Public ReadOnly Property Image As ImageSource
             Get
-                If Not _ImageRequested Then ReadImage()
                 Return _Image
             End Get
         End Property
@@ -58,14 +56,13 @@ Namespace ViewModel
             End Get
         End Property
 
-        Private Async Sub ReadImage()
-            _ImageRequested = True
+        Friend Sub ReadImage(fetchedPath As String)
             Try
                 Dim picture As New BitmapImage
                 picture.BeginInit()
                 ' OnLoad reads the file at once and does not keep it open.
                 picture.CacheOption = BitmapCacheOption.OnLoad
-                picture.UriSource = New Uri(Await Target.Fetch())
+                picture.UriSource = New Uri(fetchedPath)
                 picture.EndInit()
                 picture.Freeze()
                 _Image = picture
