@@ -38,6 +38,7 @@ namespace pelnevio.ThirdParty.CSharp
             {
                 //Create jobs Obj <source_file, (convert_file, (export to Azure))>
                 dynamic taskRequests = new ExpandoObject();
+                jobs = jobs.ToList();
 
                 foreach (var Job in jobs)
                 {
