@@ -158,8 +158,8 @@ namespace pelnevio.Common.Utilities
 
                 if (IsAutoSaveEnabled)
                 {
-					// With auto-save on, the value is written right away and the state ends as
-					// Ready once the commit finishes, even when the setter reported false.
+					// With auto-save on, the value is written right away; a failed commit leaves
+					// the state Faulty.
 					CommitValueAsync().ContinueWith(_SetValueDone);
                 }
                 else
@@ -170,6 +170,7 @@ namespace pelnevio.Common.Utilities
 						_OnDirty(this);
                     _State(ValueStates.Dirty);
                 }
+                _RefreshFormattedValue();
                 RaiseValueChanged();
             }
         }
@@ -212,7 +213,25 @@ namespace pelnevio.Common.Utilities
 
 		private void _SetValueDone(Task<ValueStates> obj)
         {
-            _State(ValueStates.Ready);
+            if (obj.IsFaulted)
+            {
+                LastException = obj.Exception.GetBaseException();
+                log.Warn(LastException, "Error while Saving Value");
+                _State(ValueStates.Faulty);
+            }
+        }
+
+        private async void _RefreshFormattedValue()
+        {
+            try
+            {
+                _FormattedValue = await FormatValue();
+                RaisePropertyChanged("FormattedValue");
+            }
+            catch (Exception ex)
+            {
+                log.Warn(ex, "Error while Formatting Value");
+            }
         }
         /// <summary>
         /// Fire-and-forget: LoadValueAsync catches its own exceptions, so none escape this async
@@ -230,6 +249,7 @@ namespace pelnevio.Common.Utilities
                 CurrentValue = _UndoValue;
                 RaiseValueChanged();
                 _State(ValueStates.Ready);
+                _RefreshFormattedValue();
             }
         }
 
