@@ -254,6 +254,7 @@ namespace pelnevio.Common.Utilities
 
         private AsyncCollection<Task> _Tasks;
         private int _MaxConcurrency;
+        private int _Taken;
 
         public BulkTaskExecuterBase(ReportProgressDelegate Reporter)
         {
@@ -321,8 +322,8 @@ namespace pelnevio.Common.Utilities
                 throw new ArgumentException("No Tasks added");
             }
 
-            // Only the run counters are reset. _Total keeps growing across adds, so a second
-            // RunAll expects every task ever added.
+            // Only the run counters are reset. _Total keeps growing across adds and _Taken counts
+            // what earlier runs took, so a second RunAll takes only the tasks added since.
             _Count = 0;
             _Failed = 0;
 
@@ -333,12 +334,13 @@ namespace pelnevio.Common.Utilities
                 // cancelled here.
                 if (await Tasks.OutputAvailableAsync(cts.Token))
                 {
-                    var total = _Total;
+                    var total = _Total - _Taken;
                     // Takes exactly the number of adds seen at this point; later adds stay queued
                     // for another run.
                     for (int i = 1, loopTo = total; i <= loopTo; i++)
                     {
                         Task t = await Tasks.TakeAsync();
+                        _Taken += 1;
                         if (t != null)
                             taskBuffer.Add(t);
 
