@@ -114,7 +114,8 @@ namespace pelnevio.Common.Utilities
 
         public int Count()
         {
-            return this._ConvertTo<IEnumerable<Object>>().Count();
+            System.Collections.IEnumerable e = this._ConvertTo<System.Collections.IEnumerable>();
+            return e == null ? 0 : e.Cast<object>().Count();
         }
 
         public bool Contains(int item)
