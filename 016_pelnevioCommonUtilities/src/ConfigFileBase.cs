@@ -167,11 +167,12 @@ namespace pelnevio.Common.Utilities
             System.Func<string, T> _Reverter;
 
             private T _DefaultValue;
+            private bool _ValueAssigned;
             public T DefaultValue
             {
                 get { return _DefaultValue; }
-                // Applies the default only while no text form is cached.
-                set { _DefaultValue = value; if (_TextValue == NOVAL) Value = _DefaultValue; }
+                // Applies the default only while no value has been assigned or loaded.
+                set { _DefaultValue = value; if (!_ValueAssigned) { Value = _DefaultValue; _ValueAssigned = false; } }
             }
             private const string NOVAL = "#NOVAL{10837CA9-1C83-4CD4-8637-2DD52E9BBC80}";
             string _TextValue;
@@ -219,11 +220,12 @@ namespace pelnevio.Common.Utilities
                 set
                 {
                     _Setter(value);
+                    _ValueAssigned = true;
+                    // Clears the cached text before notifying, so the next TextValue read reformats
+                    // it from the new value.
+                    this._TextValue = NOVAL;
                     RaisePropertyChanged("Value");
                     RaisePropertyChanged("TextValue");
-                    // Clears the cached text last, so the next TextValue read reformats it from
-                    // the new value.
-                    this._TextValue = NOVAL;
                 }
             }
 
