@@ -119,9 +119,9 @@ namespace pelnevio.Common.Utilities.DataModel
         /// </summary>
         internal bool SetComment(string value)
         {
-            if (!string.Equals(GetComment(), value, StringComparison.Ordinal))
+            if (!string.Equals(GetComment(), value ?? "", StringComparison.Ordinal))
             {
-                CommentToken = JToken.FromObject(value);
+                CommentToken = value == null ? JValue.CreateNull() : JToken.FromObject(value);
                 return true;
             }
 
