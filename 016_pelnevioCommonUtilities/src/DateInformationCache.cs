@@ -85,8 +85,8 @@ namespace pelnevio.Common.Utilities
 
             if (d != null)
             {
-                // Data is compared with Equals, so a null stored value makes this line throw.
-                if (d.Data.Equals(data)) return false;
+                // Data is compared with the default equality comparer, so null values are handled.
+                if (EqualityComparer<TData>.Default.Equals(d.Data, data)) return false;
 
                 
                 // Updating in place keeps the wrapper instance that bindings already hold; the
@@ -154,9 +154,8 @@ namespace pelnevio.Common.Utilities
                 case DateResolutions.Month:
                     return new DateTime(sourceDate.Year, sourceDate.Month, 1);
                 case DateResolutions.Quarter:
-                    // Quarter falls through and returns the date unchanged, so each distinct
-                    // timestamp gets its own bucket.
-                    break;
+                    // Quarter maps to the first day of the quarter's first month.
+                    return new DateTime(sourceDate.Year, ((sourceDate.Month - 1) / 3) * 3 + 1, 1);
                 case DateResolutions.Year:
                     return new DateTime(sourceDate.Year, 1, 1);
                 default:
