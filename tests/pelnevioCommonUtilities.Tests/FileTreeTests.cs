@@ -34,6 +34,10 @@ namespace pelnevio.Common.Utilities.Tests
 
             Assert.Equal("Brief", File.ReadAllText(Path.Combine(_Dir, "Eingang alt", "Antwort 1.txt")));
             Assert.Equal(new[] { "Eingang alt" }, Directory.GetFileSystemEntries(_Dir).Select(Path.GetFileName));
+
+            var relisted = (await new UriTree(new Uri(_Dir), new FileTreeProvider()).Root.GetChildrenAsnyc()).Single();
+            Assert.Equal("Eingang alt", relisted.Name);
+            Assert.Equal("Antwort 1.txt", (await relisted.GetChildrenAsnyc()).Single().Name);
         }
     }
 }

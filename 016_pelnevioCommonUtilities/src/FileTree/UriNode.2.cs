@@ -77,11 +77,11 @@ namespace pelnevio.Common.Utilities.FileTree
                     // empty string, so DirectoryInfo.Name is used to get the last segment instead.
                     if (NodeType == IFileNode.NodeTypes.Folder)
                     {
-                        var info = new DirectoryInfo(Uri.AbsolutePath);
+                        var info = new DirectoryInfo(System.Uri.UnescapeDataString(Uri.AbsolutePath));
                         _Name = info.Name;
                     }
                     else
-                        _Name = Path.GetFileName(Uri.AbsolutePath);
+                        _Name = Path.GetFileName(System.Uri.UnescapeDataString(Uri.AbsolutePath));
                 }
                 return _Name;
             }
