@@ -27,7 +27,7 @@ namespace pelnevio.Common.Utilities
             var groupSet1 = GetGroupsFromGroupsList(groups1);
             var groupSet2 = GetGroupsFromGroupsList(groups2);
             // Access is granted if at least one group is shared between the two sets.
-            return groupSet1.Any((string groupName) => groupSet2.Contains(groupName));
+            return groupSet1.Any((string groupName) => groupName.Length > 0 && groupSet2.Contains(groupName));
         }
 
         public static bool HasAccess(IGroupMember userWithGroupMemberships, IGroupMember objectWithRestrictedAccess)
