@@ -433,6 +433,8 @@ namespace pelnevio.Common.Utilities
                 {
                     AddRange(r);
                 }
+                if (!rr.Any())
+                    RaiseChanged();
                 return true;
             }
         }
