@@ -157,7 +157,10 @@ namespace pelnevio.Common.Utilities
             }
             else
             {
-                return _GetterTasks.GetOrAdd(key, StartLoading);
+                Task<CacheEntry> task = _GetterTasks.GetOrAdd(key, StartLoading);
+                // Removes exactly this task once it has finished, in case it was stored after its own load completed.
+                task.ContinueWith(t => ((ICollection<KeyValuePair<TKey, Task<CacheEntry>>>)_GetterTasks).Remove(new KeyValuePair<TKey, Task<CacheEntry>>(key, t)));
+                return task;
             }
 
         }
