@@ -54,7 +54,7 @@ namespace pelnevio.Common.Utilities
         {
             Path<T> returnValue;
             if (count > 0)
-                returnValue = Tail(checked(count - Length));
+                returnValue = count == Length ? new Path<T>(Queue) : Tail(checked(count - Length));
             else if (count < 0)
                 returnValue = new Path<T>(Queue.Skip(checked(-count)));
             else
