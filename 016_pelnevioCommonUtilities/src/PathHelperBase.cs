@@ -153,12 +153,12 @@ namespace pelnevio.Common.Utilities{
         }
 
         /// <summary>
-        /// Prefixes the separator to every segment except the root's, e.g. "/b" for a child node
-        /// and "a" for the root.
+        /// When separation is automatic, prefixes the separator to every segment except the root's,
+        /// e.g. "/b" for a child node and "a" for the root.
         /// </summary>
         protected TPath SingleSegment(IPathProvider<TPath> source, bool separate)
         {
-            if (doSeparate(separate) && !IsRoot(source))
+            if (!separate && doSeparate(separate) && !IsRoot(source))
             {
                 return _JoinPaths(_Separator, source.GetPathSegment(), separate);
             }
@@ -208,7 +208,7 @@ namespace pelnevio.Common.Utilities{
         {
             var pathlist = ParsePath(path);
             pathlist.RemoveAt(pathlist.Count - 1);
-            return _JoinAll(pathlist, separate);
+            return _JoinAll(pathlist, doSeparate(separate));
         }
     }
 
