@@ -51,7 +51,9 @@ namespace pelnevio.Common.Utilities
                 sourceBytes = encoding.GetBytes(Marshal.PtrToStringUni(unmanagedString));
                 saltBytes = salt.ToByteArray();
                 var srclength = sourceBytes.Length;
+                var plainBytes = sourceBytes;
                 Array.Resize(ref sourceBytes, sourceBytes.Length+saltBytes.Length);
+                Array.Clear(plainBytes, 0, plainBytes.Length);
                 saltBytes.CopyTo(sourceBytes, srclength);
                 ret = func(sourceBytes);
 
