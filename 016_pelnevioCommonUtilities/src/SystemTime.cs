@@ -12,7 +12,7 @@ namespace pelnevio.Common.Utilities
 
         public SystemTime()
         {
-            _Today = DateTime.MinValue;
+            _Today = DateTime.Now.Date;
         }
 
 
