@@ -75,6 +75,7 @@ namespace pelnevio.Common.Utilities
 				if (t.IsPublic || (t.IsNested && t.IsNestedPublic))
 				{
 					BaseTypeRegister[forType].Add(t);
+					SerializerRegister.Clear();
 					return true;
 				}
 			}
@@ -173,14 +174,16 @@ namespace pelnevio.Common.Utilities
 				{
 					foundTypes = new HashSet<System.Type>();
 				}
+				foundTypes.Add(typeToSerialize);
 
 				foreach (System.Type t in iteratedTypes)
 				{
 					if (!foundTypes.Contains(t))
 					{
-						// Passing the current set as foundTypes makes the inner call skip types
-						// already collected, which bounds the recursion.
-						extraTypes.UnionWith(GetExtraTypes(t, new HashSet<System.Type>(extraTypes)));
+						// Passing the shared visited set as foundTypes makes the inner call skip
+						// types already visited, which bounds the recursion.
+						foundTypes.Add(t);
+						extraTypes.UnionWith(GetExtraTypes(t, foundTypes));
 					}
 				}
 
@@ -223,8 +226,8 @@ namespace pelnevio.Common.Utilities
 		}
 
 		/// <summary>
-		/// Serializers built here are never added to SerializerRegister, so a new XmlSerializer is
-		/// constructed on every call unless the register was filled elsewhere.
+		/// Serializers built here with extra types are stored in SerializerRegister and reused;
+		/// registering a new extra type clears the register.
 		/// </summary>
 		public static XmlSerializer GetSerializer(System.Type typeToSerialize)
 		{
@@ -233,7 +236,9 @@ namespace pelnevio.Common.Utilities
 				var extraTypes = GetExtraTypes(typeToSerialize);
 				if (extraTypes.Count > 0)
 				{
-					return new XmlSerializer(typeToSerialize, extraTypes.ToArray());
+					var serializer = new XmlSerializer(typeToSerialize, extraTypes.ToArray());
+					SerializerRegister[typeToSerialize] = serializer;
+					return serializer;
 				}
 
 				return new XmlSerializer(typeToSerialize);
