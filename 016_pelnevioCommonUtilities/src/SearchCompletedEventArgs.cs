@@ -3,25 +3,40 @@ using System.Collections.Generic;
 
 namespace pelnevio.Common.Utilities
 {
-    public class SearchCompletedEventArgs<T> : EventArgs
+    public class SearchCompletedEventArgs : EventArgs
     {
-        private List<SearchResult<T>> _Results;
+        public enum SearchStates
+        {
+            Completed,
+            PartiallyCompleted,
+            NotReady
+        }
+
         /// <summary>
-        /// Created on first access, so it is never null.
+        /// Defaults to Completed, the enum's first member.
         /// </summary>
-        public ICollection<SearchResult<T>> Results
+        public SearchStates SearchState;
+        private ICollection<SearchResult> _Results;
+
+        /// <summary>
+        /// Never returns null; assigning null resets it to a fresh empty list on the next read.
+        /// </summary>
+        public ICollection<SearchResult> Results
         {
             get
             {
                 if (_Results == null)
                 {
-                    _Results = new List<SearchResult<T>>();
+                    _Results = new List<SearchResult>();
                 }
 
                 return _Results;
             }
+
+            set
+            {
+                _Results = value;
+            }
         }
-
     }
-
 }

@@ -1,5 +1,5 @@
 ''' <summary>
-''' The constructor of LibraryRowGroupManagerBase, which DynamicGroupValueManagerBase.vb calls
+''' The constructor of LibraryRowGroupManagerBase, which LibraryRowAutoGroupManager.vb calls
 ''' with a group description's Reduce.
 ''' </summary>
 Partial Public Class LibraryRowGroupManagerBase(Of TGroupData)

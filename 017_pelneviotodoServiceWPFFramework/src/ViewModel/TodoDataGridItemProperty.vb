@@ -1,94 +1,263 @@
-Imports System.Linq.Expressions
-Imports GalaSoft.MvvmLight
-Imports pelnevio.Common.Annotations
+Imports System.ComponentModel
+
+Imports FieldDefinitions
+
 Imports pelnevio.Common.Utilities
+Imports pelnevio.Common.WPFControls
 Imports pelnevio.todoService.Common
-Imports pelnevio.todoService.Definition
-Imports pelnevio.todoService.Enums
-Imports pelnevio.todoService.FieldDefinitions
-Imports pelnevio.todoService.Syrenia
 Imports pelnevio.todoService.WPFFramework.ViewModel.AutoFilters
-Imports IDataGridCommon
+Imports pelnevio.todoService.WPFFramework.ViewModel.Statistics
+
+Imports Xceed.Wpf.DataGrid
 
 Namespace ViewModel
     ''' <summary>
-    ''' Actions column. It is bound to the whole row wrapper, is read-only, and has the low order
-    ''' value -1000.
+    ''' Grid column for one tracked field. It gives the column's label, its filter and statistics
+    ''' views, and search matching. Instances come from FromPathInfo, keyed by the field's PathInfo
+    ''' type.
     ''' </summary>
-    Public Class TodoDataGridItemMainProperty
-        Inherits TodoDataGridItemProperty
+    Public Class TodoDataGridItemProperty
+        Inherits DataGridItemProperty
+        Implements IFindable
+        Implements IStatSource
 
-
-        Public Sub New(provider As IDataGridPropertyProvider)
-            MyBase.New(Nothing, provider)
-            ' "." binds the cell to the row itself rather than to a field of it.
-            Me.ValuePath = "."
-            Me.DataType = GetType(LibraryRowWrapper)
-            Me.IsReadOnly = True
-            Me.Name = "objectActions"
-
-            Me._Label = "Aktionen"
-            Me._Order = -1000
-
-            Me._FilterView = New AutoFilters.FilterManager(provider)
-
-        End Sub
-
-        ''' <summary>
-        ''' The cell holds actions, not a comparable value. So the width is fixed at 50, and
-        ''' filtering, grouping and sorting are turned off.
-        ''' </summary>
-        Public Overrides Function GetColumn() As Xceed.Wpf.DataGrid.Column
-            Dim baseColumn = MyBase.GetColumn
-
-            baseColumn.Width = 50
-            baseColumn.AllowAdvancedFilter = False
-            baseColumn.AllowAutoFilter = False
-            baseColumn.AllowGroup = False
-            baseColumn.AllowSort = False
-
-            Return baseColumn
+        Protected _FilterView As FilterViewBase
+        Protected _Order As Integer = 0
+        Protected _Label As String = ""
+        Private _SimplePath As String
+        Public Overridable Function GetColumn() As Column
+            Dim col As New Column
+            col.FieldName = Name
+            col.Title = Label
+            col.GroupDescription = LibraryRowAutoGroupManager.Instance.GetGroupDescription(Name, Label)
+            ' The selector picks each cell's template from the column's field description.
+            col.CellContentTemplateSelector = New FieldTemplateSelector
+            Return col
         End Function
 
-        Sub OnPropertyChanged(x As String)
+        Public ReadOnly Property IsNumeric As Boolean Implements IStatSource.IsNumeric
+            Get
+            If SourceDefinition IsNot Nothing Then
+                ' AndAlso binds tighter than OrElse, so an object reference counts as numeric
+                ' whatever its choices. A numeric field with a non-empty choice list does not
+                ' count as numeric.
+                Return SourceDefinition.IsNumeric AndAlso (SourceDefinition.Choices Is Nothing OrElse SourceDefinition.Choices.Entries.Count = 0) OrElse TypeOf SourceDefinition Is Definition.DefinitionObjectReference
+            ElseIf PathInfo IsNot Nothing AndAlso PathInfo.FieldDescription IsNot Nothing Then
+                Return PathInfo.FieldDescription.IsNumeric
+            End If
+            Return False
+            End Get
+        End Property
 
+        ''' <summary>
+        ''' Multi-value types are checked first so that they get the multi-value counter. A
+        ''' SumProperty of any other type becomes Nothing through TryCast.
+        ''' </summary>
+        Public Overridable Function GetCountSegment(Optional SumProperty As Object = Nothing) As StatisticViewBase Implements IStatSource.GetCountSegment
+            If SourceDefinition IsNot Nothing Then
+                If TypeOf SourceDefinition Is Definition.DefinitionIntegerMulti OrElse TypeOf SourceDefinition Is Definition.DefinitionTextMulti Then
+                    Return New ViewMultiValueCounter(Me) With {.SumProperty = TryCast(SumProperty, TodoDataGridItemProperty)}
+                End If
+            End If
+
+            If TypeOf SourceDefinition Is Definition.DefinitionObjectReference Then
+                Return New ViewReferenceCounter(Me) With {.SumProperty = TryCast(SumProperty, TodoDataGridItemProperty)}
+            ElseIf SourceDefinition IsNot Nothing AndAlso TypeOf SourceDefinition Is Definition.DefinitionDateTime Then
+                Return New ViewDateCounter(Me) With {.SumProperty = TryCast(SumProperty, TodoDataGridItemProperty)}
+            Else
+                Return New ViewSingleFormattedValueCounter(Me) With {.SumProperty = TryCast(SumProperty, TodoDataGridItemProperty)}
+            End If
+        End Function
+
+        Public ReadOnly Property FilterView As FilterViewBase
+            Get
+                ' Built once on first read and cached. Types not handled below keep the NoFilter
+                ' default.
+                If _FilterView Is Nothing Then
+                    _FilterView = New NoFilter
+                    If SourceDefinition IsNot Nothing Then
+                        If TypeOf SourceDefinition Is Definition.DefinitionText Then
+                            _FilterView = New CustomTextFilter(TryCast(SourceDefinition, Definition.DefinitionText), SourceProvider, PathInfo)
+
+                        ElseIf TypeOf SourceDefinition Is Definition.DefinitionInteger Then
+                            ' A choice list turns an integer into a list selection. This matches
+                            ' IsNumeric, which treats such fields as non-numeric.
+                            If SourceDefinition.Choices IsNot Nothing AndAlso SourceDefinition.Choices.Entries.Count > 0 Then
+                                _FilterView = New ListSelectionFilter(TryCast(SourceDefinition, Definition.DefinitionInteger), SourceProvider, PathInfo)
+                            Else
+                                _FilterView = New WholeNumberFilter(TryCast(SourceDefinition, Definition.DefinitionInteger), SourceProvider, PathInfo)
+                            End If
+
+
+                        ElseIf TypeOf SourceDefinition Is Definition.DefinitionDateTime Then
+                            _FilterView = New DateFilter(TryCast(SourceDefinition, Definition.DefinitionDateTime), SourceProvider, PathInfo)
+                        ElseIf TypeOf SourceDefinition Is Definition.DefinitionIntegerMulti Then
+                            _FilterView = New ListSelectionFilter(TryCast(SourceDefinition, Definition.DefinitionIntegerMulti), SourceProvider, PathInfo)
+
+                        ElseIf TypeOf SourceDefinition Is Definition.DefinitionObjectReference Then
+                            _FilterView = New ObjectReferenceFilter(SourceProvider, PathInfo)
+                        End If
+
+                    ElseIf PathInfo.FieldType = Common.PathInfo.FieldTypes.FunctionDescription Then
+                        ' Only Integer-typed function results get a filter. Other function results
+                        ' keep NoFilter.
+                        If DataType = GetType(Integer) Then
+                            _FilterView = New WholeNumberFilter(SourceProvider, PathInfo)
+                        End If
+                    ElseIf PathInfo.FieldType = Common.PathInfo.FieldTypes.ReverseReference Then
+                        _FilterView = New ObjectReferenceFilter(SourceProvider, PathInfo)
+                    End If
+
+
+                End If
+                Return _FilterView
+            End Get
+        End Property
+
+        Public ReadOnly Property Order As Integer
+            Get
+                Return _Order
+            End Get
+        End Property
+
+
+        Public ReadOnly Property Label As String
+            Get
+                ' An explicit _Label wins. The last fallback requires PathInfo and its
+                ' FieldDescription to be set.
+                If _Label <> "" Then
+                    Return _Label
+                ElseIf SourceDefinition IsNot Nothing Then
+                    Return SourceDefinition.Label
+                Else
+                    Return PathInfo.FieldDescription.Label
+                End If
+            End Get
+        End Property
+
+        Public Sub New(sourceDefinition As Definition.DefinitionFieldBase, pathinfo As PathInfo, provider As IDataGridPropertyProvider)
+            MyBase.New()
+
+            _sourceProvider = provider
+            _PathInfo = pathinfo
+            _SourceDefinition = sourceDefinition
         End Sub
-
-    End Class
-
-    ''' <summary>
-    ''' Read-only column whose value path and name come from the field description. The caller
-    ''' supplies the data type.
-    ''' </summary>
-    Public Class TodoInternalProperty
-        Inherits TodoDataGridItemProperty
-
-        Public Sub New(provider As IDataGridPropertyProvider, pathinfo As PathInfo, type As Type)
-            MyBase.New(pathinfo, provider)
-
-            Me.ValuePath = Me.PathInfo.FieldDescription.GetPropertyPath
-            Me.Name = pathinfo.FieldDescription.FieldID
-            Me.IsReadOnly = True
-            Me.DataType = type
-        End Sub
-    End Class
-
-    ''' <summary>
-    ''' Represents a property of a todo to insert into the 
-    ''' datagrid.
-    ''' </summary>
-    Public Class TodoDataGridItemFleeProperty
-        Inherits TodoDataGridItemProperty
 
         Public Sub New(pathinfo As PathInfo, provider As IDataGridPropertyProvider)
-            MyBase.New(pathinfo, provider)
-            ValuePath = pathinfo.FieldDescription.GetPropertyPath
-            ' The field description must be a FunctionFieldDescription. Any other type makes this
-            ' cast throw.
-            Name = CType(pathinfo.FieldDescription, FunctionFieldDescription).GetMatchPath
-            IsReadOnly = True
-            DataType = GetType(ObservableValueBase)
-        End Sub
-    End Class
+            MyBase.New()
 
+            _sourceprovider = provider
+            _PathInfo = pathinfo
+            _SourceDefinition = Nothing
+        End Sub
+
+        Public Property SimplePath As String
+            Get
+                Return _simplepath
+            End Get
+            Set(value As String)
+                _SimplePath = value
+            End Set
+        End Property
+
+        Public ReadOnly Property PathInfo As Common.PathInfo
+        Public ReadOnly Property SourceDefinition As Definition.DefinitionFieldBase
+        Public ReadOnly Property SourceProvider As IDataGridPropertyProvider
+
+
+        Public Overloads Shared Function FromPathInfo(pi As Common.PathInfo, definitions As IEnumerable(Of Definition.DefinitionObject), subobjects As Definition.DefinitionSubObject,
+                                                      provider As IDataGridPropertyProvider) As TodoDataGridItemProperty
+
+            Select Case pi.FieldType
+                Case Common.PathInfo.FieldTypes.ReadOnlyDate
+                    Return New TodoInternalProperty(provider, pi, GetType(ObservableValueBase))
+
+                Case Common.PathInfo.FieldTypes.FunctionDescription
+                    Dim label As String = pi.FieldDescription.Label
+                    ' Falls back to the path so the column Name is not empty when the description
+                    ' has no label.
+                    If label = "" Then label = pi.Path
+
+                    Dim functiondescription = CType(pi.FieldDescription, FieldDefinitions.FunctionDescription)
+
+                    ' Binds to the Value member of the function result. The column is read-only.
+                    Return New TodoDataGridItemProperty(pi, provider) With {.DataType = functiondescription.GetPropertyType, .ValuePath = pi.FieldDescription.GetPropertyPath & ".Value", .Name = label, .IsReadOnly = True}
+
+                Case Common.PathInfo.FieldTypes.ReverseReference
+                    Dim label As String = pi.FieldDescription.Label
+                    If label = "" Then label = pi.Path
+
+                    Return New TodoDataGridItemProperty(pi, provider) With {.DataType = GetType(ObservableValueBase), .ValuePath = pi.FieldDescription.GetPropertyPath, .Name = label, .IsReadOnly = False, .SortComparer = ServicePropertyComparer.Instance}
+
+                Case Common.PathInfo.FieldTypes.FieldDescription, Common.PathInfo.FieldTypes.ObjectProperty
+                    Dim label As String = pi.FieldDescription.Label
+                    ' Name and SimplePath stay a fresh GUID unless the label is empty and the
+                    ' definition is found. A GUID-named column then matches only by that GUID in
+                    ' MatchesPath.
+                    Dim fldname As String = Guid.NewGuid.ToString
+
+                    ' Requires a non-empty definitions list whose first item is a
+                    ' DefinitionWithItems. Otherwise First or CType throws. A missing ID leaves fd
+                    ' as Nothing, which gives a column with no filter or type-specific statistics.
+                    Dim fd As Definition.DefinitionFieldBase = CType(definitions.First, Definition.DefinitionWithItems).FindDefinitionByID(pi.Path)
+
+                    Dim simplepath As String = fldname
+
+                    If label = "" AndAlso fd IsNot Nothing Then
+                        label = fd.Label
+                        fldname = fd.ID
+                        simplepath = fldname
+
+                        ' For sub-object ID "S1" and field ID "F2", Name becomes "S1.F2" and
+                        ' SimplePath "-F2". The leading "-" keeps SimplePath from equalling the
+                        ' plain path of a top-level field with the same ID.
+                        If pi.FieldType = Common.PathInfo.FieldTypes.ObjectProperty Then
+                            label = subobjects.Label & ": " & label
+                            fldname = subobjects.ID & "." & fldname
+                            simplepath = "-" & simplepath
+                        End If
+                    End If
+
+                    ' Sorting uses the default comparison. Only grouping and statistics results
+                    ' are ordered by ServicePropertyComparer.
+                    Return New TodoDataGridItemProperty(fd, pi, provider) With {.DataType = GetType(ObservableValueBase), .ValuePath = pi.FieldDescription.GetPropertyPath, .Name = fldname, .SimplePath = simplepath, .IsReadOnly = False, .SortComparer = Nothing, .GroupSortStatResultComparer = ServicePropertyComparer.Instance}
+
+                Case Common.PathInfo.FieldTypes.FleeFunctionDescription
+                    Return New TodoDataGridItemFleeProperty(pi, provider)
+
+                Case Common.PathInfo.FieldTypes.Internal
+                    Return New TodoDataGridItemProperty(pi, provider) With {.ValuePath = pi.FieldDescription.GetPropertyPath, .Name = pi.FieldDescription.Label, .IsReadOnly = True, .DataType = pi.FieldDescription.GetDataType}
+            End Select
+
+            ' Field types not listed above give Nothing, which callers must handle.
+            Return Nothing
+        End Function
+
+        Friend Function MatchesField(field As FieldDefinitions.FieldDescriptionBase) As Boolean
+            If TypeOf field Is FieldDefinitions.FieldDescription Then
+                Return MatchesPath(CType(field, FieldDefinitions.FieldDescription).GetMatchPath)
+            Else
+                Return MatchesPath(field.FieldID)
+            End If
+        End Function
+
+        Friend Function MatchesPath(dataPath As String) As Boolean
+            ' A field matches by either its SimplePath or its column Name.
+            Return dataPath = SimplePath OrElse dataPath = Name
+        End Function
+
+
+        Public Function Matches(pattern As SearchPattern) As Double Implements IFindable.Matches
+            ' The score is all-or-nothing: 1 when the label matches the user's text, else 0.
+            If pattern.MatchUserText(Label) Then
+                Return 1
+            Else
+                Return 0
+            End If
+        End Function
+
+        Public Overrides Function ToString() As String
+            Return Label
+        End Function
+    End Class
 End Namespace
