@@ -465,7 +465,16 @@ Public MustInherit Class CosmosDBBase
             End Try
             Await Task.Delay(500)
         Loop
-        _CurrentDBTime = Await _AccessProvider.PingSession(_CollectionName, sessionID)
+        Dim firstPingDone As Boolean = False
+        Do While Not firstPingDone
+            Try
+                _CurrentDBTime = Await _AccessProvider.PingSession(_CollectionName, sessionID)
+                firstPingDone = True
+            Catch ex As Exception
+                log.Warn(ex, "Exception while pinging session, retrying", Nothing)
+            End Try
+            If Not firstPingDone Then Await Task.Delay(500)
+        Loop
         RaisePropertyChanged(NameOf(CurrentDBTime))
         ' The watcher is created only after the first successful ping, because its constructor
         ' takes CurrentDBTime as the starting point for its "newer than" query.
@@ -681,7 +690,7 @@ Public MustInherit Class CosmosDBBase
     End Function
     Public Function GetExpressionResults(exp As RootExpression, callback As Action(Of String)) As Task(Of Long)
         exp.Prefix = $"SELECT {exp.SelectExpression} WHERE "
-        If (exp.SelectExpression.ToUpper.Contains(" VALUE ")) Then
+        If (exp.Prefix.ToUpper.Contains(" VALUE ")) Then
             Return _AccessProvider.ExecuteSQLQueryAsync(Of String)(_CollectionName, exp,
                                                                    Function(s As String) callback.WrapInTask(s), Nothing, Nothing)
         Else
