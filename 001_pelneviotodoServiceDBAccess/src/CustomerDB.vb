@@ -25,6 +25,8 @@ Public Class CustomerDB
 
     Public Sub New(config As Config)
         MyBase.New(config, config.CollectionName)
+
+        ModelProvider = config.ModelProvider
     End Sub
 
 End Class
