@@ -57,8 +57,17 @@ Public Class ObservableDocumentCache(Of TDocument)
             Me.DocumentID = partitionKey
             ' Equality and hashing both use only this combined string. For example, item "a1"
             ' with partition "p7" gives "a1@p7".
-            _ID = String.Format("{0}@{1}", itemID, partitionKey)
+            _ID = String.Format("{0}@{1}", Escape(itemID), Escape(partitionKey))
         End Sub
+
+        Private Shared Function Escape(s As String) As String
+            If s Is Nothing Then Return s
+            Return s.Replace("%", "%25").Replace("@", "%40")
+        End Function
+
+        Private Shared Function Unescape(s As String) As String
+            Return s.Replace("%40", "@").Replace("%25", "%")
+        End Function
 
         Public Overrides Function ToString() As String
             Return _ID
@@ -88,7 +97,7 @@ Public Class ObservableDocumentCache(Of TDocument)
             ' This expects the "itemID@partitionKey" form from ToString. A string without "@"
             ' has a single token, so Tokens(1) throws IndexOutOfRangeException.
             Dim Tokens() As String = s.Split("@")
-            Return New UniqueID(Tokens(0), Tokens(1))
+            Return New UniqueID(Unescape(Tokens(0)), Unescape(Tokens(1)))
         End Function
         Public Shared Function From(databaseID As String, documentID As String) As UniqueID
             Return New UniqueID(databaseID, documentID)
