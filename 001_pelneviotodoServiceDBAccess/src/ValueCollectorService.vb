@@ -25,15 +25,25 @@ Public Class ValueCollectorService
 
 
 		''' <summary>
-		''' Called once per result row. Only values not yet in the list are queued, and the Add runs
-		''' through the UI dispatcher because the collection may be bound to the UI.
+		''' Called once per result row. Only values not yet in the list are added, and the check and
+		''' the Add run through the UI dispatcher because the collection may be bound to the UI.
 		''' </summary>
 		Friend Function RecieveValue(ByVal value As ValueWrapper(Of T)) As Task
-			If Not Contains(value.v) Then
-				DispatcherHelper.CheckBeginInvokeOnUI(Sub() Add(value.v))
-			End If
+			DispatcherHelper.CheckBeginInvokeOnUI(Sub() InsertValue(value.v))
 			Return Task.CompletedTask
 		End Function
+
+		Private Sub InsertValue(ByVal item As T)
+			If Contains(item) Then Return
+			Dim index As Integer = Count
+			If SortComparer IsNot Nothing Then
+				index = 0
+				While index < Count AndAlso SortComparer.Compare(Me(index), item) <= 0
+					index += 1
+				End While
+			End If
+			Insert(index, item)
+		End Sub
 
 	End Class
 	Private _DB As CosmosDBAccessProvider
@@ -64,10 +74,12 @@ Public Class ValueCollectorService
 	Public Function GetValueCollection(Of T)(ByVal definitions As String, ByVal pathToProperty As String, Optional additionalValues As IEnumerable(Of T) = Nothing, Optional ByVal sortComparer As IComparer(Of T) = Nothing) As ValueCollection(Of T)
 		Dim ret As ValueCollection(Of T)
 		If additionalValues IsNot Nothing Then
+			If sortComparer IsNot Nothing Then additionalValues = additionalValues.OrderBy(Function(x) x, sortComparer)
 			ret = New ValueCollection(Of T)(additionalValues)
 		Else
 			ret = New ValueCollection(Of T)()
 		End If
+		ret.SortComparer = sortComparer
 
 		' Comma-separated nodes: every node but the last is an array that gets joined, and the
 		' last is the property whose value is selected.
@@ -117,6 +129,11 @@ Public Class ValueCollectorService
 		Public Sub Reset()
 			Interlocked.Exchange(_Count, -1)
 			_Reset()
+		End Sub
+		Public Sub Abandon()
+			_Reset()
+			Interlocked.Exchange(_Locked, 0)
+			Interlocked.Exchange(_Count, -1)
 		End Sub
 		Public MustOverride Sub _Reset()
 		Public Function CanRecieveValues() As Boolean
@@ -180,9 +197,14 @@ Public Class ValueCollectorService
 
 			If valueList.CanRecieveValues Then
 				Dim sql As String = BuildSQL(def, nodes)
-				Dim count As Int64 = Await _DB.ExecuteSQLQueryAsync(Of ValueWrapper(Of T))(_Collection, New StringQuery(sql), AddressOf ValueCache(Of T)(def, pathToProperty).AddFromDB, Nothing, Nothing)
-				' Rows arrive through AddFromDB, so wait for all of them before reading Items.
-				Await valueList.AwaitCount(count)
+				Try
+					Dim count As Int64 = Await _DB.ExecuteSQLQueryAsync(Of ValueWrapper(Of T))(_Collection, New StringQuery(sql), AddressOf ValueCache(Of T)(def, pathToProperty).AddFromDB, Nothing, Nothing)
+					' Rows arrive through AddFromDB, so wait for all of them before reading Items.
+					Await valueList.AwaitCount(count)
+				Catch
+					valueList.Abandon()
+					Throw
+				End Try
 			Else
 				Await valueList.WaitForFinishAsync()
 			End If
