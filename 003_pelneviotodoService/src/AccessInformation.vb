@@ -11,6 +11,7 @@ Public Class AccessInformation
         _RecievedInfo = RecievedInfo
     End Sub
     Sub New()
+        _RecievedInfo = New List(Of AccessInfo)
     End Sub
     ''' <summary>
     ''' Built from the info passed to the constructor on first read, then cached. Later changes to
