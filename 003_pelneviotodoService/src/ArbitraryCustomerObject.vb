@@ -116,7 +116,7 @@ Public Class ArbitraryCustomerObject
 
         Friend Sub New(definitionID As String)
             MyBase.New()
-            _DefinitionID = definitionID
+            SetDefinitionID(definitionID)
             Data = New JObject
         End Sub
 
