@@ -34,6 +34,11 @@ Namespace Behaviors
             End Get
         End Property
         Private Shared _ResolveCache As IDictionary(Of String, BehaviorBase)
+        ''' <summary>
+        ''' This item's own resolved copy and the cache entry it was made from.
+        ''' </summary>
+        Private _Resolved As BehaviorBase
+        Private _ResolvedFrom As BehaviorBase
 
         '###############        Properties        ##############
 
@@ -118,10 +123,11 @@ Namespace Behaviors
 
             ' An empty ResourceKey skips the lookup, and the item resolves to itself.
             If ResourceKey <> "" Then
-                ' A cache hit returns the stored object itself. Only the first lookup goes to
-                ' Dictionaries and gets a clone.
+                ' A cache hit returns a clone of the stored object, made once per item and cache
+                ' entry. Only the first lookup goes to Dictionaries.
                 If ResolveCache.ContainsKey(ResourceKey) Then
-                    result = ResolveCache(ResourceKey)
+                    If _ResolvedFrom Is ResolveCache(ResourceKey) Then Return _Resolved
+                    result = ResolveCache(ResourceKey).CloneViaXMLSerializer()
                 Else
                     If Dictionaries Is Nothing Then Throw New Exception("BehaviorDictionary was not initialized")
 
@@ -135,14 +141,15 @@ Namespace Behaviors
                     ' If nothing was found, the item stands for itself.
                     result = Me
                 Else
-                    ' Stored per ResourceKey, so later resolves of this key return this same
-                    ' object.
+                    ' A copy is stored per ResourceKey, so later resolves of this key start from
+                    ' the shared definition.
                     If Not ResolveCache.ContainsKey(ResourceKey) Then
-                        ResolveCache(ResourceKey) = result
+                        ResolveCache(ResourceKey) = result.CloneViaXMLSerializer()
                     End If
-                    ' Overrides are applied to the cached object, so they stay visible to later
-                    ' resolves of this key.
+                    ' Overrides are applied to this item's own copy, so they stay local to it.
                     result._SetOverrides(Me)
+                    _ResolvedFrom = ResolveCache(ResourceKey)
+                    _Resolved = result
                 End If
             Catch ex As Exception
                 ' Errors while caching or applying overrides are logged, and the result is
