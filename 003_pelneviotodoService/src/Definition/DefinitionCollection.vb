@@ -115,7 +115,7 @@ Namespace Definition
 
         Public Function GetCommandDefinition(id As String) As DefinitionCommand
             ' Returns the first command with that ID, or Nothing when none matches.
-            Return ObjectCommands.Find(Function(com) com.ID = id)
+            Return ObjectCommands?.Find(Function(com) com.ID = id)
         End Function
 
         Public Sub Prepare()
