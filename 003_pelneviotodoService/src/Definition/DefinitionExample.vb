@@ -59,6 +59,8 @@ Namespace Definition
 
         Public Function GetExampleValue(ByRef value As String) As Boolean
             If EmptyValue() Then Return False
+            If (DemoSource = DemoSources.Choices AndAlso SourceField.Choices.Entries.Count = 0) OrElse
+                (DemoSource = DemoSources.Examples AndAlso Examples.Count = 0) Then Return False
             If DemoSource = DemoSources.Examples Then
                 ' The upper bound passed is Count - 1, the last valid index.
                 value = Examples(Helpers.RandomNumber(0, Examples.Count - 1))
