@@ -2,6 +2,7 @@ Imports pelnevio.Common.Logging
 Imports pelnevio.Common.Utilities
 Imports pelnevio.todoService.Enumerations
 Imports Newtonsoft.Json.Linq
+Imports System.Globalization
 
 Namespace Definition
     <Xml.Serialization.XmlRoot("Field")>
@@ -32,9 +33,9 @@ Namespace Definition
 
         Public Overrides Function SerializeToString(value As Object) As String
             ' Single is accepted as well as Double; any other value, including Nothing, throws.
-            ' ToString follows the current culture.
+            ' The text uses the invariant culture.
             If (TypeOf value Is Double) OrElse (TypeOf value Is Single) Then
-                Return value.ToString
+                Return Convert.ToString(value, CultureInfo.InvariantCulture)
             Else
                 Throw New ArgumentException("The provided Value is not of type Single or Double")
             End If
@@ -42,7 +43,7 @@ Namespace Definition
 
         ''' <summary>
         ''' Blank or unparsable text yields 0.0 instead of failing. "min" and "max" in any letter
-        ''' case map to the Double extremes. TryParse uses the current culture.
+        ''' case map to the Double extremes. TryParse uses the invariant culture.
         ''' </summary>
         Protected Overrides Function Parse(StringValue As String) As IComparable
             Dim result As Double = 0
@@ -56,7 +57,7 @@ Namespace Definition
                 Case "max"
                     Return Double.MaxValue
                 Case Else
-                    If Double.TryParse(StringValue, result) Then
+                    If Double.TryParse(StringValue, NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, result) Then
                         Return result
                     Else
                         Return 0.0
