@@ -18,7 +18,7 @@ Namespace Definition
 
         ''' <summary>
         ''' An empty value sorts before any value, and two empty values are equal. Otherwise the
-        ''' sign of the difference decides the order: 3 and 7 give -4.
+        ''' values are compared as Long: 3 and 7 give a negative result.
         ''' </summary>
         Public Overrides Function Compare(x As Object, y As Object) As Integer
             If pelnevio.Common.Utilities.StringHelper.IsNullOrEmpty(x) Then
@@ -30,7 +30,7 @@ Namespace Definition
             ElseIf pelnevio.Common.Utilities.StringHelper.IsNullOrEmpty(y) Then
                 Return 1
             Else
-                Return AssertInteger(x) - AssertInteger(y)
+                Return AssertLong(x).CompareTo(AssertLong(y))
             End If
         End Function
 
@@ -62,6 +62,25 @@ Namespace Definition
                 If Integer.TryParse(val.ToString, i) Then Return i
 
 
+            Catch ex As Exception
+
+            End Try
+
+            Return 0
+        End Function
+
+        ''' <summary>
+        ''' Same as AssertInteger, but reads the value as a Long.
+        ''' </summary>
+        Private Function AssertLong(val As Object) As Long
+            Try
+                If TypeOf (val) Is String AndAlso Choices IsNot Nothing AndAlso Choices.Entries.Count > 0 Then
+                    Dim Choice As DefinitionChoiceBase = Choices.Entries.FirstOrDefault(Function(c) c.ChoiceText = CStr(val))
+                    If Choice IsNot Nothing Then Return Long.Parse(Choice.ChoiceValue)
+                End If
+
+                Dim l As Long
+                If Long.TryParse(val.ToString, l) Then Return l
             Catch ex As Exception
 
             End Try
