@@ -69,7 +69,7 @@ Public Class DefinitionIntegerMulti
         End If
         If token.Type = JTokenType.String Then
             Dim stringValues = token.Value(Of String).Split(",")
-            Return stringValues.Select(Function(stringValue) Long.Parse(stringValue))
+            Return stringValues.Select(Function(stringValue) Long.Parse(stringValue)).ToList
         End If
 
         If token.Type = JTokenType.Integer Then
@@ -154,6 +154,7 @@ Public Class DefinitionIntegerMulti
 #Region "Editors"
     Public Overrides ReadOnly Property DefaultEditorType As EditorTypes
         Get
+            If Choices Is Nothing Then Return EditorTypes.MultiIntChoiceListText
             Select Case Choices.Presentation
                 Case ChoicePresentationOptions.SmartSearch
                     ' The entry count picks the editor: 0 to 3 entries give a choice list, exactly
