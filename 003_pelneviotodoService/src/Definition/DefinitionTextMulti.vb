@@ -56,7 +56,7 @@ Namespace Definition
             ElseIf token.Type = JTokenType.String Then
                 ' A string token is split on commas like ConvertValue. Other non-array tokens give
                 ' an empty list.
-                Return token.Value(Of String).Split(",").Select(Function(stringValue) stringValue)
+                Return token.Value(Of String).Split(",").Select(Function(stringValue) stringValue).ToList
             End If
 
 
@@ -144,6 +144,7 @@ Namespace Definition
             Get
                 ' SmartSearch picks the editor by entry count: 0 to 3 entries give a value list,
                 ' exactly 4 a dropdown, and 5 or more a text editor.
+                If Choices Is Nothing Then Return EditorTypes.MultiTextChoiceListText
                 Select Case Choices.Presentation
                     Case ChoicePresentationOptions.SmartSearch
                         Select Case Choices.Entries.Count
