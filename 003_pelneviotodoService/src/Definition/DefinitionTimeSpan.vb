@@ -56,9 +56,9 @@ Public Class DefinitionTimeSpan
     Public Overrides Function GetDemoValue() As Object
         ' Returns Nothing when no demo is set or the demo yields no example value.
         If Demo IsNot Nothing Then
-            Dim tmpResult As Date
+            Dim tmpResult As Long
             If Demo.GetExampleValue(tmpResult) Then
-                Return tmpResult
+                Return TimeSpan.FromDays(tmpResult)
             Else
                 Return Nothing
             End If
