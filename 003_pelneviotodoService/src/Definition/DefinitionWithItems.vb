@@ -193,8 +193,9 @@ Namespace Definition
                 If abstract IsNot Nothing Then
                     'add all items in the abstract that aren't replaced by items in this definition
                     For Each abstractItem In abstract.Items
-                        ' Every abstract item is initialized with the inheriting definition as
-                        ' caller and appended after that definition's own items.
+                        ' Each abstract item not overridden by ID is initialized with the inheriting
+                        ' definition as caller and appended after that definition's own items.
+                        If DirectCast(originalDefinition, DefinitionWithItems).Items.Exists(Function(x) x.ID = abstractItem.ID) Then Continue For
                         Dim newItem = abstractItem.GetClone
                         Await newItem.OnInitialize(originalDefinition)
                         DirectCast(originalDefinition, DefinitionWithItems).Items.Add(newItem)
