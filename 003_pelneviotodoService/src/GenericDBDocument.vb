@@ -87,7 +87,7 @@ Public MustInherit Class GenericDBDocumentBase(Of TDataObject As GenericObjectBa
     ''' </summary>
     Public Sub SetItem(internalObject As TDataObject)
         _WrappedObject = internalObject
-        Me.RaisePropertyChanged("InternalObject")
+        Me.RaisePropertyChanged("WrappedObject")
     End Sub
 
     Public Sub OnStored(msg As Stored) Implements IDBItem.OnStored
