@@ -85,11 +85,11 @@ Public Class ProjectResources
     ''' </summary>
     Private Shared _ClassDescriptionProperties As ClassDescription = ClassDescription.Register(Of ProjectResources)("resources", "package-variant-closed", "Ressourcenpaket")
     ''' <summary>
-    ''' Reads Definition.StringVersion, so Definition must be set before a display name is asked
-    ''' for. An empty version shows as "Version 0.0.1".
+    ''' Reads Definition.StringVersion; while Definition is not set, the version part is left
+    ''' empty. An empty version shows as "Version 0.0.1".
     ''' </summary>
     Public Overrides Function _GetDisplayName() As String
-        Return "Version " & Definition.StringVersion
+        Return "Version " & Definition?.StringVersion
     End Function
     ''' <summary>
     ''' Always valid; no fields are checked.
