@@ -16,8 +16,8 @@ Public Class Parser
 
         ''' <summary>
         ''' A GUID qualifier takes priority, and any quantifier next to it is not kept. A qualifier
-        ''' with neither a GUID nor a quantifier is parsed as an integer and stored as the
-        ''' quantifier, so non-numeric text throws.
+        ''' with neither a GUID nor a quantifier is stored as the quantifier when it is an integer,
+        ''' and is otherwise kept as the qualifier.
         ''' </summary>
         Public Overrides Sub ExitNode(<NotNull> context As SyreniaParser.NodeContext)
             Dim identifier = context.Identifier.GetText
@@ -38,8 +38,14 @@ Public Class Parser
                                  Integer.Parse(context.quantifier.range().INT_NUMBER(1).GetText))
                     End If
                 Else
-                    ' The qualifier text itself is not kept here, only its numeric value.
-                    o = New NodeBase(identifier, Integer.Parse(context.qualifier.qualifierExpression().GetText()))
+                    ' A numeric qualifier is stored as its numeric value; other text is kept as the qualifier.
+                    Dim qualifierText = context.qualifier.qualifierExpression().GetText()
+                    Dim qualifierNumber As Integer
+                    If Integer.TryParse(qualifierText, qualifierNumber) Then
+                        o = New NodeBase(identifier, qualifierNumber)
+                    Else
+                        o = New NodeBase(identifier, qualifierText, False)
+                    End If
                 End If
             Else
                 If context.quantifier IsNot Nothing Then
