@@ -27,6 +27,8 @@ Public MustInherit Class LogServiceBase
 
 	Public Shared HandleLoggingExceptions As LogErrorsWhileLogging = LogErrorsWhileLogging.LogLoggingErrorsAsWarnings
 
+	<ThreadStatic> Private Shared _ReportingLoggingError As Boolean
+
 	Public Delegate Function PrefixCallback() As String
 	Private _PrefixCallback As PrefixCallback
 
@@ -109,16 +111,16 @@ Public MustInherit Class LogServiceBase
 	End Class
 
 	Protected Sub HandleLoggingException(exceptionThrownWhileLogging As Exception, message As String)
-		If LogServiceBase.HandleLoggingExceptions = LogErrorsWhileLogging.DoNotLogLoggingErrors Then Return
+		If LogServiceBase.HandleLoggingExceptions = LogErrorsWhileLogging.DoNotLogLoggingErrors OrElse _ReportingLoggingError Then Return
 
 		Dim hfle As LogErrorsWhileLogging = LogServiceBase.HandleLoggingExceptions
 		Try
 			Dim s As String = If(_PrefixCallback Is Nothing, "", _PrefixCallback()) & "|Logger: " & message
 
-			' This switch is shared, so it is set to DoNotLogLoggingErrors while the error is
-			' reported. A failure inside the Warn, Error or Fatal below then returns at the
-			' first line instead of recursing, and the Finally puts the setting back.
-			LogServiceBase.HandleLoggingExceptions = LogErrorsWhileLogging.DoNotLogLoggingErrors
+			' A per-thread flag is set while the error is reported. A failure inside the
+			' Warn, Error or Fatal below then returns at the first line instead of recursing,
+			' and the Finally clears the flag.
+			_ReportingLoggingError = True
 
 			Select Case hfle
 				Case LogErrorsWhileLogging.LogLoggingErrorsAsWarnings
@@ -130,11 +132,11 @@ Public MustInherit Class LogServiceBase
 			End Select
 		Catch
 		Finally
-			LogServiceBase.HandleLoggingExceptions = hfle
+			_ReportingLoggingError = False
 		End Try
-		' This runs after the setting is restored, so under ThrowLoggingErrors the error is
+		' This runs after the flag is cleared, so under ThrowLoggingErrors the error is
 		' first written as Fatal and then raised to the caller.
-		If LogServiceBase.HandleLoggingExceptions = LogErrorsWhileLogging.ThrowLoggingErrors Then Throw New LoggingServiceException(AddPrefix(message), exceptionThrownWhileLogging)
+		If hfle = LogErrorsWhileLogging.ThrowLoggingErrors Then Throw New LoggingServiceException(AddPrefix(message), exceptionThrownWhileLogging)
 	End Sub
 
 	Public MustOverride Sub Trace(message As String, Optional f_arg As Func(Of Object()) = Nothing) Implements ILogService.Trace
