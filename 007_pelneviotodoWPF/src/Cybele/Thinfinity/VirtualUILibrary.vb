@@ -88,6 +88,7 @@ Public Class VirtualUILibrary
             Else
                 GetDLLDir = DirectCast(vuiSubkey.GetValue("TargetDir_x86", Nothing), String)
             End If
+            vuiSubkey.Close()
         Else
             GetDLLDir = Nothing
         End If
