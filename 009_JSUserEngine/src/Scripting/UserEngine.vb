@@ -65,7 +65,11 @@ Public Class HashableCollection(Of T)
         ' The key is dropped only when the item was actually in the list.
         If MyBase.Remove(item) Then
             If KeyMaker IsNot Nothing Then
-                ItemHash.Remove(KeyMaker(item))
+                Dim key As String = KeyMaker(item)
+                Dim existing As T
+                If ItemHash.TryGetValue(key, existing) AndAlso Object.Equals(existing, item) Then
+                    ItemHash.Remove(key)
+                End If
             End If
         End If
     End Sub
