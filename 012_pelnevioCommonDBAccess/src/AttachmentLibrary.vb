@@ -6,6 +6,7 @@ Public Class AttachmentLibrary
         ObjectType = "Attachment"
     End Sub
     Public Sub New(docID As String)
+        ObjectType = "Attachment"
         Me._LinkedDocumentID = docID
     End Sub
     ''' <summary>
