@@ -32,7 +32,7 @@ Partial Public Class CosmosDBAccessProvider
     End Function
 
     Public Async Function WriteSession(collection As String, info As SessionInfo) As Task(Of String)
-        Dim resp As ResourceResponse(Of Document) = (Await Config.Connector.ServeClientAsync()).CreateDocumentAsync(CollectionUri(collection), info, GetRequestOptions(info._INF.PartitionKey)).Result
+        Dim resp As ResourceResponse(Of Document) = Await (Await Config.Connector.ServeClientAsync()).CreateDocumentAsync(CollectionUri(collection), info, GetRequestOptions(info._INF.PartitionKey))
         Return resp.Resource.Id
     End Function
 
@@ -48,9 +48,9 @@ Partial Public Class CosmosDBAccessProvider
     End Function
 
     Public Async Function DeleteByDatabaseID(collection As String, id As String, pk As String) As Task(Of Boolean)
-        ' The partition key is required to address the document; only 200 OK counts as success.
+        ' The partition key is required to address the document; 200 OK or 204 No Content counts as success.
         Dim rr As ResourceResponse(Of Document) = Await (Await Config.Connector.ServeClientAsync()).DeleteDocumentAsync(UriFactory.CreateDocumentUri(Config.DatabaseName, collection, id), New RequestOptions() With {.PartitionKey = New Microsoft.Azure.Documents.PartitionKey(pk)})
-        Return rr.StatusCode = HttpStatusCode.OK
+        Return rr.StatusCode = HttpStatusCode.OK OrElse rr.StatusCode = HttpStatusCode.NoContent
     End Function
 
     ''' <summary>
