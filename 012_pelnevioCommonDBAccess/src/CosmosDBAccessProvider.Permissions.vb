@@ -17,28 +17,40 @@ Partial Public Class CosmosDBAccessProvider
             Dim client As DocumentClient = Await Config.Connector.ServeClientAsync()
 
             Dim key As String = CosmosIncrementalUniqID(Of T).GetID(uniqIDName)
-            Dim uniqID As CosmosIncrementalUniqID(Of T)
-            Try
-                Dim resp = Await client.ReadDocumentAsync(Of CosmosIncrementalUniqID(Of T))(DocumentUri(collectionName, key), GetRequestOptions(uniqIDName))
-                If resp.StatusCode = HttpStatusCode.NotFound Then
+            Do
+                Dim uniqID As CosmosIncrementalUniqID(Of T)
+                Dim etag As String = Nothing
+                Try
+                    Dim resp = Await client.ReadDocumentAsync(Of CosmosIncrementalUniqID(Of T))(DocumentUri(collectionName, key), GetRequestOptions(uniqIDName))
+                    If resp.StatusCode = HttpStatusCode.NotFound Then
+                        uniqID = New CosmosIncrementalUniqID(Of T)(uniqIDName) With {.UID = factory.FirstID}
+                    Else
+                        uniqID = resp.Document
+                        etag = resp.ResponseHeaders("etag")
+                    End If
+                Catch ex As DocumentClientException When ex.StatusCode = HttpStatusCode.NotFound
+                    ' Only a missing document starts the counter at factory.FirstID.
                     uniqID = New CosmosIncrementalUniqID(Of T)(uniqIDName) With {.UID = factory.FirstID}
-                Else
-                    uniqID = resp.Document
-                End If
-            Catch ex As Exception
-                ' Any read error, not only NotFound, starts the counter again at factory.FirstID.
-                uniqID = New CosmosIncrementalUniqID(Of T)(uniqIDName) With {.UID = factory.FirstID}
-            End Try
+                End Try
 
-            ' The stored UID is the ID handed out now, and the document keeps the following one.
-            ' For example, a stored 5 returns 5 and saves NextID(5).
-            Dim assignedID As T = uniqID.UID
-            uniqID.UID = factory.NextID(assignedID)
+                ' The stored UID is the ID handed out now, and the document keeps the following one.
+                ' For example, a stored 5 returns 5 and saves NextID(5).
+                Dim assignedID As T = uniqID.UID
+                uniqID.UID = factory.NextID(assignedID)
 
-            ' Upsert creates the counter document on first use and replaces it after that.
-            Await client.UpsertDocumentAsync(CollectionUri(collectionName), uniqID)
-
-            Return assignedID
+                ' Create makes the counter document on first use; after that the upsert only
+                ' replaces the version that was read. If another caller saved first, read again.
+                Try
+                    If etag Is Nothing Then
+                        Await client.CreateDocumentAsync(CollectionUri(collectionName), uniqID)
+                    Else
+                        Dim opts As New RequestOptions With {.AccessCondition = New AccessCondition With {.Type = AccessConditionType.IfMatch, .Condition = etag}}
+                        Await client.UpsertDocumentAsync(CollectionUri(collectionName), uniqID, opts)
+                    End If
+                    Return assignedID
+                Catch ex As DocumentClientException When ex.StatusCode = HttpStatusCode.PreconditionFailed OrElse ex.StatusCode = HttpStatusCode.Conflict
+                End Try
+            Loop
         Catch ex As Exception
             log.Error(ex, "Could Not Get UniqID")
             ' A bare Throw keeps the original stack trace after logging.
