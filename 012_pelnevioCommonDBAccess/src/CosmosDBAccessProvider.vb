@@ -347,9 +347,10 @@ Partial Public Class CosmosDBAccessProvider
                 End While
             End With
         Catch ex As Exception
-            ' Errors are logged and swallowed, and items read before the failure are still
-            ' returned, so an empty or short list does not prove the query matched nothing.
+            ' Errors are logged and then rethrown, so items read before the failure are never
+            ' returned as if they were the complete result.
             log.Error(ex, "While procession RawFeed", Nothing)
+            Throw
         End Try
 
         Return rlist
