@@ -62,11 +62,15 @@ Partial Public Class CosmosDBAccessProvider
 
     Public Async Function GetPermissions(userID As String) As Task(Of List(Of Permission))
         Dim client As DocumentClient = Await Config.Connector.ServeClientAsync()
-        Dim feed As FeedResponse(Of Permission) = Await client.ReadPermissionFeedAsync(UriFactory.CreateUserUri(Config.DatabaseName, userID))
+        Dim options As New FeedOptions()
         Dim pFeed As New List(Of Permission)
-        For Each p As Permission In feed
-            pFeed.Add(p)
-        Next
+        Do
+            Dim feed As FeedResponse(Of Permission) = Await client.ReadPermissionFeedAsync(UriFactory.CreateUserUri(Config.DatabaseName, userID), options)
+            For Each p As Permission In feed
+                pFeed.Add(p)
+            Next
+            options.RequestContinuation = feed.ResponseContinuation
+        Loop While Not String.IsNullOrEmpty(options.RequestContinuation)
         Return pFeed
     End Function
 

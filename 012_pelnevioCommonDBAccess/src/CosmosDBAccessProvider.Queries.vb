@@ -55,14 +55,18 @@ Partial Public Class CosmosDBAccessProvider : Inherits UniqueModelBase
         Dim client = Await Config.Connector.ServeClientAsync()
 
         ' Builds the feed address "dbs/<database>/colls/" from the configured database name.
-        Dim result = Await client.ReadDocumentCollectionFeedAsync(UriFactory.CreateDatabaseUri(Config.DatabaseName).ToString() + "/" + "colls" + "/")
+        Dim options As New FeedOptions()
+        Do
+            Dim result = Await client.ReadDocumentCollectionFeedAsync(UriFactory.CreateDatabaseUri(Config.DatabaseName).ToString() + "/" + "colls" + "/", options)
 
-        For Each item In result
+            For Each item In result
 
-            ' Only collection ids are kept; a database with no collections gives an empty list.
-            retval.Add(item.Id)
+                ' Only collection ids are kept; a database with no collections gives an empty list.
+                retval.Add(item.Id)
 
-        Next
+            Next
+            options.RequestContinuation = result.ResponseContinuation
+        Loop While Not String.IsNullOrEmpty(options.RequestContinuation)
 
         Return retval
 
