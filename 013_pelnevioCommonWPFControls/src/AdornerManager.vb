@@ -34,7 +34,7 @@ Public Class AdornerManager
 
     Public Function GetDropAdorner(Of T As DropAdorner)(adornedElement As UIElement) As T
         Dim id As Integer = adornedElement.GetHashCode
-        If CurrentDropAdorner Is Nothing OrElse CurrentDropAdorner.AdornedElement.GetHashCode <> id Then
+        If CurrentDropAdorner Is Nothing OrElse CurrentDropAdorner.AdornedElement.GetHashCode <> id OrElse Not TypeOf CurrentDropAdorner Is T Then
             CurrentDropAdorner = Activator.CreateInstance(GetType(T), adornedElement)
         End If
         Return CurrentDropAdorner
