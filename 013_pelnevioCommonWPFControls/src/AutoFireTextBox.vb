@@ -37,8 +37,17 @@ Public Class AutoFireTextBox
         If (element Is Nothing) Then
             Throw New ArgumentNullException("element")
         End If
-        element.SetValue(CatchKeysProperty, value)
+        element.SetValue(CatchKeysProperty, If(value Is Nothing, Nothing, New KeyList(value)))
     End Sub
+
+    Private Class KeyList
+        Inherits CollectionBase
+        Public Sub New(keys As IEnumerable(Of Key))
+            For Each k As Key In keys
+                List.Add(k)
+            Next
+        End Sub
+    End Class
 
     ''' <summary>
     ''' Keys reach a handler only if Handler was set first. Otherwise HandlerChanged reads CatchKeys
@@ -122,6 +131,11 @@ Public Class AutoFireTextBox
     Private Shared Sub HandlerChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
         Dim keyHandler As New KeyStrokeHandler(d, e.NewValue)
 
+        If e.NewValue Is Nothing Then
+            d.SetValue(KeyHandlerProperty, Nothing)
+            Return
+        End If
+
         If Not (d.GetValue(CatchKeysProperty) Is Nothing) Then
             For Each k As Key In DirectCast(d.GetValue(CatchKeysProperty), CollectionBase)
                 keyHandler.CatchSpecialKey(k)
@@ -196,10 +210,18 @@ Public Class AutoFireTextBox
         End Sub
 
         Public Sub New(WatchedTextBox As System.Windows.Controls.TextBox, AutoFireHandler As IAutoFireTextBoxHandler)
+            Dim previous As KeyStrokeHandler = CType(WatchedTextBox.GetValue(KeyHandlerProperty), KeyStrokeHandler)
+            If previous IsNot Nothing Then previous.Unhook()
             _AutoFireHandler = AutoFireHandler
             Me.WatchedTextBox = WatchedTextBox
-            ' KeyUp is always watched, but PreviewKeyDown only once a special key is registered.
-            AddHandler WatchedTextBox.KeyUp, AddressOf KeyUpHandlerFunc
+            ' KeyUp is watched whenever a handler is set, but PreviewKeyDown only once a special key is registered.
+            If AutoFireHandler IsNot Nothing Then AddHandler WatchedTextBox.KeyUp, AddressOf KeyUpHandlerFunc
+        End Sub
+
+        Private Sub Unhook()
+            CancelDelayTimer()
+            RemoveHandler WatchedTextBox.KeyUp, AddressOf KeyUpHandlerFunc
+            RemoveHandler WatchedTextBox.PreviewKeyDown, AddressOf PreviewKeyDownHandler
         End Sub
 
         Public Sub CatchSpecialKey(KeyToWatch As System.Windows.Input.Key)
