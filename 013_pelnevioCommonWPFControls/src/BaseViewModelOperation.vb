@@ -344,7 +344,7 @@ Public Class BooleanToVisibilityConverter : Implements IValueConverter
         Implements System.Windows.Data.IValueConverter.ConvertBack
 
         Try
-            Dim result As Boolean = CType(value, Byte) = 0
+            Dim result As Boolean = (CType(value, Byte) = 0) Xor Invert
             Return result
 
         Catch ex As Exception
@@ -810,9 +810,10 @@ Public Class EnumerableCountConverter
             If enumerable Is Nothing Then
                 Return 0
             Else
+                Dim enumerator As IEnumerator = Nothing
                 Try
                     Dim count = 0
-                    Dim enumerator = enumerable.GetEnumerator()
+                    enumerator = enumerable.GetEnumerator()
                     While enumerator.MoveNext()
                         count += 1
                     End While
@@ -822,7 +823,7 @@ Public Class EnumerableCountConverter
                     ' non-enumerable value.
                     Return -1
                 Finally
-                    TryCast(enumerable, IDisposable)?.Dispose()
+                    TryCast(enumerator, IDisposable)?.Dispose()
                 End Try
             End If
         End If
