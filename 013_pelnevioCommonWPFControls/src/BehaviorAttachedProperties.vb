@@ -252,7 +252,7 @@ Public Class SmartScrollerDepr
 
     ''' <summary>
     ''' This throws until OnApplyTemplate has found PART_ScrollViewerControl, or if the template
-    ''' lacks it. CanExecute goes through here too, so it also throws in that state.
+    ''' lacks it. CanExecute checks the part first and reports False in that state.
     ''' </summary>
     Private ReadOnly Property ScrollViewer As System.Windows.Controls.ScrollViewer
         Get
@@ -276,6 +276,8 @@ Public Class SmartScrollerDepr
     Private Function ScrollCanExecute(parameter As Object) As Boolean
         Dim request As ScrollingRequest = CType(parameter, ScrollingRequest)
         Dim canExecute As Boolean
+
+        If PART_ScrollViewerControl Is Nothing Then Return False
 
         Select Case request
             Case ScrollingRequest.ScrollUp, ScrollingRequest.ScrollUpFast, ScrollingRequest.ScrollTop
