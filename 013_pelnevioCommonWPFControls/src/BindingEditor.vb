@@ -25,9 +25,15 @@ Public Class BindingEditor
 
 
     Private _PendingEditorUpdate As Boolean
+    Private _LoopId As Integer
     Shared Sub New()
         DefaultStyleKeyProperty.OverrideMetadata(GetType(BindingEditor),
                                                  New FrameworkPropertyMetadata(GetType(BindingEditor)))
+    End Sub
+
+    Public Sub New()
+        AddHandler Loaded, Sub(s, e) UpdateTextLoop()
+        AddHandler Unloaded, Sub(s, e) _LoopId += 1
     End Sub
 
     Public Overrides Sub OnApplyTemplate()
@@ -73,11 +79,13 @@ Public Class BindingEditor
     End Sub
 
     ''' <summary>
-    ''' Copies editor text into BoundText every 1.5 s for as long as the control lives, so bindings
+    ''' Copies editor text into BoundText every 1.5 s while the control is loaded, so bindings
     ''' see typing up to 1.5 s late.
     ''' </summary>
     Private Async Sub UpdateTextLoop()
-        Do
+        _LoopId += 1
+        Dim id As Integer = _LoopId
+        Do While id = _LoopId
             If _Editor IsNot Nothing Then
                 _UpdateLock = True
                 BoundText = _Editor.Text
