@@ -128,6 +128,8 @@ Public Class SmartSearchField
                 TriggerSearch(e.TextBox)
             End If
         Catch ex As Exception
+            log.Warn(ex, "Could not start search", Nothing)
+            SetFocus()
         End Try
     End Sub
 
