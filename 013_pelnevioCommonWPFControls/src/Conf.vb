@@ -58,6 +58,7 @@ Public Class Conf
     End Function
 
     Private Shared _DiskConfiguration As Configuration
+    Private Shared _LoadFailed As Boolean
     ''' <summary>
     ''' Read once on first access using FileName as it is at that moment. If FileName is still
     ''' empty, an empty Configuration is cached and the file is not read later.
@@ -92,6 +93,9 @@ Public Class Conf
         ' Merges each proxy's current value into the cached file contents before writing, so
         ' entries without a live proxy are kept.
         Dim ConfigurationStructure = DiskConfiguration
+        If _LoadFailed AndAlso String.Equals(sFileName, FileName, StringComparison.OrdinalIgnoreCase) Then
+            Throw New System.IO.IOException("The configuration file could not be read and will not be overwritten.")
+        End If
 
         For Each proxy In _ConfigStore
             Dim e = proxy.GetEntry
@@ -109,8 +113,11 @@ Public Class Conf
 
         Try
             FileName = sFileName
-            Return XMLHelper.LoadFromFile(Of Configuration)(sFileName)
+            Dim loaded = XMLHelper.LoadFromFile(Of Configuration)(sFileName)
+            _LoadFailed = False
+            Return loaded
         Catch ex As Exception
+            _LoadFailed = True
         End Try
         Return New Configuration
     End Function
