@@ -63,7 +63,7 @@ Public Class ConfDblExtension
                 nfi.NumberDecimalSeparator = "."
             End If
 
-            Return Function(value) CDbl(value).ToString(nfi)
+            Return Function(value) If(TypeOf value Is String, Double.Parse(CStr(value), nfi), CDbl(value)).ToString(nfi)
         End Get
     End Property
 
