@@ -113,7 +113,7 @@ Public Class DynamicStyleSelector
             defaultStyle = GetFallbackStyle(TryCast(container, UIElement))
 
             If myStyles Is Nothing OrElse myStyles.Count = 0 Then
-                MyBase.SelectStyle(item, container)
+                Return defaultStyle
             End If
 
             For Each value In myStyles.Values
