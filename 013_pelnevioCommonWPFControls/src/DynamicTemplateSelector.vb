@@ -23,10 +23,15 @@ Public Class DynamicTemplateSelector
     ''' <summary>
     ''' Inherits, so one dictionary set on a list reaches every item container.
     ''' </summary>
-    Public Shared ReadOnly TemplatesProperty As DependencyProperty = DependencyProperty.RegisterAttached("Templates", GetType(ResourceDictionary), GetType(DynamicTemplateSelector), New FrameworkPropertyMetadata(New ResourceDictionary(), FrameworkPropertyMetadataOptions.Inherits))
+    Public Shared ReadOnly TemplatesProperty As DependencyProperty = DependencyProperty.RegisterAttached("Templates", GetType(ResourceDictionary), GetType(DynamicTemplateSelector), New FrameworkPropertyMetadata(Nothing, FrameworkPropertyMetadataOptions.Inherits))
 
     Public Shared Function GetTemplates(element As UIElement) As ResourceDictionary
-        Return DirectCast(element.GetValue(TemplatesProperty), ResourceDictionary)
+        Dim templates As ResourceDictionary = DirectCast(element.GetValue(TemplatesProperty), ResourceDictionary)
+        If templates Is Nothing Then
+            templates = New ResourceDictionary()
+            element.SetValue(TemplatesProperty, templates)
+        End If
+        Return templates
     End Function
 
     Public Shared Sub SetTemplates(element As UIElement, collection As ResourceDictionary)
@@ -105,7 +110,7 @@ Public Class DynamicTemplateSelector
             Dim myTemplates As ResourceDictionary = InternalTemplates
             If myTemplates Is Nothing Then
                 ' Get ResourceDictionary from Element
-                myTemplates = GetTemplates(TryCast(container, UIElement))
+                myTemplates = DirectCast(container.GetValue(TemplatesProperty), ResourceDictionary)
             End If
             ' Starts from the inherited fallback template. This may be Nothing, in which case
             ' an IsFallback rule can fill it in below.
@@ -113,7 +118,7 @@ Public Class DynamicTemplateSelector
             Dim selectorContext = GetSelectorContext(TryCast(container, UIElement))
 
             If myTemplates Is Nothing OrElse myTemplates.Count = 0 Then
-                MyBase.SelectTemplate(item, container)
+                Return defaultTemplate
             End If
             For Each value In myTemplates.Values
                 Dim dt As DynamicTemplateBase = TryCast(value, DynamicTemplateBase)
