@@ -222,6 +222,7 @@ Partial Public Class EndlessCalendar
 		' another. It is set before any DataProvider can be assigned and call Register with it.
 		_MessengerToken = Guid.NewGuid().ToString()
 		TodoServiceLocator.GetService(Of IMessenger)().Register(Of DateInformationMessage)(Me, _MessengerToken, AddressOf DateInformationRecieved, False)
+		SetCurrentValue(SelectionsProperty, New DateRanges())
 
 		' This call is required by the designer.
 		InitializeComponent()
@@ -416,8 +417,8 @@ Partial Public Class EndlessCalendar
 	End Sub
 
 	''' <summary>
-	''' The default DateRanges instance in the metadata is shared by every calendar that never sets
-	''' Selections. A default value does not raise OnSelectionsChanged.
+	''' Each calendar sets its own DateRanges as the current value when constructed, so the
+	''' metadata default is not shared between calendars. A default value does not raise OnSelectionsChanged.
 	''' </summary>
 	Public Shared ReadOnly SelectionsProperty As DependencyProperty = DependencyProperty.Register("Selections", GetType(DateRanges), GetType(EndlessCalendar),
 																		   New PropertyMetadata(New DateRanges(), AddressOf OnSelectionsChanged))
@@ -439,6 +440,7 @@ Partial Public Class EndlessCalendar
 		If e.NewValue IsNot Nothing Then
 			AddHandler CType(e.NewValue, DateRanges).PropertyChanged, AddressOf c.OnRangesPropertyChanged
 		End If
+		c._InteractionHandler = Nothing
 
 	End Sub
 
@@ -471,6 +473,7 @@ Partial Public Class EndlessCalendar
 		If Selections IsNot Nothing Then
 			' The handler is attached here because a default Selections never passes through
 			' OnSelectionsChanged.
+			RemoveHandler Selections.PropertyChanged, AddressOf OnRangesPropertyChanged
 			AddHandler Selections.PropertyChanged, AddressOf OnRangesPropertyChanged
 		End If
 
