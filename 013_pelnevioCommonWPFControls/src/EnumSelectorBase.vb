@@ -44,8 +44,18 @@ Public MustInherit Class EnumSelectorBase
             ' The runtime type must be a value type to satisfy the Structure constraint; otherwise
             ' MakeGenericType throws ArgumentException.
             Dim enumCollectionType As Type = GetType(EnumCollection(Of )).MakeGenericType(valueType)
-            ItemsSource = DirectCast(Activator.CreateInstance(enumCollectionType, fromValue), IList)
+            ItemsSource = DirectCast(Activator.CreateInstance(enumCollectionType, fromValue, New Action(Of Object)(AddressOf OnItemsSelectedValueChanged)), IList)
+        Else
+            Dim selectedProperty = ItemsSource.GetType.GetProperty("SelectedValue")
+            If selectedProperty IsNot Nothing AndAlso selectedProperty.PropertyType Is valueType AndAlso
+                    Not fromValue.Equals(selectedProperty.GetValue(ItemsSource, Nothing)) Then
+                selectedProperty.SetValue(ItemsSource, fromValue, Nothing)
+            End If
         End If
+    End Sub
+
+    Private Sub OnItemsSelectedValueChanged(value As Object)
+        SetCurrentValue(SelectedValueProperty, value)
     End Sub
 
     ''' <summary>
@@ -64,9 +74,16 @@ Public MustInherit Class EnumSelectorBase
                 For Each item As EnumWrapper(Of T) In Me
                     item.RaiseSelectedChanged()
                 Next
+                If _OnSelectedValueChanged IsNot Nothing Then _OnSelectedValueChanged.Invoke(value)
             End Set
         End Property
         Private _SelectedValue As T
+        Private _OnSelectedValueChanged As Action(Of Object)
+
+        Sub New(selectedValue As T, onSelectedValueChanged As Action(Of Object))
+            Me.New(selectedValue)
+            _OnSelectedValueChanged = onSelectedValueChanged
+        End Sub
 
 
         Sub New(selectedValue As T)
