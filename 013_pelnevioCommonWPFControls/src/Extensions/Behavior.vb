@@ -41,20 +41,23 @@ Public Class Behavior
 
             If CBool(e.NewValue) Then
 
-                ' The handler is attached only when the value turns True.
-                AddHandler ctrl.PreviewMouseDown, _
-                    Sub(s, a)
-                        ' A ClickCount above one means the second or later click of a double or
-                        ' triple click. Marking it handled lets the control see only the first
-                        ' click.
-                        If a.ClickCount > 1 Then
-                            a.Handled = True
-                        End If
-                    End Sub
+                ' The handler is attached when the value turns True and removed when it turns False.
+                AddHandler ctrl.PreviewMouseDown, AddressOf OnDisableDoubleClickMouseDown
+            Else
+                RemoveHandler ctrl.PreviewMouseDown, AddressOf OnDisableDoubleClickMouseDown
             End If
         Catch ex As Exception
             log.Warn(ex, "Could not attach DisableDoubleClick Behavior", Nothing)
         End Try
+    End Sub
+
+    Private Shared Sub OnDisableDoubleClickMouseDown(ByVal s As Object, ByVal a As System.Windows.Input.MouseButtonEventArgs)
+        ' A ClickCount above one means the second or later click of a double or
+        ' triple click. Marking it handled lets the control see only the first
+        ' click.
+        If a.ClickCount > 1 Then
+            a.Handled = True
+        End If
     End Sub
 
 #End Region
