@@ -263,10 +263,25 @@ Namespace Extensions
             If Handler IsNot Nothing Then
                 ' Passing True makes the handler also receive subclasses such as
                 ' GlobalInteractionMessage. False for keepTargetAlive leaves the recipient weakly
-                ' referenced. Registration happens on every change of the property, whatever the
-                ' new value, and only for elements that implement IInteractionHandler.
-                Messenger.Default.Register(Of InteractionMessage)(Handler, True, AddressOf Handler.RecieveMessage, False)
+                ' referenced. Any earlier registration is removed, and a new one is made only when
+                ' the new value is True, for elements that implement IInteractionHandler.
+                Messenger.Default.Unregister(Of InteractionMessage)(Handler)
+                If CBool(e.NewValue) Then
+                    Messenger.Default.Register(Of InteractionMessage)(Handler, True, AddressOf Handler.RecieveMessage, False)
+                End If
             End If
+        End Sub
+
+        Private Shared Sub RemoveHandlers(source As UIElement)
+            RemoveHandler source.PreviewMouseLeftButtonDown, AddressOf DragDrop_MouseLeftButtonDownHandler
+            RemoveHandler source.PreviewMouseLeftButtonUp, AddressOf DragDrop_MouseLeftButtonUpHandler
+            RemoveHandler source.MouseEnter, AddressOf DragDrop_MouseEnterHandler
+            RemoveHandler source.MouseLeave, AddressOf DragDrop_MouseLeaveHandler
+            RemoveHandler source.PreviewMouseMove, AddressOf DragDrop_MouseMoveHandler
+            RemoveHandler source.PreviewDragEnter, AddressOf DragDrop_DragEnterHandler
+            RemoveHandler source.PreviewDragLeave, AddressOf DragDrop_DragLeaveHandler
+            RemoveHandler source.DragOver, AddressOf DragDrop_DragOverHandler
+            RemoveHandler source.Drop, AddressOf DragDrop_DropHandler
         End Sub
 
         Private Shared Sub SetHandlers(source As UIElement, flagsSource As DependencyObject)
@@ -324,6 +339,7 @@ Namespace Extensions
 
                 ' Wiring depends on flags read back from the element, which already holds the new
                 ' value when this callback runs.
+                RemoveHandlers(Source)
                 SetHandlers(Source, Source)
             Catch ex As Exception
                 log.Error(ex, "Error in User Interaction Module")
@@ -430,6 +446,11 @@ Namespace Extensions
 
         Public Shared Sub DragDrop_MouseMoveHandler(sender As Object, e As MouseEventArgs)
             If m_DragInfo Is Nothing Then
+                Return
+            End If
+
+            If e.LeftButton <> MouseButtonState.Pressed Then
+                DoCleanup()
                 Return
             End If
 
