@@ -97,7 +97,10 @@ Public Class UIBehavior
 
         Dim toggle = TryCast(d, ToggleButton)
         If toggle IsNot Nothing Then
-            ' Weak event handlers, so the shared subscriptions do not keep toggles alive.
+            ' Weak event handlers, so the shared subscriptions do not keep toggles alive. Any earlier
+            ' subscription is removed first so each handler is attached only once.
+            WeakEventManager(Of UIElement, MouseEventArgs).RemoveHandler(toggle, "MouseEnter", AddressOf CanHover_OnMouseEnter)
+            WeakEventManager(Of UIElement, MouseEventArgs).RemoveHandler(toggle, "GotMouseCapture", AddressOf CanHover_OnMouseCapture)
             WeakEventManager(Of UIElement, MouseEventArgs).AddHandler(toggle, "MouseEnter", AddressOf CanHover_OnMouseEnter)
             WeakEventManager(Of UIElement, MouseEventArgs).AddHandler(toggle, "GotMouseCapture", AddressOf CanHover_OnMouseCapture)
         End If
