@@ -41,8 +41,8 @@ Public Class FileBrowserView
         End Get
     End Property
 
-    Private Sub DeleteCommandExecute(node As FileNodeView)
-        Tree.DeleteAsync(node.FileNode)
+    Private Async Sub DeleteCommandExecute(node As FileNodeView)
+        Await Tree.DeleteAsync(node.FileNode)
     End Sub
 
     Private _DeleteManyCommand As ICommand = New RelayCommand(Of IEnumerable(Of FileNodeView))(AddressOf DeleteManyCommandExecute)
