@@ -177,12 +177,13 @@ Public Class FileNodeView
             Return _IsSelected
         End Get
         Set(payload As Boolean)
-            ' Only files keep their own selection flag. Setting it on a folder passes the value
-            ' down to every loaded descendant instead.
+            ' Each node keeps its own selection flag. Setting it on a folder also passes the value
+            ' down to every loaded descendant.
             If FileNode.NodeType = IFileNode.NodeTypes.File Then
 
                 MyBase.Set(Function() IsSelected, _IsSelected, payload)
             Else
+                MyBase.Set(Function() IsSelected, _IsSelected, payload)
                 SelectAll(payload)
             End If
         End Set
@@ -200,8 +201,10 @@ Public Class FileNodeView
     End Sub
 
     Private Sub OnSelectionChanged()
-        Parent.RaisePropertyChanged("SelectedNodes")
-        Parent.RaisePropertyChanged("AnySelected")
+        If Parent IsNot Nothing Then
+            Parent.RaisePropertyChanged("SelectedNodes")
+            Parent.RaisePropertyChanged("AnySelected")
+        End If
         _Browser.RootNode.RaisePropertyChanged("AllSelectedNodes")
     End Sub
 
@@ -270,7 +273,8 @@ Public Class FileNodeView
         End Get
         Set(ByVal value As String)
             ' The setter shows a placeholder at once and does not wait for TryRename, which
-            ' replaces it with the new name only when the tree reports success.
+            ' replaces it with the new name when the tree reports success, or the old name otherwise.
+            _OldName = _FileName
             MyBase.Set(Function() FileName, _FileName, "wird umbenannt...")
             TryRename(value)
         End Set
@@ -320,10 +324,11 @@ Public Class FileNodeView
     Private Sub OnActionCompleted(t As Task(Of ActionResultBase))
         _Browser.IsBusy = False
 
-        If t.IsCompleted Then
+        If t.Status = TaskStatus.RanToCompletion Then
             Dim success = t.Result.Success
-
+            If success Then Return
         End If
+        DispatcherHelper.CheckBeginInvokeOnUI(Sub() MessageBox.Show("Aktion fehlgeschlagen."))
     End Sub
 
 
@@ -367,6 +372,7 @@ Public Class FileNodeView
     Private Sub RefreshChildren(arg As IUriProvider.UriUpdatedMessage)
         ' The list is emptied at once and then refilled asynchronously, so bindings briefly see no
         ' children.
+        _Unloaded = False
         _ViewChildren.Clear()
         GetChildrenFromModel()
     End Sub
@@ -376,7 +382,7 @@ Public Class FileNodeView
     End Sub
 
     Private Sub OnChildrenLoaded(obj As Task(Of IEnumerable(Of IFileNode)))
-        If obj.IsCompleted Then
+        If obj.Status = TaskStatus.RanToCompletion Then
 
             For Each child In obj.Result
                 Dim child1 = child
@@ -385,6 +391,8 @@ Public Class FileNodeView
                 ' a selected folder also appear selected.
                 DispatcherHelper.CheckBeginInvokeOnUI(Sub() _ViewChildren.Add(New FileNodeView(child1, _Browser, Me) With {.IsSelected = IsSelected}))
             Next
+        Else
+            _Unloaded = True
         End If
     End Sub
 
@@ -413,9 +421,10 @@ Public Class FileNodeView
         Try
             ' Any exception from the rename is caught here, and IsBusy is cleared in every case.
             Dim result = Await _Browser.Tree.RenameNode(FileNode, strNewName)
-            ' An empty result means the rename failed, so the name is left unchanged.
-            If result <> "" Then Me.Set(Function() FileName, _FileName, strNewName)
+            ' An empty result means the rename failed, so the old name is restored.
+            If result <> "" Then Me.Set(Function() FileName, _FileName, strNewName) Else Me.Set(Function() FileName, _FileName, _OldName)
         Catch ex As Exception
+            Me.Set(Function() FileName, _FileName, _OldName)
         Finally
             _Browser.IsBusy = False
         End Try
