@@ -38,6 +38,7 @@ Public Class FileExplorerControl
         Try
             CType(d, FileExplorerControl).Elements.LocalPath = e.NewValue
         Catch ex As Exception
+            log.Error(ex, "Could not apply LocalPath to the file explorer.")
         End Try
     End Sub
 
@@ -60,6 +61,7 @@ Public Class FileExplorerControl
         Try
             CType(d, FileExplorerControl).Elements.Provider = e.NewValue
         Catch ex As Exception
+            log.Error(ex, "Could not apply Provider to the file explorer.")
         End Try
     End Sub
 
@@ -176,6 +178,11 @@ Public Class FileExplorerControl
 
         Public ReadOnly Property View As FileBrowserView
 
+        Private ReadOnly _BuildLock As New Object
+        Private _PendingInit As System.Threading.Tasks.Task
+        Private _PendingProvider As IUriProvider
+        Private _PendingPath As String
+
         Private _LocalPath As String = ""
         Public Property LocalPath As String
             Get
@@ -209,18 +216,35 @@ Public Class FileExplorerControl
         Private Sub TryMakeBrowser()
             ' After both are set, every further change of either one starts a new InitAsync
             ' and later replaces View.
-            If _Provider IsNot Nothing AndAlso _LocalPath <> "" Then
-                ' No continuation options are given, so OnProviderInitialized runs whether
-                ' InitAsync succeeded, faulted or was cancelled.
-                _Provider.InitAsync().ContinueWith(AddressOf OnProviderInitialized)
-            End If
+            SyncLock _BuildLock
+                _PendingInit = Nothing
+                If _Provider IsNot Nothing AndAlso _LocalPath <> "" Then
+                    ' No continuation options are given, so OnProviderInitialized runs whether
+                    ' InitAsync succeeded, faulted or was cancelled.
+                    _PendingProvider = _Provider
+                    _PendingPath = _LocalPath
+                    _PendingInit = _Provider.InitAsync()
+                    _PendingInit.ContinueWith(AddressOf OnProviderInitialized)
+                End If
+            End SyncLock
         End Sub
 
         Private Sub OnProviderInitialized(obj As System.Threading.Tasks.Task)
-            ' Reads LocalPath and _Provider when initialization finishes, not when it was
-            ' requested. New Uri needs an absolute path or URI and throws on a relative one.
+            ' Uses the path and provider captured when initialization was requested, and only
+            ' for the latest request. New Uri needs an absolute path or URI and throws on a relative one.
             ' Raising View's change lets the TreeView binding pick up the new tree.
-            [Set](Function() View, _View, New FileBrowserView(New UriTree(New Uri(LocalPath), _Provider)))
+            SyncLock _BuildLock
+                If obj IsNot _PendingInit Then Return
+                If obj.IsFaulted OrElse obj.IsCanceled Then
+                    log.Error(obj.Exception, "File explorer provider initialization did not complete.")
+                    Return
+                End If
+                Try
+                    [Set](Function() View, _View, New FileBrowserView(New UriTree(New Uri(_PendingPath), _PendingProvider)))
+                Catch ex As Exception
+                    log.Error(ex, "Could not build the file explorer tree.")
+                End Try
+            End SyncLock
         End Sub
 
     End Class
