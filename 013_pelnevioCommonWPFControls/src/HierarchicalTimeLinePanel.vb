@@ -154,15 +154,16 @@ Public Class HierarchicalTimeLinePanel
 
 
     Private Sub GetItemView()
-        ' When ItemsSource is cleared, ItemView becomes Nothing without a PropertyChanged,
-        ' because the notification below fires only for a non-null view.
+        ' When ItemsSource is cleared, ItemView becomes Nothing and PropertyChanged is raised
+        ' only if a view was shown before.
+        Dim hadView = Me._ItemView IsNot Nothing
         Me._ItemView = Nothing
 
         ' GetDefaultView returns the one shared default view of that collection. Sorting or
         ' filtering it here also affects other bindings to the same source.
         Me._ItemView = CollectionViewSource.GetDefaultView(ItemsSource)
 
-        If _ItemView IsNot Nothing Then
+        If _ItemView IsNot Nothing OrElse hadView Then
             RaisePropertyChanged("ItemView")
         End If
     End Sub
@@ -271,13 +272,13 @@ Public Class HierarchicalTimeLinePanel
     End Property
 
     ''' <summary>
-    ''' Shared by BeginDate and EndDate, this re-runs coercion of whichever property changed.
-    ''' Only BeginDate has a coerce callback.
+    ''' Shared by BeginDate and EndDate, this re-runs coercion of BeginDate, which is the only
+    ''' property with a coerce callback.
     ''' </summary>
     Private Shared Sub CheckDateSpan(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
         With DirectCast(d, HierarchicalTimeLinePanel)
             If .DaySpan.TotalDays > .MaxDays OrElse .DaySpan.TotalDays < .MinDays Then
-                d.CoerceValue(e.Property)
+                d.CoerceValue(BeginDateProperty)
             End If
         End With
     End Sub
