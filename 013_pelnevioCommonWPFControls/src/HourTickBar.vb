@@ -47,8 +47,8 @@ Partial Public Class HourTickBar
 
     ''' <summary>
     ''' The left gutter is the width of a sample label plus 2, and TopOffset is half its height. The
-    ''' FontSize listener is attached only once, so later size changes recompute the offsets and
-    ''' redraw.
+    ''' FontSize listener is attached once while the tick bar is loaded, so later size changes
+    ''' recompute the offsets and redraw.
     ''' </summary>
     Private Sub CalculateOffsets()
 
@@ -57,8 +57,21 @@ Partial Public Class HourTickBar
         _TopOffset = formattedText.Height / 2
         If Not Listening Then
             DependencyPropertyDescriptor.FromProperty(Control.FontSizeProperty, GetType(HourTickBar)).AddValueChanged(Me, AddressOf FontSizeChanged)
+            AddHandler Unloaded, AddressOf DetachFontSizeListener
             Listening = True
         End If
+    End Sub
+
+    Private Sub DetachFontSizeListener(sender As Object, e As RoutedEventArgs)
+        RemoveHandler Unloaded, AddressOf DetachFontSizeListener
+        DependencyPropertyDescriptor.FromProperty(Control.FontSizeProperty, GetType(HourTickBar)).RemoveValueChanged(Me, AddressOf FontSizeChanged)
+        Listening = False
+        AddHandler Loaded, AddressOf ReattachFontSizeListener
+    End Sub
+
+    Private Sub ReattachFontSizeListener(sender As Object, e As RoutedEventArgs)
+        RemoveHandler Loaded, AddressOf ReattachFontSizeListener
+        FontSizeChanged(Me, EventArgs.Empty)
     End Sub
 
     Private Sub FontSizeChanged(sender As Object, e As EventArgs)
