@@ -124,7 +124,7 @@ Public Class InteractiveBusyIndicator
         Get
             ' Read together with TimerCurrent as a fraction. For example, TimerCurrent 3 with
             ' TimerMax 10 is 30% full.
-            Return CInt(GetValue(TimerMaxProperty))
+            Return CDbl(GetValue(TimerMaxProperty))
         End Get
         Set(ByVal value As Double)
             SetValue(TimerMaxProperty, value)
@@ -136,7 +136,7 @@ Public Class InteractiveBusyIndicator
     ''' </summary>
     Public Property TimerCurrent() As Double
         Get
-            Return CInt(GetValue(TimerCurrentProperty))
+            Return CDbl(GetValue(TimerCurrentProperty))
         End Get
         Set(ByVal value As Double)
             SetValue(TimerCurrentProperty, value)
@@ -148,7 +148,7 @@ Public Class InteractiveBusyIndicator
     ''' </summary>
     Public Property ProgressCurrent() As Double
         Get
-            Return CInt(GetValue(ProgressCurrentProperty))
+            Return CDbl(GetValue(ProgressCurrentProperty))
         End Get
         Set(ByVal value As Double)
             SetValue(ProgressCurrentProperty, value)
