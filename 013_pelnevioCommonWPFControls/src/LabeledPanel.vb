@@ -1,5 +1,6 @@
 Imports System.Windows
 Imports System.Windows.Controls
+Imports System.Windows.Threading
 
 ''' <summary>
 ''' Places its header beside or above its content. OnRenderSizeChanged picks the layout from the
@@ -221,6 +222,8 @@ Public Class LabeledPanel
                 LabelRow = 1
             End If
             ActualLabelWidth = DesirableLabelWidth
+            ' Cleared once the layout pass has run, whether or not it changed the size.
+            Dispatcher.BeginInvoke(DispatcherPriority.Loaded, New Action(Sub() _Rearranging = False))
 
         End If
     End Sub
