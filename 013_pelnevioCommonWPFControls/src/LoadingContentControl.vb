@@ -12,7 +12,7 @@ Public Class LoadingContentControl
     Public Shared ReadOnly ContentLoadingStateProperty As DependencyProperty =
         DependencyProperty.Register(
             name:="ContentLoadingState",
-            propertyType:=GetType(String),
+            propertyType:=GetType(ContentLoadingStates),
             ownerType:=GetType(LoadingContentControl),
             typeMetadata:=New PropertyMetadata(Nothing))
 
