@@ -74,6 +74,7 @@ Public Class NewMaterialPane
                 End If
             End If
         End If
+        MyBase.OnRenderSizeChanged(sizeInfo)
     End Sub
     ''' <summary>
     ''' PaneWidth acts as an open fraction: 1 is fully open, 0 is minified, and the default -1
@@ -295,6 +296,8 @@ Public Class NewMaterialPane
         Dim _anim As New System.Windows.Media.Animation.DoubleAnimation(newWidth, New Duration(TimeSpan.FromMilliseconds(300)))
         _anim.EasingFunction = New CircleEase()
         AddHandler _anim.Completed, Sub(s, e)
+                                        BeginAnimation(OpenWidthProperty, Nothing)
+                                        OpenWidth = newWidth
                                         _PaneState = PaneDisplayStates.Opened
                                     End Sub
         BeginAnimation(OpenWidthProperty, _anim)
