@@ -39,12 +39,14 @@ Public MustInherit Class ModelEnumerationConverterBase(Of TModel, TViewModel)
     End Function
 
     Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements System.Windows.Data.IValueConverter.Convert
+        If value Is Nothing Then Return Nothing
         If Mode = EnumerationModes.Enumerate Then Return ViewModelEnumeration(value)
 
         Return New ObservableCollection(Of TViewModel)(ViewModelEnumeration(value))
     End Function
 
     Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements System.Windows.Data.IValueConverter.ConvertBack
+        If value Is Nothing Then Return Nothing
         If Mode = EnumerationModes.Enumerate Then Return ModelEnumeration(value)
 
         Return New ObservableCollection(Of TModel)(ModelEnumeration(value))
