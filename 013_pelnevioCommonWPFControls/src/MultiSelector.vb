@@ -104,7 +104,9 @@ Public Class MultiSelector
             Set(value As Boolean)
                 ' The Contains checks keep an item in SelectedItems at most once. Setting a
                 ' state the item already has leaves the list unchanged.
-                If value AndAlso Not _SourceControl.SelectedItems.Contains(Item) Then
+                If _SourceControl.SelectedItems Is Nothing Then
+                    ' There is no list to write to, so the item stays unselected.
+                ElseIf value AndAlso Not _SourceControl.SelectedItems.Contains(Item) Then
                     _SourceControl.SelectedItems.Add(Item)
                 ElseIf Not value AndAlso _SourceControl.SelectedItems.Contains(Item) Then
                     _SourceControl.SelectedItems.Remove(Item)
