@@ -38,8 +38,10 @@ Public Class ResizeHelper
     ''' ResizeTarget, not the thumb.
     ''' </summary>
     Private Shared Sub ResizeHelperChanged(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
+        Dim OldControl As ResizeHelper = TryCast(e.OldValue, ResizeHelper)
+        If OldControl IsNot Nothing AndAlso OldControl.Thumb Is d Then OldControl.Thumb = Nothing
         Dim Control As ResizeHelper = e.NewValue
-        Control.Thumb = TryCast(d, System.Windows.Controls.Primitives.Thumb)
+        If Control IsNot Nothing Then Control.Thumb = TryCast(d, System.Windows.Controls.Primitives.Thumb)
 
     End Sub
 
@@ -102,8 +104,10 @@ Public Class ResizeHelper
                 RemoveHandler _Thumb.DragCompleted, AddressOf CatchDragCompleted
             End If
             _Thumb = value
-            AddHandler _Thumb.DragDelta, AddressOf CatchDragDelta
-            AddHandler _Thumb.DragCompleted, AddressOf CatchDragCompleted
+            If _Thumb IsNot Nothing Then
+                AddHandler _Thumb.DragDelta, AddressOf CatchDragDelta
+                AddHandler _Thumb.DragCompleted, AddressOf CatchDragCompleted
+            End If
         End Set
     End Property
 
@@ -114,18 +118,22 @@ Public Class ResizeHelper
 
     Private Shared Sub ResizeTargetChanged(ByVal d As System.Windows.DependencyObject, ByVal e As System.Windows.DependencyPropertyChangedEventArgs)
         Dim Control As ResizeHelper = TryCast(d, ResizeHelper)
-        ' CollapseTargetThreshold must already be set when ResizeTarget changes, or no width
-        ' binding is made and the target never collapses.
+        ' CollapseTargetThreshold and ResizeDirection must already be set when ResizeTarget
+        ' changes, or no size binding is made and the target never collapses.
         If Control.CollapseTargetThreshold IsNot Nothing Then
+            Dim sizePropertyName As String = "Width"
+            If Control.ResizeDirection = ResizeDirections.VerticallyBottom OrElse Control.ResizeDirection = ResizeDirections.VerticallyTop Then
+                sizePropertyName = "Height"
+            End If
             Dim binding As New Binding()
             With binding
-                .Path = New PropertyPath("Width")
+                .Path = New PropertyPath(sizePropertyName)
                 .Source = e.NewValue
                 .Mode = BindingMode.OneWay
                 .UpdateSourceTrigger = UpdateSourceTrigger.PropertyChanged
             End With
-            ' Every Width change, including those made by dragging, feeds the threshold's
-            ' CurrentValue.
+            ' Every Width (or Height for vertical directions) change, including those made by
+            ' dragging, feeds the threshold's CurrentValue.
             BindingOperations.SetBinding(Control.CollapseTargetThreshold, Threshold(Of Double).CurrentValueProperty, binding)
             AddHandler Control.CollapseTargetThreshold.ThresholdReached, AddressOf Control.ThresholdReached
         End If
@@ -200,7 +208,7 @@ Public Class ResizeHelper
         End If
         ' Width is stored even when the request was rejected, so the next delta adds to the actual
         ' current width.
-        _LastSize.Width = ResizeTarget.Width
+        _LastSize.Width = If(Double.IsNaN(ResizeTarget.Width), ResizeTarget.ActualWidth, ResizeTarget.Width)
     End Sub
 
     Private ResizingVertically As Boolean = False
@@ -227,7 +235,7 @@ Public Class ResizeHelper
         If newDesiredHeight >= Math.Max(ResizeTarget.MinHeight, 0) AndAlso newDesiredHeight <= ResizeTarget.MaxHeight Then
             ResizeTarget.Height = newDesiredHeight
         End If
-        _LastSize.Height = ResizeTarget.Height
+        _LastSize.Height = If(Double.IsNaN(ResizeTarget.Height), ResizeTarget.ActualHeight, ResizeTarget.Height)
     End Sub
 End Class
 
