@@ -59,9 +59,9 @@ Public Class ResizeThumbBase
     End Sub
 
     Private Shared Sub ResizeHelperChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
-        ' The new value must be a helper, because the next line dereferences it; setting
-        ' ResizeHelper back to Nothing would throw here.
+        ' When ResizeHelper is set back to Nothing there is no helper to hand the thumb to.
         Dim ownerResizeHelper As ResizeHelper = CType(e.NewValue, ResizeHelper)
+        If ownerResizeHelper Is Nothing Then Return
         ownerResizeHelper.Thumb = TryCast(d, Thumb)
 
         If d.GetValue(ResizeTargetProperty) IsNot Nothing Then
