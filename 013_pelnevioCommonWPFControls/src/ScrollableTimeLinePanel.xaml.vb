@@ -48,10 +48,17 @@ Public Class ScrollableTimeLinePanel
     ''' </summary>
     Private Sub ShiftBy(val As Double)
         With _DateSlider
-            .Minimum += val
-            .Maximum += val
-            .LowerValue += val
-            .HigherValue += val
+            If val > 0 Then
+                .Maximum += val
+                .HigherValue += val
+                .LowerValue += val
+                .Minimum += val
+            Else
+                .Minimum += val
+                .LowerValue += val
+                .HigherValue += val
+                .Maximum += val
+            End If
         End With
     End Sub
     ''' <summary>
