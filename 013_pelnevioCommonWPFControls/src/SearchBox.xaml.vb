@@ -68,7 +68,7 @@ Public Class SearchBox
             .Source = Me
         }
         ' By case sending to all registered Views (based on Token)
-        TodoServiceLocator.GetService(Of IMessenger)().Send(Of SearchPattern)(searchPattern, _Token)
+        TodoServiceLocator.GetService(Of IMessenger)().Send(Of SearchPattern)(searchPattern, Token)
         ' ... and for a specified named element
         If ElementName <> "" Then
             ' An unset ElementName compares equal to "" in VB, so no second send happens.
