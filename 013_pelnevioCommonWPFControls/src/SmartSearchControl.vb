@@ -192,7 +192,7 @@ Public Class SmartSearchControl
                 Else
                     Dim _found = False
                     For Each _itemin In ItemsSource
-                        If Result.ResultData.Equals(_itemin) Then
+                        If Object.Equals(ConvertItem(Result.ResultData), _itemin) Then
                             _found = True
                             Exit For
                         End If
