@@ -43,6 +43,7 @@ Public MustInherit Class SplitPanelBase
     ''' and the edges are checked again.
     ''' </summary>
     Protected Overrides Sub OnRenderSizeChanged(sizeInfo As SizeChangedInfo)
+        MyBase.OnRenderSizeChanged(sizeInfo)
 
         AssertStarUnit()
 
@@ -94,7 +95,8 @@ Public MustInherit Class SplitPanelBase
     End Sub
 
     ''' <summary>
-    ''' Restores the lengths stored by the most recent collapse, including their unit.
+    ''' Restores the lengths stored when the panel last collapsed from the uncollapsed state,
+    ''' including their unit.
     ''' </summary>
     Private Sub UnCollapse()
         SetLength(HeaderDefinition, _LastHeaderDimension)
@@ -125,6 +127,7 @@ Public MustInherit Class SplitPanelBase
     ''' Stores the declared GridLength, not the rendered size.
     ''' </summary>
     Private Sub SaveCurrentLengthsToBuffer()
+        If CollapseState <> CollapseStates.NoneCollapsed Then Return
         _LastHeaderDimension = GetGridLength(HeaderDefinition)
         _LastContentDimension = GetGridLength(ContentDefinition)
     End Sub
