@@ -220,7 +220,9 @@ Public MustInherit Class StatisticViewBase(Of TDataSource, TOptions As StatOptio
         Set(value As TOptions)
             ' Set returns False for an unchanged value, so the same options neither re-subscribe
             ' nor rebuild the counter.
+            Dim previous = _Options
             If MyBase.Set(Function() Options, _Options, value) Then
+                If previous IsNot Nothing Then RemoveHandler previous.OptionsChanged, AddressOf OnOptionsChanged
                 AddHandler value.OptionsChanged, AddressOf OnOptionsChanged
                 MyBase.Set(Function() Counter, _Counter, GetCounterNow(value))
             End If
