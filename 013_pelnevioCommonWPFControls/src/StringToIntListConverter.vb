@@ -14,9 +14,9 @@ Public Class StringToIntListConverter
         Dim resultList As New List(Of Long)
         If value IsNot Nothing AndAlso TypeOf value Is String AndAlso CStr(value) <> "" Then
             For Each vi In Split(CStr(value), ",")
-                ' Long.Parse is not caught. An empty entry as in "1,,2", or a non-number, throws
-                ' out of Convert.
-                resultList.Add(Long.Parse(vi))
+                ' An empty entry as in "1,,2", or a non-number, is skipped.
+                Dim n As Long
+                If Long.TryParse(vi, n) Then resultList.Add(n)
             Next
         End If
 
