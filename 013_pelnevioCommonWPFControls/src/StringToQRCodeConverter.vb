@@ -12,11 +12,13 @@ Public Class StringToQRCodeConverter
         Try
             resultImage = QRGenerator.GetBitmapFromString(CStr(value), 20)
         Catch ex As Exception
-            resultImage = New Drawing.Bitmap(0, 0)
+            Return Nothing
         End Try
 
         ' Returns Nothing, not an image, when encoding or decoding fails.
-        Return CreateBitmapSourceFromBitmap(resultImage)
+        Using resultImage
+            Return CreateBitmapSourceFromBitmap(resultImage)
+        End Using
     End Function
 
     Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
