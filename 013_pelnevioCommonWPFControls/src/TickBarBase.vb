@@ -315,7 +315,7 @@ Public MustInherit Class TickBarBase
     ''' 2 gives 7 Mod 7 = 0, a Sunday.
     ''' </summary>
     Protected Function IsWeekEnd(count As Integer) As Boolean
-        Return (count + CInt(BeginDate.DayOfWeek)) Mod 7 <= 1
+        Return ((count + CInt(BeginDate.DayOfWeek)) Mod 7 + 1) Mod 7 <= 1
     End Function
 
     ''' <summary>
