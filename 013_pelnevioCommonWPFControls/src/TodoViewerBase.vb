@@ -138,11 +138,13 @@ Public MustInherit Class TodoViewerBase
     End Property
 
 
-    Private Sub FullscreenCommandExecute(obj As PaneWrapper)
+    Private Async Sub FullscreenCommandExecute(obj As PaneWrapper)
         ' Selecting first runs the selection hook, when the pane changes, before the viewer
         ' switches to fullscreen.
         SelectedView = obj
-        IsFullScreen = True
+        If Await OnFullscreen(obj) Then
+            IsFullScreen = True
+        End If
     End Sub
 
     Protected Overridable Function OnFullscreen(obj As PaneWrapper) As Task(Of Boolean)
