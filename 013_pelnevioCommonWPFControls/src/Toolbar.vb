@@ -108,10 +108,9 @@ Public Class Toolbar
         End Set
     End Property
     ''' <summary>
-    ''' The default ToolCollection is one instance created at registration and shared by every
-    ''' Toolbar that never sets Tools.
+    ''' Each Toolbar is given its own ToolCollection in its constructor, unless Tools is set.
     ''' </summary>
-    Public Shared ReadOnly ToolsProperty As DependencyProperty = DependencyProperty.Register("Tools", GetType(ToolCollection), GetType(Toolbar), New PropertyMetadata(New ToolCollection))
+    Public Shared ReadOnly ToolsProperty As DependencyProperty = DependencyProperty.Register("Tools", GetType(ToolCollection), GetType(Toolbar), New PropertyMetadata(Nothing))
 
     Public ReadOnly Property SpawnCommand As Input.ICommand
         Get
@@ -175,6 +174,10 @@ Public Class Toolbar
     ''' </summary>
     Shared Sub New()
         DefaultStyleKeyProperty.OverrideMetadata(GetType(Toolbar), New FrameworkPropertyMetadata(GetType(Toolbar)))
+    End Sub
+
+    Public Sub New()
+        SetValue(ToolsProperty, New ToolCollection)
     End Sub
 
 End Class
