@@ -71,6 +71,7 @@ Public Class TreeViewTabNav
         Dim c As TreeViewTabNav = DirectCast(d, TreeViewTabNav)
 
         ' Only SearchPattern messages sent with the current token value reach ExpandNow.
+        TodoServiceLocator.GetService(Of GalaSoft.MvvmLight.Messaging.IMessenger)().Unregister(Of SearchPattern)(c, e.OldValue)
         TodoServiceLocator.GetService(Of GalaSoft.MvvmLight.Messaging.IMessenger)().Register(Of SearchPattern)(c, CStr(e.NewValue), AddressOf c.ExpandNow, False)
     End Sub
 
