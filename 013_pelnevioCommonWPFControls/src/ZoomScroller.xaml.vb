@@ -292,11 +292,16 @@ Public Class ZoomScroller
         StartResetAnimation()
     End Sub
 
+    Private _ResetGeneration% = 0
+
     Private Sub StartResetAnimation()
-        ResetPositions().ContinueWith(AddressOf ResetAnimationDone)
+        _ResetGeneration += 1
+        ResetPositions().ContinueWith(AddressOf ResetAnimationDone, TaskScheduler.FromCurrentSynchronizationContext())
     End Sub
 
     Private Sub ResetAnimationDone(obj As Task(Of Boolean))
+        ' A reset replaced by a newer one leaves the flags to that newer reset.
+        If obj.Status = TaskStatus.RanToCompletion AndAlso Not obj.Result Then Return
         _Resetting = False
         _Repainting = False
     End Sub
@@ -353,6 +358,7 @@ Public Class ZoomScroller
     ''' _Resetting stays set until ResetAnimationDone clears it.
     ''' </summary>
     Private Async Function ResetPositions() As Task(Of Boolean)
+        Dim generation% = _ResetGeneration
         CalculateScope()
         _Resetting = True
         Dim startLow# = THRESHOLD_MIN - LeftBound
@@ -373,6 +379,7 @@ Public Class ZoomScroller
             ' Started on the UI thread, so each Await resumes on the dispatcher and the bound
             ' properties are updated there.
             Await Task.Delay(FRAMETIME)
+            If generation <> _ResetGeneration Then Return False
             LeftBound += stepLow
             RightBound += stepHigh
             ' The direction is chosen each frame. With equal steps, the bound reaches the scope
