@@ -74,10 +74,11 @@ Public Class Authy
         Try
             ' A non-Info argument throws here and comes back as a completed failed task, never as
             ' an exception from this call.
-            _AuthyInfo = CType(authInfo, Info)
+            Dim info As Info = CType(authInfo, Info)
+            _AuthyInfo = info
             ' The work runs on a pool thread, so the CurrentState changes below are raised from
             ' that thread.
-            Return Task.Run(AddressOf _DoAuthWork)
+            Return Task.Run(Function() _DoAuthWork(info))
         Catch ex As Exception
             Return Task.FromResult(New AuthenticationResponse With {
                         .CaughtException = ex,
@@ -86,7 +87,7 @@ Public Class Authy
         End Try
     End Function
 
-    Private Function _DoAuthWork() As AuthenticationResponse
+    Private Function _DoAuthWork(ByVal info As Info) As AuthenticationResponse
 
         Try
 
@@ -94,7 +95,7 @@ Public Class Authy
             Dim client As New Global.Authy.Net.AuthyClient(_ApiKey, False)
 
             CurrentState = "Verifiziere Token"
-            Dim response = client.VerifyToken(_AuthyInfo.UserID, _AuthyInfo.Token, False)
+            Dim response = client.VerifyToken(info.UserID, info.Token, False)
 
             CurrentState = $"Authy: {response.Message}"
             log.Debug(CurrentState)
