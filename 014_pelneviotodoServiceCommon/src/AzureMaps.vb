@@ -30,10 +30,12 @@ Public Module AzureMaps
 
         Dim response As IRestResponse(Of T) = lClient.Execute(Of T)(request)
 
-        ' Only transport or deserialization errors throw. An HTTP error status alone returns
-        ' response.Data, which may be Nothing.
+        ' Transport or deserialization errors throw, and so does an HTTP error status.
         If Not IsNothing(response.ErrorException) Then
             Throw New ApplicationException("Error while retrieving API response", response.ErrorException)
+        End If
+        If CInt(response.StatusCode) < 200 OrElse CInt(response.StatusCode) >= 300 Then
+            Throw New ApplicationException("API returned status " & CInt(response.StatusCode).ToString() & ": " & response.StatusDescription)
         End If
 
         Return response.Data
