@@ -191,7 +191,7 @@ Public Class MailClient
 
     Public Shared Async Function SendMail(mail As MailTemplate, Optional testOnly As Boolean = False) As Task(Of Boolean)
         ' Test mode only logs the message JSON and reports success without contacting the service.
-        If DebugSettings.OnlyTestEmailSending Then
+        If DebugSettings.OnlyTestEmailSending OrElse testOnly Then
             log.Debug(mail.ToJSON.ToString, Nothing)
 
             Return True
@@ -206,7 +206,9 @@ Public Class MailClient
             Dim res = Await client.PostAsync(req)
             Dim d = res.GetData
             ' The shared DataLog gains one entry per real send and is never cleared here.
-            DataLog.Add(d)
+            SyncLock DataLog
+                DataLog.Add(d)
+            End SyncLock
             log.Debug(d.ToString, Nothing)
             ' The result reflects only the HTTP status of the request.
             Return res.IsSuccessStatusCode
