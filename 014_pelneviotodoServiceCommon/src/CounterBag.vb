@@ -149,6 +149,7 @@ Public Class CounterBag(Of TSubject)
 
         ' Entries are reset first, so a repeated run starts from fresh seeds.
         Counters.ForEach(Sub(c) c.Reset())
+        [Set](Function() Counted, _Counted, 0)
 
         For Each subj As TSubject In subjects
             ' All entries count the same subject concurrently. The Boolean results are not

@@ -47,7 +47,7 @@ Public Class StatisticsTests
         Assert.Equal(2.0, large.Value)
 
         ' Counting again starts from fresh values.
-        Await bag.CountSubjectsAsync(invoices.Take(1))
+        Assert.Equal(1L, Await bag.CountSubjectsAsync(invoices.Take(1)))
         Assert.Equal(1.0, byCustomer.Value("Berg"))
         Assert.Equal(1.0, large.Value)
     End Function
