@@ -43,16 +43,18 @@ Public Module DocXOperations
 
     Public Sub MergeFiles(outFile As String, filenames As IEnumerable(Of String), Optional insertPageBreak As Boolean = True)
         Try
-            Dim target As DocX = DocX.Create(outFile, DocumentTypes.Document)
-            For Each filename In filenames
-                Dim source As DocX = DocX.Load(filename)
-                target.InsertDocument(source, True)
-                If insertPageBreak Then
-                    ' The break is added after every file, including the last one.
-                    target.InsertSectionPageBreak(False)
-                End If
-            Next
-            target.Save()
+            Using target As DocX = DocX.Create(outFile, DocumentTypes.Document)
+                For Each filename In filenames
+                    Using source As DocX = DocX.Load(filename)
+                        target.InsertDocument(source, True)
+                    End Using
+                    If insertPageBreak Then
+                        ' The break is added after every file, including the last one.
+                        target.InsertSectionPageBreak(False)
+                    End If
+                Next
+                target.Save()
+            End Using
         Catch ex As Exception
             ' Errors are logged but not thrown, so the output may be missing or incomplete
             ' without the caller knowing.
@@ -284,8 +286,12 @@ Public Module DocXOperations
     Public Async Function GetMainPartRawAsync(filepath As String) As Task(Of String)
         ' Opened read-only, so the file itself is never changed.
         Dim package As OPCPackage = OPCPackage.Open(filepath, PackageAccess.READ)
-        Dim result As String = Await GetMainPartRawAsync(package)
-        package.Close()
+        Dim result As String
+        Try
+            result = Await GetMainPartRawAsync(package)
+        Finally
+            package.Close()
+        End Try
         Return result
     End Function
 
