@@ -11,6 +11,7 @@ Public Class CSVImporterTests
         importer.Filename = file
 
         Dim table = importer.DataResult
+        Assert.Equal(ImporterStates.DoneReading, importer.ImporterState)
         Assert.Equal({"Name", "Ort", "Notiz"}, table.Columns.Cast(Of DataColumn)().Select(Function(c) c.ColumnName))
         Assert.Equal(2, table.Rows.Count)
         Assert.Equal("a;b", table.Rows(0)("Notiz"))

@@ -37,6 +37,7 @@ Public Class CSVImporter
             ' 2000 rows are read, with a buffer of 4096 * 4 = 16384 characters.
             Using reader As GenericParserAdapter = New GenericParserAdapter(Filename) With {.ColumnDelimiter = ";"c, .FirstRowHasHeader = True, .MaxBufferSize = 4096 * 4, .MaxRows = 2000}
                 DataResult = reader.GetDataTable()
+                ImporterState = ImporterStates.DoneReading
             End Using
 
         Catch ex As Exception
@@ -52,7 +53,7 @@ Public Class CSVImporter
             Return _DataResult
         End Get
         Set(ByVal value As DataTable)
-            _DataResult = value
+            MyBase.Set(Of DataTable)(Function() DataResult, _DataResult, value)
         End Set
     End Property
 
