@@ -117,7 +117,11 @@ Public MustInherit Class JobBase(Of TSubject, TResult, TJobDescription As JobDes
                 jobExceptions.Add(ex)
                 ' A failing subject still reaches the callback, as an error result carrying
                 ' its ID.
-                RecieveResult(New JobResult(subj.ID, ex))
+                Try
+                    RecieveResult(New JobResult(subj.ID, ex))
+                Catch cbEx As Exception
+                    itemExceptions.Add(cbEx)
+                End Try
             End Try
         Next
 
