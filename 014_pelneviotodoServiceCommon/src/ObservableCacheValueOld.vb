@@ -168,9 +168,11 @@ Public MustInherit Class ObservableValueBase(Of T)
     End Function
 
     Private Sub OnAsyncGetterCompleted(obj As Task(Of Result(Of T)))
-        If obj.IsCompleted Then
+        If obj.Status = TaskStatus.RanToCompletion Then
             ' suppressDirty keeps a finished background load from marking the value Dirty.
             SetValue(obj.Result, True)
+        Else
+            SetState(ValueStates.Faulty)
         End If
 
         ' Cleared so the next load starts a fresh fetch instead of returning the finished task.
@@ -349,7 +351,7 @@ Public MustInherit Class ObservableValueBase
                 Return GetValueInternalAsync()
             End If
         Else
-            If ValueState <> ValueStates.Unloaded Then
+            If ValueState = ValueStates.Unloaded Then
                 Restore()
             End If
         End If
