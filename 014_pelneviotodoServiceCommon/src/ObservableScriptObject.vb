@@ -67,15 +67,16 @@ Public Class ObservableScriptObject
 
     Public Function RenderTextScript(textTemplate As String, Optional Options As ScriptOptions = Nothing) As String Implements ITextScriptable.RenderTextScript
 
+        Dim parsedTemplate As Template
         Try
-            Dim parsedTemplate = Template.Parse(textTemplate)
-            Return RenderTextScript(parsedTemplate, Options)
+            parsedTemplate = Template.Parse(textTemplate)
         Catch ex As Exception
             log.Error(ex, "Error while Rendering TextScript")
             ' If parsing fails, the caller gets the raw template text back instead of an
             ' exception.
             Return textTemplate
         End Try
+        Return RenderTextScript(parsedTemplate, Options)
     End Function
 
 
@@ -89,8 +90,8 @@ Public Class ObservableScriptObject
             Return ScriptOptions.PushAndRender(Me, context, template)
         Catch ex As Exception
             log.Error(ex, "Error while Rendering TextScript")
-            ' If rendering fails, the template's own text is returned instead of rendered output.
-            Return template.ToText()
+            ' If rendering fails, the exception is passed on to the caller.
+            Throw
         End Try
     End Function
 
