@@ -88,9 +88,10 @@ Public Module ScribanHelper
 
             Catch ex As Exception
                 log.Error(ex, "Reading Word Doc")
+                Throw
             End Try
 
-            ' Any failure is only logged and yields an empty string.
+            ' Any failure is logged and rethrown.
             Return ""
 
 
@@ -140,9 +141,9 @@ Public Module ScribanHelper
             End Using
 
         Catch ex As Exception
-            ' Errors are logged, not rethrown. The task completes normally even when outPath was
-            ' not written.
+            ' Errors are logged and rethrown, so the task faults when outPath was not written.
             log.Error(ex, "Reading Word Doc")
+            Throw
         End Try
     End Function
 
