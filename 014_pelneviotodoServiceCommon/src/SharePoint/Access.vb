@@ -6,10 +6,11 @@ Namespace SharePoint
 
     Public Module Access
         Public Async Function TestAsync() As Task
-            Dim ctx As New DocumentContext("https://customer-tenant.example/sites/datenimport_todo", "Dokumente", New DummyAuthenticator)
-            Await ctx.LoadRootFolderAsync
-            For Each f In ctx.Folder.Folders
-            Next
+            Using ctx As New DocumentContext("https://customer-tenant.example/sites/datenimport_todo", "Dokumente", New DummyAuthenticator)
+                Await ctx.LoadRootFolderAsync
+                For Each f In ctx.Folder.Folders
+                Next
+            End Using
 
         End Function
 
