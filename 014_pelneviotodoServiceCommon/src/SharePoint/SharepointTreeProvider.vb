@@ -76,7 +76,8 @@ Namespace SharePoint
             ' The first call fixes the root folder for all later calls: its path below the site
             ' root, taken from this URI, is ensured once together with each configured root
             ' subfolder.
-            Dim relpath = uri.AbsolutePath.Replace(_RootUri.AbsolutePath, "")
+            Dim relpath = uri.AbsolutePath
+            If relpath.StartsWith(_RootUri.AbsolutePath) Then relpath = relpath.Substring(_RootUri.AbsolutePath.Length)
             If _RootFolderName = "" Then
                 _RootFolderName = relpath
                 Dim Folder = Await EnsureFolderPathAsync(_RootFolderName)
@@ -112,6 +113,7 @@ Namespace SharePoint
                 End If
             Catch ex As Exception
                 log.Error(ex, $"Sharepoint Download {uri}")
+                fn = ""
             End Try
 
             ' An empty string is returned for folders, missing files and failed downloads.
@@ -167,6 +169,7 @@ Namespace SharePoint
                 Await ExecuteQueryAsync()
                 Return True
             Catch ex As Exception
+                log.Error(ex, $"Sharepoint Delete {targetUri}")
                 ' Any failure is reported as False.
                 Return False
             End Try
