@@ -12,7 +12,7 @@ Public Class TaskCompletedEventArgs(Of TResult) : Inherits TaskCompletedEventArg
         Get
             ' Reading Result rethrows if the worker failed or was cancelled, so check Error and
             ' Cancelled first.
-            Return BGWorkerCompletedEventArgs.Result IsNot Nothing
+            Return BGWorkerCompletedEventArgs.Error Is Nothing AndAlso Not BGWorkerCompletedEventArgs.Cancelled AndAlso BGWorkerCompletedEventArgs.Result IsNot Nothing
         End Get
     End Property
     Public ReadOnly Property Result As TResult
