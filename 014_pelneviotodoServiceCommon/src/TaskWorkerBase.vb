@@ -45,10 +45,13 @@ Public MustInherit Class TaskWorkerBase
     Protected Sub JobDone(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs)
         ' Order matters: StopExecution is recorded before the completion callback, so callback
         ' time counts as processing. The job keeps its slot until JobCompleted disposes it. An
-        ' exception from DoneWorkerNow skips JobCompleted and leaves the job in RunningJobs.
+        ' exception from DoneWorkerNow still reaches JobCompleted before it propagates.
         Me.Manager.ExecutionCompleted(ID)
-        DoneWorkerNow(e)
-        Me.Manager.JobCompleted(ID)
+        Try
+            DoneWorkerNow(e)
+        Finally
+            Me.Manager.JobCompleted(ID)
+        End Try
     End Sub
 
     ''' <summary>
