@@ -27,12 +27,13 @@ Public Class XMLServiceObjectTextWrapper
         Set(value As String)
             ' Only the local copy changes here.
             _Text = value
+            IsLoaded = True
             RaisePropertyChanged("Text")
         End Set
     End Property
 
     Public Overrides Sub Update()
-        _Source.XMLBody = _Text
+        If IsLoaded Then _Source.XMLBody = _Text
     End Sub
 
     ''' <summary>
