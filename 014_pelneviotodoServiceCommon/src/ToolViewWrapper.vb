@@ -55,15 +55,15 @@ Public Class ToolViewWrapper
     End Property
     Public ReadOnly Property Page() As Integer
         Get
-            ' CInt rounds half to even. With MaxToolsPerPage 2, Orders 1 to 4 give pages 0, 1, 2,
-            ' 2.
-            Return CInt(Me.Order / MyCollection.MaxToolsPerPage)
+            ' Pages are zero-based. With MaxToolsPerPage 2, Orders 1 to 4 give pages 0, 0, 1,
+            ' 1.
+            Return CInt(Math.Floor((Me.Order - 1) / MyCollection.MaxToolsPerPage))
         End Get
     End Property
     Public ReadOnly Property IsBottom As Boolean
         Get
-            ' Last throws InvalidOperationException when no unpinned tool is on this page.
-            Return Me.Equals(MyCollection.ToolList.Where(Function(t) Not t.IsPinned AndAlso t.Page = Page).Last())
+            ' False when no unpinned tool is on this page.
+            Return Me.Equals(MyCollection.ToolList.Where(Function(t) Not t.IsPinned AndAlso t.Page = Page).LastOrDefault())
         End Get
     End Property
     Private _MyCollection As ToolCollection
