@@ -108,7 +108,12 @@ Namespace ViewModel
             ''' <param name="forModel">Type of Model</param>
             Public Function GetViewModelTypeFromModel(forModel As Object) As ViewModelRegisterItem
 
-                ' forModel must not be Nothing, because GetType is called on it directly.
+                ' A Nothing forModel gets the fallback view model with DoNotCache, like unregistered types.
+                If forModel Is Nothing Then
+                    Return New ViewModelRegisterItem() With {
+                        .TargetType = FallbackViewModelType,
+                        .CacheStratregy = FactoryCacheBase.PurgePolicies.DoNotCache}
+                End If
                 Dim ModelType As Type = forModel.GetType
 
                 If ModelType Is Nothing Then Throw New ArgumentException("ModelType is nothing")
@@ -156,7 +161,7 @@ Namespace ViewModel
             End Function
 
             ''' <summary>
-            ''' The two constructors match the two Activator.CreateInstance calls in CreateNewAsync:
+            ''' The constructors match the two Activator.CreateInstance calls in CreateNewAsync:
             ''' (model, context, descriptor) and (descriptor) alone.
             ''' </summary>
             Public Class FailsafeViewModelBase
@@ -167,6 +172,10 @@ Namespace ViewModel
                 End Sub
                 Public Sub New(desc As ViewModelDescriptorBase)
                     MyBase.New(Nothing, Nothing, desc)
+                End Sub
+                Public Sub New(modelObject As Object, displayContext As WorkspaceContext, desc As ViewModelDescriptorBase)
+                    MyBase.New(TryCast(modelObject, IUniqueModel), displayContext, desc)
+                    If modelObject IsNot Nothing Then OriginalType = modelObject.GetType
                 End Sub
                 Public Property OriginalType As Type
                 Public ReadOnly Property FailedObject As Object

@@ -11,6 +11,10 @@ Public Class ViewFallback
         MyBase.New(model, displayContext, desc)
     End Sub
 
+    Public Sub New(model As Object, displayContext As WorkspaceContext, desc As pelnevio.todoService.ViewModel.ViewModelDescriptorBase)
+        MyBase.New(model, displayContext, desc)
+    End Sub
+
 End Class
 
 End Namespace
