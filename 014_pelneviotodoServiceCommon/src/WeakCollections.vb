@@ -136,9 +136,10 @@ Public MustInherit Class WeakCollectionBase(Of TKey, TValue)
                 Return _WeakReference.Target
             End Get
             Set(value As T)
-                ' Only the weak target is replaced; ValidUntil and KeepUntil stay as they
+                ' The target is replaced; ValidUntil and KeepUntil stay as they
                 ' were.
                 _WeakReference.Target = value
+                If _ReferenceType = ReferenceTypes.Hard Then _HardReference = value
             End Set
         End Property
 
@@ -294,7 +295,7 @@ Public MustInherit Class WeakCollectionBase(Of TKey, TValue)
     End Sub
     Friend Function SetExpireTime(item As TValue, ExpireTime As Date) As Boolean
         Dim key = GetKeyOf(item)
-        If key IsNot Nothing Then
+        If key IsNot Nothing AndAlso WeakDictionary.ContainsKey(key) AndAlso WeakDictionary(key).Content.Equals(item) Then
             WeakDictionary.Item(key).ValidUntil = ExpireTime
             Return True
         Else
@@ -306,7 +307,7 @@ Public MustInherit Class WeakCollectionBase(Of TKey, TValue)
     ''' </summary>
     Friend Function GetExpireTime(item As TValue) As Date
         Dim key = GetKeyOf(item)
-        If key IsNot Nothing Then
+        If key IsNot Nothing AndAlso WeakDictionary.ContainsKey(key) AndAlso WeakDictionary(key).Content.Equals(item) Then
             Return WeakDictionary.Item(key).ValidUntil
         Else
             Return Date.MinValue
@@ -338,10 +339,13 @@ Public MustInherit Class WeakCollectionBase(Of TKey, TValue)
         _bCheckingPolicies = True
         ' An entry is demoted within about one 3 s tick after KeepUntil, so roughly 45 to 48 s
         ' after it was stored with the defaults.
-        For Each Item As WeakCacheContent(Of TValue) In WeakDictionary.Values
-            Item.CheckPolicy()
-        Next
-        _bCheckingPolicies = False
+        Try
+            For Each Item As WeakCacheContent(Of TValue) In WeakDictionary.Values
+                Item.CheckPolicy()
+            Next
+        Finally
+            _bCheckingPolicies = False
+        End Try
     End Sub
     Private _Scheduler As System.Timers.Timer
     Private ReadOnly Property Scheduler As System.Timers.Timer
