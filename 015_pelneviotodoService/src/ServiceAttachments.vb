@@ -363,6 +363,7 @@ Public Class ServiceAttachments
                 Busy = True
                 Await Replace(WorkingPath)
             Catch e As Exception
+                log.Warn(e, "while Uploading working copy")
             Finally
                 Busy = False
             End Try
@@ -380,6 +381,8 @@ Public Class ServiceAttachments
                 Await Task.Delay(500)
             Catch e As Exception
                 log.Warn(e, "while Downloading")
+                FileHelper.TryDelete(DownloadPath)
+                Return False
             End Try
             Return True
         End Function
