@@ -179,6 +179,7 @@ End Class
        ''' Bild speichern
        ''' </summary>
        Private Async Sub SaveAttachment()
+           If MyAttachment Is Nothing Then Exit Sub
            Dim FilePath As String = _ChooseFileToSave()
            ' An empty path ends without saving.
            If FilePath = "" Then Exit Sub
@@ -202,7 +203,7 @@ End Class
        Friend MustOverride Function _ChooseFileToLoad() As String
 
        Private Async Sub DeleteAttachment()
-           If Not _ConfirmDeletion() Then Exit Sub
+           If MyAttachment Is Nothing OrElse Not _ConfirmDeletion() Then Exit Sub
            Try
                ' The id and the cache stay unchanged if deletion throws.
                Await MyAttachment.DeleteAsync
