@@ -21,6 +21,29 @@ Public Class BoundEditor
     ''' True while the loop writes BoundText, so BoundTextChanged does not write the same text back.
     ''' </summary>
     Private _UpdateLock As Boolean = False
+    ''' <summary>
+    ''' Raised to end the running loop; each loop runs only while this matches the value it started with.
+    ''' </summary>
+    Private _LoopVersion As Integer = 0
+
+
+    Public Sub New()
+        MyBase.New()
+        AddHandler Loaded, Sub(s, e)
+                               If _Editor IsNot Nothing Then
+                                   _LoopVersion += 1
+                                   UpdateTextLoop()
+                               End If
+                           End Sub
+        AddHandler Unloaded, Sub(s, e)
+                                 _LoopVersion += 1
+                                 If _Editor IsNot Nothing AndAlso BoundText <> _Editor.Text Then
+                                     _UpdateLock = True
+                                     BoundText = _Editor.Text
+                                     _UpdateLock = False
+                                 End If
+                             End Sub
+    End Sub
 
 
     Shared Sub New()
@@ -42,6 +65,7 @@ Public Class BoundEditor
             SetEditorTextFromBoundProperty()
         End If
 
+        _LoopVersion += 1
         UpdateTextLoop()
 
     End Sub
@@ -95,11 +119,12 @@ Public Class BoundEditor
     End Sub
 
     ''' <summary>
-    ''' Polls every 1.5 s, so an edit reaches BoundText up to 1.5 s late. The loop has no exit.
+    ''' Polls every 1.5 s, so an edit reaches BoundText up to 1.5 s late. The loop ends when the control is unloaded or the template is applied again.
     ''' </summary>
     Private Async Sub UpdateTextLoop()
 
-        Do
+        Dim loopVersion As Integer = _LoopVersion
+        Do While loopVersion = _LoopVersion
 
             If _Editor IsNot Nothing Then
 
