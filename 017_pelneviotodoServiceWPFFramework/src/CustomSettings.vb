@@ -82,8 +82,9 @@ Public MustInherit Class CustomSettingsBase
       If Not iskNew Then WPFServiceLocator.NotifyUser($"Das Layout ""{name}"" wurde gelöscht.", "_ToastNotification")
     End If
 
-    ' The save is not awaited, so the return value only says whether the name was new.
-    SaveAsync()
+    ' The save is not awaited; a failed save is logged and reported to the user, and the return
+    ' value only says whether the name was new.
+    SaveAndReportAsync()
 
     ' True when no setup with this name existed before.
     Return iskNew
@@ -94,6 +95,17 @@ Public MustInherit Class CustomSettingsBase
 
     Return result.Success
   End Function
+
+  Private Async Sub SaveAndReportAsync()
+    Try
+      If Await SaveAsync() Then Return
+      log.Warn("Saving Custom Settings failed")
+    Catch ex As Exception
+      log.Warn(ex, "Saving Custom Settings failed")
+    End Try
+
+    WPFServiceLocator.NotifyUser("Das Layout konnte nicht gespeichert werden.", "_ToastNotification")
+  End Sub
 
   Public Async Function Load() As Task(Of Boolean)
     Try
