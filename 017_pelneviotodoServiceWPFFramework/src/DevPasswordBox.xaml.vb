@@ -16,10 +16,12 @@ Public Class DevPasswordBox
 
             Dim pb As PasswordBox = CType(sender, PasswordBox)
 
-            ' Only passwords of 7 or more characters are hashed; shorter ones keep the previous
+            ' Only passwords of 7 or more characters are hashed; shorter ones clear the
             ' Hash.
             If pb.SecurePassword.Length > 6 Then
                 ViewDevAuthorization.Instance.Hash = TodoServiceLocator.PasswordMatcher.Hasher.GetHash(pb.SecurePassword, _Salt)
+            Else
+                ViewDevAuthorization.Instance.Hash = Nothing
             End If
 
             pb = Nothing
