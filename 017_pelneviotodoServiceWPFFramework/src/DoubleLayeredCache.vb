@@ -105,7 +105,9 @@ Partial Public Class DoubleLayeredCache
 
     Public Async Function StoreDataAsync(Of TData)(key As String, data As TData) As Task(Of Boolean) Implements IOfflineCache(Of String).StoreDataAsync
         Await _MemoryCache.InsertObject(key, data, New DateTimeOffset(Now.Add(_MaxMemoryCacheTimeout)))
-        Await DiskCache.InsertObject(key, data, New DateTimeOffset(Now.AddDays(30)))
+        If Mode = Modes.Both Then
+            Await DiskCache.InsertObject(key, data, New DateTimeOffset(Now.AddDays(30)))
+        End If
         Return True
     End Function
 
@@ -173,6 +175,7 @@ Partial Public Class DoubleLayeredCache
     End Class
 
     Public Async Function ShutdownAsync() As Task(Of Boolean) Implements IOfflineCache(Of String).ShutdownAsync
+        If Mode <> Modes.Both Then Return True
         Try
             Await DiskCache.Flush.GetAwaiter()
             Await DiskCache.Vacuum.GetAwaiter()
@@ -186,7 +189,7 @@ Partial Public Class DoubleLayeredCache
     End Function
 
     Public Async Function ClearCache() As Task Implements IOfflineCache(Of String).ClearCache
-        For Each cache In {_MemoryCache, DiskCache}
+        For Each cache In If(Mode = Modes.Both, New IBlobCache() {_MemoryCache, DiskCache}, New IBlobCache() {_MemoryCache})
             Await cache.Flush.GetAwaiter()
             Await cache.InvalidateAll.GetAwaiter()
             Await cache.Vacuum.GetAwaiter()
