@@ -162,18 +162,23 @@ Public Module FileEncryption
 
         Function Unpack() As Dictionary(Of String, String)
             Dim ret As New Dictionary(Of String, String)
-            ZipFile.ExtractZipFile(_TargetPath, ZipPassword, WorkPath)
-            'iterate through files unzip
-            Dim lKey = IO.File.ReadAllBytes(KeyFilePath)
-            Dim di As New IO.DirectoryInfo(WorkPath)
-            For Each fi In di.GetFiles
-                If fi.Extension.ToLower = "." & Info.Extension.Value.ToLower Then
-                    Dim encstr = IO.File.ReadAllText(fi.FullName)
-                    Dim iv = IO.File.ReadAllBytes(fi.FullName & ".iv")
-                    Dim decrypetdString = Strings.Decrypt(encstr, lKey, iv)
-                    ret(fi.Name) = decrypetdString
-                End If
-            Next
+            Try
+                ZipFile.ExtractZipFile(_TargetPath, ZipPassword, WorkPath)
+                'iterate through files unzip
+                Dim lKey = IO.File.ReadAllBytes(KeyFilePath)
+                Dim di As New IO.DirectoryInfo(WorkPath)
+                For Each fi In di.GetFiles
+                    If fi.Extension.ToLower = "." & Info.Extension.Value.ToLower Then
+                        Dim encstr = IO.File.ReadAllText(fi.FullName)
+                        Dim iv = IO.File.ReadAllBytes(fi.FullName & ".iv")
+                        Dim decrypetdString = Strings.Decrypt(encstr, lKey, iv)
+                        ret(fi.Name) = decrypetdString
+                    End If
+                Next
+            Finally
+                If Not String.IsNullOrEmpty(_TempPath) AndAlso Directory.Exists(_TempPath) Then Directory.Delete(_TempPath, True)
+                _TempPath = ""
+            End Try
             Return ret
         End Function
 
