@@ -32,7 +32,6 @@ Public MustInherit Class FrameworkApplication
     Private Shared ReadOnly log As LogService = New LogService(NLog.LogManager.GetCurrentClassLogger)
 
     Protected Overrides Sub OnStartup(e As StartupEventArgs)
-        MyBase.OnStartup(e)
 
         ' The short date pattern is set explicitly, so dates show as e.g. 05.03.2024 on every
         ' machine. Both defaults apply to threads started after this point.
@@ -47,6 +46,8 @@ Public MustInherit Class FrameworkApplication
         FrameworkElement.LanguageProperty.OverrideMetadata(GetType(FrameworkElement), New FrameworkPropertyMetadata(XmlLanguage.GetLanguage(CultureInfo.CurrentCulture.IetfLanguageTag)))
 
         InternalDBDocument.TypeAssemblies.Add(GetType(Definition.DefinitionBase).Assembly)
+
+        MyBase.OnStartup(e)
     End Sub
 
     ''' <summary>
@@ -305,7 +306,7 @@ Public MustInherit Class FrameworkApplication
                 Return HandleResult.Quit
             End If
         Catch exHandling As Exception
-            log.Fatal(ex, "Error in Default ErrorHandling", Nothing)
+            log.Fatal(exHandling, "Error in Default ErrorHandling", Nothing)
             Return ErrorHandlingService.HandleResult.Quit
         End Try
     End Function
