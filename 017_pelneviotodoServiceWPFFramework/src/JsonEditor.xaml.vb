@@ -114,6 +114,7 @@ Public Class JsonEditor
 
     Private Sub SaveExecute()
         ' Saves whatever text is current, whether it was loaded or edited.
+        If Value Is Nothing Then Return
         Value.SaveJson(JsonWrapper)
     End Sub
 
