@@ -20,7 +20,7 @@ Public Class ObjectLookupService
     End Function
 
     ''' <summary>
-    ''' Any exception from the getter or view-model creation is swallowed. Callers see Nothing
+    ''' Any exception from the getter or view-model creation is logged and swallowed. Callers see Nothing
     ''' both for missing and for failing lookups.
     ''' </summary>
     Private Async Function MakeViewObject(getter As Func(Of Task(Of ServiceModel.ServiceObject))) As Task(Of ViewModel.ViewServiceObject)
@@ -33,6 +33,7 @@ Public Class ObjectLookupService
                 Return result
             End If
         Catch ex As Exception
+            log.Warn("Could not lookup Object: " & ex.ToString)
         End Try
 
         Return Nothing
@@ -75,7 +76,7 @@ Public Class ObjectLookupService
                 Return "#NotAnViewServiceObject"
             End If
         Else
-            Return value.ToString
+            Return Convert.ToString(value)
         End If
     End Function
 
