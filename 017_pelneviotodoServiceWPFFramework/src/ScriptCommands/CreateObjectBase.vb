@@ -33,7 +33,7 @@ Namespace ScriptCommands
         Protected Async Function _GetObjectsFromScript(parameter As Object) As Task(Of IEnumerable(Of ServiceObject))
             Dim _return As New List(Of ServiceObject)
             If _UserCommand.IsScript Then
-                Dim values = New JArray
+                Dim values = JArray.FromObject(parameter)
                 For Each cmd In values
                     ' An empty command Parameter falls back to each entry's "DefinitionID", while
                     ' a non-empty one overrides it for every entry; "_DAT" supplies the initial
