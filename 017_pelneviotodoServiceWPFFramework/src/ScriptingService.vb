@@ -42,10 +42,9 @@ Public Class ScriptingService
         Return New AsyncProperty(_Engine.CallAsync(scriptfunctionName, args))
     End Function
     Public Function MakeAsyncProperty(task As TaskDelegate) As AsyncProperty
-        ' New Task creates an unstarted task, so the delegate runs only once something calls
-        ' Start on it. The script call overload, by contrast, wraps the task that CallAsync
-        ' returns.
-        Return New AsyncProperty(New Task(Of Object)(Function() task()))
+        ' Task.Run starts the delegate at once on the thread pool. The script call overload
+        ' wraps the task that CallAsync returns.
+        Return New AsyncProperty(System.Threading.Tasks.Task.Run(Of Object)(Function() task()))
     End Function
     Public Function GetTask(del As TaskDelegate) As Task(Of Object)
         ' The returned task is not started; the caller must call Start, or awaiting it never
