@@ -81,7 +81,7 @@ Public Class ServiceObjectCollectionViewSource
            Set(value As String)
                ' Entries are not trimmed, so "A, B" keeps the leading space on " B" and must
                ' match the ID exactly. Setting the value reapplies the filter.
-               _DefinitionIDs = value.Split(",").ToList()
+               _DefinitionIDs = value.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries).ToList()
                TryRefresh()
            End Set
        End Property
