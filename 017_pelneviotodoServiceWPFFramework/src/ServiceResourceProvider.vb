@@ -324,8 +324,8 @@ Public Class ServiceResourceProvider
     ''' <param name="newResource">the loaded project</param>
     ''' <param name="cacheKey">the definition path of the loaded project</param>
     Protected Overridable Async Function OnDiscover(newResource As ProjectDefinition, cacheKey As String) As Task
-        ' Failures are logged and swallowed. The entry may be left partly filled, and callers
-        ' still read it from the cache.
+        ' Failures are logged, the entry is removed from the cache and the error is passed
+        ' on to the caller.
         Try
             ' The entry is created only once per key, so OriginKey comes from the first
             ' discovery. A later rediscovery overwrites only the content fields.
@@ -343,6 +343,8 @@ Public Class ServiceResourceProvider
             If newResource.Script <> "" Then newCache.Script = WrapInIcludeCommentJS(newResource.Script, cacheKey)
         Catch ex As Exception
             log.Error(ex, "In OnDiscover")
+            XMLCache.Remove(cacheKey)
+            Throw
         End Try
 
     End Function
@@ -430,7 +432,8 @@ Public Class ServiceResourceProvider
 
             Return True
         Catch ex As Exception
-
+            log.Error(ex, "In CheckInDefinition")
+            Return False
         End Try
     End Function
 
@@ -483,6 +486,8 @@ Public Class ServiceResourceProvider
         ' cache and _LastXAMLError is updated. The count itself is not used.
         _XAMLDictionary = Nothing
         Dim dictionaryCount As Integer = XAMLDictionary.Count
+        _BehaviorDictionary = Nothing
+        _LastBehaviorError = Nothing
 
         RaisePropertyChanged("LastCompilationError")
         RaisePropertyChanged("LastXAMLError")
