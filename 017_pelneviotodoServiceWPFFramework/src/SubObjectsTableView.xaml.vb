@@ -83,16 +83,20 @@ Public Class SubObjectsTableView
 
     Private _ViewMainRefColumn As DataTemplatedColumn
     ''' <summary>
-    ''' The column is created once and reused by every SetColumns call. Its visibility is taken from
-    ''' the definition when it is first created, and after that it changes only in
-    ''' OnReadOnlyChanged.
+    ''' The column is created once and reused by every SetColumns call. When it is first created it
+    ''' is hidden in editable mode and otherwise takes its visibility from the definition, and after
+    ''' that it changes only in OnReadOnlyChanged.
     ''' </summary>
     Private ReadOnly Property ViewMainRefColumn As DataTemplatedColumn
         Get
             If _ViewMainRefColumn Is Nothing Then
                 _ViewMainRefColumn = New DataTemplatedColumn() _
                         With {.TemplateName = "SubObjectMainRefActionTemplate", .CanUserReorder = False, .CanUserResize = False, .CanUserSort = False}
-                _ViewMainRefColumn.Visibility = MainRefColumnVisibility()
+                If IsReadOnly Then
+                    _ViewMainRefColumn.Visibility = MainRefColumnVisibility()
+                Else
+                    _ViewMainRefColumn.Visibility = Visibility.Collapsed
+                End If
                 _ViewMainRefColumn.CanUserResize = False
                 _ViewMainRefColumn.CanUserReorder = False
                 _ViewMainRefColumn.CanUserSort = False
@@ -191,7 +195,11 @@ Public Class SubObjectsTableView
     End Sub
 
     Private Sub SubObjectsTableView_DataContextChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
-        SetColumns()
+        Try
+            SetColumns()
+        Catch ex As Exception
+            log.Warn(ex, "While Setting up Columns")
+        End Try
     End Sub
 
     ''' <summary>
