@@ -54,12 +54,13 @@ Public Class TextFileEditorWrapper
         End Get
         Set(value As String)
             _Text = value
+            _Loaded = True
         End Set
     End Property
 
 
     Public Overrides Sub Save()
-        File.WriteAllText(FileName, _Text)
+        If _Loaded Then File.WriteAllText(FileName, _Text)
     End Sub
 End Class
 
