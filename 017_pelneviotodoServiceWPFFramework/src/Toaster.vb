@@ -51,6 +51,7 @@ Public Class Toaster
     Public Shared Sub Register(sender As INotifyPropertyChanged, propertyName As String, toastOwner As FrameworkElement, Optional settings As Settings = Nothing)
         Dim key = sender.GetHashCode.ToString & "#" & propertyName
         _ToasterRegister(key) = New Toaster(toastOwner, settings)
+        RemoveHandler sender.PropertyChanged, AddressOf ToastMessageChanged
         AddHandler sender.PropertyChanged, AddressOf ToastMessageChanged
     End Sub
 
