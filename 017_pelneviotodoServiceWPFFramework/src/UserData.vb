@@ -118,12 +118,14 @@ Public Class WebFileDownloader
     End Property
 
     Public Async Function DownloadAsync() As Task(Of Boolean)
+        Dim createdFile As Boolean = False
         Try
             [Set](Function() Downloading, _Downloading, True)
             Using client = New Net.Http.HttpClient()
                 ' CreateNew throws if the file already exists, so an existing file is never
                 ' overwritten. That case returns False.
                 Using file = New IO.FileStream(Me.TargetPath, IO.FileMode.CreateNew)
+                    createdFile = True
                     Await ThirdParty.CSharp.HttpClientExtensions.DownloadAsync(client, _Uri.OriginalString, file, Me, Nothing)
                 End Using
             End Using
@@ -131,6 +133,13 @@ Public Class WebFileDownloader
             Return True
         Catch ex As Exception
             log.Error(ex, "Downloading " & _Uri.OriginalString, Nothing)
+            If createdFile Then
+                Try
+                    IO.File.Delete(Me.TargetPath)
+                Catch deleteEx As Exception
+                    log.Error(deleteEx, "Deleting partial file " & Me.TargetPath, Nothing)
+                End Try
+            End If
             [Set](Function() LastException, _LastException, ex)
             Return False
         Finally
