@@ -35,7 +35,7 @@ Public MustInherit Class FilterValueWrapperBase
         If TypeOf value Is Integer OrElse TypeOf value Is Long Then Return New IntegerFilterWrapper(value)
         If TypeOf value Is IEnumerable(Of DefinitionChoiceBase) Then Return New MultiChoiceWrapper(value)
         If TypeOf value Is IEnumerable(Of ViewServiceObject) Then Return New ReferenceWrapper(value)
-        Throw New ArgumentException("Type {0} not found", value.GetType.FullName)
+        Throw New ArgumentException(String.Format("Type {0} not found", value.GetType.FullName))
     End Function
 End Class
 End Namespace
