@@ -201,8 +201,13 @@ Namespace ViewModel
 				Case DevDocumentCommand.CommandTypes.SelectOrOpen
 					' Matches by ID, so sending a second instance of an already open document adds
 					' no duplicate.
-					If Not OpenedFiles.Any(Function(vm) vm.ID = obj.Document.ID) Then OpenedFiles.Add(obj.Document)
-					obj.Document.IsInForeground = True
+					Dim existing = OpenedFiles.FirstOrDefault(Function(vm) vm.ID = obj.Document.ID)
+					If existing Is Nothing Then
+						OpenedFiles.Add(obj.Document)
+						obj.Document.IsInForeground = True
+					ElseIf TypeOf existing Is ViewInternalObjectBase Then
+						DirectCast(existing, ViewInternalObjectBase).IsInForeground = True
+					End If
 			End Select
 		End Sub
 
