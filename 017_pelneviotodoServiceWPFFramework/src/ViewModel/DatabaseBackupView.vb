@@ -107,20 +107,25 @@ Public Class DatabaseBackupView
 
     Private Async Sub SaveNowExecute()
         _IsBusy = True
-        BackupPackage = New FileEncryption.TextFilePackage(ZipPassword, TargetFilename, "jsonenc")
-        ' The backup time is stored in UTC.
-        Target.BackupTime.Value = Date.Now.ToUniversalTime
-        CurrentStep = "Lade Inhalte herunter..."
-        ' Every document is added to the package before Save below, so the archive is written
-        ' once, after the download has finished.
-        Await _Source.ForAllDocumentsAsync(Of Long)(AddressOf AddAsync)
-        RaisePropertyChanged("FileCount")
-        RaisePropertyChanged("IsIndeterminate")
-        CurrentStep = "Komprimiere und verschlüssele Daten"
-        BackupPackage.Save(Target)
-        Await Task.Delay(200)
-        CurrentStep = "Backup erzeugt in " & TargetFilename
-        _IsBusy = False
+        Try
+            BackupPackage = New FileEncryption.TextFilePackage(ZipPassword, TargetFilename, "jsonenc")
+            ' The backup time is stored in UTC.
+            Target.BackupTime.Value = Date.Now.ToUniversalTime
+            CurrentStep = "Lade Inhalte herunter..."
+            ' Every document is added to the package before Save below, so the archive is written
+            ' once, after the download has finished.
+            Await _Source.ForAllDocumentsAsync(Of Long)(AddressOf AddAsync)
+            RaisePropertyChanged("FileCount")
+            RaisePropertyChanged("IsIndeterminate")
+            CurrentStep = "Komprimiere und verschlüssele Daten"
+            BackupPackage.Save(Target)
+            Await Task.Delay(200)
+            CurrentStep = "Backup erzeugt in " & TargetFilename
+        Catch ex As Exception
+            CurrentStep = "Fehler beim Backup: " & ex.Message
+        Finally
+            _IsBusy = False
+        End Try
         ' The busy flag is cleared before the user is notified.
         WPFServiceLocator.NotifyUser(CurrentStep, "_ToastNotification")
     End Sub
