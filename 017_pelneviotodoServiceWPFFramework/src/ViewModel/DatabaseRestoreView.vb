@@ -105,6 +105,7 @@ Public Class DatabaseRestoreView
     End Class
 
     Private Async Sub StartUpload()
+        Try
         ' The target is created before any document is uploaded.
         Await TargetDB.CreateNewAsync(-1)
 
@@ -113,6 +114,9 @@ Public Class DatabaseRestoreView
         For Each docUploader In PackedDocuments.Value
             Dim res = Await docUploader.UploadToAsync(TargetDB)
         Next
+        Catch ex As Exception
+            log.Warn(ex, "Error while Restoring Database", Nothing)
+        End Try
 
     End Sub
 
