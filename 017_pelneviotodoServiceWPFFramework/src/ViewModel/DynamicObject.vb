@@ -116,11 +116,11 @@ Namespace ViewModel
             ret = CType(Enumerable.First(Of FieldDescriptionBase)(_SourceLibrary.MyDescriptor.Fields.Fields, Function(f) f.FieldID = fieldid), DynamicFieldBase)
          Catch ex As InvalidOperationException
             ' An unknown ID starting with "int" or "float" yields Nothing, giving the not-found
-            ' value. Any other ID becomes an ad-hoc text field with the ID as its path, whose
-            ' first character is later dropped as if it were "=".
+            ' value. Any other ID becomes an ad-hoc text field whose path is the ID with a leading
+            ' "=", so the ID stays whole when that "=" is later dropped.
             If Not fieldid.StartsWith("int") AndAlso Not fieldid.StartsWith("float") Then
                Return New DynamicTextField With {
-                  .Path = fieldid,
+                  .Path = If(fieldid.StartsWith("="), fieldid, "=" & fieldid),
                   .FieldID = fieldid,
                   .Label = fieldid
                   }
