@@ -45,7 +45,7 @@ Namespace ViewModel
         End Function
 
         Public Overrides Function GetHashCode() As Integer
-            If Value Is Nothing Then Return 0
+            If DisplayName Is Nothing Then Return 0
 
             Return DisplayName.GetHashCode
         End Function
