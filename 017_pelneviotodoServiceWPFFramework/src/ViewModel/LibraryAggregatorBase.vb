@@ -26,8 +26,8 @@ Namespace ViewModel
                     Return p.Value
                 End If
             Catch ex As Exception
-                ' The exception is not passed to the log, so only this fixed message is recorded.
-                log.Warn("Error in Aggregator", Nothing)
+                ' The exception is passed to the log together with this message.
+                log.Warn(ex, "Error in Aggregator", Nothing)
                 Return _DefaultValue
             End Try
         End Function
