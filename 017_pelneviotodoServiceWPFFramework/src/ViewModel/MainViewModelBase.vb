@@ -235,16 +235,17 @@ Namespace ViewModel
 							_Connected = ConnectionStatus.Connected
 						End If
 					Case ConnectionStatus.AuthenticationRequired
-					' Only this branch advances the counter. RetryConnection, NotConnected,
+						i += 1
+					' This branch also advances the counter. RetryConnection, NotConnected,
 					' DoNotRetryConnection and Connected all land here, and the last two end the
-					' loop through the condition below. AuthenticationRequired leaves the counter
-					' unchanged, so those replies never count toward the three attempts.
+					' loop through the condition below. AuthenticationRequired also advances the
+					' counter, so those replies count toward the three attempts.
 					Case Else
 						i += 1
 				End Select
 			Loop While i <= 2 AndAlso Not (Connected = ConnectionStatus.Connected Or Connected = ConnectionStatus.DoNotRetryConnection)
 
-			If Connected = ConnectionStatus.DoNotRetryConnection Then
+			If Connected <> ConnectionStatus.Connected Then
 				Dim options As New InteractionChoices({InteractionChoice.Yes, InteractionChoice.Cancel})
 				Dim choice = Await WaitForInteraction(MessageboxInteractor.CustomDialog("Verbindung fehlgeschlagen", "Verbindung mit todo.service wiederholt fehlgeschlagen. Möchten Sie die Verbindungs-Einstellungen anpassen?", "server-network-off", options))
 				If choice.Is(InteractionChoice.InteractionResults.Yes) Then
@@ -376,9 +377,8 @@ Namespace ViewModel
 						End If
 				End Select
 			Catch ex As Exception
-				' Any other exception yields NotConnected. It is logged only when it carries an
-				' inner exception.
-				If ex.InnerException IsNot Nothing Then log.Error(ex, "Unexpected Error while Checking connectivity", Nothing)
+				' Any other exception yields NotConnected. It is always logged.
+				log.Error(ex, "Unexpected Error while Checking connectivity", Nothing)
 				Return ConnectionStatus.NotConnected
 			End Try
 		End Function
