@@ -31,10 +31,10 @@ Namespace ViewModel
                 If _TargetDefinition Is Nothing Then
                     Try
                         ' The result is cached only when the lookup succeeds; a failed lookup is
-                        ' swallowed and leaves Nothing, so the next access tries again.
+                        ' logged and leaves Nothing, so the next access tries again.
                         _TargetDefinition = CType(CType(TodoServiceLocator.ModelProvider.Definition, Definition.DefinitionWithItems).GetDefinitionByID(Target.TargetType), Definition.DefinitionObject)
                     Catch ex As Exception
-
+                        log.Error(ex, "Error while looking up the target definition", Nothing)
                     End Try
 
                 End If
@@ -150,8 +150,8 @@ Namespace ViewModel
                     End If
                 Next
             Next
-            ' The query is deferred, so ViewServiceObjects are built each time ConvertedItems is
-            ' enumerated, on the thread doing the enumerating.
+            ' The query is deferred, so ViewServiceObjects are built when the caller enumerates
+            ' it, on the thread doing the enumerating.
             Return (From Data In resDict.Values Select New ViewServiceObject(TodoServiceLocator.ModelProvider.CreateServiceObjectNew(TargetDefinition, Data.GetJObject(Nothing)), WPFServiceLocator.ViewWorkspace.WorkspaceContext, Nothing))
 
         End Function
@@ -283,7 +283,8 @@ Namespace ViewModel
                 Next
 
             Catch ex As Exception
-
+                log.Error(ex, "Fehler beim Speichern der importierten Objekte", Nothing)
+                MsgBox(ex.Message, MsgBoxStyle.OkOnly Or MsgBoxStyle.Exclamation, "Import")
             Finally
                 ' Watching is resumed even when a save throws.
                 TodoServiceLocator.CustomerDB.DatabaseWatcher.WatchingSuspended = False
@@ -304,7 +305,7 @@ Namespace ViewModel
             _CurrentIndex = 1
             RaisePropertyChanged("CurrentIndex")
             Try
-                _ConvertedItems = Await Task.Run(AddressOf Convert)
+                _ConvertedItems = (Await Task.Run(AddressOf Convert)).ToList()
             Catch ex As Exception
                 ' On failure the previous ConvertedItems stay in place.
                 log.Error(ex, "Fehler beim Importieren der CSV Datei", Nothing)
