@@ -165,7 +165,16 @@ Namespace ViewModel
             ' The database value is cached per FieldID, so repeated evaluations of the same field
             ' return the same observable instead of building a new query value.
             If Not _ScalarValues.ContainsKey(field.FieldID) Then
-                _ScalarValues(field.FieldID) = New ScalarDatabaseValue(Of DateTime)(TodoServiceLocator.CustomerDB, Me.ScalarExpression(field))
+                Select Case field.DataType
+                    Case Enumerations.FrameworkDataTypes.IntType
+                        _ScalarValues(field.FieldID) = New ScalarDatabaseValue(Of Long)(TodoServiceLocator.CustomerDB, Me.ScalarExpression(field))
+                    Case Enumerations.FrameworkDataTypes.RealType
+                        _ScalarValues(field.FieldID) = New ScalarDatabaseValue(Of Double)(TodoServiceLocator.CustomerDB, Me.ScalarExpression(field))
+                    Case Enumerations.FrameworkDataTypes.TextType
+                        _ScalarValues(field.FieldID) = New ScalarDatabaseValue(Of String)(TodoServiceLocator.CustomerDB, Me.ScalarExpression(field))
+                    Case Else
+                        _ScalarValues(field.FieldID) = New ScalarDatabaseValue(Of DateTime)(TodoServiceLocator.CustomerDB, Me.ScalarExpression(field))
+                End Select
             End If
             res = _ScalarValues(field.FieldID)
             Return res
