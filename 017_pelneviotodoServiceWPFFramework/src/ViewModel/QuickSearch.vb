@@ -199,6 +199,7 @@ Namespace ViewModel
                         If CurrentResult.Results Is Nothing Then Return
                         Dim item As Common.ViewModel.ViewModelBase = Await TodoServiceLocator.ViewModelFactory.CreateNewAsync(Await WPFServiceLocator.CustomerObjects.GetItemAsync(CurrentResult.Results.First().DocumentID))
                         Dim newescUbUnterricht As ViewServiceObject = TryCast(item, ViewServiceObject)
+                        If newescUbUnterricht Is Nothing Then Return
                         newescUbUnterricht.DisplayMode = DisplayModes.Auto
                         WPFServiceLocator.CallIntoView(newescUbUnterricht)
                         Return
