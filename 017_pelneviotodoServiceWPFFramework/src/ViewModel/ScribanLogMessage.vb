@@ -28,7 +28,7 @@ Public Class ScribanLogMessage
                 lineEnd = Math.Min(Me._SourceText.Length, lineEnd + 1000)
             End If
 
-            Return Me._SourceText.Substring(lineStart, lineEnd - lineStart - 1)
+            Return Me._SourceText.Substring(lineStart, lineEnd - lineStart)
         End Get
     End Property
 End Class
