@@ -390,6 +390,7 @@ Namespace ViewModel
                     Dim val As Long = Await TodoServiceLocator.ServiceDB.UniqID("matrikelnummer", MatrikelNummerFactory.Instance)
                     sb.AppendLine(val.ToString)
                 Next i
+                MsgBox(sb.ToString)
             Catch ex As Exception
                 MsgBox(ex.ToString)
             End Try
@@ -753,6 +754,7 @@ Namespace ViewModel
             End Property
 
             Private Sub ReloadNow()
+                If String.IsNullOrEmpty(_Filename) Then Exit Sub
                 ' WmlDocument reads the file at load time. The dependent XML views are raised
                 ' afterwards so they read the new document.
                 [Set](Function() WordDocument, _DocX, New OpenXmlPowerTools.WmlDocument(_Filename))
@@ -811,7 +813,8 @@ Namespace ViewModel
             End Property
 
             Private _LoadFileCommand As RelayCommand = New RelayCommand(Sub()
-                                                                            Filename = FileEncryption.ChooseFile("Word 2007+ File|*.docx")
+                                                                            Dim chosen = FileEncryption.ChooseFile("Word 2007+ File|*.docx")
+                                                                            If Not String.IsNullOrEmpty(chosen) Then Filename = chosen
                                                                         End Sub, False)
             Public ReadOnly Property LoadFileCommand As RelayCommand
                 Get
