@@ -155,7 +155,12 @@ Namespace ViewModel
 
         Private Async Function RedownloadExecute() As Task(Of Boolean)
             If IsStoredLocally Then
-                IO.File.Delete(PathToExe)
+                Try
+                    IO.File.Delete(PathToExe)
+                Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is UnauthorizedAccessException
+                    WPFServiceLocator.NotifyUser("Die Fernwartungssoftware konnte nicht ersetzt werden, da sie noch verwendet wird.", "_ToastNotification")
+                    Return False
+                End Try
             End If
 
             WPFServiceLocator.NotifyUser("Die Fernwartungssoftware wird heruntergeladen...", "_ToastNotification")
