@@ -69,6 +69,7 @@ Namespace ViewModel
                 End If
                 Return True
             Catch ex As Exception
+                _Properties = Nothing
                 log.Warn(ex, "Could not Add JSONFields")
             End Try
             Return False
