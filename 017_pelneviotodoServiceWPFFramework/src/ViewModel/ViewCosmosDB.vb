@@ -180,6 +180,7 @@ Public Class ViewCosmosDB : Inherits ConfirmableViewModelBase(Of CosmosDBAccessP
             ' the results do not come back in query order.
             [Set](Function() QueryResults, _QueryResults, New List(Of ViewServiceObject)(_Ref))
             _Ref = Nothing
+            QueryResult = $"[{String.Join(",", _Docs)}]"
         End If
     End Sub
 
@@ -197,6 +198,7 @@ Public Class ViewCosmosDB : Inherits ConfirmableViewModelBase(Of CosmosDBAccessP
         Dim di = CosmosDBAccessProvider.DocInfoFromDocument(item)
         Dim serviceObject As New ServiceModel.ServiceObject(Common.TodoServiceLocator.ModelProvider.Definition.GetDefinitionByID(di.CurrentID.DefinitionID), Common.TodoServiceLocator.ModelProvider)
         serviceObject.SetDoc(di)
+        _Docs.Add(item.ToString())
         ' Documents are converted on several thread-pool tasks at the same time, which is why _Ref
         ' is a ConcurrentBag and not a List.
         _Ref.Add(New ViewServiceObject(serviceObject, WPFServiceLocator.ViewWorkspace.WorkspaceContext, Nothing))
@@ -341,7 +343,9 @@ Public Class ViewCosmosDB : Inherits ConfirmableViewModelBase(Of CosmosDBAccessP
                 Dim success = Await Me.Target.DeleteByDatabaseID(Me.Collection, itm.id, itm.pk)
                 If success Then successes += 1
             Next
+            MsgBox($"{successes} von {tries} Dokumenten gelöscht")
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
 
     End Sub
@@ -361,6 +365,7 @@ Public Class ViewCosmosDB : Inherits ConfirmableViewModelBase(Of CosmosDBAccessP
 
     Private _QueryResults As IEnumerable(Of ViewServiceObject)
     Private _Ref As ConcurrentBag(Of ViewServiceObject)
+    Private _Docs As ConcurrentBag(Of String)
 
     ''' <summary>
     ''' Abfrage mit neuer Recieverfunktion
@@ -369,6 +374,8 @@ Public Class ViewCosmosDB : Inherits ConfirmableViewModelBase(Of CosmosDBAccessP
         'neue Liste vorbereiten
         [Set](Function() QueryResults, _QueryResults, New List(Of ViewServiceObject))
         _Ref = New ConcurrentBag(Of ViewServiceObject)
+        _Docs = New ConcurrentBag(Of String)
+        QueryResult = Nothing
 
         IsIndeterminate = True
         LoadedResultsCount = 0
