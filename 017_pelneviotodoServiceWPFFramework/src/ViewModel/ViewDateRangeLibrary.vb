@@ -52,7 +52,7 @@ Namespace ViewModel
 
         Protected Overrides Function _GetExpression() As RootExpression
             Dim basExp = MyBase._GetExpression()
-            log.Debug("Expression created by DateLib:" & basExp.ToString, Nothing)
+            If basExp IsNot Nothing Then log.Debug("Expression created by DateLib:" & basExp.ToString, Nothing)
             Return basExp
         End Function
 
