@@ -37,6 +37,7 @@ Namespace ViewModel
 
         Public Overrides Function GetDragText() As String
             Dim path = PathToThis()
+            If String.IsNullOrEmpty(path) Then Return String.Empty
             Return $"<Include Path=""raw://{path}""/>"
         End Function
 
