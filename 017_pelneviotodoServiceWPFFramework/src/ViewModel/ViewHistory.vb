@@ -84,6 +84,7 @@ Partial Public Class ViewHistory
 	End Function
 
 	Public Async Function RefreshAsync(Optional options As Object = Nothing) As Task(Of Boolean) Implements IRefreshable.RefreshAsync
+		If _OutdatedItems Is Nothing Then _OutdatedItems = New ObservableCollection(Of ViewHistoryItem)
 		OutdatedItems.Clear()
 
 		Await LoadData()
@@ -174,7 +175,7 @@ Public Class ViewServiceValueHelpers
 				Return ""
 			End If
 
-			Return String.Join(ListSeparator, list.Select(Function(v) If(v.ToString(), "")))
+			Return String.Join(ListSeparator, list.Select(Function(v) If(v Is Nothing, "", If(v.ToString(), ""))))
 		Catch ex As Exception
 			Return "#FormatError: " & ex.Message
 		End Try
