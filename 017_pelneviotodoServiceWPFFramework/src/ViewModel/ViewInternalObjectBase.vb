@@ -341,7 +341,7 @@ Namespace ViewModel
             If TypeOf Target Is FrameworkUser Then
                 Try
                     Dim aInfo = Await TodoServiceLocator.ServiceDB.GetUserAccessInfoAsync(Target)
-                    Newtonsoft.Json.JsonConvert.SerializeObject(aInfo, Newtonsoft.Json.Formatting.Indented)
+                    System.Diagnostics.Debug.WriteLine(Newtonsoft.Json.JsonConvert.SerializeObject(aInfo, Newtonsoft.Json.Formatting.Indented))
                     MsgBox("See Debug Output")
                 Catch ex As Exception
                     log.Error(ex, "Error while getting AccessInfo")
