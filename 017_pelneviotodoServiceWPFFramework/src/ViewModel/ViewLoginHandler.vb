@@ -300,7 +300,7 @@ Public Class ViewLoginHandler
             log.Debug("Authorizing")
             Dim x As AuthorizationRequest.Response
             ' DeveloperUserHandShake is only assigned by GetDeveloperToken.
-            If DebugSettings.SkipLoginPassword Then
+            If _SecurePassword Is Nothing AndAlso DebugSettings.SkipLoginPassword Then
                 x = Await WPFServiceLocator.LoginService.Authorize(DeveloperUserHandShake.UserID, _LoginToken, TodoServiceLocator.SessionContext.AccessPoint.ObjectID, TodoServiceLocator.SessionContext.Project.DataCollectionName, TodoServiceLocator.SessionContext.SessionID)
             Else
                 x = Await WPFServiceLocator.LoginService.Authorize(TodoServiceLocator.SessionContext.User.ObjectID, _LoginToken, TodoServiceLocator.SessionContext.AccessPoint.ObjectID, TodoServiceLocator.SessionContext.Project.DataCollectionName, TodoServiceLocator.SessionContext.SessionID)
