@@ -134,8 +134,8 @@ Partial Public Class ViewMultiMailGenerator(Of T As ITextScriptable)
 		End Get
 	End Property
 
-	Private Sub SendNowExecute()
-    SendAllEmails()
+	Private Async Sub SendNowExecute()
+    Await SendAllEmails()
   End Sub
 
 	Private _AfterSendingTasks As pelnevio.Common.Utilities.BulkTaskExecuter
