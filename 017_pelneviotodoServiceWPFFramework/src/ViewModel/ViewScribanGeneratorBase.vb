@@ -188,9 +188,17 @@ Partial Public MustInherit Class ViewScribanGeneratorBase(Of T As {ITextScriptab
         Private Async Function StartPreloading() As Task
             ' General preparation finishes before any item is prepared. Progress counts every
             ' item, whatever _PrepareItem returns.
-            Await _Source._PrepareGeneral()
+            Try
+                Await _Source._PrepareGeneral()
+            Catch ex As Exception
+                System.Diagnostics.Trace.TraceError(ex.ToString())
+            End Try
             For Each item As T In _Source.ItemsSource
-                Await _Source._PrepareItem(item)
+                Try
+                    Await _Source._PrepareItem(item)
+                Catch ex As Exception
+                    System.Diagnostics.Trace.TraceError(ex.ToString())
+                End Try
                 ' Done derives from Progress, so it is re-raised on each step.
                 If [Set](Function() Progress, _Progress, _Progress + 1) Then
                     RaisePropertyChanged(Function() Done)
