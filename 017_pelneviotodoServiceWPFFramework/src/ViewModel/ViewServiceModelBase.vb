@@ -287,11 +287,11 @@ Namespace ViewModel
             End Get
             Set(ByVal value As Boolean)
                 If Me.[Set](Function() Me.HasProblems, Me._HasProblems, value) Then
-                    ' Any real change of this flag, including a change back to False, sets the
-                    ' root's flag to True, and nothing here clears the root's flag. On the root
+                    ' A change of this flag to True also sets the root's flag to True, and a
+                    ' change back to False leaves the root's flag as it is. On the root
                     ' itself the inner set finds the value already True and returns False, so the
                     ' setter does not recurse.
-                    Me.RootObject.HasProblems = True
+                    If value Then Me.RootObject.HasProblems = True
                 End If
             End Set
         End Property
