@@ -361,7 +361,7 @@ Public Class ViewServiceObject
 
     Public ReadOnly Property ModelXML As String
         Get
-            Return JsonConvert.DeserializeXmlNode(JsonSource).ToString
+            Return JsonConvert.DeserializeXmlNode(JsonSource).OuterXml
         End Get
     End Property
 
@@ -744,8 +744,15 @@ Public Class ViewServiceObject
             Dim workingDBO = New ServiceObject(Definition, TodoServiceLocator.ModelProvider)
             workingDBO.SetDoc(Target.ToDoc)
             workingDBO.Update(Model)
-            TodoServiceLocator.CustomerObjects.Save(workingDBO, DocumentStati.Draft)
-            [Set](Function() LastDraft, _LastDraft, Model.GetJObject(Nothing).DeepClone)
+            Dim draftSnapshot = Model.GetJObject(Nothing).DeepClone
+            TodoServiceLocator.CustomerObjects.Save(workingDBO, DocumentStati.Draft).ContinueWith(
+                Sub(t)
+                    If t.IsFaulted Then
+                        log.Warn(t.Exception, "Fehler beim Speichern des Entwurfs", Nothing)
+                    ElseIf Not t.IsCanceled AndAlso Not t.Result.StartsWith("#") Then
+                        [Set](Function() LastDraft, _LastDraft, draftSnapshot)
+                    End If
+                End Sub, TaskScheduler.FromCurrentSynchronizationContext)
             Return True
         End If
         Return False
@@ -1021,6 +1028,7 @@ Public Class ViewServiceObject
 
 #Region "dispose"
     Protected Overrides Sub _Dispose()
+        If _DraftTimer IsNot Nothing Then IsAutoSaveDraftEnabled = False
         MyBase._Dispose()
     End Sub
 #End Region
