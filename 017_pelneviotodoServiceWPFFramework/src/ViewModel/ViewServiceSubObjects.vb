@@ -221,6 +221,7 @@ Public Class ViewServiceSubObjects
         ' The entry is removed from the model before the view, so the two stay in step.
         Me.RootObject.Model.RemoveSubObject(viewServiceSubObject.Path)
         Me.Children.Remove(viewServiceSubObject)
+        RaisePropertyChanged(Function() Count)
     End Sub
     ''' <summary>
     ''' A passed scaffold is changed in place. It gets a new _objectid, so a pasted entry does not
