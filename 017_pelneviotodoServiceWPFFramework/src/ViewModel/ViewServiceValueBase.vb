@@ -71,6 +71,7 @@ Public MustInherit Class ViewServiceValueBase(Of TModelValue, TViewValue, TDefin
 
     ' called when getting the value synchronously. Call GetViewValueFromModelValue to translate the ModelValue to the ViewValue
     Protected Overrides Function _GetValue() As Result(Of TViewValue)
+        _FormatOverride = ""
         Try
             Dim ModelValue = GetModelValue()
             ' Subclasses can override GetEmptyValueResult. Lists return an empty collection
@@ -87,6 +88,7 @@ Public MustInherit Class ViewServiceValueBase(Of TModelValue, TViewValue, TDefin
 
     ' called when getting the value asynchronously. Call GetViewValueFromModelValueAsync to translate the ModelValue to the ViewValue
     Protected Overrides Async Function _GetValueAsync() As Task(Of Result(Of TViewValue))
+        _FormatOverride = ""
         Try
             Dim ModelValue = GetModelValue()
             If ModelValue.IsEmpty Then
