@@ -266,7 +266,7 @@ Public Class ViewServiceValueObjectReference
     End Property
 
     Public Overrides Async Function PreloadAsync(Optional force As Boolean = False) As Task(Of Integer)
-        Return Await MyBase.PreloadAsync()
+        Return Await MyBase.PreloadAsync(force)
     End Function
 
     Public Shared ReadOnly PreloadStopper As New HashSet(Of String)
