@@ -186,7 +186,7 @@ Public Class ViewServiceValueHelpers
 		For Each item In choiceList
 			' Entries with weight value "0" are left out. Value "Apple" with weight text "High"
 			' gives "Apple#High".
-			If (item.WeightChoice.ChoiceValue <> "0") Then
+			If item.WeightChoice IsNot Nothing AndAlso item.WeightChoice.ChoiceValue <> "0" Then
 				list.Add(item.ValueChoice.ChoiceText & PropertySeparator & item.WeightChoice.ChoiceText)
 			End If
 		Next

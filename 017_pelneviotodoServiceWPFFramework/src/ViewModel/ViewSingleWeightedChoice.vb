@@ -77,7 +77,7 @@ Public Class ViewSingleWeightedChoice
   End Property
 
   Public Shared Function EmptyChoice(val As pelnevio.todoService.DefinitionChoiceBase) As ViewSingleWeightedChoice
-    Return New ViewSingleWeightedChoice(Nothing, New DefinitionIntegerMultiWeighted.SingleChoice With {.Value = Long.Parse(val.ChoiceValue)})
+    Return New ViewSingleWeightedChoice(Nothing, val, Nothing)
   End Function
 
   ''' <summary>
@@ -172,7 +172,7 @@ Public Class WeightWrapper
   Public Sub New(weight As DefinitionChoiceBase, source As ViewSingleWeightedChoice)
     _Weight = weight
     _Source = source
-    ' Reads source.WeightChoice.ChoiceValue, so the source must already have a weight choice.
+    ' Reads source.WeightChoice.ChoiceValue when the source has a weight choice.
     RaiseChanged()
   End Sub
 
@@ -195,7 +195,7 @@ Public Class WeightWrapper
 
   Public Sub RaiseChanged()
     ' Set raises PropertyChanged only when the computed value differs from the current one.
-    MyBase.Set(Of Boolean)(Function() IsSelected, _IsSelected, Source.WeightChoice.ChoiceValue = Weight.ChoiceValue)
+    MyBase.Set(Of Boolean)(Function() IsSelected, _IsSelected, Source.WeightChoice IsNot Nothing AndAlso Source.WeightChoice.ChoiceValue = Weight.ChoiceValue)
   End Sub
 
 End Class
