@@ -168,7 +168,7 @@ Public MustInherit Class ViewWorkspaceBase
             ' The pinned-setting handler is attached once, on the first read. From then on, any
             ' change to its Value closes the main menu.
             If Not _ListeningForMenuCloseEvents Then
-                AddHandler WPFServiceLocator.ClientSettings.IsMainMenuPinned.PropertyChanged, AddressOf OnMainMenuPinnedChanged
+                ComponentModel.PropertyChangedEventManager.AddHandler(WPFServiceLocator.ClientSettings.IsMainMenuPinned, AddressOf OnMainMenuPinnedChanged, String.Empty)
                 _ListeningForMenuCloseEvents = True
             End If
             Return _MainMenuOpen
