@@ -112,6 +112,7 @@ Public Class WPFViewModelSelector(Of T As {ViewModelBase, pelnevio.Common.Utilit
   ''' before the next starts, so items are processed one at a time and in collection order.
   ''' </summary>
   Private Async Sub RunScriptForAll(obj As String)
+    If _Source Is Nothing Then Return
     For Each selected In _Source
       If selected.IsSelected Then
         Dim x = Await WPFServiceLocator.ClientEnvironment.Script.Resource.Engine.RunAsync(selected, obj)
@@ -120,7 +121,7 @@ Public Class WPFViewModelSelector(Of T As {ViewModelBase, pelnevio.Common.Utilit
   End Sub
 
   Private Function MakeAttachmentsAsync(arg As pelnevio.todoService.Common.ITextScriptable) As Task(Of IEnumerable(Of MailTemplate.MailAttachment))
-    Return New Task(Of IEnumerable(Of MailTemplate.MailAttachment))(Function() MakeAttachments(arg).Result)
+    Return Task.Run(Function() MakeAttachments(arg).Result)
   End Function
 
 
