@@ -1,5 +1,6 @@
 Imports System.Collections.Concurrent
 Imports System.Runtime.CompilerServices
+Imports System.Threading
 Imports pelnevio.Common.Utilities
 Imports pelnevio.Common.Utilities.Interfaces
 Imports pelnevio.todoService.Common
@@ -20,6 +21,7 @@ Public MustInherit Class ViewObjectCollectionBase(Of TDatabaseDocument, TModel A
     ''' collection in one pass.
     ''' </summary>
     Private _Holder As New ConcurrentDictionary(Of String, List(Of TViewModel))
+    Private ReadOnly _ProcessLock As New SemaphoreSlim(1, 1)
 
 
     ''' <summary>
@@ -82,8 +84,13 @@ Public MustInherit Class ViewObjectCollectionBase(Of TDatabaseDocument, TModel A
 
         ' Only _Holder is filled off the calling thread; the collection itself changes afterwards,
         ' in OnAllResultsRecieved.
-        Await Task.Run(AddressOf ProcessQueue)
-        If lastBatch Then OnAllResultsRecieved()
+        Await _ProcessLock.WaitAsync()
+        Try
+            Await Task.Run(AddressOf ProcessQueue)
+            If lastBatch Then OnAllResultsRecieved()
+        Finally
+            _ProcessLock.Release()
+        End Try
     End Sub
 
     Protected MustOverride Function MakeViewsFromServiceObject(so As TModel) As IEnumerable(Of TViewModel)
