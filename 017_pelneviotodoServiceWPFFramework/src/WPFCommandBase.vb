@@ -34,7 +34,7 @@ Public MustInherit Class WPFCommandBase
 
     Protected Overridable Function _ExecuteAsync(parameter As Object) As Task
         ' By default _Execute runs on a thread-pool thread, not the UI thread.
-        Return Task.Run(Sub() _Execute(parameter))
+        Return Task.Run(Function() _Execute(parameter))
     End Function
 
     Private Async Function TryExecuteAsync(parameter As Object) As Task
