@@ -61,7 +61,12 @@ Public Class WPFEnvironment
                      Me,
                      Function(source As String)
                          Dim frm As FrameworkException = Nothing
-                         Return Task.FromResult(New UserTemplateService(WPFHelper.TryGetResourceDictionary(source, frm)))
+                         Dim dict = WPFHelper.TryGetResourceDictionary(source, frm)
+                         If frm IsNot Nothing AndAlso frm IsNot FrameworkException.NoException Then
+                             log.Error(frm, "Fehler beim Laden der Templates")
+                             If _Templates IsNot Nothing Then Throw frm
+                         End If
+                         Return Task.FromResult(New UserTemplateService(dict))
                      End Function
                      )
             Catch ex As Exception
@@ -132,30 +137,30 @@ Public Class WPFEnvironment
     ''' </summary>
     Private Async Sub RefreshExecute(which As Integer)
 
-        If which = 0 OrElse which = 1 Then
+        If (which = 0 OrElse which = 1) AndAlso Script IsNot Nothing Then
             Await Script.LoadResourceAsync()
             ClientUpdateMessage.Send(ClientUpdateMessage.ChangeSources.Script)
         End If
 
-        If which = 0 OrElse which = 2 Then
+        If (which = 0 OrElse which = 2) AndAlso Templates IsNot Nothing Then
             Await Templates.LoadResourceAsync()
             ClientUpdateMessage.Send(ClientUpdateMessage.ChangeSources.XAMLTemplates)
 
         End If
 
-        If which = 0 OrElse which = 3 Then
+        If (which = 0 OrElse which = 3) AndAlso Definition IsNot Nothing Then
             Await Definition.LoadResourceAsync()
             ClientUpdateMessage.Send(ClientUpdateMessage.ChangeSources.ModelDefinition)
 
         End If
 
-        If which = 0 OrElse which = 4 Then
+        If (which = 0 OrElse which = 4) AndAlso Workspace IsNot Nothing Then
             Await Workspace.LoadResourceAsync()
             ClientUpdateMessage.Send(ClientUpdateMessage.ChangeSources.Workspace)
 
         End If
 
-        If which = 0 OrElse which = 5 Then
+        If (which = 0 OrElse which = 5) AndAlso Behavior IsNot Nothing Then
             Await Behavior.LoadResourceAsync()
             ClientUpdateMessage.Send(ClientUpdateMessage.ChangeSources.Behavior)
 
