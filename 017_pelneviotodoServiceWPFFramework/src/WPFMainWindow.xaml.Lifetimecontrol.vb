@@ -49,7 +49,7 @@ Partial Public Class WPFMainWindow
 
             Return False
         Catch ex2 As Exception
-            log.Error(ex, "Error while Displaying Error Message", Nothing)
+            log.Error(ex2, "Error while Displaying Error Message", Nothing)
         End Try
         Return False
     End Function
