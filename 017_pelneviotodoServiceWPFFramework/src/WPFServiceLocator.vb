@@ -108,7 +108,7 @@ Partial Public Class WPFServiceLocator
             ' Counts every item visited, whatever DeleteLocal returns; -1 means an exception
             ' stopped the loop.
             For Each item In TemplateAttachments.AttachmentList.Value
-                Dim msg As String = NameOf(item.Target.OriginalFilename) & ": " & item.Target.DeleteLocal().ToString
+                Dim msg As String = item.Target.OriginalFilename & ": " & item.Target.DeleteLocal().ToString
                 log.Debug(msg)
                 retVal += 1
             Next
