@@ -121,6 +121,7 @@ Module ZipFile
     Public Sub CreateZipFile(outPathname As String, password As String, folderName As String, unCompressedFile As String)
         Dim fsOut As FileStream = File.Create(outPathname)
         Dim zipStream = New ZipOutputStream(fsOut)
+        Try
 
         zipStream.SetLevel(3)  '0-9, 9 being the highest level of compression
         zipStream.Password = password ' optional. Null is the same as not setting.
@@ -145,9 +146,11 @@ Module ZipFile
             StreamUtils.Copy(fs, zipStream, buffer)
         End Using
         zipStream.CloseEntry()
+        Finally
         ' This makes Close also close fsOut.
         zipStream.IsStreamOwner = True
         zipStream.Close()
+        End Try
     End Sub
 
     ''' <summary>
