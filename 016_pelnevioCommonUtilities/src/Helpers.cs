@@ -62,9 +62,8 @@ namespace pelnevio.Common.Utilities
 
         public static double DaysBetween(DateTime d1, DateTime d2)
         {
-            var d3 = d2 - d1;
             // The result is fractional, and negative when d2 is earlier than d1.
-            return d3.TotalDays;
+            return (d2 - d1).TotalDays;
         }
 
         public static string GetMonthName(int month, bool abbr = false)
@@ -76,10 +75,10 @@ namespace pelnevio.Common.Utilities
 
         public static long TS()
         {
-            var DateTimeMovement = DateTime.Now;
+            var now = DateTime.Now;
             // Ticks are 100 ns units, so dividing by 10,000,000 gives rounded whole seconds of
             // local time. Two calls within the same second return the same value.
-            return Convert.ToInt64(Math.Round(DateTimeMovement.Ticks / 10000000.0));   // Unique as long as
+            return Convert.ToInt64(Math.Round(now.Ticks / (double)TimeSpan.TicksPerSecond));   // Unique as long as
                                                                                       // frequency of calls is less than 1 Hz
         }
 
@@ -280,10 +279,10 @@ namespace pelnevio.Common.Utilities
 
         public static long EnumToByteValue(IEnumerable<byte> EnumValues)
         {
-            long i32Val = 0L;
+            long sum = 0L;
             foreach (byte b in EnumValues)
-                i32Val += b;
-            return i32Val;
+                sum += b;
+            return sum;
         }
 
         public static string StringValue(object o, string NoValueString = "<nv>")

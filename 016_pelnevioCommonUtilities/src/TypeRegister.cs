@@ -10,26 +10,26 @@ namespace pelnevio.Common.Utilities
 
         public TypeRegister() {}
 
-        private Dictionary<Type, ValueWrapper> pz => _TypeRegister ?? (_TypeRegister = new Dictionary<Type, ValueWrapper>());
+        private Dictionary<Type, ValueWrapper> Entries => _TypeRegister ?? (_TypeRegister = new Dictionary<Type, ValueWrapper>());
 
-        public int Count => pz.Count;
+        public int Count => Entries.Count;
 
         public void Register(Type type, TValue value, bool allowInheritedType, params object[] staticParameters)
         {
-            pz[type] = new ValueWrapper(value, staticParameters){ AllowInheritance = allowInheritedType};
+            Entries[type] = new ValueWrapper(value, staticParameters){ AllowInheritance = allowInheritedType};
         }
 
         internal ValueWrapper GetEntry(Type type)
         {
             // First: Match types exactly
-            foreach (var kvp in pz)
+            foreach (var kvp in Entries)
             {
                 if (kvp.Key.Equals(type))
                     return kvp.Value;
             }
 
             // Second: Match types which are allowed to be inherited
-            foreach (var kvp2 in pz)
+            foreach (var kvp2 in Entries)
             {
                 if (kvp2.Key.IsAssignableFrom(type) && kvp2.Value.AllowInheritance)
                     return kvp2.Value;
