@@ -45,7 +45,7 @@ namespace pelnevio.Common.Utilities
         /// Returns default(T) on any failure, so a null result for a reference type can mean a
         /// missing resource or bad JSON.
         /// </summary>
-        public T FromResource<T>(string resourcefilename, string resourceassembly = "imResources")
+        public T FromResource<T>(string resourcefilename, string resourceassembly = "galroZa")
         {
             try
             {

@@ -401,7 +401,7 @@ namespace pelnevio.Common.Utilities
 					// The whole input text is logged at debug level before the exception is
 					// thrown.
 					log.Debug(stringToDeSerialize);
-					throw new UtilityException("Exception in SchneeserializeFromString(Of T)", exception);
+					throw new UtilityException("Exception in DeserializeFromString(Of T)", exception);
 				}
 				else
 				{
