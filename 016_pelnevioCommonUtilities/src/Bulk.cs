@@ -178,8 +178,7 @@ namespace pelnevio.Common.Utilities
             {
                 try
                 {
-                    TResult r = await action();
-                    return r;
+                    return await action();
                 }
                 catch (Exception ex) when (options.RetryOnExceptions is object && options.RetryOnExceptions.Contains(ex.GetType()))
                 {

@@ -169,7 +169,7 @@ namespace pelnevio.Common.Utilities
         {
             // Covers only loads still running at the moment of the call; loads started later are
             // not awaited.
-            return Task.WhenAll(_GetterTasks.Values.Select(T => T));
+            return Task.WhenAll(_GetterTasks.Values);
         }
 
         private Task<CacheEntry> StartLoading(TKey key)

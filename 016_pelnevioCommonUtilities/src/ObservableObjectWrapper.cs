@@ -59,16 +59,9 @@ namespace pelnevio.Common.Utilities
         {
             return _SourceObject.TryCreateInstance(binder, args, out result);
         }
-        /// <summary>
-        /// The out value is copied through a local and returned unchanged along with the source's
-        /// result.
-        /// </summary>
         public override bool TryGetMember(GetMemberBinder binder, out object result)
         {
-            object resultVal;
-            var sourceResult = _SourceObject.TryGetMember(binder, out resultVal);
-            result = resultVal;
-            return sourceResult;
+            return _SourceObject.TryGetMember(binder, out result);
         }
         public override bool TrySetMember(SetMemberBinder binder, object value)
         {

@@ -139,7 +139,7 @@ namespace pelnevio.Common.Utilities
             string path = "";
             foreach (T node in Queue)
             {
-                if ((string)path != "")
+                if (path != "")
                     path += Separator;
                 path += node.ToString();
             }

@@ -1,5 +1,4 @@
 using System;
-using Microsoft.VisualBasic.CompilerServices;
 
 namespace pelnevio.Common.Utilities
 {
@@ -11,7 +10,7 @@ namespace pelnevio.Common.Utilities
             if (s == null)
                 empty = true;
             else if (s is string)
-                empty = string.Compare(Conversions.ToString(s).Trim(), "", false) == 0;
+                empty = string.Compare(((string)s).Trim(), "", false) == 0;
             else
                 empty = false;
 

@@ -23,15 +23,12 @@ namespace pelnevio.Common.Utilities
 
         public TTargetType CreateNew(Type fromType, params object[] @params)
         {
-            TTargetType function;
             var vw = _TypeRegister.GetEntry(fromType);
             if (vw != null)
             {
-                function = (TTargetType)Activator.CreateInstance(vw.Value, @params);
+                return (TTargetType)Activator.CreateInstance(vw.Value, @params);
             }
             else throw new System.Collections.Generic.KeyNotFoundException("Could not get TargetType");
-
-            return function;
         }
     }
 

@@ -361,12 +361,10 @@ namespace pelnevio.Common.Utilities
 				// The serializer comes from the template's runtime type, so T can be a base type
 				// of the stored object.
 				var xs = GetSerializer(template.GetType());
-				T functionReturnValue;
 				using (TextReader r = new StringReader(stringToDeSerialize))
 				{
-					functionReturnValue = (T)(xs.Deserialize(r));
+					return (T)(xs.Deserialize(r));
 				}
-				return functionReturnValue;
 			}
 			catch (Exception exception)
 			{
@@ -387,12 +385,10 @@ namespace pelnevio.Common.Utilities
 			try
 			{
 				var xs = GetSerializer(typeof(T));
-				T functionReturnValue;
 				using (TextReader r = new StringReader(stringToDeSerialize))
 				{
-					functionReturnValue = (T)(xs.Deserialize(r));
+					return (T)(xs.Deserialize(r));
 				}
-				return functionReturnValue;
 			}
 			catch (Exception exception)
 			{
@@ -416,12 +412,10 @@ namespace pelnevio.Common.Utilities
 			try
 			{
 				log.Trace("Deserializing:" + Environment.NewLine + stringToDeSerialize);
-				T functionReturnValue;
 				using (TextReader r = new StringReader(stringToDeSerialize))
 				{
-					functionReturnValue = (T)(serializer.Deserialize(r));
+					return (T)(serializer.Deserialize(r));
 				}
-				return functionReturnValue;
 			}
 			catch (Exception exception)
 			{
@@ -528,12 +522,10 @@ namespace pelnevio.Common.Utilities
 			try
 			{
 				var xs = GetSerializer(typeof(T));
-				T functionReturnValue;
 				using (var fs = new FileStream(FilePath, FileMode.Open))
 				{
-					functionReturnValue = (T)(xs.Deserialize(fs));
+					return (T)(xs.Deserialize(fs));
 				}
-				return functionReturnValue;
 			}
 			catch (Exception exception)
 			{
@@ -553,13 +545,11 @@ namespace pelnevio.Common.Utilities
 		{
 			try
 			{
-				T functionReturnValue;
 				// Opens read-only, unlike the serializer-less overload.
 				using (var fs = new FileStream(filePath, FileMode.Open, FileAccess.Read))
 				{
-					functionReturnValue = (T)(serializer.Deserialize(fs));
+					return (T)(serializer.Deserialize(fs));
 				}
-				return functionReturnValue;
 			}
 			catch (Exception exception)
 			{

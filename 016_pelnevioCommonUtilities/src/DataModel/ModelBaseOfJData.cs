@@ -28,6 +28,6 @@ namespace pelnevio.Common.Utilities.DataModel
         }
 
         protected internal virtual JToken GetToken(GetTokenOptions options = null) =>
-            (JToken) DataToken;
+            DataToken;
     }
 }

@@ -56,7 +56,7 @@ namespace pelnevio.Common.Utilities.DataModel
         {
             try
             {
-                foreach (JObject subobjectdata in (IEnumerable<JToken>) DataToken)
+                foreach (JObject subobjectdata in DataToken)
                 {
                     Add(subobjectdata);
                 }

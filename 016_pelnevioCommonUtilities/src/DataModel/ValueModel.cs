@@ -132,6 +132,6 @@ namespace pelnevio.Common.Utilities.DataModel
         /// With ValueOnly the bare "_v" token is returned instead of the value/comment wrapper.
         /// </summary>
         protected internal override JToken GetToken(GetTokenOptions options = null) =>
-            options != null && options.ValueOnly ? (JToken) ValueToken : base.GetToken(options);
+            options != null && options.ValueOnly ? ValueToken : base.GetToken(options);
     }
 }

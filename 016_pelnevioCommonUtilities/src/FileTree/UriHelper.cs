@@ -31,8 +31,7 @@ namespace pelnevio.Common.Utilities.FileTree
         /// </summary>
         public static string GetParentUriString(Uri uri)
         {
-            string s = uri.AbsoluteUri.Remove(uri.AbsoluteUri.Length - uri.Segments.Last().Length - 1);
-            return s;
+            return uri.AbsoluteUri.Remove(uri.AbsoluteUri.Length - uri.Segments.Last().Length - 1);
         }
 
         public static Uri GetParentUri(Uri uri)

@@ -54,8 +54,7 @@ namespace pelnevio.Common.Utilities.FileTree
             {
                 // The destination Uri is built from the source Uri and the target folder Uri
                 // before it is handed to the provider.
-                var updated = await UriProvider._MoveUriAsync(sourceNode.Uri, UriHelper.MoveFile(sourceNode.Uri, targetNode.Uri));
-                return updated;
+                return await UriProvider._MoveUriAsync(sourceNode.Uri, UriHelper.MoveFile(sourceNode.Uri, targetNode.Uri));
             }
             catch (Exception ex)
             {
@@ -68,8 +67,7 @@ namespace pelnevio.Common.Utilities.FileTree
         {
             try
             {
-                var inserted = await UriProvider._InsertFilesAsync(pathlist, targetNode.Uri);
-                return inserted;
+                return await UriProvider._InsertFilesAsync(pathlist, targetNode.Uri);
             }
             catch (Exception ex)
             {
@@ -83,8 +81,7 @@ namespace pelnevio.Common.Utilities.FileTree
         {
             try
             {
-                var updatedUri = await UriProvider.RenameNodeAsync(targetNode.Uri, newName);
-                return updatedUri;
+                return await UriProvider.RenameNodeAsync(targetNode.Uri, newName);
             }
             catch (Exception ex)
             {

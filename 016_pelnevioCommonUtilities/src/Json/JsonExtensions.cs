@@ -12,7 +12,7 @@ namespace pelnevio.Common.Utilities.Json
         /// </summary>
         public static bool IsNullOrEmpty(this JToken token)
         {
-            return (token is null) || token.Type == JTokenType.Array && !token.HasValues || token.Type == JTokenType.Object && !token.HasValues || token.Type == JTokenType.String && (string)token.ToString() == string.Empty || token.Type == JTokenType.Null;
+            return (token is null) || token.Type == JTokenType.Array && !token.HasValues || token.Type == JTokenType.Object && !token.HasValues || token.Type == JTokenType.String && token.ToString() == string.Empty || token.Type == JTokenType.Null;
         }
     }
 }
