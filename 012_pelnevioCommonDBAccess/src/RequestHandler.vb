@@ -13,7 +13,7 @@ Public MustInherit Class RequestHandlerBase
     ''' Polly numbers retries from 1, so with base 400 the delays are 800, 1600, 3200 and 6400 ms
     ''' for four retries.
     ''' </summary>
-    Friend Shared Function ExponentialBackup(arg As Integer) As TimeSpan
+    Friend Shared Function ExponentialBackoff(arg As Integer) As TimeSpan
         Return TimeSpan.FromMilliseconds(ExponentialWaitBaseMilliseconds * Math.Pow(2, arg))
     End Function
 
@@ -28,7 +28,7 @@ Public MustInherit Class RequestHandlerBase(Of T As Exception) : Inherits Reques
 
     Protected Function MyPolicyAsync(retries As Integer) As AsyncRetryPolicy
         ' Only TEx is retried; any other exception ends the attempts at once.
-        Return Policy.Handle(Of T).WaitAndRetryAsync(retries, AddressOf ExponentialBackup)
+        Return Policy.Handle(Of T).WaitAndRetryAsync(retries, AddressOf ExponentialBackoff)
     End Function
 
 End Class

@@ -375,8 +375,8 @@ Public Class ServiceAttachments
         Private Async Function Download() As Task(Of Boolean)
             Try
                 log.Debug($"DOWNLOADING {DownloadPath}")
-                Dim fw = Await GetBlobReference()
-                Await fw.DownloadToFileAsync(DownloadPath, IO.FileMode.OpenOrCreate)
+                Dim blob = Await GetBlobReference()
+                Await blob.DownloadToFileAsync(DownloadPath, IO.FileMode.OpenOrCreate)
                 AttachmentIOMessage.Send(Id, AttachmentIOMessage.Directions.Downloaded)
                 Await Task.Delay(500)
             Catch e As Exception

@@ -73,11 +73,11 @@ Public Class Parser
 
         Dim pathParser As New SyreniaParser(tokens) With {.BuildParseTree = True}
         Dim tree = pathParser.valuePath()
-        Dim visitor = New PathListener
-        ParseTreeWalker.Default.Walk(visitor, tree)
+        Dim listener = New PathListener
+        ParseTreeWalker.Default.Walk(listener, tree)
 
         ' Returns the listener's own list, not a copy.
-        Return visitor.Nodes
+        Return listener.Nodes
     End Function
 
 
