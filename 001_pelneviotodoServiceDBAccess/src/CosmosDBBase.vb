@@ -241,9 +241,9 @@ Public MustInherit Class CosmosDBBase
             Private Sub New(ByVal ts As Long, ByVal items As IEnumerable(Of WatcherInfo))
                 Timestamp = ts
                 Changes = items.ToList()
-                ' Status values 8 and 32 count as deleted. Every other status counts as new or
+                ' Trashed and Archived count as deleted. Every other status counts as new or
                 ' updated.
-                DeletedItems = Changes.Where(Function(I) (I.Status = 8) Or (I.Status = 32)).Select(Function(I) I.ID).ToList()
+                DeletedItems = Changes.Where(Function(I) (I.Status = DocumentStati.Trashed) Or (I.Status = DocumentStati.Archived)).Select(Function(I) I.ID).ToList()
             End Sub
             Public Readonly DeletedItems As List(Of String)
             Public Readonly Timestamp As Long

@@ -14,7 +14,7 @@ Public MustInherit Class WebServiceRequestBase
         MyBase.New()
         ' A tick is 100 ns, so integer division by 10,000,000 gives whole seconds and drops
         ' the fraction: 636000000005000000 ticks gives 63600000000.
-        _TokenSeed = DateTime.UtcNow.Ticks \ 10000000
+        _TokenSeed = DateTime.UtcNow.Ticks \ TimeSpan.TicksPerSecond
         ' The token depends only on the seed and the shared salt, not on any request field,
         ' and is computed once here.
         Token = _GetTimeHash(_TokenSeed)

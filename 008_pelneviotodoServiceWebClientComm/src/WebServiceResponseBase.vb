@@ -38,7 +38,7 @@ Public MustInherit Class WebServiceResponseBase
     ''' </summary>
     Public Sub Seal()
         ResponseSentTime = DateTime.UtcNow
-        _TokenSeed = ResponseSentTime.Ticks \ 10000000
+        _TokenSeed = ResponseSentTime.Ticks \ TimeSpan.TicksPerSecond
         Token = _GetTimeHash(_TokenSeed)
     End Sub
 

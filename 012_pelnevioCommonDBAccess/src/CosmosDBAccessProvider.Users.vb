@@ -32,7 +32,7 @@ Partial Public Class CosmosDBAccessProvider
             Return True
         Catch ex As DocumentClientException
             ' Only 404 means the user is missing; every other status is rethrown.
-            If ex.StatusCode = 404 Then
+            If ex.StatusCode = System.Net.HttpStatusCode.NotFound Then
                 Log.Debug("DBuser not found")
                 Return False
             Else

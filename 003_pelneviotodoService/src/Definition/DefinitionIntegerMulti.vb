@@ -160,8 +160,8 @@ Public Class DefinitionIntegerMulti
                     ' The entry count picks the editor: 0 to 3 entries give a choice list, exactly
                     ' 4 a drop-down, and 5 or more a text editor.
                     Select Case Choices.Entries.Count
-                        Case < 4 : Return EditorTypes.MultiIntChoiceList
-                        Case < 5 : Return EditorTypes.MultiIntChoiceListDropDown
+                        Case < DefinitionCollection.MULTI_CHOICE_DROPDOWN_BREAKPOINT : Return EditorTypes.MultiIntChoiceList
+                        Case < DefinitionCollection.MULTI_CHOICE_SMARTSEARCH_BREAKPOINT : Return EditorTypes.MultiIntChoiceListDropDown
                         Case Else : Return EditorTypes.MultiIntChoiceListText
                     End Select
 
