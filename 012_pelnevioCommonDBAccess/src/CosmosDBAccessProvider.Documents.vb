@@ -68,7 +68,7 @@ Partial Public Class CosmosDBAccessProvider
 
         Dim libraryUri = UriFactory.CreateDocumentCollectionUri(Config.DatabaseName, collection)
         ' Upsert replaces any stored library that has the same id with this new instance.
-        Dim atadResult = Await CosmosDB.UpsertDocumentAsync(libraryUri, atl, GetRequestOptions(forDocumentID))
+        Await CosmosDB.UpsertDocumentAsync(libraryUri, atl, GetRequestOptions(forDocumentID))
 
         Return atl
     End Function
@@ -79,9 +79,7 @@ Partial Public Class CosmosDBAccessProvider
         Dim CosmosDB = Await Config.Connector.ServeClientAsync
 
         Dim libraryUri = UriFactory.CreateDocumentCollectionUri(Config.DatabaseName, collection)
-        Dim atadResult = Await CosmosDB.UpsertDocumentAsync(libraryUri, doc)
-
-        Return atadResult
+        Return Await CosmosDB.UpsertDocumentAsync(libraryUri, doc)
     End Function
 #End Region
 

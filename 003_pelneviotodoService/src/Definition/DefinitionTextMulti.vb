@@ -56,7 +56,7 @@ Namespace Definition
             ElseIf token.Type = JTokenType.String Then
                 ' A string token is split on commas like ConvertValue. Other non-array tokens give
                 ' an empty list.
-                Return token.Value(Of String).Split(",").Select(Function(stringValue) stringValue).ToList
+                Return token.Value(Of String).Split(",").ToList
             End If
 
 
@@ -148,9 +148,9 @@ Namespace Definition
                 Select Case Choices.Presentation
                     Case ChoicePresentationOptions.SmartSearch
                         Select Case Choices.Entries.Count
-                            Case Is < 4
+                            Case Is < DefinitionCollection.MULTI_CHOICE_DROPDOWN_BREAKPOINT
                                 Return EditorTypes.MultiIntChoiceList
-                            Case Is < 5
+                            Case Is < DefinitionCollection.MULTI_CHOICE_SMARTSEARCH_BREAKPOINT
                                 Return EditorTypes.MultiTextChoiceListDropDown
                             Case Else
                                 Return EditorTypes.MultiTextChoiceListText

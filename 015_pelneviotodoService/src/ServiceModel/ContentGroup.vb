@@ -19,7 +19,7 @@ Public Class ContentGroup
     ''' Emits no element of its own; children's elements are returned flattened in its place.
     ''' </summary>
     Public Overrides Function GetXelements(options As XMLExportOptions) As IEnumerable(Of XElement)
-        Return Children.Select(Function(c) c).SelectMany(Function(c) DirectCast(c, ServiceModelBase).GetXelements(options))
+        Return Children.SelectMany(Function(c) DirectCast(c, ServiceModelBase).GetXelements(options))
     End Function
 
 
