@@ -132,10 +132,10 @@ Module Main
                 '
             End Try
 
-            Dim age As New StringBuilder("Eine unbehandelte Ausnahme ist aufgetreten:")
-            age.AppendLine(ex.ToString())
-            age.AppendLine("todo wird beendet. Es wird versucht, den Fehler in die Protokolldatei zu schreiben und die Anwendung herunterzufahren.")
-            MsgBox(age.ToString(), MsgBoxStyle.Critical, "Unbehandelte Ausnahme")
+            Dim message As New StringBuilder("Eine unbehandelte Ausnahme ist aufgetreten:")
+            message.AppendLine(ex.ToString())
+            message.AppendLine("todo wird beendet. Es wird versucht, den Fehler in die Protokolldatei zu schreiben und die Anwendung herunterzufahren.")
+            MsgBox(message.ToString(), MsgBoxStyle.Critical, "Unbehandelte Ausnahme")
             '
             ' Always try to shutdown anyway
             '

@@ -29,16 +29,16 @@ Module ControlExtensions
     <System.Runtime.CompilerServices.Extension()>
     Sub ScrollIntoView(control As ItemsControl, item As Object)
         ' Prefers a SmartScrollViewer and falls back to any ScrollViewer.
-        Dim children As ScrollViewer = GetChildOfType(Of SmartScrollViewer)(control)
-        If children Is Nothing Then
-            children = GetChildOfType(Of ScrollViewer)(control)
+        Dim scrollViewer As ScrollViewer = GetChildOfType(Of SmartScrollViewer)(control)
+        If scrollViewer Is Nothing Then
+            scrollViewer = GetChildOfType(Of ScrollViewer)(control)
         End If
-        If children IsNot Nothing Then
+        If scrollViewer IsNot Nothing Then
             Dim index = control.Items.IndexOf(item)
             If index <> -1 Then
                 ' The item index is used as the vertical offset. This equals the item position
                 ' only under item-based scrolling, where offsets count items rather than pixels.
-                children.ScrollToVerticalOffset(index)
+                scrollViewer.ScrollToVerticalOffset(index)
             End If
         End If
     End Sub

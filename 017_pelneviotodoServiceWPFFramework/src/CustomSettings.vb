@@ -55,7 +55,7 @@ Public MustInherit Class CustomSettingsBase
     Dim sc = GetLibrarySetupCollection(descriptor.LibraryID)
     ' The key comes from the name's hash, so one name always maps to one setup per list.
     Dim key = name.GetHashCode().ToString()
-    Dim iskNew = False
+    Dim isNew = False
 
     Try
       ' First throws when no setup has this key; the catch treats that as a new name.
@@ -64,7 +64,7 @@ Public MustInherit Class CustomSettingsBase
       ' deletes it.
       sc.Setups.Remove(exsistingSetup)
     Catch ex As Exception
-      iskNew = True
+      isNew = True
       log.Warn(ex, "Setup with this name does not exist")
     End Try
 
@@ -72,14 +72,14 @@ Public MustInherit Class CustomSettingsBase
       setup.Label = name
       setup.Key = key
       sc.Setups.Add(setup)
-      If iskNew Then
+      If isNew Then
         WPFServiceLocator.NotifyUser($"Das Layout ""{setup.Label}"" wurde angelegt.", "_ToastNotification")
       Else
         WPFServiceLocator.NotifyUser($"Das Layout ""{setup.Label}"" wurde aktualisiert.", "_ToastNotification")
       End If
     Else
       ' Deleting a name that never existed shows no message.
-      If Not iskNew Then WPFServiceLocator.NotifyUser($"Das Layout ""{name}"" wurde gelöscht.", "_ToastNotification")
+      If Not isNew Then WPFServiceLocator.NotifyUser($"Das Layout ""{name}"" wurde gelöscht.", "_ToastNotification")
     End If
 
     ' The save is not awaited; a failed save is logged and reported to the user, and the return
@@ -87,7 +87,7 @@ Public MustInherit Class CustomSettingsBase
     SaveAndReportAsync()
 
     ' True when no setup with this name existed before.
-    Return iskNew
+    Return isNew
   End Function
 
   Public Async Function SaveAsync() As Task(Of Boolean)

@@ -34,7 +34,7 @@ Namespace Extensions
     ''' This is the solid green outline with a thickness of 2 that is used as the mouse-over
     ''' highlight.
     ''' </summary>
-    Public Class DragCandiEndDatelightAdorner
+    Public Class DragCandidateHighlightAdorner
         Inherits OutlineAdorner
 
         Public Sub New(ByVal adornedElement As UIElement)
@@ -514,7 +514,7 @@ Namespace Extensions
         Private Shared Sub DragDrop_MouseEnterHandler(sender As Object, e As MouseEventArgs)
             Try
                 If CheckInteractionFlag(sender, Interactions.IsHighlightable) Then
-                    AdornerManager.GetMouseOverAdorner(ResolveVisualSource(CType(sender, UIElement)), GetType(DragCandiEndDatelightAdorner)).InvalidateVisual()
+                    AdornerManager.GetMouseOverAdorner(ResolveVisualSource(CType(sender, UIElement)), GetType(DragCandidateHighlightAdorner)).InvalidateVisual()
                 End If
 
             Catch ex As Exception

@@ -198,10 +198,10 @@ Namespace ViewModel
 
                         If CurrentResult.Results Is Nothing Then Return
                         Dim item As Common.ViewModel.ViewModelBase = Await TodoServiceLocator.ViewModelFactory.CreateNewAsync(Await WPFServiceLocator.CustomerObjects.GetItemAsync(CurrentResult.Results.First().DocumentID))
-                        Dim newescUbUnterricht As ViewServiceObject = TryCast(item, ViewServiceObject)
-                        If newescUbUnterricht Is Nothing Then Return
-                        newescUbUnterricht.DisplayMode = DisplayModes.Auto
-                        WPFServiceLocator.CallIntoView(newescUbUnterricht)
+                        Dim viewObject As ViewServiceObject = TryCast(item, ViewServiceObject)
+                        If viewObject Is Nothing Then Return
+                        viewObject.DisplayMode = DisplayModes.Auto
+                        WPFServiceLocator.CallIntoView(viewObject)
                         Return
                     Case Else
                         ' Counts down once per result, whether or not it was added. With 5 hits
@@ -218,9 +218,9 @@ Namespace ViewModel
                             For Each resNEW In CurrentResult.Results
                                 Await Task.Delay(QuickSearchResultDelay)
                                 Dim item As Common.ViewModel.ViewModelBase = Await TodoServiceLocator.ViewModelFactory.CreateNewAsync(Await WPFServiceLocator.CustomerObjects.GetItemAsync(resNEW.DocumentID))
-                                Dim escUbUnterricht As ViewServiceObject = TryCast(item, ViewServiceObject)
-                                If escUbUnterricht IsNot Nothing Then
-                                    Results.Add(New SearchResultWrapper(Of ViewServiceObject)(escUbUnterricht, escUbUnterricht.ViewCommand, Me))
+                                Dim viewObject As ViewServiceObject = TryCast(item, ViewServiceObject)
+                                If viewObject IsNot Nothing Then
+                                    Results.Add(New SearchResultWrapper(Of ViewServiceObject)(viewObject, viewObject.ViewCommand, Me))
                                 End If
                                 count -= 1
                                 ResultInfo = $"Lade {count}/{CurrentResult.ResultCount} Suchergebnisse"

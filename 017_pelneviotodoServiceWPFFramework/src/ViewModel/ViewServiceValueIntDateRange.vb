@@ -16,19 +16,19 @@ Public Class ViewServiceValueIntDateRange
     End Sub
 
     Protected Overrides Function GetModelValue() As Result(Of IntDateRange)
-        Dim ider As New IntDateRange
+        Dim rangeValue As New IntDateRange
         Try
-            Dim etrj = _SourceViewProperty.GetModelValue(Of JToken)
+            Dim tokenResult = _SourceViewProperty.GetModelValue(Of JToken)
             ' An empty token or an object without values leaves an empty IntDateRange. Any read or
             ' conversion error is only logged, so this method always returns a value and never a
             ' faulty result.
-            If etrj.IsEmpty = False AndAlso etrj.Value.HasValues Then
-                ider.Ranges = etrj.Value.Value(Of JArray)("Ranges").ToObject(Of List(Of KeyValuePair(Of Integer, DateRange)))
+            If tokenResult.IsEmpty = False AndAlso tokenResult.Value.HasValues Then
+                rangeValue.Ranges = tokenResult.Value.Value(Of JArray)("Ranges").ToObject(Of List(Of KeyValuePair(Of Integer, DateRange)))
             End If
         Catch ex As Exception
             log.Warn(ex, "Getting IntDateRange as ModelValue")
         End Try
-        Return Result(Of IntDateRange).FromValue(ider)
+        Return Result(Of IntDateRange).FromValue(rangeValue)
     End Function
     Public Overrides Function GetViewValueFromModelValue(modelValue As IntDateRange) As ViewIntDateRange
         Return New ViewIntDateRange(modelValue, Me)

@@ -102,8 +102,8 @@ Public MustInherit Class GridPropertyCounterBase(Of TData, TOptions As todoServi
         If countableValue IsNot Nothing Then Return countableValue.Amount
         Dim nonGenericCollectionValue = TryCast(value.Value, ICollection)
         If nonGenericCollectionValue IsNot Nothing Then Return nonGenericCollectionValue.Count
-        Dim ndnGenercicEnumerabeValue = TryCast(value.Value, IEnumerable)
-        If ndnGenercicEnumerabeValue IsNot Nothing Then Return ndnGenercicEnumerabeValue.Cast(Of Object).Count
+        Dim nonGenericEnumerableValue = TryCast(value.Value, IEnumerable)
+        If nonGenericEnumerableValue IsNot Nothing Then Return nonGenericEnumerableValue.Cast(Of Object).Count
         Return 0
     End Function
 
