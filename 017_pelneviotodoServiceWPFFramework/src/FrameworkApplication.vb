@@ -202,7 +202,7 @@ Public MustInherit Class FrameworkApplication
         If MainWindow Is Nothing Then
             AddHandler Application.Current.DispatcherUnhandledException, New Windows.Threading.DispatcherUnhandledExceptionEventHandler(AddressOf UnhandledExceptionHandler)
 
-            ' apply style at beginning to keep shut-down time low [#200] 
+            ' apply style at beginning to keep shut-down time low
             ' and after update to avoid crashed updater
             log.Info("Loading User Style", Nothing)
             Try
