@@ -43,9 +43,7 @@ Public Class CroppingToControlVisibilityConverter
         Dim Control = TryCast(values(0), FrameworkElement)
         Dim parentItemsControl = FindParent(Of ItemsControl)(Control)
 
-        Dim visibility = VisibilityHelper.IsObjectVisibleInContainer(Control, parentItemsControl)
-
-        Return visibility
+        Return VisibilityHelper.IsObjectVisibleInContainer(Control, parentItemsControl)
     End Function
 
     Function ConvertBack(value As Object, targetType() As Type, parameter As Object, culture As CultureInfo) As Object() Implements IMultiValueConverter.ConvertBack

@@ -154,8 +154,7 @@ Partial Public Class PaneWrapper
         If _LoadAsync Then
             Return Await _FactoryDelegateAsync.Invoke
         Else
-            Dim res As ViewModelBase = _FactoryDelegate.Invoke
-            Return res
+            Return _FactoryDelegate.Invoke
         End If
     End Function
 

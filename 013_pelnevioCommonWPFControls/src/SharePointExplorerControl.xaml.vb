@@ -16,7 +16,7 @@ Public Class SharePointExplorerControl
     ''' change.
     ''' </summary>
     Public Shared ReadOnly UriProperty =
-        DependencyProperty.Register("Uri", GetType(String), GetType(SharePointExplorerControl), New PropertyMetadata(CStr(""), AddressOf TryCreateProvider))
+        DependencyProperty.Register("Uri", GetType(String), GetType(SharePointExplorerControl), New PropertyMetadata("", AddressOf TryCreateProvider))
 
     Public Property Uri() As String
         Get
@@ -28,7 +28,7 @@ Public Class SharePointExplorerControl
     End Property
 
     Public Shared ReadOnly UserNameProperty =
-        DependencyProperty.Register("UserName", GetType(String), GetType(SharePointExplorerControl), New PropertyMetadata(CStr(""), AddressOf TryCreateProvider))
+        DependencyProperty.Register("UserName", GetType(String), GetType(SharePointExplorerControl), New PropertyMetadata("", AddressOf TryCreateProvider))
 
     Public Property UserName() As String
         Get
@@ -40,7 +40,7 @@ Public Class SharePointExplorerControl
     End Property
 
     Public Shared ReadOnly PasswordProperty =
-        DependencyProperty.Register("Password", GetType(String), GetType(SharePointExplorerControl), New PropertyMetadata(CStr(""), AddressOf TryCreateProvider))
+        DependencyProperty.Register("Password", GetType(String), GetType(SharePointExplorerControl), New PropertyMetadata("", AddressOf TryCreateProvider))
 
     Public Property Password() As String
         Get

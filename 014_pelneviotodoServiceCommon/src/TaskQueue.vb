@@ -164,13 +164,11 @@ Public Class TaskQueue(Of TItem)
     End Function
     Private Async Function _ProcessQueue(index As Integer) As Task(Of Integer)
 
-        Dim iqueue As Integer = index
-
         Try
             Dim itemhash As HashSet(Of TItem)
 
-            If QueueCount(iqueue) = 0 Then
-                log.Trace("Queue {0} was empty", Function() {iqueue})
+            If QueueCount(index) = 0 Then
+                log.Trace("Queue {0} was empty", Function() {index})
                 Return 0
             Else
                 itemhash = New HashSet(Of TItem)
@@ -181,9 +179,9 @@ Public Class TaskQueue(Of TItem)
             Try
                 ' The lane counter is checked first so an empty lane ends at once instead of
                 ' waiting for output that may never come.
-                Do While QueueCount(iqueue) > 0 AndAlso Not ct.IsCancellationRequested AndAlso Await ItemQueue(iqueue).OutputAvailableAsync(ct.Token)
+                Do While QueueCount(index) > 0 AndAlso Not ct.IsCancellationRequested AndAlso Await ItemQueue(index).OutputAvailableAsync(ct.Token)
 
-                    Dim nextItem = Await TakeItem(iqueue, ct.Token)
+                    Dim nextItem = Await TakeItem(index, ct.Token)
 
                     ' An item already taken in this run is dropped without calling the processor
                     ' again.
@@ -211,7 +209,7 @@ Public Class TaskQueue(Of TItem)
             Finally
                 ct.Dispose()
             End Try
-            log.Trace("Queue {0} finished with {1} Items processed", Function() {iqueue, itemhash.Count})
+            log.Trace("Queue {0} finished with {1} Items processed", Function() {index, itemhash.Count})
             Return itemhash.Count
 
         Catch ex As Exception

@@ -154,7 +154,7 @@ Public Class BasicDefaultValueProvider
         If TypeOf definitionContext Is Todoservice.Definition.DefinitionSubObject Then
 
             If definitionContext.DefinitionDefault <> "" Then
-                Dim def = CInt(0)
+                Dim def = 0
                 ' A non-numeric default skips this branch and reaches the fallback; zero or a
                 ' negative count gives an empty array.
                 If Int32.TryParse(definitionContext.DefinitionDefault, def) Then

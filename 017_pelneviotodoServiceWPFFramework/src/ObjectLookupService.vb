@@ -15,8 +15,7 @@ Public Class ObjectLookupService
     End Function
 
     Public Async Function Lookup(documentID As String) As Task(Of ViewModel.ViewServiceObject)
-        Dim viewObject = Await MakeViewObject(Function() WPFServiceLocator.CustomerObjects.GetItemAsync(documentID))
-        Return viewObject
+        Return Await MakeViewObject(Function() WPFServiceLocator.CustomerObjects.GetItemAsync(documentID))
     End Function
 
     ''' <summary>
@@ -29,8 +28,7 @@ Public Class ObjectLookupService
             foundObject = Await getter()
 
             If foundObject IsNot Nothing Then
-                Dim result = Await Common.TodoServiceLocator.ViewModelFactory.CreateNewAsync(Of ViewModel.ViewServiceObject)(foundObject)
-                Return result
+                Return Await Common.TodoServiceLocator.ViewModelFactory.CreateNewAsync(Of ViewModel.ViewServiceObject)(foundObject)
             End If
         Catch ex As Exception
             log.Warn("Could not lookup Object: " & ex.ToString)

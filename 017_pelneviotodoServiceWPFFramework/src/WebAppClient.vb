@@ -19,8 +19,7 @@ Public Class WebAppClient
 
             If tokenResponse.IsError Then Return tokenResponse.Error
 
-            Dim x = tokenResponse.Json.ToString()
-            Return x
+            Return tokenResponse.Json.ToString()
 
         Catch ex As Exception
             Return ex.Message

@@ -64,8 +64,8 @@ Namespace ViewModel
                   ' indexer, which evaluates the path without the "=". For example, field "f1"
                   ' with path "=a+b" binds to "Value[f1].Value", while path "Total" binds to
                   ' "GeneratedData.Total".
-                  Dim realPath As String = If(Left(CType(dfd, FieldDescription).Path, 1) = "=", $"Value[{itm.FieldID}].Value", $"GeneratedData.{CType(dfd, FieldDescription).Path}")
-                  Dim dgip As New DataGridItemProperty(itm.FieldID, realPath, DirectCast(DirectCast(dfd, FieldDescription).GetDataType, Type))
+                  Dim realPath As String = If(Left(dfd.Path, 1) = "=", $"Value[{itm.FieldID}].Value", $"GeneratedData.{dfd.Path}")
+                  Dim dgip As New DataGridItemProperty(itm.FieldID, realPath, dfd.GetDataType)
                   _GridView.ItemProperties.Add(dgip)
 
                   ' Groups and sorts are added in field-list order, so earlier fields nest

@@ -309,9 +309,7 @@ Public Class ViewCosmosDB : Inherits ConfirmableViewModelBase(Of CosmosDBAccessP
 
             If Me.Mode = DatabaseViewerModes.Master Then
 
-                Dim cmd As CosmosDBAccessProvider = New CosmosDBAccessProvider(New DeveloperDBConfig(Me), DBAccess.NoCache.Singleton, Nothing)
-
-                Return cmd
+                Return New CosmosDBAccessProvider(New DeveloperDBConfig(Me), DBAccess.NoCache.Singleton, Nothing)
             Else
                 Dim cfg = Common.TodoServiceLocator.GetService(Of DBAccess.CustomerDB.Config)
                 ' Client mode replaces the descriptor's collection with the customer database

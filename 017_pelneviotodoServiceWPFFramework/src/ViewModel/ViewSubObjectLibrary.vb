@@ -223,9 +223,7 @@ Namespace ViewModel
         End Sub
 
         Private Function AreAnyItemsSelected() As Boolean
-            Dim result = SelectedItems.Count > 0
-
-            Return result
+            Return SelectedItems.Count > 0
         End Function
 
         Private Sub SetValueForItem(arg1 As LibraryRowWrapper, arg2 As String, arg3 As Object)

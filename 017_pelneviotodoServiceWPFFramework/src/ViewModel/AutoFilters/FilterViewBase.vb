@@ -157,8 +157,7 @@ Public MustInherit Class FilterViewBase
     Protected Function CompileExpression(value As Object) As IDynamicExpression
         Dim wrapper = FilterValueWrapperBase.Wrap(value)
         Dim context As New ExpressionContext(wrapper)
-        Dim e As IDynamicExpression = context.CompileDynamic(Expression)
-        Return e
+        Return context.CompileDynamic(Expression)
     End Function
     ''' <summary>
     ''' Any failure is logged and counts as no match. This covers an unsupported value type, an
