@@ -133,7 +133,7 @@ Public Class ScribanJsonJob
 
     Private Shared Function EscapeStringForXML(input As String) As String
         ' Example: "A & B" becomes "A &amp; B".
-        Return input.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "&quot;").Replace("'", "&apos;")
+        Return System.Security.SecurityElement.Escape(input)
     End Function
 
     Public Sub New(description As ScribanJobBase(Of String).Description)

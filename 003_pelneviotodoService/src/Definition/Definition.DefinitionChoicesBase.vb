@@ -58,32 +58,12 @@ Public MustInherit Class DefinitionChoicesBase
 
         Else
 
-            Dim items = String.Join(",", Me.Entries.Select(Function(Entry) String.Format("{{""value"": ""{0}"",""text"": ""{1}""}}", JsonEscape(Entry.ChoiceValue), JsonEscape(Entry.ChoiceText))))
+            Dim items = String.Join(",", Me.Entries.Select(Function(Entry) String.Format("{{""value"": {0},""text"": {1}}}", Newtonsoft.Json.JsonConvert.ToString(If(Entry.ChoiceValue, "")), Newtonsoft.Json.JsonConvert.ToString(If(Entry.ChoiceText, "")))))
 
             Return String.Format(",""Choices"":[{0}]", items)
 
         End If
 
-    End Function
-
-    Private Shared Function JsonEscape(value As String) As String
-        If value Is Nothing Then Return ""
-        Dim sb As New System.Text.StringBuilder(value.Length)
-        For Each c As Char In value
-            Select Case c
-                Case """"c
-                    sb.Append("\""")
-                Case "\"c
-                    sb.Append("\\")
-                Case Else
-                    If AscW(c) < 32 Then
-                        sb.Append("\u").Append(AscW(c).ToString("x4"))
-                    Else
-                        sb.Append(c)
-                    End If
-            End Select
-        Next
-        Return sb.ToString()
     End Function
 
     Protected MustOverride Function _Search(searchOptions As SearchPattern) As IEnumerable(Of DefinitionChoiceBase)

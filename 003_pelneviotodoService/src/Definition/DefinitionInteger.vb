@@ -30,7 +30,7 @@ Namespace Definition
             ElseIf pelnevio.Common.Utilities.StringHelper.IsNullOrEmpty(y) Then
                 Return 1
             Else
-                Return AssertLong(x).CompareTo(AssertLong(y))
+                Return AssertInteger(x).CompareTo(AssertInteger(y))
             End If
         End Function
 
@@ -42,9 +42,9 @@ Namespace Definition
 
         ''' <summary>
         ''' A string that matches a choice text is read as that choice's stored value. Anything that
-        ''' does not parse as an Integer, or that throws, counts as 0.
+        ''' does not parse as a Long, or that throws, counts as 0.
         ''' </summary>
-        Private Function AssertInteger(val As Object) As Integer
+        Private Function AssertInteger(val As Object) As Long
             Try
 
                 If TypeOf (val) Is String Then
@@ -52,35 +52,16 @@ Namespace Definition
                         Dim Choice As DefinitionChoiceBase = Choices.Entries.FirstOrDefault(Function(c) c.ChoiceText = CStr(val))
 
                         If Choice IsNot Nothing Then
-                            Return Integer.Parse(Choice.ChoiceValue)
+                            Return Long.Parse(Choice.ChoiceValue)
                         End If
                     End If
                 End If
 
-                Dim i As Integer
+                Dim i As Long
 
-                If Integer.TryParse(val.ToString, i) Then Return i
+                If Long.TryParse(val.ToString, i) Then Return i
 
 
-            Catch ex As Exception
-
-            End Try
-
-            Return 0
-        End Function
-
-        ''' <summary>
-        ''' Same as AssertInteger, but reads the value as a Long.
-        ''' </summary>
-        Private Function AssertLong(val As Object) As Long
-            Try
-                If TypeOf (val) Is String AndAlso Choices IsNot Nothing AndAlso Choices.Entries.Count > 0 Then
-                    Dim Choice As DefinitionChoiceBase = Choices.Entries.FirstOrDefault(Function(c) c.ChoiceText = CStr(val))
-                    If Choice IsNot Nothing Then Return Long.Parse(Choice.ChoiceValue)
-                End If
-
-                Dim l As Long
-                If Long.TryParse(val.ToString, l) Then Return l
             Catch ex As Exception
 
             End Try

@@ -191,13 +191,13 @@ Partial Public MustInherit Class ViewScribanGeneratorBase(Of T As {ITextScriptab
             Try
                 Await _Source._PrepareGeneral()
             Catch ex As Exception
-                System.Diagnostics.Trace.TraceError(ex.ToString())
+                log.Error(ex, "While preparing the generator", Nothing)
             End Try
             For Each item As T In _Source.ItemsSource
                 Try
                     Await _Source._PrepareItem(item)
                 Catch ex As Exception
-                    System.Diagnostics.Trace.TraceError(ex.ToString())
+                    log.Error(ex, "While preparing an item", Nothing)
                 End Try
                 ' Done derives from Progress, so it is re-raised on each step.
                 If [Set](Function() Progress, _Progress, _Progress + 1) Then
