@@ -465,15 +465,14 @@ Public MustInherit Class CosmosDBBase
             End Try
             Await Task.Delay(500)
         Loop
-        Dim firstPingDone As Boolean = False
-        Do While Not firstPingDone
+        Do
             Try
                 _CurrentDBTime = Await _AccessProvider.PingSession(_CollectionName, sessionID)
-                firstPingDone = True
+                Exit Do
             Catch ex As Exception
                 log.Warn(ex, "Exception while pinging session, retrying", Nothing)
             End Try
-            If Not firstPingDone Then Await Task.Delay(500)
+            Await Task.Delay(500)
         Loop
         RaisePropertyChanged(NameOf(CurrentDBTime))
         ' The watcher is created only after the first successful ping, because its constructor

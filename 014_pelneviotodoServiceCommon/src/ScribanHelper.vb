@@ -87,12 +87,10 @@ Public Module ScribanHelper
                 Return wmlDocument.MainDocumentPart.FirstNode.ToString()
 
             Catch ex As Exception
+                ' Any failure is logged and rethrown.
                 log.Error(ex, "Reading Word Doc")
                 Throw
             End Try
-
-            ' Any failure is logged and rethrown.
-            Return ""
 
 
         End Function

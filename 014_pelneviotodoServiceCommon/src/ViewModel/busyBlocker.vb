@@ -38,7 +38,7 @@ Public Class BusyBlocker : Implements IDisposable
     Private Sub AsyncInteractionCallback(obj As Task(Of InteractionChoices.InteractionChoice))
 
         If Not _Callback Is Nothing Then
-            If obj.IsCompleted AndAlso Not obj.IsFaulted AndAlso Not obj.IsCanceled Then
+            If obj.Status = TaskStatus.RanToCompletion Then
                 _Callback(obj.Result)
             Else
                 _Callback(Nothing)
