@@ -30,13 +30,13 @@ Public Class TimelineHeaderConverter
 
 
             ' Works on whole days. The header runs from 00:00:01 of its day to 23:59:58 of the
-            ' next header's day, and the range ends at 23:59:59. These offsets keep the header
-            ' bounds strictly inside a matching range. For example, with the range ending on
-            ' day D+1 and the next header on D+1, the header end is 23:59:58, which is below
+            ' day before the next header, and the range ends at 23:59:59. These offsets keep the
+            ' header bounds strictly inside a matching range. For example, with the range ending
+            ' on day D and the next header on D+1, the header end is 23:59:58 of D, which is below
             ' 23:59:59, so it is not cropped right.
             beginDate = beginDate.Date
             headerDateToCheck = headerDateToCheck.Date.AddSeconds(1)
-            headerNextDateToCheck = headerNextDateToCheck.Date.AddDays(1).AddSeconds(-2)
+            headerNextDateToCheck = headerNextDateToCheck.Date.AddSeconds(-2)
             endDate = endDate.Date.AddDays(1).AddSeconds(-1)
 
             ' Overlap test: the header does not end before the range begins and does not start

@@ -38,7 +38,9 @@ Public Class TaskQueue(Of TItem)
             If _QueueCount Is Nothing Then
                 Return 0
             Else
-                Return _QueueCount.Values.ToArray.Sum()
+                SyncLock _Lock
+                    Return _QueueCount.Values.ToArray.Sum()
+                End SyncLock
             End If
         End Get
     End Property
@@ -53,19 +55,23 @@ Public Class TaskQueue(Of TItem)
 
     Protected Default Property QueueCount(i As Integer) As Integer
         Get
-            If _QueueCount Is Nothing Then
-                _QueueCount = New Dictionary(Of Integer, Integer)
-            End If
-            If Not _QueueCount.ContainsKey(i) Then
-                _QueueCount(i) = 0
-            End If
-            Return _QueueCount(i)
+            SyncLock _Lock
+                If _QueueCount Is Nothing Then
+                    _QueueCount = New Dictionary(Of Integer, Integer)
+                End If
+                If Not _QueueCount.ContainsKey(i) Then
+                    _QueueCount(i) = 0
+                End If
+                Return _QueueCount(i)
+            End SyncLock
         End Get
         Set(value As Integer)
-            If _QueueCount Is Nothing Then
-                _QueueCount = New Dictionary(Of Integer, Integer)
-            End If
-            _QueueCount(i) = value
+            SyncLock _Lock
+                If _QueueCount Is Nothing Then
+                    _QueueCount = New Dictionary(Of Integer, Integer)
+                End If
+                _QueueCount(i) = value
+            End SyncLock
         End Set
     End Property
 
@@ -97,6 +103,9 @@ Public Class TaskQueue(Of TItem)
     End Sub
 
     Private _Hash As New HashSet(Of String)
+    ' Lanes resume on pool threads while callers enqueue, so the text keys and lane counters
+    ' change only under this lock.
+    Private ReadOnly _Lock As New Object
 
     Public Sub New(itemAction As Func(Of TItem, Task), locker As Action(Of Boolean), Optional autoProcessDelay As Integer = 1000, Optional breakOnError As Boolean = True, Optional parallelism As Integer = 1, Optional operationalDelay As Integer = 10)
 
@@ -126,7 +135,9 @@ Public Class TaskQueue(Of TItem)
       ' 3, 1, 2 and so on.
       Await ItemQueue(_Bucket).AddAsync(item)
 
-        QueueCount(_Bucket) += 1
+        SyncLock _Lock
+            QueueCount(_Bucket) += 1
+        End SyncLock
       NextBucket()
       RaisePropertyChanged("Count")
 
@@ -138,7 +149,9 @@ Public Class TaskQueue(Of TItem)
 
         Dim res = Await ItemQueue(fromBucket).TakeAsync(cancelToken)
 
-        QueueCount(fromBucket) -= 1
+        SyncLock _Lock
+            QueueCount(fromBucket) -= 1
+        End SyncLock
 
         RaisePropertyChanged("Count")
 
@@ -184,8 +197,13 @@ Public Class TaskQueue(Of TItem)
                     Dim nextItem = Await TakeItem(index, ct.Token)
 
                     ' An item already taken in this run is dropped without calling the processor
-                    ' again.
-                    If itemhash.Contains(nextItem) Then Continue Do
+                    ' again, and its text key is released as for a processed item.
+                    If itemhash.Contains(nextItem) Then
+                        SyncLock _Lock
+                            _Hash.Remove(nextItem.ToString())
+                        End SyncLock
+                        Continue Do
+                    End If
 
                     If _OperationDelay > 0 Then Await Task.Delay(_OperationDelay)
 
@@ -203,7 +221,9 @@ Public Class TaskQueue(Of TItem)
                     itemhash.Add(nextItem)
                     ' Releases the text key once the item has run, so an equal item can be
                     ' enqueued again later.
-                    _Hash.Remove(nextItem.ToString())
+                    SyncLock _Lock
+                        _Hash.Remove(nextItem.ToString())
+                    End SyncLock
 
                 Loop
             Finally
@@ -222,13 +242,15 @@ Public Class TaskQueue(Of TItem)
 
         ' Duplicates are detected by the item's ToString text, not by equality, so two different
         ' items with the same text count as one and the second is rejected with False.
-        If _Hash.Contains(newItem.ToString()) Then
+        SyncLock _Lock
+            If _Hash.Contains(newItem.ToString()) Then
 
-            Return False
+                Return False
 
-        End If
+            End If
 
-        _Hash.Add(newItem.ToString())
+            _Hash.Add(newItem.ToString())
+        End SyncLock
 
         Await AddItem(newItem)
 

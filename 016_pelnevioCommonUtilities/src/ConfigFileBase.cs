@@ -257,7 +257,11 @@ namespace pelnevio.Common.Utilities
         }
         public class ConfigEntryDouble : TextConfigEntry<double>
         {
-            public ConfigEntryDouble() : base(d => d.ToString(), s => double.Parse(s)) { }
+            /// <summary>
+            /// Written and read in the invariant culture, so a file saved under one culture's
+            /// decimal separator loads under another.
+            /// </summary>
+            public ConfigEntryDouble() : base(d => d.ToString(System.Globalization.CultureInfo.InvariantCulture), s => double.Parse(s, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture)) { }
         }
         public class ConfigEntryDate : TextConfigEntry<System.DateTime>
         {

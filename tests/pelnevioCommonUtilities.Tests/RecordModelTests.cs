@@ -43,7 +43,7 @@ namespace pelnevio.Common.Utilities.Tests
         }
 
         [Fact]
-        public void SetJSONReplacesWhatGetJSONReturns()
+        public void SetJSONAndSubObjectsFromJsonReplaceWhatGetJSONReturns()
         {
             var model = new TodoObjectModel("{\"name\":{\"_v\":\"Meier\",\"_c\":null}}");
             Assert.Contains("Meier", model.GetJSON());
@@ -52,6 +52,10 @@ namespace pelnevio.Common.Utilities.Tests
 
             Assert.Equal("Schulz", model["name"]);
             Assert.Contains("Schulz", model.GetJSON());
+
+            model.SubObjectsFromJson("contacts", "[{\"_id\":\"k1\",\"mail\":{\"_v\":\"a@b.de\",\"_c\":null}}]");
+
+            Assert.Contains("a@b.de", model.GetJSON());
         }
     }
 }

@@ -1,4 +1,5 @@
 using System;
+using System.Globalization;
 using System.IO;
 using Xunit;
 
@@ -63,6 +64,24 @@ namespace pelnevio.Common.Utilities.Tests
 
             Assert.Equal("bert@example.org", ConfigFileBase.LoadFile<TestSettings>(file).UserEmail.Value);
             Assert.Contains("anna@example.org", File.ReadAllText(file + ".previous"));
+        }
+
+        [Fact]
+        public void NumberSavedUnderOneCultureLoadsUnderAnother()
+        {
+            var culture = CultureInfo.CurrentCulture;
+            try
+            {
+                CultureInfo.CurrentCulture = new CultureInfo("de-DE");
+                var text = new ConfigFileBase.ConfigEntryDouble { Value = 1.25 }.TextValue;
+                CultureInfo.CurrentCulture = new CultureInfo("en-US");
+
+                Assert.Equal(1.25, new ConfigFileBase.ConfigEntryDouble { TextValue = text }.Value);
+            }
+            finally
+            {
+                CultureInfo.CurrentCulture = culture;
+            }
         }
     }
 }

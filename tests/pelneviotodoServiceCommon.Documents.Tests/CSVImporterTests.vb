@@ -16,6 +16,13 @@ Public Class CSVImporterTests
         Assert.Equal(2, table.Rows.Count)
         Assert.Equal("a;b", table.Rows(0)("Notiz"))
         Assert.Equal("Köln", table.Rows(1)("Ort"))
+
+        ' A file that cannot be read, here one kept open in another program, leaves no rows of
+        ' the earlier one behind.
+        Using IO.File.Open(file, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+            importer.Filename = file
+        End Using
+        Assert.Null(importer.DataResult)
     End Sub
 
     <Fact>

@@ -53,4 +53,20 @@ Public Class ColumnFilterTests
         Assert.False(filter.Match(7L))
     End Sub
 
+    <Fact>
+    Public Sub ChoiceFilterLeavesOutEveryExcludedChoice()
+        pelnevio.Common.Utilities.XMLHelper.Init(New Reflection.Assembly() {GetType(DefinitionChoiceBasic).Assembly})
+        Dim filter As New ListSelectionFilter(New Definition.DefinitionInteger(), Nothing, Nothing)
+        For Each value In {"1", "2", "3"}
+            filter.AddChoice(New DefinitionChoiceBasic With {.ChoiceValue = value})
+        Next
+        filter.MatchEntries(0).Selection = FilterViewBase.SelectionChoices.MustNotContain
+        filter.MatchEntries(1).Selection = FilterViewBase.SelectionChoices.MustNotContain
+        filter.ApplyChoicesCommand.Execute(Nothing)
+
+        Assert.False(filter.Match(1L))
+        Assert.False(filter.Match(2L))
+        Assert.True(filter.Match(3L))
+    End Sub
+
 End Class

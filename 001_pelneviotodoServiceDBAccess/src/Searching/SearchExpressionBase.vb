@@ -153,7 +153,7 @@ Public Class DNF
 				If DefinitionID = "" Then
 					terms.Add($"({c.ToString()})")
 				Else
-					terms.Add($"(({c.ToString()}) AND ({DefinitionIDPath} = ""{DefinitionID.Replace("\", "\\").Replace("""", "\""")}"") )")
+					terms.Add($"(({c.ToString()}) AND (c.{DefinitionIDPath} = ""{DefinitionID.Replace("\", "\\").Replace("""", "\""")}"") )")
 				End If
 			Next
 			sql = String.Join(" OR ", terms.ToArray())
@@ -162,10 +162,7 @@ Public Class DNF
 		If RestrictToDefinitions IsNot Nothing Then
 			Dim defSql As New List(Of String)
 			For Each d In RestrictToDefinitions
-				' This leaves DefinitionID set to the last restricted definition, so a later
-				' ToString ANDs that ID onto every conjunction.
-				DefinitionID = d
-				defSql.Add($"(c._INF.DefinitionID = '{DefinitionID.Replace("\", "\\").Replace("'", "\'")}')")
+				defSql.Add($"(c._INF.DefinitionID = '{d.Replace("\", "\\").Replace("'", "\'")}')")
 			Next
 			Dim definitions = String.Join(" OR ", defSql.ToArray())
 			If sql <> "" Then

@@ -421,10 +421,17 @@ Public Class FileNodeView
         Try
             ' Any exception from the rename is caught here, and IsBusy is cleared in every case.
             Dim result = Await _Browser.Tree.RenameNode(FileNode, strNewName)
-            ' An empty result means the rename failed, so the old name is restored.
-            If result <> "" Then Me.Set(Function() FileName, _FileName, strNewName) Else Me.Set(Function() FileName, _FileName, _OldName)
+            ' An empty result means the rename failed, so the old name is restored and the user is
+            ' told, as for other failed actions.
+            If result <> "" Then
+                Me.Set(Function() FileName, _FileName, strNewName)
+            Else
+                Me.Set(Function() FileName, _FileName, _OldName)
+                DispatcherHelper.CheckBeginInvokeOnUI(Sub() MessageBox.Show("Aktion fehlgeschlagen."))
+            End If
         Catch ex As Exception
             Me.Set(Function() FileName, _FileName, _OldName)
+            DispatcherHelper.CheckBeginInvokeOnUI(Sub() MessageBox.Show("Aktion fehlgeschlagen."))
         Finally
             _Browser.IsBusy = False
         End Try

@@ -41,8 +41,10 @@ Public Class CSVImporter
             End Using
 
         Catch ex As Exception
-            ' A parse failure is only logged. DataResult and ImporterState are left unchanged.
+            ' A parse failure is logged and clears the previous table, so no stale rows are used.
             log.Warn(ex, "Error while loading File content")
+            DataResult = Nothing
+            ImporterState = ImporterStates.Idle
         End Try
     End Sub
 

@@ -17,9 +17,9 @@ namespace pelnevio.Common.Utilities.DBItemMessages
         }
 
         /// <summary>
-        /// The exception argument is not passed to the base, and Scaffold stays null for failures.
+        /// Scaffold stays null for failures.
         /// </summary>
-        private Discovered(DatabaseObjectIdentity id, Exception ex) : base(id, Actions.Discovered, Stati.Failure, Origins.Remote)
+        private Discovered(DatabaseObjectIdentity id, Exception ex) : base(id, Actions.Discovered, Stati.Failure, Origins.Remote, ex)
         {
         }
 

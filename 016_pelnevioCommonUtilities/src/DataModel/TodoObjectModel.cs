@@ -210,6 +210,8 @@ namespace pelnevio.Common.Utilities.DataModel
                 if (parent != null)
                 {
                     parent.InjectSubObjects(headAndTail.Tail, JArray.Parse(json));
+                    _CurrentJSON = "";
+                    RaiseSubObjects(path);
                 }
             }
             catch (Exception)

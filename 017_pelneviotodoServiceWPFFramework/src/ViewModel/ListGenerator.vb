@@ -17,7 +17,7 @@ Partial Public Class ListGenerator
         Placeholder
     End Enum
 
-    Private _ListEntries As String
+    Private _ListEntries As String = ""
     Public Property ListEntries As String
         Get
             Return _ListEntries
@@ -58,14 +58,14 @@ Partial Public Class ListGenerator
         ElseIf ListGenerationMode = ListGenerationModes.NumericLinear Then
             id = counter.GetNext.ToString
         End If
-        Return $"<Choice Val=""{id}"" Text=""{title}""/>"
+        Return $"<Choice Val=""{System.Security.SecurityElement.Escape(id)}"" Text=""{System.Security.SecurityElement.Escape(title)}""/>"
     End Function
 
     Public Overrides Function GetText() As String
         Dim GeneratedText As New Text.StringBuilder
         ' RawList is True by default and gives bare Choice lines. Otherwise the lines are wrapped
         ' in a ChoiceList carrying FieldIdentifier and FieldLabel.
-        If Not RawList Then GeneratedText.AppendLine($"<ChoiceList ID=""{FieldIdentifier}"" Label=""{FieldLabel}"" >")
+        If Not RawList Then GeneratedText.AppendLine($"<ChoiceList ID=""{System.Security.SecurityElement.Escape(FieldIdentifier)}"" Label=""{System.Security.SecurityElement.Escape(FieldLabel)}"" >")
 
         ' A new counter for each GetText call, so numbering starts over on every generation.
         Dim counter As New IntCounter(1, 1)

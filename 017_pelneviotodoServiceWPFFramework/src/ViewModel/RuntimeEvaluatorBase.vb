@@ -10,9 +10,10 @@ Namespace ViewModel
         Private _LastValue As Object
 
         Protected Overrides Function _GetValue() As Result(Of Object)
-            ' The raw result is kept in _LastValue before it is wrapped.
-            _LastValue = MyBase._GetValue()
-            Return Result(Of Object).FromValue(_LastValue)
+            ' The raw value is kept in _LastValue.
+            Dim result = MyBase._GetValue()
+            _LastValue = result.Value
+            Return result
         End Function
 
         ''' <summary>

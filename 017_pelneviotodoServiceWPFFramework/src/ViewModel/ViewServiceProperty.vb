@@ -372,9 +372,10 @@ Namespace ViewModel
         Public ReadOnly Property ClipboardOption As ClipboardContent.ClipboardOptions = ClipboardContent.ClipboardOptions.Both Implements ICopySource.ClipboardOption
 
         Public Function GetContent(operation As ClipboardOperation.OperationModes) As ClipboardContent Implements ICopySource.GetContent
-            ' The clipboard content is created before a cut removes the entry.
             Dim ret = New MyClipboardContent(Me)
             If operation = ClipboardOperation.OperationModes.Cut Then
+                ' The content is read before the cut removes the entry.
+                Dim content = ret.Content
                 ' A cut deletes immediately without asking for confirmation.
                 DeleteExecute(False)
             End If

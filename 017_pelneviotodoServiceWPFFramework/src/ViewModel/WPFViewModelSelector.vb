@@ -86,12 +86,12 @@ Public Class WPFViewModelSelector(Of T As {ViewModelBase, pelnevio.Common.Utilit
   End Property
 
   ''' <summary>
-  ''' Goes over every item in the source, whatever its IsSelected state. An exception from one item
-  ''' is swallowed, so the remaining items are still processed.
+  ''' Goes over the selected items in the source. An exception from one item is swallowed, so the
+  ''' remaining items are still processed.
   ''' </summary>
   Public Sub SetForAllSelected(path As String, value As Object)
     If SetValueAction Is Nothing Then Return
-    For Each itm In _Source
+    For Each itm In _Source.Where(Function(i) i.IsSelected)
       Try
         SetValueAction.Invoke(itm, path, value)
       Catch ex As Exception

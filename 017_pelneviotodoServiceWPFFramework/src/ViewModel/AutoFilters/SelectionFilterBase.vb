@@ -183,11 +183,13 @@ Namespace ViewModel.AutoFilters
         End Function
         ''' <summary>
         ''' Example: A is MustContain and B is MustNotContain. Multi-selection gives "Has(A) OR
-        ''' HasNot(B)", or AND when All is set. Single selection gives "(Is(A)) OR (IsNot(B))". With
-        ''' no selected entries, Expression becomes an empty string.
+        ''' HasNot(B)", or AND when All is set. Single selection ORs the Is terms and ANDs each
+        ''' IsNot term onto them: "((Is(A))) AND (IsNot(B))". With no selected entries, Expression
+        ''' becomes an empty string.
         ''' </summary>
         Friend Overrides Sub SetExpression()
             Dim cList As New List(Of String)
+            Dim excluded As New List(Of String)
             For Each entry In MatchEntries
                 If entry.Selection = SelectionChoices.MustContain Then
                     If MultiSelection Then
@@ -200,16 +202,21 @@ Namespace ViewModel.AutoFilters
                     If MultiSelection Then
                         cList.Add(String.Format("HasNot({0})", GetValue(entry)))
                     Else
-                        cList.Add(String.Format("(IsNot({0}))", GetValue(entry)))
+                        excluded.Add(String.Format("(IsNot({0}))", GetValue(entry)))
                     End If
                 End If
             Next
 
+            Dim joined As String
             If MultiSelection AndAlso All Then
-                Expression = String.Join(" AND ", cList)
+                joined = String.Join(" AND ", cList)
             Else
-                Expression = String.Join(" OR ", cList)
+                joined = String.Join(" OR ", cList)
             End If
+            For Each term In excluded
+                joined = If(joined = "", term, $"({joined}) AND {term}")
+            Next
+            Expression = joined
 
         End Sub
 
