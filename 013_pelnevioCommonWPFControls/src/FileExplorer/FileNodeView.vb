@@ -421,20 +421,18 @@ Public Class FileNodeView
         Try
             ' Any exception from the rename is caught here, and IsBusy is cleared in every case.
             Dim result = Await _Browser.Tree.RenameNode(FileNode, strNewName)
-            ' An empty result means the rename failed, so the old name is restored and the user is
-            ' told, as for other failed actions.
+            ' An empty result means the rename failed.
             If result <> "" Then
                 Me.Set(Function() FileName, _FileName, strNewName)
-            Else
-                Me.Set(Function() FileName, _FileName, _OldName)
-                DispatcherHelper.CheckBeginInvokeOnUI(Sub() MessageBox.Show("Aktion fehlgeschlagen."))
+                Return
             End If
         Catch ex As Exception
-            Me.Set(Function() FileName, _FileName, _OldName)
-            DispatcherHelper.CheckBeginInvokeOnUI(Sub() MessageBox.Show("Aktion fehlgeschlagen."))
         Finally
             _Browser.IsBusy = False
         End Try
+        ' A failed rename restores the old name and tells the user, as for other failed actions.
+        Me.Set(Function() FileName, _FileName, _OldName)
+        DispatcherHelper.CheckBeginInvokeOnUI(Sub() MessageBox.Show("Aktion fehlgeschlagen."))
     End Function
 
     Private Async Function Move(fromNode As IFileNode, toNode As IFileNode) As Task(Of ActionResultBase)
