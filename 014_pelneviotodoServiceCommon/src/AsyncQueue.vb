@@ -5,8 +5,9 @@ Public Class AsyncQueue
 
     Public Function RunTasks() As Task
 
-        ' Dequeues at most one task; later calls return that same task.
-        If _RunningTask Is Nothing Then
+        ' Dequeues the next task once the running one has completed; until then, calls return
+        ' that same task.
+        If _RunningTask Is Nothing OrElse _RunningTask.IsCompleted Then
             If Me.Count = 0 Then Return Task.CompletedTask
             Me.TryDequeue(_RunningTask)
         End If

@@ -56,9 +56,10 @@ Public Module DocXOperations
                 target.Save()
             End Using
         Catch ex As Exception
-            ' Errors are logged but not thrown, so the output may be missing or incomplete
-            ' without the caller knowing.
+            ' Errors are logged and thrown on, so the caller does not report a missing or
+            ' incomplete output file as written.
             log.Error(ex, "Error while merging Word Files", Nothing)
+            Throw
         End Try
     End Sub
 

@@ -294,6 +294,8 @@ Public Class TaskQueue(Of TItem)
         Finally
             _IsProcessing = False
             _Locker(False)
+            ' Items enqueued while the run was active started no run of their own.
+            If AutoProcessing AndAlso Count > 0 Then ActionDelayer.DelayAction(ID, _AutoProcessDelay, Sub() StartProcessing())
         End Try
 
     End Sub

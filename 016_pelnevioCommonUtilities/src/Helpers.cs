@@ -196,7 +196,7 @@ namespace pelnevio.Common.Utilities
             return outString;
         }
 
-        public static string Indent(string s, int depth, string indenter = "\\t")
+        public static string Indent(string s, int depth, string indenter = "\t")
         {
             return Strings(indenter, depth) + s;
         }

@@ -19,6 +19,7 @@ namespace pelnevio.Common.Utilities.Tests
             model.Comment("city", "laut Anruf");
             var id = model.AddSubObject("orders");
             model.SetValue($"orders[{id}].qty", 3);
+            var line = model.AddSubObject($"orders[{id}].lines");
 
             var reread = new TodoObjectModel(model.GetJSON());
 
@@ -27,6 +28,7 @@ namespace pelnevio.Common.Utilities.Tests
             Assert.Equal("laut Anruf", reread.Comment("city"));
             Assert.Equal(new[] { id }, reread.SubObjects("orders").ToArray());
             Assert.Equal(3, reread.GetValue<int>($"orders[{id}].qty"));
+            Assert.Equal(line, (string)JObject.Parse(model.GetJSON())["orders"][0]["lines"]?[0]["_objectid"]);
         }
 
         [Fact]

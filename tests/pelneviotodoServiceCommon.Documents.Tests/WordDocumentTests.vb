@@ -110,6 +110,9 @@ Public Class WordDocumentTests
         Using doc = WordprocessingDocument.Open(merged, False)
             Assert.Equal(2, doc.MainDocumentPart.Document.Body.Descendants(Of SectionProperties)().Count())
         End Using
+
+        ' A missing input fails the merge instead of passing as written.
+        Assert.ThrowsAny(Of Exception)(Sub() DocXOperations.MergeFiles(Path.Combine(_Dir, "lost.docx"), {files(0), Path.Combine(_Dir, "missing.docx")}, True))
     End Sub
 
     <LibreOfficeFact>

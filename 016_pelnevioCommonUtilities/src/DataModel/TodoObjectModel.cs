@@ -244,7 +244,7 @@ namespace pelnevio.Common.Utilities.DataModel
                     throw new ChildNotFoundException(path);
                 }
 
-                r = _ObjectModel.CreateSubObjects(path);
+                r = GetSubObjectsFromPath(path) ?? throw new ChildNotFoundException(path);
             }
 
             string id = r.Add(scaffold);

@@ -256,9 +256,11 @@ Public Class ViewCosmosDB : Inherits ConfirmableViewModelBase(Of CosmosDBAccessP
     End Property
 
     Private Function SaveToFileAsync(id As String, json As String) As Task(Of Long)
-        ' Each file is named after the document id, so two documents with the same id end up in
-        ' the same file.
-        IO.File.WriteAllText(IO.Path.Combine(_Path, $"{id}.json"), json)
+        ' Each file is named after the document's partition key (_INF.PartitionKey, the path this
+        ' program gives its collections) and id, so documents that share an id in different
+        ' partitions get files of their own.
+        Dim pk = Newtonsoft.Json.Linq.JObject.Parse(json).SelectToken("_INF.PartitionKey")
+        IO.File.WriteAllText(IO.Path.Combine(_Path, $"{pk}_{id}.json"), json)
         ' This returns the character count of the JSON text. DoBackup adds these counts up for its
         ' message.
         Return Task.FromResult(Of Long)(json.Length)

@@ -534,10 +534,11 @@ Namespace ViewModel
         Private _EvaluatedCondition As ObservableValueBase
         Protected Overrides Function _OnReevaluate() As Boolean
             ' Returns whether the truth value differs after the refresh. It is False when the
-            ' condition was never evaluated.
+            ' condition was never evaluated. The refresh runs on a pool thread and is waited for,
+            ' so its continuation needs no UI thread.
             If _EvaluatedCondition IsNot Nothing Then
                 Dim tmp = Pelnevio.Common.Utilities.Result.IsTrue(_EvaluatedCondition.Value)
-                CType(_EvaluatedCondition, ObservableValueBase(Of Object)).RefreshAsync()
+                Task.Run(Function() CType(_EvaluatedCondition, ObservableValueBase(Of Object)).RefreshAsync()).Wait()
                 Return tmp <> Pelnevio.Common.Utilities.Result.IsTrue(_EvaluatedCondition.Value)
             Else
                 Return False

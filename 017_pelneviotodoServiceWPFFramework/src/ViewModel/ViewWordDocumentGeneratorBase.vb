@@ -56,7 +56,7 @@ Namespace ViewModel
                 Return _SelectedAttachment
             End Get
             Set(value As ViewTemplate)
-                If [Set](Function() Me.SelectedAttachment, _SelectedAttachment, value) Then
+                If [Set](Function() Me.SelectedAttachment, _SelectedAttachment, value) AndAlso value IsNot Nothing Then
                     LoadTemplate()
                 End If
 
@@ -510,6 +510,10 @@ Namespace ViewModel
                         Dim SuggestedOutputFilename As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), SuggestedFilename)
 
                         OutputFilename = FileEncryption.ChooseFileToSave("docx Datei|*.docx", "als kombinierte Word-Datei erzeugen", SuggestedOutputFilename)
+                        ' An empty filename ends the run before anything is generated.
+                        If OutputFilename = "" Then
+                            Return
+                        End If
                         OutputDirectory = FileHelper.GetTempPath
                     Else
                         ' Files that are only attached are written to a working folder.
@@ -561,6 +565,10 @@ Namespace ViewModel
                             Dim SuggestedOutputFilename As String = Path.Combine(OutputDirectory, SuggestedFilename)
 
                             OutputFilename = FileEncryption.ChooseFileToSave("docx Datei|*.docx", "Ergebnisse zusammenfassen", SuggestedOutputFilename)
+                            ' An empty filename merges nothing.
+                            If OutputFilename = "" Then
+                                Return
+                            End If
                             ' The merge target is chosen before OutputDirectory is switched to the
                             ' temp path. The files to merge are taken from the result lists, not
                             ' from the directory.
