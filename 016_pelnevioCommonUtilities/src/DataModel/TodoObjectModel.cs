@@ -236,16 +236,7 @@ namespace pelnevio.Common.Utilities.DataModel
                 return AddSubObject(path, new JObject());
             }
 
-            SubObjectArrayModel r = _ObjectModel.FindModelByPath<SubObjectArrayModel>(path);
-            if (r == null)
-            {
-                if (Options.ThrowForMissingSubObject)
-                {
-                    throw new ChildNotFoundException(path);
-                }
-
-                r = GetSubObjectsFromPath(path) ?? throw new ChildNotFoundException(path);
-            }
+            SubObjectArrayModel r = GetSubObjectsFromPath(path) ?? throw new ChildNotFoundException(path);
 
             string id = r.Add(scaffold);
             _CurrentJSON = "";
